@@ -401,7 +401,7 @@ Public Class ApConfigBasic
         If m_AppPath = "" Then
             Dim p As String
             p = System.Reflection.Assembly.GetExecutingAssembly.Location
-            p = Left(p, InStrRev(p, "\"))
+            p = Left(p, InStrRev(p, IO.Path.DirectorySeparatorChar))
             m_AppPath = p
         End If
         Return m_AppPath
@@ -412,7 +412,7 @@ Public Class ApConfigBasic
         Dim sPath As String
         ' File name, with extension, of the assembly that contains this class.
         sPath = System.Reflection.Assembly.GetExecutingAssembly.Location
-        sPara = Right(sPath, Len(sPath) - InStrRev(sPath, "\"))
+        sPara = Right(sPath, Len(sPath) - InStrRev(sPath, IO.Path.DirectorySeparatorChar))
         Return sPara
     End Function
     Public Shared Function getAppNameBase() As String

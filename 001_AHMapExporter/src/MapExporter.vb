@@ -504,9 +504,10 @@ LAYERS_LOOP_END:
             If resolution < 0 Then
                 resolution = 96
             End If
-            ' A path with neither ":" nor a double backslash is treated as relative and prefixed
-            ' with the application path, so "out\map.pdf" is placed under that path.
-            If outputFile.IndexOf(":") < 0 And outputFile.IndexOf("\\") < 0 Then
+            ' A path with neither ":" nor a double backslash, nor a leading "/", is treated as
+            ' relative and prefixed with the application path, so "out\map.pdf" is placed under
+            ' that path.
+            If outputFile.IndexOf(":") < 0 And outputFile.IndexOf("\\") < 0 And Not outputFile.StartsWith("/") Then
                 outputFile = ApConfigBasic.getAppPath & outputFile
             End If
             ' The format comes from the extension, and an unknown one throws before any file is

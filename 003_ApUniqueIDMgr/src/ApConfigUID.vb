@@ -151,9 +151,9 @@ Public Class ApConfigUID
     Dim xNParams As XmlNode = Nothing
     Try
       Dim sAppPath As String = getAppPath()
-      ' Adds a trailing backslash so the file name can be appended, e.g. "C:\App" becomes
+      ' Adds a trailing path separator so the file name can be appended, e.g. "C:\App" becomes
       ' "C:\App\ApUniqueIDConfig.xml".
-      sAppPath = CStr(IIf(sAppPath.EndsWith("\"), sAppPath, sAppPath & "\"))
+      sAppPath = CStr(IIf(sAppPath.EndsWith(IO.Path.DirectorySeparatorChar), sAppPath, sAppPath & IO.Path.DirectorySeparatorChar))
       Dim xDoc As New XmlDocument()
       xDoc.Load(sAppPath & ConfigFileName)
       Dim xRoot As XmlNode = xDoc.ChildNodes(0)
@@ -200,7 +200,7 @@ Public Class ApConfigUID
           sAppPath = getAppPath()
           sLogFilePath = sAppPath
         End If
-        sLogFilePath = CStr(IIf(sLogFilePath.EndsWith("\"), sLogFilePath, sLogFilePath & "\"))
+        sLogFilePath = CStr(IIf(sLogFilePath.EndsWith(IO.Path.DirectorySeparatorChar), sLogFilePath, sLogFilePath & IO.Path.DirectorySeparatorChar))
         bInitiated = openLogFile("UID", sLogFilePath)
         If bInitiated Then
           write2Log("AppPath=" & sLogFilePath, False, -1L, True)
@@ -287,7 +287,7 @@ Public Class ApConfigUID
         End If
       End If
       If bInitiated = False Then
-        sAppPath = CStr(IIf(sAppPath.EndsWith("\"), sAppPath, sAppPath & "\"))
+        sAppPath = CStr(IIf(sAppPath.EndsWith(IO.Path.DirectorySeparatorChar), sAppPath, sAppPath & IO.Path.DirectorySeparatorChar))
         xDoc.Load(sAppPath & ConfigFileName)
       End If
       Dim xRoot As XmlNode = xDoc.DocumentElement

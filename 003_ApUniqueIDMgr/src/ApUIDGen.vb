@@ -1,6 +1,7 @@
 Imports ESRI.ArcGIS.Geodatabase
 
 <ComClass(ApUIDGen.ClassId, ApUIDGen.InterfaceId, ApUIDGen.EventsId)> _
+<System.Runtime.InteropServices.ProgId("ApUniqueIDMgr.ApUIDGen")> _
 Public Class ApUIDGen
     Implements IApUIDGen
 

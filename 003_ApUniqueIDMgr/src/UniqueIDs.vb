@@ -312,7 +312,7 @@ Public Class UniqueIDs
     ''' </summary>
     Public Function getAppName() As String
         Dim sNm As String = System.Reflection.Assembly.GetExecutingAssembly.Location
-        sNm = Microsoft.VisualBasic.Right(sNm, Len(sNm) - InStrRev(sNm, "\"))
+        sNm = Microsoft.VisualBasic.Right(sNm, Len(sNm) - InStrRev(sNm, IO.Path.DirectorySeparatorChar))
         Return sNm
     End Function
 
