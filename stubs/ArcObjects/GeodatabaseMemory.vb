@@ -282,6 +282,11 @@ Namespace ESRI.ArcGIS.Geodatabase
             Catch ex As Exception
                 Throw New COMException("An invalid SQL statement was used: " & filter.WhereClause & " (" & ex.Message & ")", &H80041358)
             End Try
+            Dim sf As SpatialFilter = TryCast(filter, SpatialFilter)
+            If sf IsNot Nothing AndAlso TypeOf Me Is MemFeatureClass Then
+                Dim iShape As Integer = CType(Me, MemFeatureClass).ShapeIndex
+                Return rows.Where(Function(dr) sf.Matches(TryCast(dr(iShape), IGeometry))).ToList()
+            End If
             Return New List(Of DataRow)(rows)
         End Function
 

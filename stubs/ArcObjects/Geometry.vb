@@ -192,7 +192,7 @@ Namespace ESRI.ArcGIS.Geometry
     End Class
 
     Public Class Point
-        Inherits GeometryBase
+        Inherits ShapeBase
         Implements IPoint
         Private mX As Double = Double.NaN, mY As Double = Double.NaN, mZ, mM As Double
         Public Overrides ReadOnly Property GeometryType As esriGeometryType
@@ -215,6 +215,13 @@ Namespace ESRI.ArcGIS.Geometry
         End Property
         Public Overrides Sub SetEmpty()
             mX = Double.NaN : mY = Double.NaN
+        End Sub
+        Public Overrides Function Clone() As IClone
+            Return New Point With {.X = mX, .Y = mY, .Z = mZ, .M = mM, .SpatialReference = SpatialReference, .ZAware = ZAware}
+        End Function
+        Protected Overrides Sub Assign(ByVal g As IGeometry)
+            Dim p As IPoint = TryCast(g, IPoint)
+            If p Is Nothing Then SetEmpty() Else PutCoords(p.X, p.Y)
         End Sub
         Public Property X As Double Implements IPoint.X
             Get
