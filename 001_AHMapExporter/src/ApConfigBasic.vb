@@ -235,7 +235,7 @@ Public Class ApConfigBasic
 
             ' Both spellings lead to the same folder on the case-insensitive Windows file
             ' system; only the stored path text differs.
-            sPath = IIf(Right(sPath, 1) = "\", sPath & "LogFiles\", sPath & "\logfiles\")
+            sPath = IIf(Right(sPath, 1) = IO.Path.DirectorySeparatorChar, sPath & "LogFiles" & IO.Path.DirectorySeparatorChar, sPath & IO.Path.DirectorySeparatorChar & "logfiles" & IO.Path.DirectorySeparatorChar)
 
             sAppName = getAppName()
             If wLog Is Nothing Then
@@ -1714,7 +1714,7 @@ Public Class ApConfigBasic
                 sPath = FilePath
             End If
 
-            sPath = IIf(Right(sPath, 1) = "\", sPath & "LogFiles\", sPath & "\logfiles\")
+            sPath = IIf(Right(sPath, 1) = IO.Path.DirectorySeparatorChar, sPath & "LogFiles" & IO.Path.DirectorySeparatorChar, sPath & IO.Path.DirectorySeparatorChar & "logfiles" & IO.Path.DirectorySeparatorChar)
 
             Try
                 makeSureDirExist(sPath, bExist)

@@ -121,7 +121,19 @@ Partial Public Class ApConfig
 
     Private Const FeetPerMeter As Single = 3.281
 
-    Public Declare Function MakeSureDirectoryPathExists Lib "IMAGEHLP.DLL" (ByVal Dirpath As String) As Long
+    ''' <summary>
+    ''' Creates every missing folder of Dirpath, as IMAGEHLP's MakeSureDirectoryPathExists does (the
+    ''' text after the last separator is a file name); nonzero on success, 0 on failure.
+    ''' </summary>
+    Public Shared Function MakeSureDirectoryPathExists(ByVal Dirpath As String) As Long
+        Try
+            Dirpath = Dirpath.Replace("\"c, IO.Path.DirectorySeparatorChar)
+            IO.Directory.CreateDirectory(Left(Dirpath, InStrRev(Dirpath, IO.Path.DirectorySeparatorChar)))
+            Return 1
+        Catch ex As Exception
+            Return 0
+        End Try
+    End Function
 
     Public Shared bCreateLogFile As Boolean = True
     Public Shared TB_UNIQUEID As String = "APUNIQUEID"

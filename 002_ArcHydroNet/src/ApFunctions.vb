@@ -1,7 +1,7 @@
 Option Strict Off
 Option Explicit On
 
-Imports ArcHydroNet.ApConfigBasic
+Imports AHMapExporter.ApConfigBasic
 Imports ApFramework9
 Imports ESRI.APWR.ApHydro
 Imports ESRI.ArcGIS.ArcMapUI
@@ -1988,7 +1988,7 @@ Public Class ApFunctions
     ''' </summary>
     Public Shared Function PopulateHydroIDGridID(ByRef app As ESRI.ArcGIS.Framework.IApplication, _
                     ByRef apLayer As ApLayer, _
-                    ByVal uniqueIdMgr As ApUniqueIDMgrExt.UniqueIDMgr) As String
+                    ByVal uniqueIdMgr As ApUniqueIDMgr.IApUIDGen) As String
         Dim pFeatureCursor As IFeatureCursor
         Dim pCRF0 As IFeature
         Dim oveXNumber() As Double
@@ -2013,7 +2013,7 @@ Public Class ApFunctions
             ' exception text is returned.
             If Not uniqueIdMgr Is Nothing Then
                 ReDim oveXNumber(1)
-                uniqueIdMgr.UniqueIDServer.GetUniqueIDs(apLayer.Name, CType(pClass0, ITable), _
+                uniqueIdMgr.GetUniqueIDs(apLayer.Name, CType(pClass0, ITable), _
                                                          CInt(lcountTotal), oveXNumber, "HYDROID", "", "")
 
             End If

@@ -16,7 +16,7 @@ Public Class ApInputMgr
                                       Optional ByVal MapName As String = "", _
                                       Optional ByVal pSchemaWorkspace As ESRI.ArcGIS.Geodatabase.IWorkspace = Nothing) As Boolean
 
-    Dim pProgWorkMgr As ApFramework9.ApProgWorkMgr
+    Dim pProgWorkMgr As ApFramework9.ApProgWorkMgr = ApConfig.apProgMgr
     Dim pWorkspace As ESRI.ArcGIS.Geodatabase.IWorkspace
     Dim s As String
     Dim bIsOutputOK As Boolean
@@ -148,22 +148,22 @@ Public Class ApInputMgr
                 Case esriWorkspaceType.esriFileSystemWorkspace
                   iStandAloneError = pProcessor.OutputShapefileMgr(pWorkspace, oApLayer, s)
                   bIsOutputOK = iStandAloneError = 0
-                  If Not bIsOutputOK Then GoTo VerifyOutputExit
+                  If Not bIsOutputOK Then bRetVal = False : GoTo VerifyOutputExit
                 Case esriWorkspaceType.esriLocalDatabaseWorkspace
                   iStandAloneError = pProcessor.OutputFeatureLayerMgr(pWorkspace, oApLayer, pSchemaWorkspace, s)
                   bIsOutputOK = iStandAloneError = 0
-                  If Not bIsOutputOK Then GoTo VerifyOutputExit
+                  If Not bIsOutputOK Then bRetVal = False : GoTo VerifyOutputExit
                 Case esriWorkspaceType.esriRemoteDatabaseWorkspace
                   iStandAloneError = pProcessor.OutputFeatureLayerMgr(pWorkspace, oApLayer, pSchemaWorkspace, s)
                   bIsOutputOK = iStandAloneError = 0
-                  If bIsOutputOK Then GoTo VerifyOutputExit
+                  If Not bIsOutputOK Then bRetVal = False : GoTo VerifyOutputExit
                 Case Else
                   GoTo VerifyOutputLayerKey
               End Select
             Else
               iStandAloneError = pProcessor.OutputTableLayerMgr(pWorkspace, oApLayer, pSchemaWorkspace, s)
               bIsOutputOK = iStandAloneError = 0
-              If Not bIsOutputOK Then GoTo VerifyOutputExit
+              If Not bIsOutputOK Then bRetVal = False : GoTo VerifyOutputExit
             End If
 
 ' Layer keys are registered only in database workspaces, never in shapefile folders, and only when

@@ -481,7 +481,7 @@ L0:
         If iInputLayers > 0 Then
             For Each oControl In oForm.CboInputs
                 If Trim(oControl.Text) = "" Then
-                    pApLayer = cLayers.GetApLayerByTagName(oControl.Tag)
+                    pApLayer = cLayers.GetApLayerByTagName(oControl.Tag.TagName)
                     strMsg = "InputLayer: " & pApLayer.TagName & " is not set."
                     bAllOk = False
                     Exit For
@@ -493,7 +493,7 @@ L0:
             If iOutputLayers > 0 Then
                 For Each oControl In oForm.txtOutputs
                     If Trim(oControl.Text) = "" Then
-                        pApLayer = cLayers.GetApLayerByTagName(oControl.Tag)
+                        pApLayer = cLayers.GetApLayerByTagName(oControl.Tag.TagName)
                         strMsg = "OutputLayer: " & pApLayer.TagName & " is not set."
                         bAllOk = False
                         Exit For

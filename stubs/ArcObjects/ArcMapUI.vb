@@ -12,6 +12,7 @@ Namespace ESRI.ArcGIS.ArcMapUI
         ReadOnly Property FocusMap As IMap
         ReadOnly Property PageLayout As IPageLayout
         Property ActiveView As IActiveView
+        Sub UpdateContents()
     End Interface
 
     Public Class MxDocument
@@ -19,6 +20,16 @@ Namespace ESRI.ArcGIS.ArcMapUI
         Public ReadOnly Maps As New List(Of IMap)
         Private ReadOnly mLayout As PageLayout
         Private mActiveView As IActiveView
+        Private ReadOnly mCommandBars As New ESRI.ArcGIS.Framework.CommandBars
+        ''' <summary>The application's command bars, where the host registers the commands it offers.</summary>
+        Public ReadOnly Property CommandBars As ESRI.ArcGIS.Framework.ICommandBars Implements ESRI.ArcGIS.Framework.IDocument.CommandBars
+            Get
+                Return mCommandBars
+            End Get
+        End Property
+        ''' <summary>The table of contents is not drawn here.</summary>
+        Public Sub UpdateContents() Implements IMxDocument.UpdateContents
+        End Sub
 
         Public Sub New()
             Maps.Add(New Map)

@@ -35,11 +35,14 @@ Namespace ESRI.ArcGIS.Carto
         Sub SelectFeatures(ByVal Filter As IQueryFilter, ByVal Method As esriSelectionResultEnum, ByVal justOne As Boolean)
         Sub SelectionChanged()
         Sub Clear()
+        Property SelectionSet As ISelectionSet
+        Property SelectionColor As ESRI.ArcGIS.Display.IColor
     End Interface
 
     Public Interface IRasterLayer
         Inherits ILayer
         Sub CreateFromRaster(ByVal Raster As IRaster)
+        Sub CreateFromDataset(ByVal RasterDataset As IRasterDataset)
         ReadOnly Property Raster As IRaster
     End Interface
 
@@ -67,7 +70,7 @@ Namespace ESRI.ArcGIS.Carto
         Public MustOverride ReadOnly Property Valid As Boolean Implements ILayer.Valid
     End Class
 
-    Public Class FeatureLayer
+    Partial Public Class FeatureLayer
         Inherits LayerBase
         Implements IFeatureLayer, IFeatureLayerDefinition, IFeatureSelection
         Private mFeatureClass As IFeatureClass
@@ -137,7 +140,7 @@ Namespace ESRI.ArcGIS.Carto
     Public Class FeatureLayerClass : Inherits FeatureLayer
     End Class
 
-    Public Class RasterLayer
+    Partial Public Class RasterLayer
         Inherits LayerBase
         Implements IRasterLayer
         Private mRaster As IRaster
@@ -291,10 +294,65 @@ Namespace ESRI.ArcGIS.Carto
         Sub AddLayer(ByVal Layer As ILayer)
         Sub DeleteLayer(ByVal Layer As ILayer)
         Property SpatialReference As ISpatialReference
+        Sub ClearSelection()
     End Interface
 
     Public Interface IPageLayout
     End Interface
+
+    ''' <summary>The map's standalone tables seen as tables.</summary>
+    Public Interface ITableCollection
+        ReadOnly Property TableCount As Integer
+        ReadOnly Property Table(ByVal Index As Integer) As ITable
+        Sub AddTable(ByVal Table As ITable)
+        Sub RemoveTable(ByVal Table As ITable)
+        Sub RemoveAllTables()
+    End Interface
+
+    Public Interface IStandaloneTableCollection
+        ReadOnly Property StandaloneTableCount As Integer
+        ReadOnly Property StandaloneTable(ByVal Index As Integer) As IStandaloneTable
+        Sub AddStandaloneTable(ByVal Table As IStandaloneTable)
+        Sub RemoveStandaloneTable(ByVal Table As IStandaloneTable)
+        Sub RemoveAllStandaloneTables()
+    End Interface
+
+    Public Interface IStandaloneTable
+        Property Name As String
+        Property Table As ITable
+        ReadOnly Property Valid As Boolean
+    End Interface
+
+    ''' <summary>A table in the map's table list; its name defaults to the table's dataset name.</summary>
+    Public Class StandaloneTable
+        Implements IStandaloneTable
+        Private mName As String = ""
+        Private mTable As ITable
+        Public Property Name As String Implements IStandaloneTable.Name
+            Get
+                Return mName
+            End Get
+            Set(ByVal value As String)
+                mName = value
+            End Set
+        End Property
+        Public Property Table As ITable Implements IStandaloneTable.Table
+            Get
+                Return mTable
+            End Get
+            Set(ByVal value As ITable)
+                mTable = value
+                If mName = "" AndAlso TypeOf value Is IDataset Then mName = CType(value, IDataset).Name
+            End Set
+        End Property
+        Public ReadOnly Property Valid As Boolean Implements IStandaloneTable.Valid
+            Get
+                Return mTable IsNot Nothing
+            End Get
+        End Property
+    End Class
+    Public Class StandaloneTableClass : Inherits StandaloneTable
+    End Class
 
     ''' <summary>A view with its graphics (elements in drawing order, first drawn last).</summary>
     Public MustInherit Class ViewBase
@@ -378,10 +436,12 @@ Namespace ESRI.ArcGIS.Carto
         End Sub
     End Class
 
-    Public Class Map
+    Partial Public Class Map
         Inherits ViewBase
-        Implements IMap
+        Implements IMap, ITableCollection, IStandaloneTableCollection
         Public ReadOnly Layers As New List(Of ILayer)
+        ''' <summary>The map's standalone tables, in the order added.</summary>
+        Public ReadOnly StandaloneTables As New List(Of IStandaloneTable)
         Private mName As String = "Layers"
         Private mSR As ISpatialReference
 
@@ -425,6 +485,45 @@ Namespace ESRI.ArcGIS.Carto
                 mSR = value
             End Set
         End Property
+
+        Public ReadOnly Property TableCount As Integer Implements ITableCollection.TableCount
+            Get
+                Return StandaloneTables.Count
+            End Get
+        End Property
+        Public ReadOnly Property Table(ByVal Index As Integer) As ITable Implements ITableCollection.Table
+            Get
+                Return StandaloneTables(Index).Table
+            End Get
+        End Property
+        ''' <summary>Adds the table as a standalone table named after the table's dataset.</summary>
+        Public Sub AddTable(ByVal pTable As ITable) Implements ITableCollection.AddTable
+            Dim st As New StandaloneTable
+            st.Table = pTable
+            StandaloneTables.Add(st)
+        End Sub
+        Public Sub RemoveTable(ByVal pTable As ITable) Implements ITableCollection.RemoveTable
+            StandaloneTables.RemoveAll(Function(st) st.Table Is pTable)
+        End Sub
+        Public Sub RemoveAllTables() Implements ITableCollection.RemoveAllTables, IStandaloneTableCollection.RemoveAllStandaloneTables
+            StandaloneTables.Clear()
+        End Sub
+        Public ReadOnly Property StandaloneTableCount As Integer Implements IStandaloneTableCollection.StandaloneTableCount
+            Get
+                Return StandaloneTables.Count
+            End Get
+        End Property
+        Public ReadOnly Property StandaloneTable(ByVal Index As Integer) As IStandaloneTable Implements IStandaloneTableCollection.StandaloneTable
+            Get
+                Return StandaloneTables(Index)
+            End Get
+        End Property
+        Public Sub AddStandaloneTable(ByVal Table As IStandaloneTable) Implements IStandaloneTableCollection.AddStandaloneTable
+            StandaloneTables.Add(Table)
+        End Sub
+        Public Sub RemoveStandaloneTable(ByVal Table As IStandaloneTable) Implements IStandaloneTableCollection.RemoveStandaloneTable
+            StandaloneTables.Remove(Table)
+        End Sub
     End Class
     Public Class MapClass : Inherits Map
     End Class

@@ -1,5 +1,5 @@
 ' Part of the ArcObjects stand-in (README: stubs): the ArcMap editor (ESRI.ArcGIS.Editor), group
-' and layer-file layers, colours, raster properties and geoprocessing results as the parts call them.
+' and layer-file layers, colours and geoprocessing results as the parts call them.
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Carto
 
@@ -21,10 +21,20 @@ Namespace ESRI.ArcGIS.Editor
     End Interface
 
     ''' <summary>The edit session of the application: one workspace at a time.</summary>
+    <Runtime.InteropServices.ProgId("esriCore.Editor")>
     Public Class Editor
-        Implements IEditor
+        Implements IEditor, ESRI.ArcGIS.Framework.IExtension
         Private mWorkspace As IWorkspace
         Private mInOperation As Boolean
+        Public ReadOnly Property Name As String Implements ESRI.ArcGIS.Framework.IExtension.Name
+            Get
+                Return "Editor"
+            End Get
+        End Property
+        Public Sub Startup(ByRef initializationData As Object) Implements ESRI.ArcGIS.Framework.IExtension.Startup
+        End Sub
+        Public Sub Shutdown() Implements ESRI.ArcGIS.Framework.IExtension.Shutdown
+        End Sub
         Public ReadOnly Property EditState As esriEditState Implements IEditor.EditState
             Get
                 Return If(mWorkspace Is Nothing, esriEditState.esriStateNotEditing, esriEditState.esriStateEditing)
@@ -153,25 +163,5 @@ Namespace ESRI.ArcGIS.Geoprocessing
     Public Interface IGeoProcessorResult
         ReadOnly Property MessageCount As Integer
         Function GetMessage(ByVal Index As Integer) As String
-    End Interface
-End Namespace
-
-Namespace ESRI.ArcGIS.DataSourcesRaster
-    Public Enum rstPixelType
-        PT_U1 = 0
-        PT_U2 = 1
-        PT_U4 = 2
-        PT_UCHAR = 3
-        PT_CHAR = 4
-        PT_USHORT = 5
-        PT_SHORT = 6
-        PT_ULONG = 7
-        PT_LONG = 8
-        PT_FLOAT = 9
-        PT_DOUBLE = 10
-    End Enum
-    Public Interface IRasterProps
-        Property PixelType As rstPixelType
-        ReadOnly Property MeanCellSize As ESRI.ArcGIS.Geometry.IPoint
     End Interface
 End Namespace

@@ -1,27 +1,180 @@
 ' Stand-in for ESRI.ArcGIS.Framework, part of the ArcObjects stand-in for the ArcMap host
-' (README: stubs): the application with its document.
+' (README: stubs): the application with its document, status bar, extensions and current tool.
+Imports System.Runtime.InteropServices
 Imports ESRI.ArcGIS.ArcMapUI
+Imports ESRI.ArcGIS.esriSystem
 
 Namespace ESRI.ArcGIS.Framework
     Public Interface IDocument
+        ReadOnly Property CommandBars As ICommandBars
+    End Interface
+
+    Public Interface IStepProgressor
+        Property MinRange As Integer
+        Property MaxRange As Integer
+        Property StepValue As Integer
+        Property Position As Integer
+        Property Message As String
+        Sub [Step]()
+        Sub Show()
+        Sub Hide()
+    End Interface
+
+    Public Interface IStatusBar
+        Property Message(ByVal pane As Integer) As String
+        ReadOnly Property ProgressBar As IStepProgressor
+    End Interface
+
+    Public Interface IExtension
+        ReadOnly Property Name As String
+        Sub Startup(ByRef initializationData As Object)
+        Sub Shutdown()
     End Interface
 
     Public Interface IApplication
         ReadOnly Property Document As IDocument
         ReadOnly Property hWnd As Integer
+        ReadOnly Property StatusBar As IStatusBar
+        Property CurrentTool As ICommandItem
+        Function FindExtensionByCLSID(ByVal extensionCLSID As UID) As IExtension
         Sub SaveDocument(Optional ByVal saveAsPath As String = "")
     End Interface
+
+    Public Interface ICommandItem
+        ReadOnly Property Name As String
+        Sub Execute()
+    End Interface
+
+    Public Interface ICommandBars
+        Function Find(ByVal identifier As Object, Optional ByVal noRecurse As Boolean = False, Optional ByVal noCreate As Boolean = False) As ICommandItem
+    End Interface
+
+    ''' <summary>The application's commands known by their UID value; the host registers them
+    ''' (Register) and Find hands back Nothing for any other.</summary>
+    Public Class CommandBars
+        Implements ICommandBars
+        Private ReadOnly mItems As New Dictionary(Of String, ICommandItem)(StringComparer.OrdinalIgnoreCase)
+        Public Sub Register(ByVal sId As String, ByVal item As ICommandItem)
+            mItems(sId) = item
+        End Sub
+        Public Function Find(ByVal identifier As Object, Optional ByVal noRecurse As Boolean = False, Optional ByVal noCreate As Boolean = False) As ICommandItem Implements ICommandBars.Find
+            Dim sId As String = If(TypeOf identifier Is UID, CStr(CType(identifier, UID).Value), CStr(identifier))
+            Dim item As ICommandItem = Nothing
+            mItems.TryGetValue(If(sId, ""), item)
+            Return item
+        End Function
+    End Class
+
+    Public Interface IMouseCursor
+        Sub SetCursor(ByVal cursorID As Object)
+    End Interface
+    ''' <summary>The mouse cursor is not drawn here: the cursor asked for is only kept.</summary>
+    Public Class MouseCursor
+        Implements IMouseCursor
+        Public Shared Current As Object
+        Public Sub SetCursor(ByVal cursorID As Object) Implements IMouseCursor.SetCursor
+            Current = cursorID
+        End Sub
+    End Class
+    Public Class MouseCursorClass : Inherits MouseCursor
+    End Class
+
+    ''' <summary>The status bar: its message panes and its progress bar (kept, not drawn).</summary>
+    Public Class StatusBar
+        Implements IStatusBar, IStepProgressor
+        Private ReadOnly mMessages As New Dictionary(Of Integer, String)
+        Private mMin, mMax, mStep, mPos As Integer
+        Private mBarMessage As String = ""
+        Public Property Message(ByVal pane As Integer) As String Implements IStatusBar.Message
+            Get
+                Dim s As String = ""
+                mMessages.TryGetValue(pane, s)
+                Return s
+            End Get
+            Set(ByVal value As String)
+                mMessages(pane) = value
+            End Set
+        End Property
+        Public ReadOnly Property ProgressBar As IStepProgressor Implements IStatusBar.ProgressBar
+            Get
+                Return Me
+            End Get
+        End Property
+        Public Property MinRange As Integer Implements IStepProgressor.MinRange
+            Get
+                Return mMin
+            End Get
+            Set(ByVal value As Integer)
+                mMin = value
+            End Set
+        End Property
+        Public Property MaxRange As Integer Implements IStepProgressor.MaxRange
+            Get
+                Return mMax
+            End Get
+            Set(ByVal value As Integer)
+                mMax = value
+            End Set
+        End Property
+        Public Property StepValue As Integer Implements IStepProgressor.StepValue
+            Get
+                Return mStep
+            End Get
+            Set(ByVal value As Integer)
+                mStep = value
+            End Set
+        End Property
+        Public Property Position As Integer Implements IStepProgressor.Position
+            Get
+                Return mPos
+            End Get
+            Set(ByVal value As Integer)
+                mPos = value
+            End Set
+        End Property
+        Public Property BarMessage As String Implements IStepProgressor.Message
+            Get
+                Return mBarMessage
+            End Get
+            Set(ByVal value As String)
+                mBarMessage = value
+            End Set
+        End Property
+        Public Sub [Step]() Implements IStepProgressor.Step
+            mPos = Math.Min(mMax, mPos + mStep)
+        End Sub
+        Public Sub Show() Implements IStepProgressor.Show
+        End Sub
+        Public Sub Hide() Implements IStepProgressor.Hide
+        End Sub
+    End Class
 
     Public Class Application
         Implements IApplication
         Private ReadOnly mDoc As MxDocument
         Private mPath As String = ""
+        Private ReadOnly mStatusBar As New StatusBar
+        Private ReadOnly mExtensions As New List(Of Object)
+        Private mTool As ICommandItem
         Public Sub New(ByVal doc As MxDocument)
             mDoc = doc
         End Sub
+
+        ''' <summary>Loads an extension as the host does at start-up: it is started with the application.</summary>
+        Public Sub AddExtension(ByVal extension As Object)
+            mExtensions.Add(extension)
+            If TypeOf extension Is IExtension Then CType(extension, IExtension).Startup(Me)
+        End Sub
+
         Public ReadOnly Property Document As IDocument Implements IApplication.Document
             Get
                 Return mDoc
+            End Get
+        End Property
+        ''' <summary>The path the document was saved to, "" while it has never been saved.</summary>
+        Public ReadOnly Property DocumentPath As String
+            Get
+                Return mPath
             End Get
         End Property
         Public ReadOnly Property hWnd As Integer Implements IApplication.hWnd
@@ -29,6 +182,30 @@ Namespace ESRI.ArcGIS.Framework
                 Return 0
             End Get
         End Property
+        Public ReadOnly Property StatusBar As IStatusBar Implements IApplication.StatusBar
+            Get
+                Return mStatusBar
+            End Get
+        End Property
+        Public Property CurrentTool As ICommandItem Implements IApplication.CurrentTool
+            Get
+                Return mTool
+            End Get
+            Set(ByVal value As ICommandItem)
+                mTool = value
+            End Set
+        End Property
+        ''' <summary>The loaded extension whose ProgID or full class name is the UID's value.</summary>
+        Public Function FindExtensionByCLSID(ByVal extensionCLSID As UID) As IExtension Implements IApplication.FindExtensionByCLSID
+            Dim sId As String = CStr(extensionCLSID.Value)
+            For Each e As Object In mExtensions
+                Dim t As Type = e.GetType()
+                Dim progId As ProgIdAttribute = CType(Attribute.GetCustomAttribute(t, GetType(ProgIdAttribute)), ProgIdAttribute)
+                If String.Equals(t.FullName, sId, StringComparison.OrdinalIgnoreCase) OrElse
+                   (progId IsNot Nothing AndAlso String.Equals(progId.Value, sId, StringComparison.OrdinalIgnoreCase)) Then Return CType(e, IExtension)
+            Next
+            Return Nothing
+        End Function
         ''' <summary>Saves the document to its path, or to saveAsPath, which becomes its path.</summary>
         Public Sub SaveDocument(Optional ByVal saveAsPath As String = "") Implements IApplication.SaveDocument
             If saveAsPath <> "" Then mPath = saveAsPath

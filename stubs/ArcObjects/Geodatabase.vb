@@ -68,6 +68,9 @@ Namespace ESRI.ArcGIS.Geodatabase
 
     Public Interface IFieldEdit
         Inherits IField
+        ''' <summary>The code also writes Name and AliasName through IFieldEdit.</summary>
+        Shadows Property Name As String
+        Shadows Property AliasName As String
         WriteOnly Property Name_2 As String
         WriteOnly Property AliasName_2 As String
         WriteOnly Property Type_2 As esriFieldType
@@ -77,7 +80,7 @@ Namespace ESRI.ArcGIS.Geodatabase
     End Interface
 
     Public Class Field
-        Implements IFieldEdit
+        Implements IFieldEdit, IClone
         Private mName As String = "", mAlias As String = ""
         Private mType As esriFieldType = esriFieldType.esriFieldTypeString
         Private mLength As Integer = 50
@@ -93,15 +96,21 @@ Namespace ESRI.ArcGIS.Geodatabase
                 mGeometryDef = value
             End Set
         End Property
-        Public ReadOnly Property Name As String Implements IField.Name
+        Public Property Name As String Implements IField.Name, IFieldEdit.Name
             Get
                 Return mName
             End Get
+            Set(ByVal value As String)
+                mName = value
+            End Set
         End Property
-        Public ReadOnly Property AliasName As String Implements IField.AliasName
+        Public Property AliasName As String Implements IField.AliasName, IFieldEdit.AliasName
             Get
                 Return If(mAlias = "", mName, mAlias)
             End Get
+            Set(ByVal value As String)
+                mAlias = value
+            End Set
         End Property
         Public ReadOnly Property Type As esriFieldType Implements IField.Type
             Get
@@ -149,6 +158,10 @@ Namespace ESRI.ArcGIS.Geodatabase
             End Set
         End Property
 
+        Public Function Clone() As IClone Implements IClone.Clone
+            Return CType(MemberwiseClone(), IClone)
+        End Function
+
         ''' <summary>The .NET type that holds this field's values.</summary>
         Friend Function DataType() As System.Type
             Select Case mType
@@ -181,8 +194,16 @@ Namespace ESRI.ArcGIS.Geodatabase
     End Interface
 
     Public Class Fields
-        Implements IFieldsEdit
+        Implements IFieldsEdit, IClone
         Friend ReadOnly Items As New List(Of IField)
+        ''' <summary>A copy with copies of the fields.</summary>
+        Public Function Clone() As IClone Implements IClone.Clone
+            Dim c As New Fields
+            For Each f As IField In Items
+                c.Items.Add(If(TypeOf f Is IClone, CType(CType(f, IClone).Clone(), IField), f))
+            Next
+            Return c
+        End Function
         Public ReadOnly Property FieldCount As Integer Implements IFields.FieldCount
             Get
                 Return Items.Count
@@ -313,6 +334,8 @@ Namespace ESRI.ArcGIS.Geodatabase
         Sub DeleteField(ByVal Field As IField)
         ReadOnly Property HasOID As Boolean
         ReadOnly Property OIDFieldName As String
+        ReadOnly Property CLSID As UID
+        ReadOnly Property EXTCLSID As UID
     End Interface
 
     Public Interface IObjectClass
@@ -331,6 +354,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Function Insert(ByVal useBuffering As Boolean) As ICursor
         Function RowCount(ByVal QueryFilter As IQueryFilter) As Integer
         Sub DeleteSearchedRows(ByVal QueryFilter As IQueryFilter)
+        Function [Select](ByVal QueryFilter As IQueryFilter, ByVal selType As esriSelectionType, ByVal selOption As esriSelectionOption, ByVal selectionContainer As IWorkspace) As ISelectionSet
     End Interface
 
     Public Interface IFeatureClass
@@ -346,6 +370,8 @@ Namespace ESRI.ArcGIS.Geodatabase
         Function Update(ByVal filter As IQueryFilter, ByVal Recycling As Boolean) As IFeatureCursor
         Function Insert(ByVal useBuffering As Boolean) As IFeatureCursor
         Function FeatureCount(ByVal QueryFilter As IQueryFilter) As Integer
+        ReadOnly Property FeatureDataset As IFeatureDataset
+        Function [Select](ByVal QueryFilter As IQueryFilter, ByVal selType As esriSelectionType, ByVal selOption As esriSelectionOption, ByVal selectionContainer As IWorkspace) As ISelectionSet
     End Interface
 
     Public Interface IDataset
@@ -356,6 +382,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         ReadOnly Property Workspace As IWorkspace
         Function CanDelete() As Boolean
         Sub Delete()
+        ReadOnly Property Subsets As IEnumDataset
     End Interface
 
     Public Interface IGeoDataset
@@ -381,11 +408,15 @@ Namespace ESRI.ArcGIS.Geodatabase
         Function OpenFeatureClass(ByVal Name As String) As IFeatureClass
         Function CreateTable(ByVal Name As String, ByVal Fields As IFields, ByVal CLSID As UID, ByVal EXTCLSID As UID, ByVal ConfigKeyword As String) As ITable
         Function CreateFeatureClass(ByVal Name As String, ByVal Fields As IFields, ByVal CLSID As UID, ByVal EXTCLSID As UID, ByVal FeatureType As esriFeatureType, ByVal ShapeFieldName As String, ByVal ConfigKeyword As String) As IFeatureClass
+        Function OpenFeatureDataset(ByVal Name As String) As IFeatureDataset
+        Function CreateFeatureDataset(ByVal Name As String, ByVal SpatialReference As ISpatialReference) As IFeatureDataset
     End Interface
 
     Public Interface IWorkspaceFactory
         Function OpenFromFile(ByVal fileName As String, ByVal hWnd As Integer) As IWorkspace
+        Function Open(ByVal ConnectionProperties As IPropertySet, ByVal hWnd As Integer) As IWorkspace
         Function IsWorkspace(ByVal fileName As String) As Boolean
+        ReadOnly Property WorkspaceType As esriWorkspaceType
     End Interface
 
     ''' <summary>Enumerates a fixed list of datasets.</summary>

@@ -8,10 +8,12 @@ Imports ESRI.ArcGIS.esriSystem
 Namespace ESRI.ArcGIS.Geodatabase
 
     ''' <summary>A workspace held in memory under its path; one per path, whatever factory opens it.</summary>
-    Public Class MemWorkspace
-        Implements IWorkspace, IFeatureWorkspace, IDataset
+    Partial Public Class MemWorkspace
+        Implements IWorkspace, IFeatureWorkspace, IDataset, IWorkspaceDomains, IVersionEdit3
         Private Shared ReadOnly Registry As New Dictionary(Of String, MemWorkspace)(StringComparer.OrdinalIgnoreCase)
         Friend ReadOnly Datasets As New List(Of MemTable)
+        Friend ReadOnly FeatureDatasets As New List(Of MemFeatureDataset)
+        Friend ReadOnly Domains As New List(Of IDomain)
         Private ReadOnly mPath As String
         Private ReadOnly mType As esriWorkspaceType
         Private ReadOnly mFactory As IWorkspaceFactory
@@ -66,11 +68,69 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Return esriDatasetType.esriDTContainer
             End Get
         End Property
+        ''' <summary>The datasets at the workspace's root: feature classes inside a feature dataset
+        ''' are reached through the feature dataset's Subsets.</summary>
         Public ReadOnly Property DatasetsOfType(ByVal DatasetType As esriDatasetType) As IEnumDataset Implements IWorkspace.Datasets
             Get
-                Return New DatasetEnum(Datasets.Where(Function(t) DatasetType = esriDatasetType.esriDTAny OrElse t.DatasetType = DatasetType).Cast(Of IDataset)())
+                Dim all As New List(Of IDataset)
+                all.AddRange(Datasets.Where(Function(t) t.FeatureDatasetOf Is Nothing))
+                all.AddRange(FeatureDatasets)
+                all.AddRange(Rasters)
+                Return New DatasetEnum(all.Where(Function(d) DatasetType = esriDatasetType.esriDTAny OrElse d.Type = DatasetType))
             End Get
         End Property
+        Private ReadOnly Property Subsets As IEnumDataset Implements IDataset.Subsets
+            Get
+                Return DatasetsOfType(esriDatasetType.esriDTAny)
+            End Get
+        End Property
+
+        ''' <summary>The table, feature class, feature dataset or raster of that name, or Nothing.</summary>
+        Friend Function FindAny(ByVal sName As String) As IDataset
+            Dim t As IDataset = FindDataset(sName)
+            If t Is Nothing Then t = FeatureDatasets.Find(Function(d) SameName(d.Name, sName))
+            If t Is Nothing Then t = Rasters.Find(Function(r) SameName(r.Name, sName))
+            Return t
+        End Function
+        ''' <summary>Names compare without case; a qualified name (OWNER.NAME) matches its last part.</summary>
+        Friend Shared Function SameName(ByVal a As String, ByVal b As String) As Boolean
+            If String.Equals(a, b, StringComparison.OrdinalIgnoreCase) Then Return True
+            Return String.Equals(a, b.Substring(b.LastIndexOf("."c) + 1), StringComparison.OrdinalIgnoreCase)
+        End Function
+
+        Public Function OpenFeatureDataset(ByVal Name As String) As IFeatureDataset Implements IFeatureWorkspace.OpenFeatureDataset
+            Dim d As MemFeatureDataset = FeatureDatasets.Find(Function(x) SameName(x.Name, Name))
+            If d Is Nothing Then Throw New COMException("The feature dataset was not found: " & Name, &H80040351)
+            Return d
+        End Function
+        Public Function CreateFeatureDataset(ByVal Name As String, ByVal SpatialReference As ISpatialReference) As IFeatureDataset Implements IFeatureWorkspace.CreateFeatureDataset
+            If FindAny(Name) IsNot Nothing Then Throw New COMException("The dataset already exists: " & Name, &H80040352)
+            Dim d As New MemFeatureDataset(Me, Name, SpatialReference)
+            FeatureDatasets.Add(d)
+            Return d
+        End Function
+
+        Public ReadOnly Property DomainList As IEnumDomain Implements IWorkspaceDomains.Domains
+            Get
+                Return New DomainEnum(Domains)
+            End Get
+        End Property
+        Public Function DomainByName(ByVal Name As String) As IDomain Implements IWorkspaceDomains.DomainByName
+            Return Domains.Find(Function(d) String.Equals(d.Name, Name, StringComparison.OrdinalIgnoreCase))
+        End Function
+        Public Function AddDomain(ByVal Domain As IDomain) As Integer Implements IWorkspaceDomains.AddDomain
+            If DomainByName(Domain.Name) IsNot Nothing Then Throw New COMException("The domain already exists: " & Domain.Name, &H80040351)
+            Domains.Add(Domain)
+            Return Domains.Count
+        End Function
+        Public Sub DeleteDomain(ByVal Name As String) Implements IWorkspaceDomains.DeleteDomain
+            Domains.RemoveAll(Function(d) String.Equals(d.Name, Name, StringComparison.OrdinalIgnoreCase))
+        End Sub
+
+        ''' <summary>An in-memory workspace has one version: reconciling finds no conflicts.</summary>
+        Public Function Reconcile3(ByVal TargetVersionName As String, ByVal abortIfConflicts As Boolean, ByVal childWins As Boolean) As Boolean Implements IVersionEdit3.Reconcile3
+            Return True
+        End Function
         Public ReadOnly Property WorkspaceFactory As IWorkspaceFactory Implements IWorkspace.WorkspaceFactory
             Get
                 Return mFactory
@@ -91,6 +151,7 @@ Namespace ESRI.ArcGIS.Geodatabase
             Return fc
         End Function
         Public Function CreateTable(ByVal Name As String, ByVal Fields As IFields, ByVal CLSID As UID, ByVal EXTCLSID As UID, ByVal ConfigKeyword As String) As ITable Implements IFeatureWorkspace.CreateTable
+            If FindAny(Name) IsNot Nothing Then Throw New COMException("The dataset already exists: " & Name, &H80040352)
             Return AddDataset(New MemTable(Me, Name, Fields))
         End Function
         Public Function CreateFeatureClass(ByVal Name As String, ByVal Fields As IFields, ByVal CLSID As UID, ByVal EXTCLSID As UID, ByVal FeatureType As esriFeatureType, ByVal ShapeFieldName As String, ByVal ConfigKeyword As String) As IFeatureClass Implements IFeatureWorkspace.CreateFeatureClass
@@ -98,7 +159,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
 
         Private Function AddDataset(ByVal t As MemTable) As MemTable
-            If FindDataset(t.Name) IsNot Nothing Then Throw New COMException("The dataset already exists: " & t.Name, &H80040352)
+            If FindAny(t.Name) IsNot Nothing Then Throw New COMException("The dataset already exists: " & t.Name, &H80040352)
             Datasets.Add(t)
             Return t
         End Function
@@ -187,6 +248,37 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Sub Delete() Implements IDataset.Delete
             mWorkspace.Datasets.Remove(Me)
         End Sub
+        Public ReadOnly Property Subsets As IEnumDataset Implements IDataset.Subsets
+            Get
+                Return New DatasetEnum(New IDataset() {})
+            End Get
+        End Property
+        ''' <summary>The feature dataset holding this class; Nothing for a table or a class at the root.</summary>
+        Friend Overridable ReadOnly Property FeatureDatasetOf As MemFeatureDataset
+            Get
+                Return Nothing
+            End Get
+        End Property
+        Public ReadOnly Property CLSID As UID Implements IClass.CLSID
+            Get
+                Return New UID With {.Value = If(DatasetType = esriDatasetType.esriDTTable, "esriGeodatabase.Row", "esriGeodatabase.Feature")}
+            End Get
+        End Property
+        Public ReadOnly Property EXTCLSID As UID Implements IClass.EXTCLSID
+            Get
+                Return Nothing
+            End Get
+        End Property
+        ''' <summary>The object ids the filter selects (none with esriSelectionOptionEmpty, the first
+        ''' with esriSelectionOptionOnlyOne), as a selection set of this table.</summary>
+        Public Function [Select](ByVal QueryFilter As IQueryFilter, ByVal selType As esriSelectionType, ByVal selOption As esriSelectionOption, ByVal selectionContainer As IWorkspace) As ISelectionSet Implements ITable.Select
+            Dim ids As IEnumerable(Of Integer) = New Integer() {}
+            If selOption <> esriSelectionOption.esriSelectionOptionEmpty Then
+                ids = Selected(QueryFilter).Select(Function(dr) CInt(dr(OIDFieldName)))
+                If selOption = esriSelectionOption.esriSelectionOptionOnlyOne Then ids = ids.Take(1)
+            End If
+            Return New MemSelectionSet(Me, ids)
+        End Function
 
         Public ReadOnly Property Fields As IFields Implements IClass.Fields
             Get
@@ -399,6 +491,20 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Function FeatureCount(ByVal QueryFilter As IQueryFilter) As Integer Implements IFeatureClass.FeatureCount
             Return Selected(QueryFilter).Count
         End Function
+        Friend mFeatureDataset As MemFeatureDataset
+        Friend Overrides ReadOnly Property FeatureDatasetOf As MemFeatureDataset
+            Get
+                Return mFeatureDataset
+            End Get
+        End Property
+        Public ReadOnly Property FeatureDataset As IFeatureDataset Implements IFeatureClass.FeatureDataset
+            Get
+                Return mFeatureDataset
+            End Get
+        End Property
+        Public Function SelectFeatures(ByVal QueryFilter As IQueryFilter, ByVal selType As esriSelectionType, ByVal selOption As esriSelectionOption, ByVal selectionContainer As IWorkspace) As ISelectionSet Implements IFeatureClass.Select
+            Return [Select](QueryFilter, selType, selOption, selectionContainer)
+        End Function
         Public ReadOnly Property Extent As IEnvelope Implements IGeoDataset.Extent
             Get
                 Dim env As New Envelope
@@ -479,7 +585,32 @@ Namespace ESRI.ArcGIS.Geodatabase
 
     Public Class MemFeature
         Inherits MemRow
-        Implements IFeature, IFeatureBuffer
+        Implements IFeature, IFeatureBuffer, IFeatureEdit
+        ''' <summary>Splits a line feature at the point nearest the given point: this feature keeps
+        ''' the part before it, a new feature with the same attributes gets the part after it.</summary>
+        Public Function Split(ByVal Geometry As IGeometry) As ISet Implements IFeatureEdit.Split
+            Dim c As ICurve = TryCast(Shape, ICurve)
+            Dim p As IPoint = TryCast(Geometry, IPoint)
+            If c Is Nothing OrElse TypeOf Shape Is IPolygon OrElse p Is Nothing Then Throw New COMException("Only a line feature can be split at a point here.")
+            Dim outP As IPoint = New Point, dAlong As Double, dFrom As Double, bRight As Boolean
+            c.QueryPointAndDistance(esriSegmentExtension.esriNoExtension, p, False, outP, dAlong, dFrom, bRight)
+            If dAlong <= 0 OrElse dAlong >= c.Length Then Throw New COMException("The split point is at an end of the line.")
+            Dim first As ICurve = Nothing, second As ICurve = Nothing
+            c.GetSubcurve(0, dAlong, False, first)
+            c.GetSubcurve(dAlong, c.Length, False, second)
+            Dim other As MemFeature = CType(mTable.NewRow(), MemFeature)
+            other.Values = CType(Values.Clone(), Object())
+            other.mOID = -1
+            Shape = first
+            Store()
+            other.Shape = second
+            mTable.StoreRow(other)
+            Dim result As New ESRI.ArcGIS.esriSystem.Set
+            result.Add(Me)
+            result.Add(other)
+            Return result
+        End Function
+
         Friend Sub New(ByVal fc As MemFeatureClass)
             MyBase.New(fc)
         End Sub

@@ -121,6 +121,11 @@ Namespace ESRI.ArcGIS.Geodatabase
             mTable = t
             OIDs = New List(Of Integer)(ids)
         End Sub
+        ''' <summary>A live view of a list of ids (a layer's selection): adding to it selects.</summary>
+        Friend Sub New(ByVal t As MemTable, ByVal ids As List(Of Integer), ByVal bLive As Boolean)
+            mTable = t
+            OIDs = If(bLive, ids, New List(Of Integer)(ids))
+        End Sub
         Public ReadOnly Property Count As Integer Implements ISelectionSet.Count
             Get
                 Return OIDs.Count
@@ -170,8 +175,7 @@ Namespace ESRI.ArcGIS.Geodatabase
     End Interface
 
     Public Interface IFeatureDataset
-        ReadOnly Property Name As String
-        ReadOnly Property Subsets As IEnumDataset
+        Inherits IDataset
         Function CreateFeatureClass(ByVal Name As String, ByVal Fields As IFields, ByVal CLSID As UID, ByVal EXTCLSID As UID, ByVal FeatureType As esriFeatureType, ByVal ShapeFieldName As String, ByVal ConfigKeyword As String) As IFeatureClass
     End Interface
 
@@ -207,9 +211,282 @@ Namespace ESRI.ArcGIS.Geodatabase
         ReadOnly Property Cardinality As esriRelCardinality
     End Interface
 
-    Public Interface IRasterWorkspace2
-        Function OpenRasterDataset(ByVal Name As String) As IRasterDataset
+
+    Public Interface IEnumDomain
+        Function [Next]() As IDomain
+        Sub Reset()
     End Interface
+    Public Interface IWorkspaceDomains
+        ReadOnly Property Domains As IEnumDomain
+        Function DomainByName(ByVal Name As String) As IDomain
+        Function AddDomain(ByVal Domain As IDomain) As Integer
+        Sub DeleteDomain(ByVal Name As String)
+    End Interface
+    Friend Class DomainEnum
+        Implements IEnumDomain
+        Private ReadOnly mItems As List(Of IDomain)
+        Private mPos As Integer
+        Friend Sub New(ByVal items As IEnumerable(Of IDomain))
+            mItems = New List(Of IDomain)(items)
+        End Sub
+        Public Function [Next]() As IDomain Implements IEnumDomain.Next
+            If mPos >= mItems.Count Then Return Nothing
+            mPos += 1
+            Return mItems(mPos - 1)
+        End Function
+        Public Sub Reset() Implements IEnumDomain.Reset
+            mPos = 0
+        End Sub
+    End Class
+
+    Public Interface IVersionEdit3
+        Function Reconcile3(ByVal TargetVersionName As String, ByVal abortIfConflicts As Boolean, ByVal childWins As Boolean) As Boolean
+    End Interface
+
+    Public Interface IFeatureEdit
+        ''' <summary>Splits the feature at a point; the result holds this feature and the new one.</summary>
+        Function Split(ByVal Geometry As IGeometry) As ISet
+    End Interface
+
+    Public Interface IFeatureIndex
+        Property FeatureClass As IFeatureClass
+        Sub Index(ByVal TrackCancel As ITrackCancel, ByVal pEnvelope As IEnvelope)
+    End Interface
+    Public Interface IFeatureIndex2
+        Inherits IFeatureIndex
+        WriteOnly Property OutputSpatialReference(ByVal fieldName As String) As ISpatialReference
+    End Interface
+    Public Interface IIndexQuery
+        Sub NearestFeature(ByVal location As IPoint, ByRef featureID As Integer, ByRef distance As Double)
+    End Interface
+    Public Interface IIndexQuery2
+        Inherits IIndexQuery
+    End Interface
+
+    ''' <summary>A "spatial index" of a feature class: NearestFeature looks at every feature.</summary>
+    Public Class FeatureIndex
+        Implements IFeatureIndex2, IIndexQuery2
+        Private mFeatureClass As IFeatureClass
+        Public Property FeatureClass As IFeatureClass Implements IFeatureIndex.FeatureClass
+            Get
+                Return mFeatureClass
+            End Get
+            Set(ByVal value As IFeatureClass)
+                mFeatureClass = value
+            End Set
+        End Property
+        Public Sub Index(ByVal TrackCancel As ITrackCancel, ByVal pEnvelope As IEnvelope) Implements IFeatureIndex.Index
+        End Sub
+        Public WriteOnly Property OutputSpatialReference(ByVal fieldName As String) As ISpatialReference Implements IFeatureIndex2.OutputSpatialReference
+            Set(ByVal value As ISpatialReference)
+            End Set
+        End Property
+        ''' <summary>The object id of the feature nearest the point and its distance; -1 when the class is empty.</summary>
+        Public Sub NearestFeature(ByVal location As IPoint, ByRef featureID As Integer, ByRef distance As Double) Implements IIndexQuery.NearestFeature
+            featureID = -1 : distance = Double.MaxValue
+            Dim c As IFeatureCursor = mFeatureClass.Search(Nothing, False)
+            Dim f As IFeature = c.NextFeature
+            While f IsNot Nothing
+                If f.Shape IsNot Nothing AndAlso Not f.Shape.IsEmpty Then
+                    Dim d As Double = CType(location, IProximityOperator).ReturnDistance(f.Shape)
+                    If d < distance Then featureID = f.OID : distance = d
+                End If
+                f = c.NextFeature
+            End While
+        End Sub
+    End Class
+    Public Class FeatureIndexClass : Inherits FeatureIndex
+    End Class
+
+    Public Interface IName
+    End Interface
+    Public Interface IWorkspaceName
+        Inherits IName
+        Property PathName As String
+        Property WorkspaceFactoryProgID As String
+    End Interface
+    Public Interface IDatasetName
+        Inherits IName
+        Property Name As String
+        Property WorkspaceName As IWorkspaceName
+    End Interface
+    Public Interface IFeatureClassName
+        Property FeatureType As esriFeatureType
+        Property ShapeFieldName As String
+        Property ShapeType As esriGeometryType
+    End Interface
+
+    ''' <summary>Where a workspace is: its path and the ProgID of its factory.</summary>
+    Public Class WorkspaceName
+        Implements IWorkspaceName
+        Public Property PathName As String = "" Implements IWorkspaceName.PathName
+        Public Property WorkspaceFactoryProgID As String = "" Implements IWorkspaceName.WorkspaceFactoryProgID
+    End Class
+    Public Class WorkspaceNameClass : Inherits WorkspaceName
+    End Class
+
+    ''' <summary>The name of a feature class still to be made: its workspace, name and shape.</summary>
+    Public Class FeatureClassName
+        Implements IDatasetName, IFeatureClassName
+        Public Property Name As String = "" Implements IDatasetName.Name
+        Public Property WorkspaceName As IWorkspaceName Implements IDatasetName.WorkspaceName
+        Public Property FeatureType As esriFeatureType = esriFeatureType.esriFTSimple Implements IFeatureClassName.FeatureType
+        Public Property ShapeFieldName As String = "SHAPE" Implements IFeatureClassName.ShapeFieldName
+        Public Property ShapeType As esriGeometryType = esriGeometryType.esriGeometryPolygon Implements IFeatureClassName.ShapeType
+    End Class
+    Public Class FeatureClassNameClass : Inherits FeatureClassName
+    End Class
+
+    Public Interface IScratchWorkspaceFactory
+        ReadOnly Property DefaultScratchWorkspace As IWorkspace
+        Function CreateNewScratchWorkspace() As IWorkspace
+    End Interface
+
+    Public Interface IDataStatistics
+        Property Cursor As ICursor
+        Property Field As String
+        Property SimpleStats As Boolean
+        ReadOnly Property Statistics As IStatisticsResults
+        ReadOnly Property UniqueValues As IEnumerator
+        ReadOnly Property UniqueValueCount As Integer
+    End Interface
+
+    ''' <summary>Statistics of one field over the rows of a cursor (read once, when first asked).</summary>
+    Public Class DataStatistics
+        Implements IDataStatistics
+        Private mCursor As ICursor
+        Private mField As String = ""
+        Private mValues As List(Of Object)
+        Public Property Cursor As ICursor Implements IDataStatistics.Cursor
+            Get
+                Return mCursor
+            End Get
+            Set(ByVal value As ICursor)
+                mCursor = value : mValues = Nothing
+            End Set
+        End Property
+        Public Property Field As String Implements IDataStatistics.Field
+            Get
+                Return mField
+            End Get
+            Set(ByVal value As String)
+                mField = value : mValues = Nothing
+            End Set
+        End Property
+        Public Property SimpleStats As Boolean = True Implements IDataStatistics.SimpleStats
+        Private Function Values() As List(Of Object)
+            If mValues IsNot Nothing Then Return mValues
+            mValues = New List(Of Object)
+            Dim i As Integer = mCursor.FindField(mField)
+            If i < 0 Then Throw New COMException("The field was not found: " & mField)
+            Dim r As IRow = mCursor.NextRow
+            While r IsNot Nothing
+                If Not IsDBNull(r.Value(i)) AndAlso r.Value(i) IsNot Nothing Then mValues.Add(r.Value(i))
+                r = mCursor.NextRow
+            End While
+            Return mValues
+        End Function
+        Public ReadOnly Property Statistics As IStatisticsResults Implements IDataStatistics.Statistics
+            Get
+                Return New StatisticsResults(Values().Select(Function(v) Convert.ToDouble(v)).ToList())
+            End Get
+        End Property
+        Public ReadOnly Property UniqueValues As IEnumerator Implements IDataStatistics.UniqueValues
+            Get
+                Return Values().Distinct().ToList().GetEnumerator()
+            End Get
+        End Property
+        Public ReadOnly Property UniqueValueCount As Integer Implements IDataStatistics.UniqueValueCount
+            Get
+                Return Values().Distinct().Count()
+            End Get
+        End Property
+    End Class
+    Public Class DataStatisticsClass : Inherits DataStatistics
+    End Class
+
+    Public Interface IMemoryRelationshipClassFactory
+        Function Open(ByVal Name As String, ByVal OriginClass As IObjectClass, ByVal OriginPrimaryKey As String, ByVal DestinationClass As IObjectClass, ByVal DestinationForeignKey As String, ByVal ForwardPathLabel As String, ByVal BackwardPathLabel As String, ByVal Cardinality As esriRelCardinality) As IRelationshipClass
+    End Interface
+    ''' <summary>Joins are not rebuilt: Open refuses.</summary>
+    Public Class MemoryRelationshipClassFactory
+        Implements IMemoryRelationshipClassFactory
+        Public Function Open(ByVal Name As String, ByVal OriginClass As IObjectClass, ByVal OriginPrimaryKey As String, ByVal DestinationClass As IObjectClass, ByVal DestinationForeignKey As String, ByVal ForwardPathLabel As String, ByVal BackwardPathLabel As String, ByVal Cardinality As esriRelCardinality) As IRelationshipClass Implements IMemoryRelationshipClassFactory.Open
+            Throw New COMException("Joins (memory relationship classes) are not available here.")
+        End Function
+    End Class
+    Public Class MemoryRelationshipClassFactoryClass : Inherits MemoryRelationshipClassFactory
+    End Class
+
+    ''' <summary>A feature dataset: a named group of the workspace's feature classes with one spatial reference.</summary>
+    Public Class MemFeatureDataset
+        Implements IFeatureDataset, IGeoDataset
+        Private ReadOnly mWorkspace As MemWorkspace
+        Private ReadOnly mName As String
+        Private ReadOnly mSR As ISpatialReference
+        Friend Sub New(ByVal ws As MemWorkspace, ByVal sName As String, ByVal sr As ISpatialReference)
+            mWorkspace = ws : mName = sName : mSR = sr
+        End Sub
+        Private ReadOnly Property Classes As List(Of MemTable)
+            Get
+                Return mWorkspace.Datasets.Where(Function(t) t.FeatureDatasetOf Is Me).ToList()
+            End Get
+        End Property
+        Public ReadOnly Property Name As String Implements IDataset.Name, IDataset.BrowseName
+            Get
+                Return mName
+            End Get
+        End Property
+        Public ReadOnly Property Type As esriDatasetType Implements IDataset.Type
+            Get
+                Return esriDatasetType.esriDTFeatureDataset
+            End Get
+        End Property
+        Public ReadOnly Property Category As String Implements IDataset.Category
+            Get
+                Return "Feature Dataset"
+            End Get
+        End Property
+        Public ReadOnly Property Workspace As IWorkspace Implements IDataset.Workspace
+            Get
+                Return mWorkspace
+            End Get
+        End Property
+        Public Function CanDelete() As Boolean Implements IDataset.CanDelete
+            Return True
+        End Function
+        ''' <summary>Deletes the feature dataset with its feature classes.</summary>
+        Public Sub Delete() Implements IDataset.Delete
+            For Each t As MemTable In Classes
+                mWorkspace.Datasets.Remove(t)
+            Next
+            mWorkspace.FeatureDatasets.Remove(Me)
+        End Sub
+        Public ReadOnly Property Subsets As IEnumDataset Implements IDataset.Subsets
+            Get
+                Return New DatasetEnum(Classes.Cast(Of IDataset)())
+            End Get
+        End Property
+        Public Function CreateFeatureClass(ByVal Name As String, ByVal Fields As IFields, ByVal CLSID As UID, ByVal EXTCLSID As UID, ByVal FeatureType As esriFeatureType, ByVal ShapeFieldName As String, ByVal ConfigKeyword As String) As IFeatureClass Implements IFeatureDataset.CreateFeatureClass
+            Dim fc As MemFeatureClass = CType(mWorkspace.CreateFeatureClass(Name, Fields, CLSID, EXTCLSID, FeatureType, ShapeFieldName, ConfigKeyword), MemFeatureClass)
+            fc.mFeatureDataset = Me
+            Return fc
+        End Function
+        Public ReadOnly Property Extent As IEnvelope Implements IGeoDataset.Extent
+            Get
+                Dim env As New Envelope With {.SpatialReference = mSR}
+                For Each t As MemTable In Classes
+                    env.Union(CType(t, IGeoDataset).Extent)
+                Next
+                Return env
+            End Get
+        End Property
+        Public ReadOnly Property SpatialReference As ISpatialReference Implements IGeoDataset.SpatialReference
+            Get
+                Return mSR
+            End Get
+        End Property
+    End Class
 
 End Namespace
 

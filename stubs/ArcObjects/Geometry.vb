@@ -12,6 +12,10 @@ Namespace ESRI.ArcGIS.Geometry
         esriGeometryPath = 6
         esriGeometryAny = 7
         esriGeometryLine = 13
+        esriGeometryCircularArc = 14
+        esriGeometryBezier3Curve = 15
+        esriGeometryEllipticArc = 16
+        esriGeometryRay = 22
         esriGeometryRing = 11
         esriGeometryBag = 17
     End Enum
@@ -19,12 +23,108 @@ Namespace ESRI.ArcGIS.Geometry
     Public Interface ISpatialReference
         Property Name As String
         ReadOnly Property FactoryCode As Integer
+        ''' <summary>The unit of Z values; Nothing when it is not set.</summary>
+        Property ZCoordinateUnit As ILinearUnit
+        Sub GetFalseOriginAndUnits(ByRef falseX As Double, ByRef falseY As Double, ByRef xyUnits As Double)
+        Sub SetFalseOriginAndUnits(ByVal falseX As Double, ByVal falseY As Double, ByVal xyUnits As Double)
+        Sub SetDomain(ByVal XMin As Double, ByVal XMax As Double, ByVal YMin As Double, ByVal YMax As Double)
+        Sub GetDomain(ByRef XMin As Double, ByRef XMax As Double, ByRef YMin As Double, ByRef YMax As Double)
     End Interface
 
-    ''' <summary>A coordinate system known by its name; coordinates are not transformed here.</summary>
-    Public Class UnknownCoordinateSystem
+    Public Interface IUnknownCoordinateSystem
+        Inherits ISpatialReference
+    End Interface
+    Public Interface IProjectedCoordinateSystem
+        Inherits ISpatialReference
+        ReadOnly Property CoordinateUnit As ILinearUnit
+    End Interface
+    Public Interface IProjectedCoordinateSystem2
+        Inherits IProjectedCoordinateSystem
+    End Interface
+    Public Interface IProjectedCoordinateSystem3
+        Inherits IProjectedCoordinateSystem2
+    End Interface
+    Public Interface IGeographicCoordinateSystem
+        Inherits ISpatialReference
+        ReadOnly Property CoordinateUnit As IAngularUnit
+    End Interface
+    Public Interface IGeographicCoordinateSystem2
+        Inherits IGeographicCoordinateSystem
+    End Interface
+
+    Public Interface IUnit
+        ReadOnly Property Name As String
+        ReadOnly Property FactoryCode As Integer
+    End Interface
+    Public Interface ILinearUnit
+        Inherits IUnit
+        ReadOnly Property MetersPerUnit As Double
+        ''' <summary>Meters per unit, as MetersPerUnit.</summary>
+        ReadOnly Property ConversionFactor As Double
+    End Interface
+    Public Interface IAngularUnit
+        Inherits IUnit
+        ReadOnly Property RadiansPerUnit As Double
+        ''' <summary>Radians per unit, as RadiansPerUnit.</summary>
+        ReadOnly Property ConversionFactor As Double
+    End Interface
+
+    ''' <summary>A length unit known by its name and its size in meters.</summary>
+    Public Class LinearUnit
+        Implements ILinearUnit
+        Private ReadOnly mName As String, mMeters As Double, mCode As Integer
+        Public Sub New(ByVal sName As String, ByVal dMetersPerUnit As Double, Optional ByVal iCode As Integer = 0)
+            mName = sName : mMeters = dMetersPerUnit : mCode = iCode
+        End Sub
+        Public ReadOnly Property Name As String Implements IUnit.Name
+            Get
+                Return mName
+            End Get
+        End Property
+        Public ReadOnly Property FactoryCode As Integer Implements IUnit.FactoryCode
+            Get
+                Return mCode
+            End Get
+        End Property
+        Public ReadOnly Property MetersPerUnit As Double Implements ILinearUnit.MetersPerUnit, ILinearUnit.ConversionFactor
+            Get
+                Return mMeters
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>An angle unit known by its name and its size in radians.</summary>
+    Public Class AngularUnit
+        Implements IAngularUnit
+        Private ReadOnly mName As String, mRadians As Double, mCode As Integer
+        Public Sub New(ByVal sName As String, ByVal dRadiansPerUnit As Double, Optional ByVal iCode As Integer = 0)
+            mName = sName : mRadians = dRadiansPerUnit : mCode = iCode
+        End Sub
+        Public ReadOnly Property Name As String Implements IUnit.Name
+            Get
+                Return mName
+            End Get
+        End Property
+        Public ReadOnly Property FactoryCode As Integer Implements IUnit.FactoryCode
+            Get
+                Return mCode
+            End Get
+        End Property
+        Public ReadOnly Property RadiansPerUnit As Double Implements IAngularUnit.RadiansPerUnit, IAngularUnit.ConversionFactor
+            Get
+                Return mRadians
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>What every coordinate system keeps: its name, its XY grid (false origin and units
+    ''' per map unit) and its Z unit. Coordinates are not transformed here.</summary>
+    Public MustInherit Class SpatialReferenceBase
         Implements ISpatialReference
         Private mName As String = "Unknown"
+        Private mCode As Integer
+        Private mFalseX As Double = -100000, mFalseY As Double = -100000, mXYUnits As Double = 10000
+        Private mZUnit As ILinearUnit
         Public Property Name As String Implements ISpatialReference.Name
             Get
                 Return mName
@@ -35,7 +135,71 @@ Namespace ESRI.ArcGIS.Geometry
         End Property
         Public ReadOnly Property FactoryCode As Integer Implements ISpatialReference.FactoryCode
             Get
-                Return 0
+                Return mCode
+            End Get
+        End Property
+        Public Property ZCoordinateUnit As ILinearUnit Implements ISpatialReference.ZCoordinateUnit
+            Get
+                Return mZUnit
+            End Get
+            Set(ByVal value As ILinearUnit)
+                mZUnit = value
+            End Set
+        End Property
+        Public Sub GetFalseOriginAndUnits(ByRef falseX As Double, ByRef falseY As Double, ByRef xyUnits As Double) Implements ISpatialReference.GetFalseOriginAndUnits
+            falseX = mFalseX : falseY = mFalseY : xyUnits = mXYUnits
+        End Sub
+        Public Sub SetFalseOriginAndUnits(ByVal falseX As Double, ByVal falseY As Double, ByVal xyUnits As Double) Implements ISpatialReference.SetFalseOriginAndUnits
+            mFalseX = falseX : mFalseY = falseY : mXYUnits = xyUnits
+        End Sub
+        ''' <summary>The XY domain: its lower-left corner is the false origin; the units keep the
+        ''' precision asked for by SetFalseOriginAndUnits.</summary>
+        Public Sub SetDomain(ByVal XMin As Double, ByVal XMax As Double, ByVal YMin As Double, ByVal YMax As Double) Implements ISpatialReference.SetDomain
+            mFalseX = XMin : mFalseY = YMin
+            mDomainXMax = XMax : mDomainYMax = YMax
+        End Sub
+        Public Sub GetDomain(ByRef XMin As Double, ByRef XMax As Double, ByRef YMin As Double, ByRef YMax As Double) Implements ISpatialReference.GetDomain
+            XMin = mFalseX : YMin = mFalseY
+            XMax = If(Double.IsNaN(mDomainXMax), mFalseX + 900719925474.0992, mDomainXMax)
+            YMax = If(Double.IsNaN(mDomainYMax), mFalseY + 900719925474.0992, mDomainYMax)
+        End Sub
+        Private mDomainXMax As Double = Double.NaN, mDomainYMax As Double = Double.NaN
+    End Class
+
+    ''' <summary>A coordinate system known by its name; coordinates are not transformed here.</summary>
+    Public Class UnknownCoordinateSystem
+        Inherits SpatialReferenceBase
+        Implements IUnknownCoordinateSystem
+    End Class
+    Public Class UnknownCoordinateSystemClass : Inherits UnknownCoordinateSystem
+    End Class
+
+    ''' <summary>A projected coordinate system in a length unit (meters unless given).</summary>
+    Public Class ProjectedCoordinateSystem
+        Inherits SpatialReferenceBase
+        Implements IProjectedCoordinateSystem3
+        Private ReadOnly mUnit As ILinearUnit
+        Public Sub New()
+            Me.New(New LinearUnit("Meter", 1, 9001))
+        End Sub
+        Public Sub New(ByVal unit As ILinearUnit)
+            mUnit = unit
+        End Sub
+        Public ReadOnly Property CoordinateUnit As ILinearUnit Implements IProjectedCoordinateSystem.CoordinateUnit
+            Get
+                Return mUnit
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>A geographic coordinate system in degrees.</summary>
+    Public Class GeographicCoordinateSystem
+        Inherits SpatialReferenceBase
+        Implements IGeographicCoordinateSystem2
+        Private ReadOnly mUnit As IAngularUnit = New AngularUnit("Degree", Math.PI / 180, 9102)
+        Public ReadOnly Property CoordinateUnit As IAngularUnit Implements IGeographicCoordinateSystem.CoordinateUnit
+            Get
+                Return mUnit
             End Get
         End Property
     End Class

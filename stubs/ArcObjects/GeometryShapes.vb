@@ -59,6 +59,19 @@ Namespace ESRI.ArcGIS.Geometry
         Sub ReverseOrientation()
     End Interface
 
+    Public Interface ISegment
+        Inherits ICurve
+    End Interface
+    Public Interface ILine
+        Inherits ISegment
+        Sub PutCoords(ByVal from As IPoint, ByVal [to] As IPoint)
+    End Interface
+    Public Interface ISegmentCollection
+        ReadOnly Property SegmentCount As Integer
+        ReadOnly Property Segment(ByVal Index As Integer) As ISegment
+        Sub AddSegment(ByVal inSegment As ISegment, Optional ByRef before As Object = Nothing, Optional ByRef after As Object = Nothing)
+    End Interface
+
     Public Interface IPolycurve
         Inherits ICurve
     End Interface
@@ -104,6 +117,7 @@ Namespace ESRI.ArcGIS.Geometry
     Public Interface ITopologicalOperator2
         Inherits ITopologicalOperator
         WriteOnly Property IsKnownSimple_2 As Boolean
+        Property IsKnownSimple As Boolean
     End Interface
     Public Interface ITopologicalOperator3
         Inherits ITopologicalOperator2
@@ -280,6 +294,16 @@ Namespace ESRI.ArcGIS.Geometry
             Set(ByVal value As Boolean)
             End Set
         End Property
+        ''' <summary>Simplify does not change the stand-in's shapes, so the flag is only kept.</summary>
+        Public Property IsKnownSimple As Boolean Implements ITopologicalOperator2.IsKnownSimple
+            Get
+                Return mKnownSimple
+            End Get
+            Set(ByVal value As Boolean)
+                mKnownSimple = value
+            End Set
+        End Property
+        Private mKnownSimple As Boolean
         Public Function Buffer(ByVal distance As Double) As IGeometry Implements ITopologicalOperator.Buffer
             Return FromNts(ToNts(Me).Buffer(distance), 2, SpatialReference)
         End Function
@@ -407,9 +431,9 @@ Namespace ESRI.ArcGIS.Geometry
     End Class
 
     ''' <summary>A shape made of parts (paths or rings), each a list of vertices.</summary>
-    Public MustInherit Class PartGeometry
+    Partial Public MustInherit Class PartGeometry
         Inherits ShapeBase
-        Implements IPointCollection, IGeometryCollection, ICurve
+        Implements IPointCollection, IGeometryCollection, ICurve, ISegmentCollection
         Friend ReadOnly Parts As New List(Of List(Of IPoint))
 
         Public Overrides ReadOnly Property IsEmpty As Boolean
@@ -574,6 +598,66 @@ Namespace ESRI.ArcGIS.Geometry
                 p.Reverse()
             Next
         End Sub
+    End Class
+
+    Partial Public MustInherit Class PartGeometry
+        ''' <summary>The segments of all parts, each as a two-point Line.</summary>
+        Public ReadOnly Property SegmentCount As Integer Implements ISegmentCollection.SegmentCount
+            Get
+                Return Parts.Sum(Function(p) Math.Max(0, p.Count - 1))
+            End Get
+        End Property
+        Public ReadOnly Property Segment(ByVal Index As Integer) As ISegment Implements ISegmentCollection.Segment
+            Get
+                For Each p As List(Of IPoint) In Parts
+                    If Index < p.Count - 1 Then
+                        Dim l As New Line With {.SpatialReference = SpatialReference}
+                        l.PutCoords(p(Index), p(Index + 1))
+                        Return l
+                    End If
+                    Index -= Math.Max(0, p.Count - 1)
+                Next
+                Throw New ArgumentOutOfRangeException("Index")
+            End Get
+        End Property
+        ''' <summary>Adds a segment at the start of the first part (before = 0) or at the end of the
+        ''' last; the end point it shares with the part is not repeated.</summary>
+        Public Sub AddSegment(ByVal inSegment As ISegment, Optional ByRef before As Object = Nothing, Optional ByRef after As Object = Nothing) Implements ISegmentCollection.AddSegment
+            If Parts.Count = 0 Then Parts.Add(New List(Of IPoint))
+            Dim a As IPoint = inSegment.FromPoint, b As IPoint = inSegment.ToPoint
+            If before IsNot Nothing AndAlso CInt(before) = 0 Then
+                Dim first As List(Of IPoint) = Parts(0)
+                If first.Count = 0 OrElse Not SameXY(first(0), b) Then first.Insert(0, b)
+                first.Insert(0, a)
+            Else
+                Dim last As List(Of IPoint) = Parts(Parts.Count - 1)
+                If last.Count = 0 OrElse Not SameXY(last(last.Count - 1), a) Then last.Add(a)
+                last.Add(b)
+            End If
+        End Sub
+        Private Shared Function SameXY(ByVal p As IPoint, ByVal q As IPoint) As Boolean
+            Return p.X = q.X AndAlso p.Y = q.Y
+        End Function
+    End Class
+
+    ''' <summary>A straight segment between two points.</summary>
+    Public Class Line
+        Inherits PartGeometry
+        Implements ILine
+        Public Overrides ReadOnly Property GeometryType As esriGeometryType
+            Get
+                Return esriGeometryType.esriGeometryLine
+            End Get
+        End Property
+        Protected Overrides Function NewOfSameKind() As PartGeometry
+            Return New Line
+        End Function
+        Public Sub PutCoords(ByVal from As IPoint, ByVal [to] As IPoint) Implements ILine.PutCoords
+            Parts.Clear()
+            Parts.Add(New List(Of IPoint) From {CType(CType(from, Point).Clone(), IPoint), CType(CType([to], Point).Clone(), IPoint)})
+        End Sub
+    End Class
+    Public Class LineClass : Inherits Line
     End Class
 
     Public Class Polyline

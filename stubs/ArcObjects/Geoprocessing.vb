@@ -1,5 +1,6 @@
 ' Stand-in for ESRI.ArcGIS.Geoprocessing, part of the ArcObjects stand-in for the ArcMap host
-' (README: stubs): GPUtilities opens datasets from their path strings.
+' (README: stubs): GPUtilities opens datasets from their path strings; tools (and the
+' ArcToolbox extension of ESRI.ArcGIS.GeoprocessingUI) are not rebuilt and refuse to run.
 Imports ESRI.ArcGIS.Geodatabase
 
 Namespace ESRI.ArcGIS.Geoprocessing
@@ -25,10 +26,190 @@ Namespace ESRI.ArcGIS.Geoprocessing
     End Class
 End Namespace
 
-Namespace ESRI.ArcGIS.Geodatabase
-    Public Interface IRaster
+Namespace ESRI.ArcGIS.Geoprocessing
+    Public Interface IGPValue
+        Function GetAsText() As String
+        Function SetAsText(ByVal text As String) As Object
     End Interface
-    Public Interface IRasterDataset
-        Function CreateDefaultRaster() As IRaster
+    Public Interface IGPDataType
+        ReadOnly Property Name As String
+        Function CreateValue(ByVal text As String) As IGPValue
     End Interface
+    Public Interface IGPParameter
+        ReadOnly Property Name As String
+        ReadOnly Property DataType As IGPDataType
+        ReadOnly Property Value As IGPValue
+    End Interface
+    Public Interface IGPParameterEdit
+        Property Value As IGPValue
+    End Interface
+    Public Interface IGPMessage
+        ReadOnly Property ErrorCode As Integer
+        ReadOnly Property Description As String
+    End Interface
+    Public Interface IGPMessages
+        ReadOnly Property Count As Integer
+        Function GetMessage(ByVal Index As Integer) As IGPMessage
+        Sub AddError(ByVal errorCode As Integer, ByVal text As String)
+    End Interface
+    Public Interface IGPTool
+        ReadOnly Property Name As String
+        ReadOnly Property ParameterInfo As ESRI.ArcGIS.esriSystem.IArray
+        Function Validate(ByVal paramValues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As Object) As IGPMessages
+        Sub Execute(ByVal paramValues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As Object, ByVal message As IGPMessages)
+    End Interface
+
+    ''' <summary>A text value of a tool parameter.</summary>
+    Public Class GPValue
+        Implements IGPValue
+        Private mText As String = ""
+        Public Function GetAsText() As String Implements IGPValue.GetAsText
+            Return mText
+        End Function
+        Public Function SetAsText(ByVal text As String) As Object Implements IGPValue.SetAsText
+            mText = If(text, "")
+            Return Nothing
+        End Function
+    End Class
+    Public Class GPDataType
+        Implements IGPDataType
+        Public ReadOnly Property Name As String Implements IGPDataType.Name
+            Get
+                Return "GPString"
+            End Get
+        End Property
+        Public Function CreateValue(ByVal text As String) As IGPValue Implements IGPDataType.CreateValue
+            Dim v As New GPValue
+            v.SetAsText(text)
+            Return v
+        End Function
+    End Class
+    Public Class GPParameter
+        Implements IGPParameter, IGPParameterEdit
+        Private ReadOnly mName As String
+        Private ReadOnly mType As New GPDataType
+        Private mValue As IGPValue = New GPValue
+        Friend Sub New(ByVal sName As String)
+            mName = sName
+        End Sub
+        Public ReadOnly Property Name As String Implements IGPParameter.Name
+            Get
+                Return mName
+            End Get
+        End Property
+        Public ReadOnly Property DataType As IGPDataType Implements IGPParameter.DataType
+            Get
+                Return mType
+            End Get
+        End Property
+        Public Property Value As IGPValue Implements IGPParameter.Value, IGPParameterEdit.Value
+            Get
+                Return mValue
+            End Get
+            Set(ByVal v As IGPValue)
+                mValue = v
+            End Set
+        End Property
+    End Class
+    Public Class GPMessage
+        Implements IGPMessage
+        Private ReadOnly mCode As Integer, mText As String
+        Public Sub New(ByVal iCode As Integer, ByVal sText As String)
+            mCode = iCode : mText = sText
+        End Sub
+        Public ReadOnly Property ErrorCode As Integer Implements IGPMessage.ErrorCode
+            Get
+                Return mCode
+            End Get
+        End Property
+        Public ReadOnly Property Description As String Implements IGPMessage.Description
+            Get
+                Return mText
+            End Get
+        End Property
+    End Class
+    Public Class GPMessages
+        Implements IGPMessages
+        Private ReadOnly mItems As New List(Of IGPMessage)
+        Public ReadOnly Property Count As Integer Implements IGPMessages.Count
+            Get
+                Return mItems.Count
+            End Get
+        End Property
+        Public Function GetMessage(ByVal Index As Integer) As IGPMessage Implements IGPMessages.GetMessage
+            Return If(Index >= 0 AndAlso Index < mItems.Count, mItems(Index), Nothing)
+        End Function
+        Public Sub AddError(ByVal errorCode As Integer, ByVal text As String) Implements IGPMessages.AddError
+            mItems.Add(New GPMessage(errorCode, text))
+        End Sub
+    End Class
+
+    ''' <summary>A geoprocessing tool known by its name. Tools are not rebuilt: Validate reports
+    ''' that the tool is not available here and Execute refuses. Its parameters take any text.</summary>
+    Public Class GPTool
+        Implements IGPTool
+        Private ReadOnly mName As String
+        Private ReadOnly mParams As New ESRI.ArcGIS.esriSystem.ArrayClass
+        Public Sub New(ByVal sName As String)
+            mName = sName
+            For i As Integer = 0 To 11
+                mParams.Add(New GPParameter("param" & i))
+            Next
+        End Sub
+        Public ReadOnly Property Name As String Implements IGPTool.Name
+            Get
+                Return mName
+            End Get
+        End Property
+        Public ReadOnly Property ParameterInfo As ESRI.ArcGIS.esriSystem.IArray Implements IGPTool.ParameterInfo
+            Get
+                Return mParams
+            End Get
+        End Property
+        Private ReadOnly Property NotAvailable As String
+            Get
+                Return "The geoprocessing tool " & mName & " is not available here."
+            End Get
+        End Property
+        Public Function Validate(ByVal paramValues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As Object) As IGPMessages Implements IGPTool.Validate
+            Dim m As New GPMessages
+            m.AddError(1, NotAvailable)
+            Return m
+        End Function
+        Public Sub Execute(ByVal paramValues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As Object, ByVal message As IGPMessages) Implements IGPTool.Execute
+            If message IsNot Nothing Then message.AddError(1, NotAvailable)
+            Throw New Runtime.InteropServices.COMException(NotAvailable)
+        End Sub
+    End Class
+End Namespace
+
+Namespace ESRI.ArcGIS.GeoprocessingUI
+    Public Interface IArcToolbox
+        Function GetToolbyNameString(ByVal Name As String) As ESRI.ArcGIS.Geoprocessing.IGPTool
+    End Interface
+    Public Interface IArcToolboxExtension
+        ReadOnly Property ArcToolbox As IArcToolbox
+    End Interface
+    ''' <summary>The ArcToolbox extension: it hands out tools by name, none of which runs here.</summary>
+    <Runtime.InteropServices.ProgId("esriGeoprocessingUI.ArcToolboxExtension")>
+    Public Class ArcToolboxExtension
+        Implements IArcToolboxExtension, IArcToolbox, ESRI.ArcGIS.Framework.IExtension
+        Public ReadOnly Property ArcToolbox As IArcToolbox Implements IArcToolboxExtension.ArcToolbox
+            Get
+                Return Me
+            End Get
+        End Property
+        Public Function GetToolbyNameString(ByVal Name As String) As ESRI.ArcGIS.Geoprocessing.IGPTool Implements IArcToolbox.GetToolbyNameString
+            Return New ESRI.ArcGIS.Geoprocessing.GPTool(Name)
+        End Function
+        Public ReadOnly Property Name As String Implements ESRI.ArcGIS.Framework.IExtension.Name
+            Get
+                Return "ArcToolbox"
+            End Get
+        End Property
+        Public Sub Startup(ByRef initializationData As Object) Implements ESRI.ArcGIS.Framework.IExtension.Startup
+        End Sub
+        Public Sub Shutdown() Implements ESRI.ArcGIS.Framework.IExtension.Shutdown
+        End Sub
+    End Class
 End Namespace

@@ -112,3 +112,240 @@ Namespace ESRI.ArcGIS.esriSystem
     Public Class UIDClass : Inherits UID
     End Class
 End Namespace
+
+Namespace ESRI.ArcGIS.esriSystem
+    Public Interface IArray
+        ReadOnly Property Count As Integer
+        ReadOnly Property Element(ByVal Index As Integer) As Object
+        Sub Add(ByVal unk As Object)
+        Sub Insert(ByVal Index As Integer, ByVal unk As Object)
+        Sub Remove(ByVal Index As Integer)
+        Sub RemoveAll()
+    End Interface
+    ''' <summary>An ordered list of objects. (Named ArrayClass only: a class named Array would hide
+    ''' System.Array in the parts' files that import this namespace.)</summary>
+    Public Class ArrayClass
+        Implements IArray
+        Private ReadOnly mItems As New List(Of Object)
+        Public ReadOnly Property Count As Integer Implements IArray.Count
+            Get
+                Return mItems.Count
+            End Get
+        End Property
+        Public ReadOnly Property Element(ByVal Index As Integer) As Object Implements IArray.Element
+            Get
+                Return mItems(Index)
+            End Get
+        End Property
+        Public Sub Add(ByVal unk As Object) Implements IArray.Add
+            mItems.Add(unk)
+        End Sub
+        Public Sub Insert(ByVal Index As Integer, ByVal unk As Object) Implements IArray.Insert
+            mItems.Insert(Index, unk)
+        End Sub
+        Public Sub Remove(ByVal Index As Integer) Implements IArray.Remove
+            mItems.RemoveAt(Index)
+        End Sub
+        Public Sub RemoveAll() Implements IArray.RemoveAll
+            mItems.Clear()
+        End Sub
+    End Class
+
+    Public Interface ISet
+        ReadOnly Property Count As Integer
+        Sub Add(ByVal unk As Object)
+        Sub Remove(ByVal unk As Object)
+        Sub RemoveAll()
+        Function Find(ByVal unk As Object) As Boolean
+        Function [Next]() As Object
+        Sub Reset()
+    End Interface
+    ''' <summary>A set of objects (each once), read in the order added.</summary>
+    Public Class [Set]
+        Implements ISet
+        Private ReadOnly mItems As New List(Of Object)
+        Private mPos As Integer
+        Public ReadOnly Property Count As Integer Implements ISet.Count
+            Get
+                Return mItems.Count
+            End Get
+        End Property
+        Public Sub Add(ByVal unk As Object) Implements ISet.Add
+            If Not mItems.Contains(unk) Then mItems.Add(unk)
+        End Sub
+        Public Sub Remove(ByVal unk As Object) Implements ISet.Remove
+            mItems.Remove(unk)
+        End Sub
+        Public Sub RemoveAll() Implements ISet.RemoveAll
+            mItems.Clear() : mPos = 0
+        End Sub
+        Public Function Find(ByVal unk As Object) As Boolean Implements ISet.Find
+            Return mItems.Contains(unk)
+        End Function
+        Public Function [Next]() As Object Implements ISet.Next
+            If mPos >= mItems.Count Then Return Nothing
+            mPos += 1
+            Return mItems(mPos - 1)
+        End Function
+        Public Sub Reset() Implements ISet.Reset
+            mPos = 0
+        End Sub
+    End Class
+    Public Class SetClass : Inherits [Set]
+    End Class
+
+    Public Interface ITrackCancel
+        Sub Cancel()
+        Function [Continue]() As Boolean
+        Property CancelOnClick As Boolean
+        Property CancelOnKeyPress As Boolean
+    End Interface
+    ''' <summary>Nothing cancels a run here unless Cancel is called.</summary>
+    Public Class CancelTracker
+        Implements ITrackCancel
+        Private mCancelled As Boolean
+        Public Sub Cancel() Implements ITrackCancel.Cancel
+            mCancelled = True
+        End Sub
+        Public Function [Continue]() As Boolean Implements ITrackCancel.Continue
+            Return Not mCancelled
+        End Function
+        Public Property CancelOnClick As Boolean Implements ITrackCancel.CancelOnClick
+        Public Property CancelOnKeyPress As Boolean Implements ITrackCancel.CancelOnKeyPress
+    End Class
+    Public Class CancelTrackerClass : Inherits CancelTracker
+    End Class
+
+    Public Interface IStatisticsResults
+        ReadOnly Property Count As Integer
+        ReadOnly Property Minimum As Double
+        ReadOnly Property Maximum As Double
+        ReadOnly Property Sum As Double
+        ReadOnly Property Mean As Double
+        ReadOnly Property StandardDeviation As Double
+    End Interface
+    ''' <summary>Simple statistics of a list of numbers (all 0 for an empty list).</summary>
+    Public Class StatisticsResults
+        Implements IStatisticsResults
+        Private ReadOnly mValues As List(Of Double)
+        Public Sub New(ByVal values As List(Of Double))
+            mValues = values
+        End Sub
+        Public ReadOnly Property Count As Integer Implements IStatisticsResults.Count
+            Get
+                Return mValues.Count
+            End Get
+        End Property
+        Public ReadOnly Property Minimum As Double Implements IStatisticsResults.Minimum
+            Get
+                Return If(mValues.Count = 0, 0, mValues.Min())
+            End Get
+        End Property
+        Public ReadOnly Property Maximum As Double Implements IStatisticsResults.Maximum
+            Get
+                Return If(mValues.Count = 0, 0, mValues.Max())
+            End Get
+        End Property
+        Public ReadOnly Property Sum As Double Implements IStatisticsResults.Sum
+            Get
+                Return mValues.Sum()
+            End Get
+        End Property
+        Public ReadOnly Property Mean As Double Implements IStatisticsResults.Mean
+            Get
+                Return If(mValues.Count = 0, 0, mValues.Average())
+            End Get
+        End Property
+        Public ReadOnly Property StandardDeviation As Double Implements IStatisticsResults.StandardDeviation
+            Get
+                If mValues.Count = 0 Then Return 0
+                Dim m As Double = Mean
+                Return Math.Sqrt(mValues.Sum(Function(v) (v - m) * (v - m)) / mValues.Count)
+            End Get
+        End Property
+    End Class
+
+    Public Interface IXMLStream
+        Sub LoadFromFile(ByVal Path As String)
+        Sub LoadFromString(ByVal s As String)
+        Sub SaveToFile(ByVal Path As String)
+        Function SaveToString() As String
+    End Interface
+    ''' <summary>XML text held in memory.</summary>
+    Public Class XMLStream
+        Implements IXMLStream
+        Friend Text As String = ""
+        Public Sub LoadFromFile(ByVal Path As String) Implements IXMLStream.LoadFromFile
+            Text = IO.File.ReadAllText(Path)
+        End Sub
+        Public Sub LoadFromString(ByVal s As String) Implements IXMLStream.LoadFromString
+            Text = s
+        End Sub
+        Public Sub SaveToFile(ByVal Path As String) Implements IXMLStream.SaveToFile
+            IO.File.WriteAllText(Path, Text)
+        End Sub
+        Public Function SaveToString() As String Implements IXMLStream.SaveToString
+            Return Text
+        End Function
+    End Class
+    Public Class XMLStreamClass : Inherits XMLStream
+    End Class
+    Public Interface IXMLWriter
+        Sub WriteTo(ByVal outputStream As Object)
+    End Interface
+    Public Class XMLWriter
+        Implements IXMLWriter
+        Friend Stream As XMLStream
+        Public Sub WriteTo(ByVal outputStream As Object) Implements IXMLWriter.WriteTo
+            Stream = CType(outputStream, XMLStream)
+        End Sub
+    End Class
+    Public Class XMLWriterClass : Inherits XMLWriter
+    End Class
+    Public Interface IXMLReader
+        Sub ReadFrom(ByVal inputStream As Object)
+    End Interface
+    Public Class XMLReader
+        Implements IXMLReader
+        Friend Stream As XMLStream
+        Public Sub ReadFrom(ByVal inputStream As Object) Implements IXMLReader.ReadFrom
+            Stream = CType(inputStream, XMLStream)
+        End Sub
+    End Class
+    Public Class XMLReaderClass : Inherits XMLReader
+    End Class
+    Public Interface IXMLFlags
+        Sub SetFlag(ByVal Name As String, ByVal Value As Boolean)
+        Function GetFlag(ByVal Name As String) As Boolean
+    End Interface
+    Public Class XMLFlags
+        Implements IXMLFlags
+        Private ReadOnly mFlags As New Dictionary(Of String, Boolean)(StringComparer.OrdinalIgnoreCase)
+        Public Sub SetFlag(ByVal Name As String, ByVal Value As Boolean) Implements IXMLFlags.SetFlag
+            mFlags(Name) = Value
+        End Sub
+        Public Function GetFlag(ByVal Name As String) As Boolean Implements IXMLFlags.GetFlag
+            Dim b As Boolean
+            mFlags.TryGetValue(Name, b)
+            Return b
+        End Function
+    End Class
+    Public Class XMLFlagsClass : Inherits XMLFlags
+    End Class
+    Public Interface IXMLSerializer
+        Sub WriteObject(ByVal writer As IXMLWriter, ByVal env As Object, ByVal flags As IXMLFlags, ByVal elementName As String, ByVal elementURI As String, ByVal obj As Object)
+        Function ReadObject(ByVal reader As IXMLReader, ByVal env As Object, ByVal flags As IXMLFlags) As Object
+    End Interface
+    ''' <summary>The ArcObjects XML serialization of objects is not rebuilt: both calls refuse.</summary>
+    Public Class XMLSerializer
+        Implements IXMLSerializer
+        Public Sub WriteObject(ByVal writer As IXMLWriter, ByVal env As Object, ByVal flags As IXMLFlags, ByVal elementName As String, ByVal elementURI As String, ByVal obj As Object) Implements IXMLSerializer.WriteObject
+            Throw New COMException("XML serialization of ArcObjects is not available here.")
+        End Sub
+        Public Function ReadObject(ByVal reader As IXMLReader, ByVal env As Object, ByVal flags As IXMLFlags) As Object Implements IXMLSerializer.ReadObject
+            Throw New COMException("XML serialization of ArcObjects is not available here.")
+        End Function
+    End Class
+    Public Class XMLSerializerClass : Inherits XMLSerializer
+    End Class
+End Namespace

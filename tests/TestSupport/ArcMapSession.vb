@@ -1,0 +1,83 @@
+' Test helper shared by the tests of the parts that run inside ArcMap: a stand-in application with
+' a saved document, the framework and editor extensions loaded, the part configuration read, and
+' in-memory layers; and a driver that answers a modal dialog by working its controls.
+Imports System.IO
+Imports System.Windows.Forms
+Imports ESRI.ArcGIS.ArcMapUI
+Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.DataSourcesGDB
+Imports ESRI.ArcGIS.Framework
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+
+Public Class ArcMapSession
+    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "arcmap_" & Guid.NewGuid().ToString("N"))
+    Public ReadOnly Doc As New MxDocument
+    Public ReadOnly App As ESRI.ArcGIS.Framework.Application
+    Public ReadOnly Workspace As IFeatureWorkspace
+
+    ''' <summary>A new application whose document is saved in a new folder, holding a geodatabase data.gdb.</summary>
+    Public Sub New()
+        Directory.CreateDirectory(Folder)
+        App = New ESRI.ArcGIS.Framework.Application(Doc)
+        App.AddExtension(New ApFramework9.ApProgWorkMgr)
+        App.AddExtension(New ESRI.ArcGIS.Editor.Editor)
+        App.SaveDocument(Path.Combine(Folder, "test.mxd"))
+        Workspace = CType(New FileGDBWorkspaceFactory().OpenFromFile(Path.Combine(Folder, "data.gdb"), 0), IFeatureWorkspace)
+        ArcHydroNet.ApConfig.pApp = App
+        ArcHydroNet.ApConfig.Editor = Nothing
+        If ArcHydroNet.ApConfig.apProgMgr Is Nothing Then
+            ArcHydroNet.ApConfig.initConfig("ArcHydroTools.xml")
+        Else
+            ArcHydroNet.ApConfig.apProgMgr.pApp = App
+        End If
+    End Sub
+
+    Public ReadOnly Property Map As IMap
+        Get
+            Return Doc.FocusMap
+        End Get
+    End Property
+
+    ''' <summary>A feature class with the given text fields, added to the map as a layer of the same name.</summary>
+    Public Function AddFeatureLayer(ByVal name As String, ByVal shape As esriGeometryType, ParamArray fieldNames As String()) As IFeatureLayer
+        Dim flds As IFieldsEdit = New Fields
+        For Each s As String In fieldNames
+            Dim f As IFieldEdit = New Field
+            f.Name_2 = s
+            flds.AddField(f)
+        Next
+        Dim g As IFieldEdit = New Field
+        Dim gd As IGeometryDefEdit = New GeometryDef
+        gd.GeometryType_2 = shape
+        g.Name_2 = "SHAPE" : g.Type_2 = esriFieldType.esriFieldTypeGeometry : g.GeometryDef_2 = gd
+        flds.AddField(g)
+        Dim fc As IFeatureClass = Workspace.CreateFeatureClass(name, flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "SHAPE", "")
+        Dim layer As New FeatureLayer With {.Name = name, .FeatureClass = fc}
+        Map.AddLayer(layer)
+        Return layer
+    End Function
+
+    ''' <summary>Runs answer on the first open form of type T once it shows (a modal dialog), then runs call.</summary>
+    Public Shared Function Answering(Of T As Form, R)(ByVal answer As Action(Of T), ByVal [call] As Func(Of R)) As R
+        Dim timer As New System.Windows.Forms.Timer With {.Interval = 50}
+        AddHandler timer.Tick,
+            Sub()
+                Dim frm As T = System.Windows.Forms.Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) f.Visible)
+                If frm Is Nothing Then Return
+                timer.Stop()
+                answer(frm)
+            End Sub
+        timer.Start()
+        Try
+            Return [call]()
+        Finally
+            timer.Stop()
+            timer.Dispose()
+        End Try
+    End Function
+
+    Public Shared Function Control(Of C As Control)(ByVal frm As Form, ByVal name As String) As C
+        Return CType(frm.Controls.Find(name, True)(0), C)
+    End Function
+End Class
