@@ -1765,6 +1765,7 @@ ERR_Renamed:
             lPathResult = MakeSureDirectoryPathExists(sPathName)
 
             pOutputDataset = pUtils.GetDatasetByName(0, sPathName, "", oApLayer.Name, esriDatasetType.esriDTFeatureClass, pWorkspace)
+            pFeatureDataset = pUtils.OpenShapeFileWorkSpace(sPathName, 0)
             Select Case oApLayer.CanCreate
                 Case ApLayerCreation.apNoOverwrite
                     If Not pOutputDataset Is Nothing Then
@@ -1844,7 +1845,7 @@ ERR_Renamed:
 
                     If oApLayer.Fields.Count > 0 Then
 
-                        If Not pUtils.AllFieldsOk(pApProgMgr.pApp, oApLayer, oApLayer.Fields, Nothing, strMsg) Then
+                        If pUtils.AllFieldsOk(pApProgMgr.pApp, oApLayer, oApLayer.Fields, Nothing, strMsg) <> 0 Then
                             OutputShapefileMgr = 1
                             GoTo INFOEXIT
                         End If
