@@ -30,6 +30,8 @@ Public Class ArcMapSession
             ArcHydroNet.ApConfig.initConfig("ArcHydroTools.xml")
         Else
             ArcHydroNet.ApConfig.apProgMgr.pApp = App
+            ' Each session starts from the configuration as shipped.
+            ArcHydroNet.ApConfig.apProgMgr.LoadXml(ArcHydroNet.ApConfig.appPath & "ArcHydroTools.xml")
         End If
     End Sub
 
