@@ -12,9 +12,7 @@ Imports System.Windows.Forms
 Imports ESRI.ArcGIS.Catalog
 
 
-<Guid("21229D2B-0F93-481C-948D-9C92A12CBA97"), _
-   ClassInterface(ClassInterfaceType.None), _
-   ComClass(SinkSelection.ClassId, SinkSelection.InterfaceId, SinkSelection.EventsId)> _
+<ComClass(SinkSelection.ClassId, SinkSelection.InterfaceId, SinkSelection.EventsId)> _
 Public Class SinkSelection
     Inherits ESRI.ArcGIS.Utility.BaseClasses.BaseCommand
 #Region "COM GUIDs"

@@ -8,6 +8,11 @@ Imports ESRI.ArcGIS.Geodatabase
 
 Namespace ESRI.ArcGIS.ArcMapUI
 
+    ''' <summary>What ArcMap's application is, beside IApplication.</summary>
+    Public Interface IMxApplication
+        ReadOnly Property Display As ESRI.ArcGIS.Display.IAppDisplay
+    End Interface
+
     Public Interface IMxDocument
         ReadOnly Property FocusMap As IMap
         ReadOnly Property PageLayout As IPageLayout

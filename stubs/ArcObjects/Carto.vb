@@ -282,6 +282,7 @@ Namespace ESRI.ArcGIS.Carto
         ReadOnly Property FocusMap As IMap
         ReadOnly Property ExportFrame As tagRECT
         ReadOnly Property GraphicsContainer As IGraphicsContainer
+        ReadOnly Property ScreenDisplay As ESRI.ArcGIS.Display.IScreenDisplay
         Sub Activate(ByVal hWnd As Integer)
         Sub Refresh()
         Sub Output(ByVal hDC As Integer, ByVal Dpi As Integer, ByRef pixelBounds As tagRECT, ByVal visibleBounds As IEnvelope, ByVal TrackCancel As Object)
@@ -375,6 +376,12 @@ Namespace ESRI.ArcGIS.Carto
         Public ReadOnly Property ExportFrame As tagRECT Implements IActiveView.ExportFrame
             Get
                 Return mFrame
+            End Get
+        End Property
+        Private ReadOnly mScreen As New ESRI.ArcGIS.Display.ScreenDisplay
+        Public ReadOnly Property ScreenDisplay As ESRI.ArcGIS.Display.IScreenDisplay Implements IActiveView.ScreenDisplay
+            Get
+                Return mScreen
             End Get
         End Property
         Public ReadOnly Property GraphicsContainer As IGraphicsContainer Implements IActiveView.GraphicsContainer

@@ -1,6 +1,7 @@
 ' Part of the ArcObjects stand-in (README: stubs): the workspace factories
 ' (ESRI.ArcGIS.DataSourcesGDB, DataSourcesFile, DataSourcesRaster) and the resolution of a dataset path such as
-' C:\data\hydro.gdb\Catchment to the dataset held by the in-memory workspace at C:\data\hydro.gdb.
+' C:\data\hydro.gdb\Catchment to the dataset held by the in-memory workspace at C:\data\hydro.gdb. A folder
+' on disk is read and written by its files (Shapefile.vb, AsciiGrid.vb).
 Imports System.Runtime.InteropServices
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.esriSystem
@@ -14,7 +15,8 @@ Namespace ESRI.ArcGIS.Geodatabase
 
         ''' <summary>The dataset at a path, looked for in the workspace of each parent folder in turn (a
         ''' feature dataset sits between a geodatabase and its feature classes). Paths compare
-        ''' case-insensitively, as on the host.</summary>
+        ''' case-insensitively, as on the host. A folder on disk holding a file of the dataset
+        ''' (rivers.shp, dem.asc...) is opened as a workspace; the name may carry the file's extension.</summary>
         Friend Function Open(ByVal sPath As String, ByVal bThrow As Boolean) As IDataset
             Dim sName As String = MemWorkspace.Key(sPath)
             Dim sWs As String = sName
@@ -22,15 +24,24 @@ Namespace ESRI.ArcGIS.Geodatabase
             Dim sDataset As String = sName.Substring(iSep + 1)
             While iSep > 0
                 sWs = sWs.Substring(0, iSep)
-                Dim ws As MemWorkspace = MemWorkspace.Find(sWs)
-                If ws IsNot Nothing Then
-                    Dim t As IDataset = ws.FindAny(sDataset)
-                    If t IsNot Nothing Then Return t
+                Dim t As IDataset = FindIn(MemWorkspace.Find(sWs), sDataset)
+                If t Is Nothing AndAlso ShapefileFiles.HasDataset(sWs, sDataset) Then
+                    t = FindIn(MemWorkspace.OpenFolder(sWs, esriWorkspaceType.esriFileSystemWorkspace, New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactory), sDataset)
                 End If
+                If t IsNot Nothing Then Return t
                 iSep = sWs.LastIndexOf("/"c)
             End While
             If bThrow Then Throw New COMException("The dataset was not found: " & sPath, &H80040351)
             Return Nothing
+        End Function
+
+        ''' <summary>The dataset of that name in the workspace, or of that name less a .shp, .dbf or .asc extension.</summary>
+        Private Function FindIn(ByVal ws As MemWorkspace, ByVal sDataset As String) As IDataset
+            If ws Is Nothing Then Return Nothing
+            Dim t As IDataset = ws.FindAny(sDataset)
+            Dim sExt As String = IO.Path.GetExtension(sDataset).ToLowerInvariant()
+            If t Is Nothing AndAlso (sExt = ".shp" OrElse sExt = ".dbf" OrElse sExt = ".asc") Then t = ws.FindAny(IO.Path.GetFileNameWithoutExtension(sDataset))
+            Return t
         End Function
     End Module
 End Namespace
@@ -40,7 +51,7 @@ Namespace ESRI.ArcGIS.DataSourcesGDB
     Public MustInherit Class MemWorkspaceFactory
         Implements IWorkspaceFactory
         Public MustOverride ReadOnly Property WorkspaceType As esriWorkspaceType Implements IWorkspaceFactory.WorkspaceType
-        Public Function OpenFromFile(ByVal fileName As String, ByVal hWnd As Integer) As IWorkspace Implements IWorkspaceFactory.OpenFromFile
+        Public Overridable Function OpenFromFile(ByVal fileName As String, ByVal hWnd As Integer) As IWorkspace Implements IWorkspaceFactory.OpenFromFile
             Return MemWorkspace.Open(fileName, WorkspaceType, Me)
         End Function
         ''' <summary>Opens the workspace the connection properties name: DATABASE (or a path in
@@ -58,7 +69,7 @@ Namespace ESRI.ArcGIS.DataSourcesGDB
             If parts.Count = 0 Then Throw New COMException("The connection properties name no database.")
             Return OpenFromFile(String.Join("/", parts), hWnd)
         End Function
-        Public Function IsWorkspace(ByVal fileName As String) As Boolean Implements IWorkspaceFactory.IsWorkspace
+        Public Overridable Function IsWorkspace(ByVal fileName As String) As Boolean Implements IWorkspaceFactory.IsWorkspace
             Return MemWorkspace.Find(fileName) IsNot Nothing
         End Function
     End Class
@@ -123,8 +134,9 @@ Namespace ESRI.ArcGIS.DataSourcesGDB
 End Namespace
 
 Namespace ESRI.ArcGIS.DataSourcesFile
-    ''' <summary>A folder of shapefiles. The stand-in keeps its feature classes in memory under the
-    ''' folder's path; they are not read from or written to .shp files.</summary>
+    ''' <summary>A folder of shapefiles. A folder on disk gives its .shp files as feature classes and
+    ''' its .dbf files without a .shp as tables, and each change is written back to the files
+    ''' (Shapefile.vb); a path with no folder on disk gives a workspace held in memory.</summary>
     Public Class ShapefileWorkspaceFactory
         Inherits ESRI.ArcGIS.DataSourcesGDB.MemWorkspaceFactory
         Public Overrides ReadOnly Property WorkspaceType As esriWorkspaceType
@@ -132,6 +144,14 @@ Namespace ESRI.ArcGIS.DataSourcesFile
                 Return esriWorkspaceType.esriFileSystemWorkspace
             End Get
         End Property
+        Public Overrides Function OpenFromFile(ByVal fileName As String, ByVal hWnd As Integer) As IWorkspace
+            Return MemWorkspace.OpenFolder(fileName, WorkspaceType, Me)
+        End Function
+        ''' <summary>A folder on disk, or a workspace held in memory at the path.</summary>
+        Public Overrides Function IsWorkspace(ByVal fileName As String) As Boolean
+            Dim sFolder As String = ShapefileFiles.RealPath(fileName)
+            Return MyBase.IsWorkspace(fileName) OrElse (sFolder IsNot Nothing AndAlso IO.Directory.Exists(sFolder))
+        End Function
     End Class
     Public Class ShapefileWorkspaceFactoryClass : Inherits ShapefileWorkspaceFactory
     End Class
@@ -150,7 +170,9 @@ Namespace ESRI.ArcGIS.DataSourcesFile
 End Namespace
 
 Namespace ESRI.ArcGIS.DataSourcesRaster
-    ''' <summary>A folder of rasters (grids, images), held in memory under the folder's path.</summary>
+    ''' <summary>A folder of rasters (grids, images), held in memory under the folder's path. A folder
+    ''' on disk also gives its ESRI ASCII grids (.asc) as rasters (AsciiGrid.vb); rasters saved in it
+    ''' stay in memory.</summary>
     Public Class RasterWorkspaceFactory
         Inherits ESRI.ArcGIS.DataSourcesGDB.MemWorkspaceFactory
         Public Overrides ReadOnly Property WorkspaceType As esriWorkspaceType
@@ -158,6 +180,9 @@ Namespace ESRI.ArcGIS.DataSourcesRaster
                 Return esriWorkspaceType.esriFileSystemWorkspace
             End Get
         End Property
+        Public Overrides Function OpenFromFile(ByVal fileName As String, ByVal hWnd As Integer) As IWorkspace
+            Return MemWorkspace.OpenFolder(fileName, WorkspaceType, Me)
+        End Function
     End Class
     Public Class RasterWorkspaceFactoryClass : Inherits RasterWorkspaceFactory
     End Class

@@ -150,7 +150,18 @@ Namespace ESRI.ArcGIS.Framework
     End Class
 
     Public Class Application
-        Implements IApplication
+        Implements IApplication, IMxApplication, ESRI.ArcGIS.Display.IAppDisplay
+        ''' <summary>The application's display: the screen of the focus map.</summary>
+        Public ReadOnly Property Display As ESRI.ArcGIS.Display.IAppDisplay Implements IMxApplication.Display
+            Get
+                Return Me
+            End Get
+        End Property
+        Public ReadOnly Property FocusScreen As ESRI.ArcGIS.Display.IScreenDisplay Implements ESRI.ArcGIS.Display.IAppDisplay.FocusScreen
+            Get
+                Return CType(mDoc.FocusMap, ESRI.ArcGIS.Carto.IActiveView).ScreenDisplay
+            End Get
+        End Property
         Private ReadOnly mDoc As MxDocument
         Private mPath As String = ""
         Private ReadOnly mStatusBar As New StatusBar

@@ -161,6 +161,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Private Function AddDataset(ByVal t As MemTable) As MemTable
             If FindAny(t.Name) IsNot Nothing Then Throw New COMException("The dataset already exists: " & t.Name, &H80040352)
             Datasets.Add(t)
+            t.Changed()
             Return t
         End Function
 
@@ -194,7 +195,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Friend ReadOnly mFields As New Fields
         Friend ReadOnly mWorkspace As MemWorkspace
         Friend mName As String
-        Private mNextOID As Integer = 1
+        Friend mNextOID As Integer = 1
         Private Shared mNextClassID As Integer = 1
         Private ReadOnly mClassID As Integer
 
@@ -208,12 +209,13 @@ Namespace ESRI.ArcGIS.Geodatabase
             Next
             If OIDFieldName = "" Then
                 Dim f As New Field
-                f.Name_2 = "OBJECTID" : f.Type_2 = esriFieldType.esriFieldTypeOID
+                f.Name_2 = ws.OIDNameFor(Me) : f.Type_2 = esriFieldType.esriFieldTypeOID
                 mFields.Items.Insert(0, f)
                 Dim c As DataColumn = Data.Columns.Add(f.Name, GetType(Integer))
                 c.SetOrdinal(0)
             End If
             Data.PrimaryKey = {Data.Columns(OIDFieldName)}
+            If ws.Folder IsNot Nothing Then mNextOID = 0 ' shapefile and dBASE row ids count from 0
         End Sub
 
         Friend Overridable ReadOnly Property DatasetType As esriDatasetType
@@ -247,6 +249,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
         Public Sub Delete() Implements IDataset.Delete
             mWorkspace.Datasets.Remove(Me)
+            mWorkspace.DatasetDeleted(Me)
         End Sub
         Public ReadOnly Property Subsets As IEnumDataset Implements IDataset.Subsets
             Get
@@ -289,17 +292,20 @@ Namespace ESRI.ArcGIS.Geodatabase
             Return mFields.FindField(Name)
         End Function
         Public Sub AddField(ByVal Field As IField) Implements IClass.AddField
+            Field = mWorkspace.FieldFor(Me, Field)
             If mFields.FindField(Field.Name) >= 0 Then Throw New COMException("The field already exists: " & Field.Name, &H80040355)
             mFields.Items.Add(Field)
             Dim t As System.Type = GetType(Object)
             If TypeOf Field Is Field Then t = CType(Field, Field).DataType()
             Data.Columns.Add(Field.Name, t)
+            Changed()
         End Sub
         Public Sub DeleteField(ByVal Field As IField) Implements IClass.DeleteField
             Dim i As Integer = mFields.FindField(Field.Name)
             If i < 0 Then Return
             Data.Columns.RemoveAt(i)
             mFields.Items.RemoveAt(i)
+            Changed()
         End Sub
         Public ReadOnly Property HasOID As Boolean Implements IClass.HasOID
             Get
@@ -347,6 +353,7 @@ Namespace ESRI.ArcGIS.Geodatabase
             Else
                 CopyValues(r, dr)
             End If
+            Changed()
         End Sub
         Private Sub CopyValues(ByVal r As MemRow, ByVal dr As DataRow)
             For i As Integer = 0 To r.Values.Length - 1
@@ -363,6 +370,11 @@ Namespace ESRI.ArcGIS.Geodatabase
         Friend Sub DeleteRow(ByVal oid As Integer)
             Dim dr As DataRow = Data.Rows.Find(oid)
             If dr IsNot Nothing Then Data.Rows.Remove(dr)
+            Changed()
+        End Sub
+        ''' <summary>Tells the workspace that the table changed: a folder on disk writes it to its files.</summary>
+        Friend Sub Changed()
+            mWorkspace.DatasetChanged(Me)
         End Sub
 
         ''' <summary>The rows that the filter's where clause selects, in object id order.</summary>
@@ -417,6 +429,7 @@ Namespace ESRI.ArcGIS.Geodatabase
             For Each dr As DataRow In Selected(QueryFilter)
                 Data.Rows.Remove(dr)
             Next
+            Changed()
         End Sub
     End Class
 

@@ -62,21 +62,7 @@ Public Class ArcMapSession
 
     ''' <summary>Runs answer on the first open form of type T once it shows (a modal dialog), then runs call.</summary>
     Public Shared Function Answering(Of T As Form, R)(ByVal answer As Action(Of T), ByVal [call] As Func(Of R)) As R
-        Dim timer As New System.Windows.Forms.Timer With {.Interval = 50}
-        AddHandler timer.Tick,
-            Sub()
-                Dim frm As T = System.Windows.Forms.Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) f.Visible)
-                If frm Is Nothing Then Return
-                timer.Stop()
-                answer(frm)
-            End Sub
-        timer.Start()
-        Try
-            Return [call]()
-        Finally
-            timer.Stop()
-            timer.Dispose()
-        End Try
+        Return New DialogDriver(Sub(f) answer(CType(f, T))).Run([call])
     End Function
 
     Public Shared Function Control(Of C As Control)(ByVal frm As Form, ByVal name As String) As C

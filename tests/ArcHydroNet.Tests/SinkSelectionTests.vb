@@ -1,0 +1,93 @@
+Imports System.Windows.Forms
+Imports Xunit
+Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+Imports TestSupport
+
+Public Class SinkSelectionTests
+    ''' <summary>A polygon layer Sinks with one square per fill depth, the other fill values 100.</summary>
+    Private Shared Function Sinks(ByVal s As ArcMapSession, ParamArray depths As Double()) As IFeatureLayer
+        Dim layer As IFeatureLayer = s.AddFeatureLayer("Sinks", esriGeometryType.esriGeometryPolygon)
+        Dim fc As IFeatureClass = layer.FeatureClass
+        For Each f As String In {"FILLDEPTH", "FILLAREA", "FILLVOLUME", "DRAINAREA"}
+            Dim fe As IFieldEdit = New Field
+            fe.Name_2 = f : fe.Type_2 = esriFieldType.esriFieldTypeDouble
+            fc.AddField(fe)
+        Next
+        For i As Integer = 0 To depths.Length - 1
+            Dim pg As New Polygon
+            For Each xy As Double() In {New Double() {i, 0}, New Double() {i, 1}, New Double() {i + 1, 1}, New Double() {i + 1, 0}}
+                pg.AddPoint(New ESRI.ArcGIS.Geometry.Point With {.X = xy(0), .Y = xy(1)})
+            Next
+            pg.Close()
+            Dim ft As IFeature = fc.CreateFeature()
+            ft.Shape = pg
+            ft.Value(fc.FindField("FILLDEPTH")) = depths(i)
+            For Each f As String In {"FILLAREA", "FILLVOLUME", "DRAINAREA"}
+                ft.Value(fc.FindField(f)) = 100
+            Next
+            ft.Store()
+        Next
+        Return layer
+    End Function
+
+    Private Shared Function IsSink(ByVal layer As IFeatureLayer) As List(Of Object)
+        Dim fc As IFeatureClass = layer.FeatureClass
+        Dim result As New List(Of Object)
+        Dim c As IFeatureCursor = fc.Search(Nothing, False)
+        Dim f As IFeature = c.NextFeature
+        While f IsNot Nothing
+            result.Add(f.Value(fc.FindField("ISSINK")))
+            f = c.NextFeature
+        End While
+        Return result
+    End Function
+
+    ''' <summary>The layer dialog (Sinks chosen), "process all features?" answered OK, then the sink
+    ''' thresholds: only a depth above depth is a sink.</summary>
+    Private Shared Function Run(ByVal s As ArcMapSession, ByVal depth As String, ByVal overwrite As Boolean) As DialogDriver
+        Dim cmd As New ArcHydroNet.SinkSelection
+        cmd.OnCreate(s.App)
+        Dim driver As New DialogDriver(
+            Sub(frm)
+                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput1").SelectedItem = "Sinks"
+                DialogDriver.Click("OK")(frm)
+            End Sub,
+            DialogDriver.Click("OK"),
+            Sub(frm)
+                For Each chk As String In {"chkArea", "chkVolume", "chkDrainageArea"}
+                    ArcMapSession.Control(Of CheckBox)(frm, chk).Checked = False
+                Next
+                ArcMapSession.Control(Of CheckBox)(frm, "chkOverwrite").Checked = overwrite
+                ArcMapSession.Control(Of TextBox)(frm, "txtDepth").Text = depth
+                DialogDriver.Click("OK")(frm)
+            End Sub,
+            DialogDriver.Click("OK"))
+        driver.Run(Sub() cmd.OnClick())
+        Return driver
+    End Function
+
+    <Fact>
+    Public Sub SinkSelection_MarksTheSinksDeeperThanTheThreshold()
+        Dim s As New ArcMapSession
+        Dim layer As IFeatureLayer = Sinks(s, 1, 5, 10)
+
+        Dim driver As DialogDriver = Run(s, "3", False)
+
+        Assert.Contains(driver.Texts, Function(t) t.Contains("Sink Selection operation successfully completed!"))
+        Assert.Equal({0S, 1S, 1S}, IsSink(layer).Select(Function(v) CShort(v)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub SinkSelection_KeepsMarkedSinks_UnlessOverwriting()
+        Dim s As New ArcMapSession
+        Dim layer As IFeatureLayer = Sinks(s, 1, 5, 10)
+        Run(s, "3", False)
+
+        Run(s, "7", False)
+        Assert.Equal({0S, 1S, 1S}, IsSink(layer).Select(Function(v) CShort(v)).ToArray())
+        Run(s, "7", True)
+        Assert.Equal({0S, 0S, 1S}, IsSink(layer).Select(Function(v) CShort(v)).ToArray())
+    End Sub
+End Class

@@ -1,0 +1,20 @@
+Imports Xunit
+Imports ESRI.ArcGIS.SystemUI
+Imports ArcMapHost
+
+Public Class RegistrationTests
+    <Fact>
+    Public Sub EveryItemTheBarsList_IsCreatedByItsProgID()
+        Dim host As New Host
+        host.RegisterParts(AppDomain.CurrentDomain.BaseDirectory)
+
+        For Each bar As Object In host.Bars()
+            For Each d As ItemDef In Host.ItemIds(bar)
+                Dim item As Object = host.CreateItem(d.ID)
+                Assert.True(TypeOf item Is ICommand OrElse TypeOf item Is IMenuDef OrElse TypeOf item Is IToolControl, "not created: " & d.ID)
+            Next
+        Next
+        Dim captions As List(Of String) = host.CommandsByCategory()("ArcHydroNet").Select(Function(c) c.Caption).ToList()
+        Assert.Contains("Sink Selection", captions)
+    End Sub
+End Class
