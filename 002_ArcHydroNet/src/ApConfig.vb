@@ -26,6 +26,8 @@ Partial Public Class ApConfig
     End Enum
 
     Public Const K_ApFramework9PROGID As String = "ApFramework9.ApProgWorkMgr"
+    ''' <summary>The log file heading the part's commands start their configuration with.</summary>
+    Public Const modelName As String = "ApN"
     Public Const lyrFilePathWBS As String = "lyrfiles\"
     Public Const xlsFilePathWBS As String = "xlsFiles\"
     Public Const lyrFileExt As String = ".lyr"

@@ -34,9 +34,7 @@ Imports Microsoft.VisualBasic
 '''<summary>
 ''' Summary of BasinLength.
 '''</summary>
-<Guid("C80139E2-B81E-4D4B-9BD1-D075397310A4"), _
-ClassInterface(ClassInterfaceType.None), _
-ComClass(BasinLength.ClassId, BasinLength.InterfaceId, BasinLength.EventsId)> _
+<ComClass(BasinLength.ClassId, BasinLength.InterfaceId, BasinLength.EventsId)> _
 Public Class BasinLength
     Inherits ESRI.ArcGIS.Utility.BaseClasses.BaseCommand
 

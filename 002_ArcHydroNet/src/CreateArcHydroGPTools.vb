@@ -1,9 +1,8 @@
 ''' <summary>
-''' ClassId must equal the Guid attribute string, or COM registration and the ArcMap command entry
-''' disagree.
+''' ComClass gives the class its CLSID, ClassId, which COM registration and the ArcMap command entry
+''' both use.
 ''' </summary>
-<ComClass(CreateArcHydroGPTools.ClassId, CreateArcHydroGPTools.InterfaceId, CreateArcHydroGPTools.EventsId), _
- System.Runtime.InteropServices.Guid("33a75a28-96a0-473e-8e6d-ed2350f296e7")> _
+<ComClass(CreateArcHydroGPTools.ClassId, CreateArcHydroGPTools.InterfaceId, CreateArcHydroGPTools.EventsId)> _
 Public Class CreateArcHydroGPTools
     Inherits ESRI.ArcGIS.Utility.BaseClasses.BaseCommand
 

@@ -16,7 +16,7 @@ Imports System.Drawing
 Imports System.Windows.Forms
 Imports ESRI.ArcGIS.DataSourcesRaster
 
-<Guid("1A0CC66E-2C9E-4377-866C-C00062CE0D9F"), ClassInterface(ClassInterfaceType.None), ComClass(PolygonDelineation.ClassId, PolygonDelineation.InterfaceId, PolygonDelineation.EventsId)> _
+<ComClass(PolygonDelineation.ClassId, PolygonDelineation.InterfaceId, PolygonDelineation.EventsId)> _
 Public Class PolygonDelineation
     Inherits ESRI.ArcGIS.Utility.BaseClasses.BaseCommand
 

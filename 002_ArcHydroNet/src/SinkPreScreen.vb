@@ -23,9 +23,7 @@ Imports ESRI.ArcGIS.Geoprocessing
 ''' <summary>
 ''' The Guid must equal ClassId; changing either one registers a different COM class.
 ''' </summary>
-<Guid("56e3226e-8f48-43e9-81c5-07dffcee5bff"), _
-ComClass(SinkPreScreen.ClassId, SinkPreScreen.InterfaceId, SinkPreScreen.EventsId), _
-ClassInterface(ClassInterfaceType.None)> _
+<ComClass(SinkPreScreen.ClassId, SinkPreScreen.InterfaceId, SinkPreScreen.EventsId)> _
 Public Class SinkPreScreen
     Inherits ESRI.ArcGIS.Utility.BaseClasses.BaseCommand
 

@@ -547,9 +547,9 @@ ErrorHandler:
         ' LFUNIT 0 and the -1 argument are passed as given to ZOPNCA.
         Call ZOPNCA(Filename, Len(Filename), ICAT, -1, LCUNIT, LMSG, LFUNIT, 0, ISTAT1, NFILES, ISTAT)
 
-        Dim catalogLine As New Microsoft.VisualBasic.Compatibility.VB6.FixedLengthString(120)
-        catalogLine.Value = " "
-        Call ZCAT(IFLTAB(1), ICAT, LFUNIT, 0, catalogLine.Value, Len(catalogLine.Value), 0, 0, NFILES, ISTAT)
+        Dim catalogLine As String
+        catalogLine = " ".PadRight(120)
+        Call ZCAT(IFLTAB(1), ICAT, LFUNIT, 0, catalogLine, Len(catalogLine), 0, 0, NFILES, ISTAT)
         closeStatus = FORTRANCLOSEFILE(ICAT)
         If ISTAT1 <> 0 Then
             'ZCLSCA error

@@ -112,6 +112,7 @@ Namespace ESRI.ArcGIS.Carto
         ReadOnly Property AnnotationProperties As IAnnotateLayerPropertiesCollection
         Property DisplayField As String
         Property DisplayAnnotation As Boolean
+        ReadOnly Property DisplayFeatureClass As IFeatureClass
     End Interface
 
     Public Interface ILegendGroup
@@ -235,6 +236,12 @@ Namespace ESRI.ArcGIS.Carto
             End Set
         End Property
         Public Property DisplayAnnotation As Boolean Implements IGeoFeatureLayer.DisplayAnnotation
+        ''' <summary>The feature class the layer draws: its own (joins are not rebuilt).</summary>
+        Public ReadOnly Property DisplayFeatureClass As IFeatureClass Implements IGeoFeatureLayer.DisplayFeatureClass
+            Get
+                Return mFeatureClass
+            End Get
+        End Property
         ''' <summary>The layer's table: its feature class (joins are not rebuilt).</summary>
         Public ReadOnly Property DisplayTable As ITable Implements IDisplayTable.DisplayTable
             Get

@@ -1,6 +1,8 @@
-' Part of the ArcObjects stand-in (README: stubs): the symbols of ESRI.ArcGIS.Display and the
-' marker element of ESRI.ArcGIS.Carto. Drawing is not rebuilt: symbols only keep their settings.
+' Part of the ArcObjects stand-in (README: stubs): the symbols and the cancel tracker of
+' ESRI.ArcGIS.Display and the marker element of ESRI.ArcGIS.Carto. Drawing is not rebuilt: symbols
+' only keep their settings.
 Imports ESRI.ArcGIS.Geometry
+Imports ESRI.ArcGIS.esriSystem
 
 Namespace ESRI.ArcGIS.Display
     Public Enum esriSimpleMarkerStyle
@@ -43,6 +45,22 @@ Namespace ESRI.ArcGIS.Display
         Public Property Size As Double = 10 Implements ITextSymbol.Size
     End Class
     Public Class TextSymbolClass : Inherits TextSymbol
+    End Class
+
+    ''' <summary>Nothing cancels a run here unless Cancel is called.</summary>
+    Public Class CancelTracker
+        Implements ITrackCancel
+        Private mCancelled As Boolean
+        Public Sub Cancel() Implements ITrackCancel.Cancel
+            mCancelled = True
+        End Sub
+        Public Function [Continue]() As Boolean Implements ITrackCancel.Continue
+            Return Not mCancelled
+        End Function
+        Public Property CancelOnClick As Boolean Implements ITrackCancel.CancelOnClick
+        Public Property CancelOnKeyPress As Boolean Implements ITrackCancel.CancelOnKeyPress
+    End Class
+    Public Class CancelTrackerClass : Inherits CancelTracker
     End Class
 End Namespace
 

@@ -1,5 +1,5 @@
 ' Part of the ArcObjects stand-in (README: stubs): the ArcMap editor (ESRI.ArcGIS.Editor), group
-' and layer-file layers, colours and geoprocessing results as the parts call them.
+' and layer-file layers and colours as the parts call them.
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Carto
 
@@ -156,12 +156,5 @@ End Namespace
 Namespace ESRI.ArcGIS.Catalog
     Public Interface IGxLayer
         Property Layer As ILayer
-    End Interface
-End Namespace
-
-Namespace ESRI.ArcGIS.Geoprocessing
-    Public Interface IGeoProcessorResult
-        ReadOnly Property MessageCount As Integer
-        Function GetMessage(ByVal Index As Integer) As String
     End Interface
 End Namespace

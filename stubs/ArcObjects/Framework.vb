@@ -1,5 +1,6 @@
 ' Stand-in for ESRI.ArcGIS.Framework, part of the ArcObjects stand-in for the ArcMap host
-' (README: stubs): the application with its document, status bar, extensions and current tool.
+' (README: stubs): the application with its document, status bar, extensions and current tool, and
+' AppRef, which reaches the running application.
 Imports System.Runtime.InteropServices
 Imports ESRI.ArcGIS.ArcMapUI
 Imports ESRI.ArcGIS.esriSystem
@@ -7,17 +8,6 @@ Imports ESRI.ArcGIS.esriSystem
 Namespace ESRI.ArcGIS.Framework
     Public Interface IDocument
         ReadOnly Property CommandBars As ICommandBars
-    End Interface
-
-    Public Interface IStepProgressor
-        Property MinRange As Integer
-        Property MaxRange As Integer
-        Property StepValue As Integer
-        Property Position As Integer
-        Property Message As String
-        Sub [Step]()
-        Sub Show()
-        Sub Hide()
     End Interface
 
     Public Interface IStatusBar
@@ -149,8 +139,52 @@ Namespace ESRI.ArcGIS.Framework
         End Sub
     End Class
 
+    ''' <summary>A reference to the running application: the Application the host created last.
+    ''' A new AppRef hands every call on to it; the application itself is also an AppRef.</summary>
+    Public Class AppRef
+        Implements IApplication
+        Private Shared ReadOnly Property Running As IApplication
+            Get
+                If Application.Current Is Nothing Then Throw New COMException("No application is running.")
+                Return Application.Current
+            End Get
+        End Property
+        Public Overridable ReadOnly Property Document As IDocument Implements IApplication.Document
+            Get
+                Return Running.Document
+            End Get
+        End Property
+        Public Overridable ReadOnly Property hWnd As Integer Implements IApplication.hWnd
+            Get
+                Return Running.hWnd
+            End Get
+        End Property
+        Public Overridable ReadOnly Property StatusBar As IStatusBar Implements IApplication.StatusBar
+            Get
+                Return Running.StatusBar
+            End Get
+        End Property
+        Public Overridable Property CurrentTool As ICommandItem Implements IApplication.CurrentTool
+            Get
+                Return Running.CurrentTool
+            End Get
+            Set(ByVal value As ICommandItem)
+                Running.CurrentTool = value
+            End Set
+        End Property
+        Public Overridable Function FindExtensionByCLSID(ByVal extensionCLSID As UID) As IExtension Implements IApplication.FindExtensionByCLSID
+            Return Running.FindExtensionByCLSID(extensionCLSID)
+        End Function
+        Public Overridable Sub SaveDocument(Optional ByVal saveAsPath As String = "") Implements IApplication.SaveDocument
+            Running.SaveDocument(saveAsPath)
+        End Sub
+    End Class
+
     Public Class Application
-        Implements IApplication, IMxApplication, ESRI.ArcGIS.Display.IAppDisplay
+        Inherits AppRef
+        Implements IMxApplication, ESRI.ArcGIS.Display.IAppDisplay
+        ''' <summary>The application created last, which AppRef hands on.</summary>
+        Friend Shared Current As Application
         ''' <summary>The application's display: the screen of the focus map.</summary>
         Public ReadOnly Property Display As ESRI.ArcGIS.Display.IAppDisplay Implements IMxApplication.Display
             Get
@@ -169,6 +203,7 @@ Namespace ESRI.ArcGIS.Framework
         Private mTool As ICommandItem
         Public Sub New(ByVal doc As MxDocument)
             mDoc = doc
+            Current = Me
         End Sub
 
         ''' <summary>Loads an extension as the host does at start-up: it is started with the application.</summary>
@@ -177,7 +212,7 @@ Namespace ESRI.ArcGIS.Framework
             If TypeOf extension Is IExtension Then CType(extension, IExtension).Startup(Me)
         End Sub
 
-        Public ReadOnly Property Document As IDocument Implements IApplication.Document
+        Public Overrides ReadOnly Property Document As IDocument
             Get
                 Return mDoc
             End Get
@@ -188,17 +223,17 @@ Namespace ESRI.ArcGIS.Framework
                 Return mPath
             End Get
         End Property
-        Public ReadOnly Property hWnd As Integer Implements IApplication.hWnd
+        Public Overrides ReadOnly Property hWnd As Integer
             Get
                 Return 0
             End Get
         End Property
-        Public ReadOnly Property StatusBar As IStatusBar Implements IApplication.StatusBar
+        Public Overrides ReadOnly Property StatusBar As IStatusBar
             Get
                 Return mStatusBar
             End Get
         End Property
-        Public Property CurrentTool As ICommandItem Implements IApplication.CurrentTool
+        Public Overrides Property CurrentTool As ICommandItem
             Get
                 Return mTool
             End Get
@@ -207,7 +242,7 @@ Namespace ESRI.ArcGIS.Framework
             End Set
         End Property
         ''' <summary>The loaded extension whose ProgID or full class name is the UID's value.</summary>
-        Public Function FindExtensionByCLSID(ByVal extensionCLSID As UID) As IExtension Implements IApplication.FindExtensionByCLSID
+        Public Overrides Function FindExtensionByCLSID(ByVal extensionCLSID As UID) As IExtension
             Dim sId As String = CStr(extensionCLSID.Value)
             For Each e As Object In mExtensions
                 Dim t As Type = e.GetType()
@@ -218,7 +253,7 @@ Namespace ESRI.ArcGIS.Framework
             Return Nothing
         End Function
         ''' <summary>Saves the document to its path, or to saveAsPath, which becomes its path.</summary>
-        Public Sub SaveDocument(Optional ByVal saveAsPath As String = "") Implements IApplication.SaveDocument
+        Public Overrides Sub SaveDocument(Optional ByVal saveAsPath As String = "")
             If saveAsPath <> "" Then mPath = saveAsPath
             If mPath = "" Then Throw New InvalidOperationException("The document has no path yet.")
             mDoc.Save(mPath)

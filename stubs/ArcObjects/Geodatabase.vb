@@ -372,6 +372,8 @@ Namespace ESRI.ArcGIS.Geodatabase
         Function FeatureCount(ByVal QueryFilter As IQueryFilter) As Integer
         ReadOnly Property FeatureDataset As IFeatureDataset
         Function [Select](ByVal QueryFilter As IQueryFilter, ByVal selType As esriSelectionType, ByVal selOption As esriSelectionOption, ByVal selectionContainer As IWorkspace) As ISelectionSet
+        ReadOnly Property LengthField As IField
+        ReadOnly Property AreaField As IField
     End Interface
 
     Public Interface IDataset

@@ -518,6 +518,18 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Function SelectFeatures(ByVal QueryFilter As IQueryFilter, ByVal selType As esriSelectionType, ByVal selOption As esriSelectionOption, ByVal selectionContainer As IWorkspace) As ISelectionSet Implements IFeatureClass.Select
             Return [Select](QueryFilter, selType, selOption, selectionContainer)
         End Function
+        ''' <summary>The field the host keeps the shapes' lengths in: none here (as in a shapefile), Nothing.</summary>
+        Public ReadOnly Property LengthField As IField Implements IFeatureClass.LengthField
+            Get
+                Return Nothing
+            End Get
+        End Property
+        ''' <summary>The field the host keeps the shapes' areas in: none here (as in a shapefile), Nothing.</summary>
+        Public ReadOnly Property AreaField As IField Implements IFeatureClass.AreaField
+            Get
+                Return Nothing
+            End Get
+        End Property
         Public ReadOnly Property Extent As IEnvelope Implements IGeoDataset.Extent
             Get
                 Dim env As New Envelope

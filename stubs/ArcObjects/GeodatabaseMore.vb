@@ -1,5 +1,5 @@
 ' Part of the ArcObjects stand-in (README: stubs): selection sets, spatial filters, edit sessions,
-' domains, subtypes and the other geodatabase interfaces the parts call.
+' domains, subtypes, table sorts and the other geodatabase interfaces the parts call.
 Imports System.Runtime.InteropServices
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.esriSystem
@@ -486,6 +486,122 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Return mSR
             End Get
         End Property
+    End Class
+
+    Public Interface ITableSort
+        Property Fields As String
+        Property Ascending(ByVal Field As String) As Boolean
+        Property QueryFilter As IQueryFilter
+        Property Table As ITable
+        Sub Sort(ByVal TrackCancel As ITrackCancel)
+        ReadOnly Property Rows As ICursor
+    End Interface
+
+    ''' <summary>
+    ''' Sorts the rows of a table that the query filter selects by the fields named in Fields
+    ''' (separated by commas), each ascending unless set otherwise. A null sorts below any value, text
+    ''' compares without case, and rows that tie keep their order in the table. Rows reads the sorted
+    ''' rows.
+    ''' </summary>
+    Public Class TableSort
+        Implements ITableSort
+        Private mFields As String = ""
+        Private ReadOnly mDescending As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Private mSorted As List(Of IRow)
+        Private mSortedFields As IFields
+        Public Property Fields As String Implements ITableSort.Fields
+            Get
+                Return mFields
+            End Get
+            Set(ByVal value As String)
+                mFields = If(value, "")
+            End Set
+        End Property
+        Public Property Ascending(ByVal Field As String) As Boolean Implements ITableSort.Ascending
+            Get
+                Return Not mDescending.Contains(Field.Trim)
+            End Get
+            Set(ByVal value As Boolean)
+                If value Then mDescending.Remove(Field.Trim) Else mDescending.Add(Field.Trim)
+            End Set
+        End Property
+        Public Property QueryFilter As IQueryFilter Implements ITableSort.QueryFilter
+        Public Property Table As ITable Implements ITableSort.Table
+
+        Public Sub Sort(ByVal TrackCancel As ITrackCancel) Implements ITableSort.Sort
+            If Table Is Nothing Then Throw New COMException("The table to sort is not set.")
+            Dim c As ICursor = Table.Search(QueryFilter, False)
+            Dim names As String() = mFields.Split(","c).Select(Function(f) f.Trim).Where(Function(f) f <> "").ToArray()
+            Dim idx As Integer() = names.Select(Function(f) c.FindField(f)).ToArray()
+            For i As Integer = 0 To names.Length - 1
+                If idx(i) < 0 Then Throw New COMException("The field was not found: " & names(i))
+            Next
+            Dim rows As New List(Of IRow)
+            Dim r As IRow = c.NextRow
+            While r IsNot Nothing
+                rows.Add(r)
+                r = c.NextRow
+            End While
+            Dim byFields As Comparison(Of IRow) =
+                Function(a, b)
+                    For i As Integer = 0 To idx.Length - 1
+                        Dim d As Integer = CompareValues(a.Value(idx(i)), b.Value(idx(i)))
+                        If d <> 0 Then Return If(Ascending(names(i)), d, -d)
+                    Next
+                    Return 0
+                End Function
+            mSorted = rows.OrderBy(Function(x) x, Comparer(Of IRow).Create(byFields)).ToList()
+            mSortedFields = c.Fields
+        End Sub
+        Private Shared Function CompareValues(ByVal x As Object, ByVal y As Object) As Integer
+            Dim xNull As Boolean = x Is Nothing OrElse IsDBNull(x), yNull As Boolean = y Is Nothing OrElse IsDBNull(y)
+            If xNull OrElse yNull Then Return If(xNull, If(yNull, 0, -1), 1)
+            If TypeOf x Is String Then Return String.Compare(CStr(x), CStr(y), StringComparison.CurrentCultureIgnoreCase)
+            Return Comparer.Default.Compare(x, y)
+        End Function
+
+        ''' <summary>A cursor over the sorted rows; Sort must have run.</summary>
+        Public ReadOnly Property Rows As ICursor Implements ITableSort.Rows
+            Get
+                If mSorted Is Nothing Then Throw New COMException("The rows have not been sorted: call Sort first.")
+                Return New RowListCursor(mSortedFields, mSorted)
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>A search cursor over a fixed list of rows: it reads them, in order, and changes nothing.</summary>
+    Friend Class RowListCursor
+        Implements ICursor
+        Private ReadOnly mFields As IFields
+        Private ReadOnly mRows As List(Of IRow)
+        Private mPos As Integer
+        Friend Sub New(ByVal pFields As IFields, ByVal rows As List(Of IRow))
+            mFields = pFields : mRows = rows
+        End Sub
+        Public ReadOnly Property Fields As IFields Implements ICursor.Fields
+            Get
+                Return mFields
+            End Get
+        End Property
+        Public Function FindField(ByVal Name As String) As Integer Implements ICursor.FindField
+            Return mFields.FindField(Name)
+        End Function
+        Public Function NextRow() As IRow Implements ICursor.NextRow
+            If mPos >= mRows.Count Then Return Nothing
+            mPos += 1
+            Return mRows(mPos - 1)
+        End Function
+        Public Function InsertRow(ByVal buffer As IRowBuffer) As Object Implements ICursor.InsertRow
+            Throw New COMException("This cursor can't insert rows.")
+        End Function
+        Public Sub UpdateRow(ByVal Row As IRow) Implements ICursor.UpdateRow
+            Throw New COMException("This cursor can't update rows.")
+        End Sub
+        Public Sub DeleteRow() Implements ICursor.DeleteRow
+            Throw New COMException("This cursor can't delete rows.")
+        End Sub
+        Public Sub Flush() Implements ICursor.Flush
+        End Sub
     End Class
 
 End Namespace

@@ -1,16 +1,38 @@
 ' Stand-in for ESRI.ArcGIS.Geoprocessing, part of the ArcObjects stand-in for the ArcMap host
-' (README: stubs): GPUtilities opens datasets from their path strings; tools (and the
-' ArcToolbox extension of ESRI.ArcGIS.GeoprocessingUI) are not rebuilt and refuse to run.
+' (README: stubs): GPUtilities opens datasets from their path strings; tools (run by name through
+' the GeoProcessor, or through the ArcToolbox extension of ESRI.ArcGIS.GeoprocessingUI) are not
+' rebuilt and refuse to run.
+Imports System.Runtime.InteropServices
 Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.esriSystem
 
 Namespace ESRI.ArcGIS.Geoprocessing
     Public Interface IGPUtilities
         Function OpenFeatureClassFromString(ByVal catalogPath As String) As IFeatureClass
         Function OpenRasterDatasetFromString(ByVal catalogPath As String) As IRasterDataset
     End Interface
+    Public Interface IGPUtilities2
+        Inherits IGPUtilities
+        Sub SetupEditSession(ByVal pTable As IClass)
+        Sub CleanupEditSession(ByVal abort As Boolean)
+        Sub CreateToolboxFromFactory(ByVal [Alias] As String, ByVal location As String, ByVal ToolboxName As String)
+    End Interface
 
+    ''' <summary>Opens datasets by path. Edits of the in-memory store are written at once, so the edit
+    ''' session it sets up only keeps its class, and an abort undoes nothing. No function factories
+    ''' are registered here: a toolbox can't be made from one.</summary>
     Public Class GPUtilities
-        Implements IGPUtilities
+        Implements IGPUtilities2
+        Private mEditClass As IClass
+        Public Sub SetupEditSession(ByVal pTable As IClass) Implements IGPUtilities2.SetupEditSession
+            mEditClass = pTable
+        End Sub
+        Public Sub CleanupEditSession(ByVal abort As Boolean) Implements IGPUtilities2.CleanupEditSession
+            mEditClass = Nothing
+        End Sub
+        Public Sub CreateToolboxFromFactory(ByVal [Alias] As String, ByVal location As String, ByVal ToolboxName As String) Implements IGPUtilities2.CreateToolboxFromFactory
+            Throw New COMException("No geoprocessing function factory '" & [Alias] & "' is available here: the toolbox " & ToolboxName & " can't be created.")
+        End Sub
         Public Function OpenFeatureClassFromString(ByVal catalogPath As String) As IFeatureClass Implements IGPUtilities.OpenFeatureClassFromString
             Dim ds As IDataset = DataSource.Open(catalogPath, True)
             If Not TypeOf ds Is IFeatureClass Then Throw New Runtime.InteropServices.COMException("Not a feature class: " & catalogPath)
@@ -23,6 +45,62 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Function
     End Class
     Public Class GPUtilitiesClass : Inherits GPUtilities
+    End Class
+
+    Public Interface IGeoProcessorResult
+        ReadOnly Property MessageCount As Integer
+        Function GetMessage(ByVal Index As Integer) As String
+        ReadOnly Property MaxSeverity As Integer
+    End Interface
+    ''' <summary>The messages of a tool run, each with its severity (0 message, 1 warning, 2 error).</summary>
+    Public Class GeoProcessorResult
+        Implements IGeoProcessorResult
+        Private ReadOnly mMessages As New List(Of String)
+        Private ReadOnly mSeverities As New List(Of Integer)
+        Friend Sub AddMessage(ByVal iSeverity As Integer, ByVal sText As String)
+            mSeverities.Add(iSeverity)
+            mMessages.Add(sText)
+        End Sub
+        Public ReadOnly Property MessageCount As Integer Implements IGeoProcessorResult.MessageCount
+            Get
+                Return mMessages.Count
+            End Get
+        End Property
+        Public Function GetMessage(ByVal Index As Integer) As String Implements IGeoProcessorResult.GetMessage
+            Return mMessages(Index)
+        End Function
+        ''' <summary>The highest severity of the messages; 0 when there are none.</summary>
+        Public ReadOnly Property MaxSeverity As Integer Implements IGeoProcessorResult.MaxSeverity
+            Get
+                Return If(mSeverities.Count = 0, 0, mSeverities.Max())
+            End Get
+        End Property
+    End Class
+
+    Public Interface IGeoProcessor
+        Property AddOutputsToMap As Boolean
+        Sub AddToolbox(ByVal toolbox As String)
+        Function Execute(ByVal Name As String, ByVal parameters As IVariantArray, ByVal TrackCancel As ITrackCancel) As IGeoProcessorResult
+    End Interface
+    ''' <summary>Runs tools by name. Tools are not rebuilt: Execute records the run (the tool's
+    ''' parameters, then an error saying the tool is not available here) and throws a COMException
+    ''' with that error. Toolboxes added are only kept.</summary>
+    Public Class GeoProcessor
+        Implements IGeoProcessor
+        Private ReadOnly mToolboxes As New List(Of String)
+        Public Property AddOutputsToMap As Boolean = True Implements IGeoProcessor.AddOutputsToMap
+        Public Sub AddToolbox(ByVal toolbox As String) Implements IGeoProcessor.AddToolbox
+            If Not mToolboxes.Contains(toolbox, StringComparer.OrdinalIgnoreCase) Then mToolboxes.Add(toolbox)
+        End Sub
+        Public Function Execute(ByVal Name As String, ByVal parameters As IVariantArray, ByVal TrackCancel As ITrackCancel) As IGeoProcessorResult Implements IGeoProcessor.Execute
+            Dim r As New GeoProcessorResult
+            Dim values As IEnumerable(Of Object) = If(TypeOf parameters Is VarArray, CType(parameters, VarArray).Items, New List(Of Object))
+            r.AddMessage(0, "Executing: " & Name & " " & String.Join(" ", values.Select(Function(v) If(v Is Nothing, "#", v.ToString()))))
+            r.AddMessage(2, "The geoprocessing tool " & Name & " is not available here.")
+            Throw New COMException(r.GetMessage(r.MessageCount - 1))
+        End Function
+    End Class
+    Public Class GeoProcessorClass : Inherits GeoProcessor
     End Class
 End Namespace
 

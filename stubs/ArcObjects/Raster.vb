@@ -1,6 +1,7 @@
 ' Part of the ArcObjects stand-in (README: stubs): rasters (ESRI.ArcGIS.Geodatabase raster
 ' interfaces and ESRI.ArcGIS.DataSourcesRaster) held in memory: an extent, a cell size and one band
 ' of cell values (NaN is NoData), kept by the in-memory workspace of their folder or geodatabase.
+' A band has no value attribute table (building one needs Spatial Analyst).
 Imports System.Runtime.InteropServices
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.esriSystem
@@ -31,7 +32,7 @@ Namespace ESRI.ArcGIS.Geodatabase
     ''' once the raster dataset and its default raster.
     ''' </summary>
     Public Class MemRaster
-        Implements IRaster, IRasterDataset, IGeoDataset, IDataset, IRasterProps, ISaveAs
+        Implements IRaster, IRasterDataset, IGeoDataset, IDataset, IRasterProps, ISaveAs, IRasterBandCollection
         Friend mWorkspace As MemWorkspace
         Private mName As String
         Public ReadOnly XMin As Double, YMin As Double, CellSize As Double
@@ -186,6 +187,12 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Function CanSaveAs(ByVal sFormat As String) As Boolean Implements ISaveAs.CanSaveAs
             Return True
         End Function
+
+        ''' <summary>The raster's one band (index 0).</summary>
+        Public Function Item(ByVal Index As Integer) As IRasterBand Implements IRasterBandCollection.Item
+            If Index <> 0 Then Throw New COMException("The raster has one band; there is no band " & Index & ".")
+            Return New RasterBand(Me)
+        End Function
     End Class
 
     Partial Public Class MemWorkspace
@@ -235,6 +242,34 @@ Namespace ESRI.ArcGIS.DataSourcesRaster
     Public Interface IRasterWorkspace
         Function OpenRasterDataset(ByVal FileName As String) As ESRI.ArcGIS.Geodatabase.IRasterDataset
     End Interface
+
+    Public Interface IRasterBand
+        ReadOnly Property Statistics As IRasterStatistics
+        ReadOnly Property RasterDataset As ESRI.ArcGIS.Geodatabase.IRasterDataset
+    End Interface
+    Public Interface IRasterBandCollection
+        Function Item(ByVal Index As Integer) As IRasterBand
+    End Interface
+
+    ''' <summary>The one band of an in-memory raster: its statistics (of the cells that hold data, NoData
+    ''' left out) and its raster. It has no attribute table: it is not a table.</summary>
+    Public Class RasterBand
+        Implements IRasterBand
+        Private ReadOnly mRaster As ESRI.ArcGIS.Geodatabase.MemRaster
+        Friend Sub New(ByVal raster As ESRI.ArcGIS.Geodatabase.MemRaster)
+            mRaster = raster
+        End Sub
+        Public ReadOnly Property Statistics As IRasterStatistics Implements IRasterBand.Statistics
+            Get
+                Return New RasterStatistics(mRaster)
+            End Get
+        End Property
+        Public ReadOnly Property RasterDataset As ESRI.ArcGIS.Geodatabase.IRasterDataset Implements IRasterBand.RasterDataset
+            Get
+                Return mRaster
+            End Get
+        End Property
+    End Class
 End Namespace
 
 Namespace ESRI.ArcGIS.DataSourcesRaster

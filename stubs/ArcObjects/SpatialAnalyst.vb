@@ -1,6 +1,7 @@
 ' Part of the ArcObjects stand-in (README: stubs): ESRI.ArcGIS.GeoAnalyst and
-' ESRI.ArcGIS.SpatialAnalyst. The raster analysis environment keeps its settings; every raster
-' operation needs the Spatial Analyst licence, which is not available here, and refuses with a
+' ESRI.ArcGIS.SpatialAnalyst. The raster analysis environment, feature class descriptors and
+' neighbourhoods keep their settings; every raster operation (conversions of features to rasters
+' included) needs the Spatial Analyst licence, which is not available here, and refuses with a
 ' COMException that says so.
 Imports System.Runtime.InteropServices
 Imports ESRI.ArcGIS.Geometry
@@ -146,7 +147,7 @@ Namespace ESRI.ArcGIS.GeoAnalyst
         End Sub
 
         ''' <summary>The error every raster operation gives: there is no Spatial Analyst licence.</summary>
-        Protected Shared Function NoLicence() As COMException
+        Protected Friend Shared Function NoLicence() As COMException
             Return New COMException("The Spatial Analyst licence is not available: raster analysis can't run here.", &H80040A1A)
         End Function
     End Class
@@ -215,6 +216,98 @@ Namespace ESRI.ArcGIS.GeoAnalyst
     End Class
     Public Class RasterReclassOpClass : Inherits RasterReclassOp
     End Class
+
+    Public Interface ISurfaceOp
+        Function Curvature(ByVal GeoDataset As IGeoDataset, ByVal profile As Boolean, ByVal plan As Boolean) As IGeoDataset
+    End Interface
+    Public Class RasterSurfaceOp
+        Inherits RasterAnalysis
+        Implements ISurfaceOp
+        Public Function Curvature(ByVal GeoDataset As IGeoDataset, ByVal profile As Boolean, ByVal plan As Boolean) As IGeoDataset Implements ISurfaceOp.Curvature
+            Throw NoLicence()
+        End Function
+    End Class
+
+    Public Interface IRasterNeighborhood
+        Sub SetCircle(ByVal radius As Double, ByVal unitsType As esriGeoAnalysisUnitsEnum)
+    End Interface
+    ''' <summary>The neighbourhood of a focal operation: a circle of a radius in cells or map units.</summary>
+    Public Class RasterNeighborhood
+        Implements IRasterNeighborhood
+        Friend Radius As Double
+        Friend Units As esriGeoAnalysisUnitsEnum = esriGeoAnalysisUnitsEnum.esriUnitsCells
+        Public Sub SetCircle(ByVal radius As Double, ByVal unitsType As esriGeoAnalysisUnitsEnum) Implements IRasterNeighborhood.SetCircle
+            Me.Radius = radius : Units = unitsType
+        End Sub
+    End Class
+
+    Public Interface IFeatureClassDescriptor
+        Sub Create(ByVal FeatureClass As IFeatureClass, ByVal filter As IQueryFilter, ByVal FieldName As String)
+        Sub CreateFromSelectionSet(ByVal SelectionSet As ISelectionSet, ByVal filter As IQueryFilter, ByVal FieldName As String)
+        ReadOnly Property FeatureClass As IFeatureClass
+        ReadOnly Property SelectionSet As ISelectionSet
+    End Interface
+    ''' <summary>
+    ''' Features of a feature class, and the field whose values a raster operation takes from them:
+    ''' the features the filter selects (Create), or those of a selection set that the filter also
+    ''' selects (CreateFromSelectionSet); SelectionSet holds them. As a dataset it has the extent and
+    ''' spatial reference of its feature class.
+    ''' </summary>
+    Public Class FeatureClassDescriptor
+        Implements IFeatureClassDescriptor, IGeoDataset
+        Private mFeatureClass As IFeatureClass
+        Private mSelection As ISelectionSet
+        Friend FieldName As String = ""
+        Public Sub Create(ByVal FeatureClass As IFeatureClass, ByVal filter As IQueryFilter, ByVal FieldName As String) Implements IFeatureClassDescriptor.Create
+            mFeatureClass = FeatureClass
+            mSelection = FeatureClass.Select(filter, esriSelectionType.esriSelectionTypeIDSet, esriSelectionOption.esriSelectionOptionNormal, Nothing)
+            Me.FieldName = FieldName
+        End Sub
+        Public Sub CreateFromSelectionSet(ByVal SelectionSet As ISelectionSet, ByVal filter As IQueryFilter, ByVal FieldName As String) Implements IFeatureClassDescriptor.CreateFromSelectionSet
+            Dim t As ITable = SelectionSet.Target
+            mFeatureClass = CType(t, IFeatureClass)
+            mSelection = t.Select(Nothing, esriSelectionType.esriSelectionTypeIDSet, esriSelectionOption.esriSelectionOptionEmpty, Nothing)
+            Dim c As ICursor = Nothing
+            SelectionSet.Search(filter, False, c)
+            Dim r As IRow = c.NextRow
+            While r IsNot Nothing
+                mSelection.Add(r.OID)
+                r = c.NextRow
+            End While
+            Me.FieldName = FieldName
+        End Sub
+        Public ReadOnly Property FeatureClass As IFeatureClass Implements IFeatureClassDescriptor.FeatureClass
+            Get
+                Return mFeatureClass
+            End Get
+        End Property
+        Public ReadOnly Property SelectionSet As ISelectionSet Implements IFeatureClassDescriptor.SelectionSet
+            Get
+                Return mSelection
+            End Get
+        End Property
+        Public ReadOnly Property Extent As IEnvelope Implements IGeoDataset.Extent
+            Get
+                Return CType(mFeatureClass, IGeoDataset).Extent
+            End Get
+        End Property
+        Public ReadOnly Property SpatialReference As ISpatialReference Implements IGeoDataset.SpatialReference
+            Get
+                Return CType(mFeatureClass, IGeoDataset).SpatialReference
+            End Get
+        End Property
+    End Class
+
+    Public Interface IRasterConvertHelper
+        Function ToRaster1(ByVal pIn1 As IGeoDataset, ByVal rasterFormat As String, ByVal rasterEnv As IRasterAnalysisEnvironment) As IRaster
+    End Interface
+    ''' <summary>Turning features into rasters is a Spatial Analyst operation: it refuses.</summary>
+    Public Class RasterConvertHelper
+        Implements IRasterConvertHelper
+        Public Function ToRaster1(ByVal pIn1 As IGeoDataset, ByVal rasterFormat As String, ByVal rasterEnv As IRasterAnalysisEnvironment) As IRaster Implements IRasterConvertHelper.ToRaster1
+            Throw RasterAnalysis.NoLicence()
+        End Function
+    End Class
 End Namespace
 
 Namespace ESRI.ArcGIS.SpatialAnalyst
@@ -245,12 +338,16 @@ Namespace ESRI.ArcGIS.SpatialAnalyst
         Function Power(ByVal geoDataset As IGeoDataset, ByVal dPower As Double) As IGeoDataset
         Function PowerByCellValue(ByVal geoDataset1 As IGeoDataset, ByVal geoDataset2 As IGeoDataset) As IGeoDataset
     End Interface
+    Public Interface IBitwiseOp
+        Function [And](ByVal geoDataset1 As IGeoDataset, ByVal geoDataset2 As IGeoDataset) As IGeoDataset
+    End Interface
     Public Interface IDistanceOp
         Function CostBackLink(ByVal sourceData As IGeoDataset, ByVal costRaster As IGeoDataset, Optional ByVal maxDistance As Object = Nothing, Optional ByVal valueRaster As Object = Nothing) As IGeoDataset
         Function CostDistance(ByVal sourceData As IGeoDataset, ByVal costRaster As IGeoDataset, Optional ByVal maxDistance As Object = Nothing, Optional ByVal valueRaster As Object = Nothing) As IGeoDataset
         Function CostPath(ByVal sourceData As IGeoDataset, ByVal costDistanceRaster As IGeoDataset, ByVal backlinkRaster As IGeoDataset, ByVal pathType As esriGeoAnalysisPathEnum) As IGeoDataset
         Function CostPathAsPolyline(ByVal sourceData As Object, ByVal costDistanceRaster As IGeoDataset, ByVal backlinkRaster As IGeoDataset) As IGeometryCollection
         Function EucDistance(ByVal sourceData As IGeoDataset, Optional ByVal maxDistance As Object = Nothing, Optional ByVal valueRaster As Object = Nothing) As IGeoDataset
+        Function CostDistanceFull(ByVal sourceData As IGeoDataset, ByVal costRaster As IGeoDataset, ByVal distance As Boolean, ByVal backlink As Boolean, ByVal allocation As Boolean, Optional ByVal maxDistance As Object = Nothing, Optional ByVal valueRaster As Object = Nothing) As IGeoDataset
     End Interface
     Public Interface IExtractionOp
         Function Polygon(ByVal geoDataset As IGeoDataset, ByVal pPolygon As IPolygon, ByVal selectInside As Boolean) As IGeoDataset
@@ -277,7 +374,9 @@ Namespace ESRI.ArcGIS.SpatialAnalyst
     End Interface
     Public Interface IZonalOp
         Function ZonalStatistics(ByVal zoneDataset As IGeoDataset, ByVal valueRaster As IGeoDataset, ByVal statisticsType As esriGeoAnalysisStatisticsEnum, ByVal ignoreNoData As Boolean) As IGeoDataset
-        Function ZonalGeometry(ByVal zoneDataset As IGeoDataset, ByVal valueRaster As IGeoDataset, ByVal zonalGeometryType As esriGeoAnalysisZonalGeometryEnum, Optional ByVal cellSize As Object = Nothing) As IGeoDataset
+        Function ZonalGeometry(ByVal zoneDataset As IGeoDataset, ByVal Type As esriGeoAnalysisZonalGeometryEnum) As IGeoDataset
+        Function ZonalStatisticsAsTable(ByVal zone As IGeoDataset, ByVal value As IGeoDataset, ByVal ignoreNoData As Boolean) As ITable
+        Function ZonalFill(ByVal zoneDataset As IGeoDataset, ByVal weightDataset As IGeoDataset) As IGeoDataset
     End Interface
     Public Interface IGeneralizeOp
         Function Expand(ByVal geoDataset As IGeoDataset, ByVal numberCells As Integer, ByVal zoneValues As Object) As IGeoDataset
@@ -306,7 +405,7 @@ Namespace ESRI.ArcGIS.SpatialAnalyst
 
     Public Class RasterMathOps
         Inherits RasterAnalysis
-        Implements ILogicalOp, IMathOp
+        Implements ILogicalOp, IMathOp, IBitwiseOp
         Public Function IsNull(ByVal geoDataset As IGeoDataset) As IGeoDataset Implements ILogicalOp.IsNull
             Throw NoLicence()
         End Function
@@ -364,6 +463,9 @@ Namespace ESRI.ArcGIS.SpatialAnalyst
         Public Function Power(ByVal geoDataset As IGeoDataset, ByVal dPower As Double) As IGeoDataset Implements IMathOp.Power
             Throw NoLicence()
         End Function
+        Public Function [And](ByVal geoDataset1 As IGeoDataset, ByVal geoDataset2 As IGeoDataset) As IGeoDataset Implements IBitwiseOp.And
+            Throw NoLicence()
+        End Function
     End Class
     Public Class RasterMathOpsClass : Inherits RasterMathOps
     End Class
@@ -384,6 +486,9 @@ Namespace ESRI.ArcGIS.SpatialAnalyst
             Throw NoLicence()
         End Function
         Public Function EucDistance(ByVal sourceData As IGeoDataset, Optional ByVal maxDistance As Object = Nothing, Optional ByVal valueRaster As Object = Nothing) As IGeoDataset Implements IDistanceOp.EucDistance
+            Throw NoLicence()
+        End Function
+        Public Function CostDistanceFull(ByVal sourceData As IGeoDataset, ByVal costRaster As IGeoDataset, ByVal distance As Boolean, ByVal backlink As Boolean, ByVal allocation As Boolean, Optional ByVal maxDistance As Object = Nothing, Optional ByVal valueRaster As Object = Nothing) As IGeoDataset Implements IDistanceOp.CostDistanceFull
             Throw NoLicence()
         End Function
     End Class
@@ -470,7 +575,13 @@ Namespace ESRI.ArcGIS.SpatialAnalyst
         Public Function ZonalStatistics(ByVal zoneDataset As IGeoDataset, ByVal valueRaster As IGeoDataset, ByVal statisticsType As esriGeoAnalysisStatisticsEnum, ByVal ignoreNoData As Boolean) As IGeoDataset Implements IZonalOp.ZonalStatistics
             Throw NoLicence()
         End Function
-        Public Function ZonalGeometry(ByVal zoneDataset As IGeoDataset, ByVal valueRaster As IGeoDataset, ByVal zonalGeometryType As esriGeoAnalysisZonalGeometryEnum, Optional ByVal cellSize As Object = Nothing) As IGeoDataset Implements IZonalOp.ZonalGeometry
+        Public Function ZonalGeometry(ByVal zoneDataset As IGeoDataset, ByVal Type As esriGeoAnalysisZonalGeometryEnum) As IGeoDataset Implements IZonalOp.ZonalGeometry
+            Throw NoLicence()
+        End Function
+        Public Function ZonalStatisticsAsTable(ByVal zone As IGeoDataset, ByVal value As IGeoDataset, ByVal ignoreNoData As Boolean) As ITable Implements IZonalOp.ZonalStatisticsAsTable
+            Throw NoLicence()
+        End Function
+        Public Function ZonalFill(ByVal zoneDataset As IGeoDataset, ByVal weightDataset As IGeoDataset) As IGeoDataset Implements IZonalOp.ZonalFill
             Throw NoLicence()
         End Function
     End Class

@@ -200,20 +200,27 @@ Namespace ESRI.ArcGIS.esriSystem
         Property CancelOnClick As Boolean
         Property CancelOnKeyPress As Boolean
     End Interface
-    ''' <summary>Nothing cancels a run here unless Cancel is called.</summary>
-    Public Class CancelTracker
-        Implements ITrackCancel
-        Private mCancelled As Boolean
-        Public Sub Cancel() Implements ITrackCancel.Cancel
-            mCancelled = True
+    Public Interface IStepProgressor
+        Property MinRange As Integer
+        Property MaxRange As Integer
+        Property StepValue As Integer
+        Property Position As Integer
+        Property Message As String
+        Sub [Step]()
+        Sub Show()
+        Sub Hide()
+    End Interface
+
+    Public Interface IVariantArray
+        Sub Add(ByVal Element As Object)
+    End Interface
+    ''' <summary>An ordered list of values (the parameters of a geoprocessing tool).</summary>
+    Public Class VarArray
+        Implements IVariantArray
+        Friend ReadOnly Items As New List(Of Object)
+        Public Sub Add(ByVal Element As Object) Implements IVariantArray.Add
+            Items.Add(Element)
         End Sub
-        Public Function [Continue]() As Boolean Implements ITrackCancel.Continue
-            Return Not mCancelled
-        End Function
-        Public Property CancelOnClick As Boolean Implements ITrackCancel.CancelOnClick
-        Public Property CancelOnKeyPress As Boolean Implements ITrackCancel.CancelOnKeyPress
-    End Class
-    Public Class CancelTrackerClass : Inherits CancelTracker
     End Class
 
     Public Interface IStatisticsResults
