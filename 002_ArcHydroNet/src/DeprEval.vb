@@ -151,7 +151,7 @@ Public Class DeprEval
             With pApLayers
                 ' These tag names are how DeprEvaluationWk finds each layer. Fields created with
                 ' apExists must already exist in the chosen layer.
-                pApLayer = .Create("DEM", False, ApLayerType.apLyrGrid)
+                pApLayer = .Create("DEM", True, ApLayerType.apLyrGrid)
                 .Add(pApLayer)
                 pApLayer = .Create("Depression", False, ApLayerType.apLyrFeature, 3, Nothing, esriGeometryType.esriGeometryPolygon)
                 .Add(pApLayer)

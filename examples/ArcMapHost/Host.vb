@@ -24,6 +24,7 @@ Public Class Host
         App = New ESRI.ArcGIS.Framework.Application(Doc)
         App.AddExtension(New ApFramework9.ApProgWorkMgr)
         App.AddExtension(New ESRI.ArcGIS.Editor.Editor)
+        App.AddExtension(New ESRI.ArcGIS.GeoprocessingUI.ArcToolboxExtension)
     End Sub
 
     ''' <summary>Adds a dataset to the map: a shapefile as a feature layer, a dBASE table as a

@@ -20,11 +20,13 @@ Namespace ApFramework9
         ''' <summary>
         ''' A new layer description (not added: the callers Add it). Name defaults to TagName,
         ''' Alias to Name and Desc to Alias; the layer gets an empty ApFields when Fields is
-        ''' Nothing. bVisible is not used (every caller that passes it passes True).
+        ''' Nothing. bVisible is not used (every caller that passes it passes True). An output made
+        ''' without a creation mode is created by the layer dialog when missing, else emptied
+        ''' (apMustOverwrite): the commands that pass none use their output layers right after it.
         ''' </summary>
         Public Function Create(ByVal TagName As String, Optional ByVal ForInput As Boolean = True,
                                Optional ByVal LayerType As ApLayerType = ApLayerType.apFeatureLayer,
-                               Optional ByVal CanCreate As ApLayerCreation = ApLayerCreation.apNoOverwrite,
+                               Optional ByVal CanCreate As ApLayerCreation = ApLayerCreation.apMustOverwrite,
                                Optional ByVal Fields As ApFields = Nothing,
                                Optional ByVal ShapeType As esriGeometryType = esriGeometryType.esriGeometryPoint,
                                Optional ByVal FeatureType As esriFeatureType = esriFeatureType.esriFTSimple,

@@ -217,7 +217,7 @@ Namespace ApFramework9
             l.Alias = Attr(n, "Alias", l.Name)
             l.Desc = Attr(n, "Desc", l.Alias)
             l.LayerType = CType(Number(Attr(n, "LayerType", "0")), ApLayerType)
-            l.CanCreate = CType(Number(Attr(n, "CanCreate", "0")), ApLayerCreation)
+            l.CanCreate = CType(Number(Attr(n, "CanCreate", CStr(CInt(ApLayerCreation.apMustOverwrite)))), ApLayerCreation)
             l.ShapeType = CType(Number(Attr(n, "ShapeType", CStr(CInt(esriGeometryType.esriGeometryPoint)))), esriGeometryType)
             l.FeatureType = CType(Number(Attr(n, "FeatureType", CStr(CInt(esriFeatureType.esriFTSimple)))), esriFeatureType)
             l.ForInput = Truth(Attr(n, "ForInput", "True"))

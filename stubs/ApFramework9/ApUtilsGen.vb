@@ -493,9 +493,13 @@ Namespace ApFramework9
             If pTable Is Nothing OrElse cFields Is Nothing Then Return 0
             Dim nErrors As Integer = 0
             Dim lines As New List(Of String)
+            ' An output layer's table is given the fields it lacks, whatever their flag.
+            Dim bOutput As Boolean = TypeOf oLayer Is ApLayer AndAlso Not CType(oLayer, ApLayer).ForInput
             For Each f As ApField In cFields
                 Dim i As Integer = pTable.FindField(f.Name)
-                Select Case f.MustExist
+                Dim eMustExist As ApFieldMustExist = f.MustExist
+                If bOutput AndAlso eMustExist <> ApFieldMustExist.MustNotExist Then eMustExist = ApFieldMustExist.AddIfNotExists
+                Select Case eMustExist
                     Case ApFieldMustExist.MustNotExist
                         If i >= 0 Then lines.Add("Field " & f.Name & " must not exist in " & sLayerName & ".")
                     Case ApFieldMustExist.AddIfNotExists

@@ -94,7 +94,7 @@ Namespace ApFramework9
     ''' What the layer dialog does with an output layer's dataset (ApInputProcessor in part 007
     ''' reads 0 to 10, each in its own way). The commands' names are sorted by role: the value of
     ''' their input layers and of outputs named like them in the same file is 0; outputs made anew
-    ''' are 1 (ask before overwriting); outputs that keep or add to an existing dataset are 3 for
+    ''' are 4 (created when missing, else emptied: the commands use them right after the dialog); outputs that keep or add to an existing dataset are 3 for
     ''' feature classes (DeprEval passes the literal 3; ImpactTrace's apAppend is
     ''' GenerateImpactTrace's AddFieldsToInputTable) and 9 for tables; new tables cleared on each
     ''' run are 4. ilayer_new (CreateHEPBridge) is CreateHEP's apCreateStandaloneTableClass.
@@ -133,19 +133,6 @@ Namespace ApFramework9
         apUseDialogDefault = 0
         ' 1: a new dataset; an existing one is overwritten when the user says yes
         apCanOverwrite = 1
-        apCreateAlways = 1
-        eCreateNewLayer = 1
-        apLcAlwaysCreateNew = 1
-        apRecreate = 1
-        CreateNewFeatureClass = 1
-        m_LAYER_CREATION_ALWAYS = 1
-        apCreateOutputPoly = 1
-        ApCreateNewLayer = 1
-        A_SIMPLE_NEW = 1
-        apCreateFromDEM = 1
-        apCreateFromFeaturesLayer = 1
-        apCfcCopy = 1
-        DerivedMerge = 1
         ' 2: an existing dataset asks for another name
         apCanPrompt = 2
         apPrompt = 2
@@ -157,8 +144,22 @@ Namespace ApFramework9
         AddFieldsToInputTable = 3
         PreStoredMerge = 3
         apSetNotUsed = 3
-        ' 4: created when missing, else emptied
+        ' 4: created when missing, else emptied; also the names the commands give the outputs they
+        ' make anew, which they use right after the dialog (so the dialog must create them)
         apMustOverwrite = 4
+        apCreateAlways = 4
+        eCreateNewLayer = 4
+        apLcAlwaysCreateNew = 4
+        apRecreate = 4
+        CreateNewFeatureClass = 4
+        m_LAYER_CREATION_ALWAYS = 4
+        apCreateOutputPoly = 4
+        ApCreateNewLayer = 4
+        A_SIMPLE_NEW = 4
+        apCreateFromDEM = 4
+        apCreateFromFeaturesLayer = 4
+        apCfcCopy = 4
+        DerivedMerge = 4
         apSetDatasetChange = 4
         apNew = 4
         apLcCreateWOLayer = 4

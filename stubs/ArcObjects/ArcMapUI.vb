@@ -25,7 +25,7 @@ Namespace ESRI.ArcGIS.ArcMapUI
         Public ReadOnly Maps As New List(Of IMap)
         Private ReadOnly mLayout As PageLayout
         Private mActiveView As IActiveView
-        Private ReadOnly mCommandBars As New ESRI.ArcGIS.Framework.CommandBars
+        Private ReadOnly mCommandBars As ESRI.ArcGIS.Framework.CommandBars
         ''' <summary>The application's command bars, where the host registers the commands it offers.</summary>
         Public ReadOnly Property CommandBars As ESRI.ArcGIS.Framework.ICommandBars Implements ESRI.ArcGIS.Framework.IDocument.CommandBars
             Get
@@ -40,6 +40,7 @@ Namespace ESRI.ArcGIS.ArcMapUI
             Maps.Add(New Map)
             mLayout = New PageLayout(Maps(0))
             mActiveView = CType(Maps(0), IActiveView)
+            mCommandBars = New ESRI.ArcGIS.Framework.CommandBars(Me)
         End Sub
         Public ReadOnly Property FocusMap As IMap Implements IMxDocument.FocusMap
             Get

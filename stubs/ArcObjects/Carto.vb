@@ -450,7 +450,8 @@ Namespace ESRI.ArcGIS.Carto
         ''' <summary>The map's standalone tables, in the order added.</summary>
         Public ReadOnly StandaloneTables As New List(Of IStandaloneTable)
         Private mName As String = "Layers"
-        Private mSR As ISpatialReference
+        ' A new map has an unknown coordinate system, as the host's has.
+        Private mSR As ISpatialReference = New UnknownCoordinateSystem
 
         Public Sub New()
             mFrame.right = 800 : mFrame.bottom = 600

@@ -44,6 +44,32 @@ Namespace ESRI.ArcGIS.Framework
     Public Class CommandBars
         Implements ICommandBars
         Private ReadOnly mItems As New Dictionary(Of String, ICommandItem)(StringComparer.OrdinalIgnoreCase)
+
+        ''' <summary>The host's own commands the parts look up: the geoprocessing command line window,
+        ''' Zoom To Selected Features and Full Extent of the document's focus map.</summary>
+        Friend Sub New(ByVal doc As IMxDocument)
+            Register("esriGeoprocessingUI.GPCommandLineCmd", New HostCommand("GPCommandLineCmd", Nothing))
+            Register("{AB073B49-DE5E-11D1-AA80-00C04FA37860}", New HostCommand("Zoom To Selected Features", Sub() Zoom(doc, True)))
+            Register("{0830FB35-7EE6-11D0-87EC-080009EC732A}", New HostCommand("Full Extent", Sub() Zoom(doc, False)))
+        End Sub
+
+        ''' <summary>Sets the focus map's extent to its layers' (or their selected features') envelope.</summary>
+        Private Shared Sub Zoom(ByVal doc As IMxDocument, ByVal bSelected As Boolean)
+            Dim env As New ESRI.ArcGIS.Geometry.Envelope
+            Dim m As ESRI.ArcGIS.Carto.IMap = doc.FocusMap
+            For i As Integer = 0 To m.LayerCount - 1
+                Dim fl As ESRI.ArcGIS.Carto.FeatureLayer = TryCast(m.Layer(i), ESRI.ArcGIS.Carto.FeatureLayer)
+                If fl Is Nothing OrElse fl.FeatureClass Is Nothing Then Continue For
+                If Not bSelected Then
+                    env.Union(CType(fl.FeatureClass, ESRI.ArcGIS.Geodatabase.IGeoDataset).Extent)
+                Else
+                    For Each oid As Integer In fl.SelectedIDs
+                        env.Union(fl.FeatureClass.GetFeature(oid).Extent)
+                    Next
+                End If
+            Next
+            If Not env.IsEmpty Then CType(m, ESRI.ArcGIS.Carto.IActiveView).Extent = env
+        End Sub
         Public Sub Register(ByVal sId As String, ByVal item As ICommandItem)
             mItems(sId) = item
         End Sub
@@ -53,6 +79,45 @@ Namespace ESRI.ArcGIS.Framework
             mItems.TryGetValue(If(sId, ""), item)
             Return item
         End Function
+    End Class
+
+    ''' <summary>A command of the host: Execute runs its action, or, for a window, shows or hides it (Checked).</summary>
+    Friend Class HostCommand
+        Implements ICommandItem, ESRI.ArcGIS.SystemUI.ICommand
+        Private ReadOnly mName As String
+        Private ReadOnly mAction As Action
+        Private mChecked As Boolean
+        Friend Sub New(ByVal sName As String, ByVal action As Action)
+            mName = sName : mAction = action
+        End Sub
+        Public Sub Execute() Implements ICommandItem.Execute
+            If mAction Is Nothing Then mChecked = Not mChecked Else mAction()
+        End Sub
+        Private Sub OnClick() Implements ESRI.ArcGIS.SystemUI.ICommand.OnClick
+            Execute()
+        End Sub
+        Private Sub OnCreate(ByVal hook As Object) Implements ESRI.ArcGIS.SystemUI.ICommand.OnCreate
+        End Sub
+        Public ReadOnly Property Name As String Implements ICommandItem.Name, ESRI.ArcGIS.SystemUI.ICommand.Name, ESRI.ArcGIS.SystemUI.ICommand.Caption, ESRI.ArcGIS.SystemUI.ICommand.Message, ESRI.ArcGIS.SystemUI.ICommand.Tooltip
+            Get
+                Return mName
+            End Get
+        End Property
+        Private ReadOnly Property Category As String Implements ESRI.ArcGIS.SystemUI.ICommand.Category
+            Get
+                Return "ArcMap"
+            End Get
+        End Property
+        Private ReadOnly Property Enabled As Boolean Implements ESRI.ArcGIS.SystemUI.ICommand.Enabled
+            Get
+                Return True
+            End Get
+        End Property
+        Public ReadOnly Property Checked As Boolean Implements ESRI.ArcGIS.SystemUI.ICommand.Checked
+            Get
+                Return mChecked
+            End Get
+        End Property
     End Class
 
     Public Interface IMouseCursor

@@ -10,7 +10,7 @@ Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 
-Public Class ArcMapSession
+Partial Public Class ArcMapSession
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "arcmap_" & Guid.NewGuid().ToString("N"))
     Public ReadOnly Doc As New MxDocument
     Public ReadOnly App As ESRI.ArcGIS.Framework.Application
@@ -22,6 +22,7 @@ Public Class ArcMapSession
         App = New ESRI.ArcGIS.Framework.Application(Doc)
         App.AddExtension(New ApFramework9.ApProgWorkMgr)
         App.AddExtension(New ESRI.ArcGIS.Editor.Editor)
+        App.AddExtension(New ESRI.ArcGIS.GeoprocessingUI.ArcToolboxExtension)
         App.SaveDocument(Path.Combine(Folder, "test.mxd"))
         Workspace = CType(New FileGDBWorkspaceFactory().OpenFromFile(Path.Combine(Folder, "data.gdb"), 0), IFeatureWorkspace)
         ArcHydroNet.ApConfig.pApp = App

@@ -32,16 +32,28 @@ Public Class DialogDriver
             End Function)
     End Sub
 
+    Private mStuck As Integer
+
     Private Sub Tick(ByVal sender As Object, ByVal e As EventArgs)
-        Dim frm As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Visible AndAlso f.Modal AndAlso Not mHandled.Contains(f))
+        Dim frm As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Visible AndAlso f.Modal)
         If frm Is Nothing Then Return
-        mHandled.Add(frm)
-        Texts.Add(frm.Text & ": " & MessageOf(frm))
-        If mSteps.Count > 0 Then
-            mSteps.Dequeue()(frm)
-        Else
-            frm.DialogResult = DialogResult.Cancel
-            frm.Close()
+        If Not mHandled.Contains(frm) Then
+            mHandled.Add(frm)
+            mStuck = 0
+            Texts.Add(frm.Text & ": " & MessageOf(frm))
+            If mSteps.Count > 0 Then
+                ' Run after this tick: a dialog the step opens must not block the timer.
+                frm.BeginInvoke(mSteps.Dequeue(), frm)
+                Return
+            End If
+        End If
+        ' A dialog past the steps, or one that stays open after its answer, is cancelled.
+        mStuck += 1
+        If mSteps.Count = 0 OrElse mStuck > 20 Then
+            mStuck = 0
+            Dim b As Button = AllControls(frm).OfType(Of Button)().FirstOrDefault(Function(x) x.Text.Replace("&", "") = "Cancel")
+            If b Is Nothing Then b = AllControls(frm).OfType(Of Button)().FirstOrDefault(Function(x) x.Text.Replace("&", "") = "OK")
+            If b IsNot Nothing Then frm.BeginInvoke(New Action(AddressOf b.PerformClick)) Else frm.BeginInvoke(New Action(AddressOf frm.Close))
         End If
     End Sub
 
