@@ -498,7 +498,7 @@ Namespace ApFramework9
             For Each f As ApField In cFields
                 Dim i As Integer = pTable.FindField(f.Name)
                 Dim eMustExist As ApFieldMustExist = f.MustExist
-                If bOutput AndAlso eMustExist <> ApFieldMustExist.MustNotExist Then eMustExist = ApFieldMustExist.AddIfNotExists
+                If bOutput Then eMustExist = ApFieldMustExist.AddIfNotExists
                 Select Case eMustExist
                     Case ApFieldMustExist.MustNotExist
                         If i >= 0 Then lines.Add("Field " & f.Name & " must not exist in " & sLayerName & ".")

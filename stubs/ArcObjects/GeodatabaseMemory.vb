@@ -566,12 +566,25 @@ Namespace ESRI.ArcGIS.Geodatabase
             mOID = CInt(dr(mTable.OIDFieldName))
         End Sub
 
+        ''' <summary>A row made before a field was added to its table gets a value for that field too.</summary>
+        Friend Sub Widen()
+            Dim n As Integer = mTable.mFields.FieldCount
+            If Values.Length >= n Then Return
+            Dim old As Integer = Values.Length
+            ReDim Preserve Values(n - 1)
+            For i As Integer = old To n - 1
+                Values(i) = DBNull.Value
+            Next
+        End Sub
+
         Public Property Value(ByVal Index As Integer) As Object Implements IRowBuffer.Value
             Get
+                Widen()
                 Return Values(Index)
             End Get
             Set(ByVal v As Object)
                 If Index = mTable.FindField(mTable.OIDFieldName) Then Throw New COMException("The field is not editable.", &H80040954)
+                Widen()
                 Values(Index) = If(v Is Nothing, DBNull.Value, v)
             End Set
         End Property
@@ -707,6 +720,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Function InsertRow(ByVal buffer As IRowBuffer) As Object Implements ICursor.InsertRow
             Dim r As MemRow = mTable.NewRow()
             Dim src As MemRow = CType(buffer, MemRow)
+            src.Widen()
             For i As Integer = 0 To r.Values.Length - 1
                 If src.mTable Is mTable Then r.Values(i) = src.Values(i)
             Next

@@ -15,6 +15,10 @@ Public Class RegistrationTests
             Next
         Next
         Dim captions As List(Of String) = host.CommandsByCategory()("ArcHydroNet").Select(Function(c) c.Caption).ToList()
-        Assert.Contains("Sink Selection", captions)
+        For Each c As String In {"Sink Selection", "Sink Prescreening", "Sink Evaluation", "Depression Evaluation", "Level DEM", "Deranged Flow Direction",
+                                 "Sink Segmentation", "Flow Direction with Sinks", "Adjust Flow Direction in Lakes", "Combine Stream Link and Sink Link",
+                                 "Burn Stream Slope", "Flow Direction with Streams", "Create ArcHydro GP Tools"}
+            Assert.Contains(c, captions)
+        Next
     End Sub
 End Class

@@ -1,0 +1,195 @@
+Imports System.Windows.Forms
+Imports Xunit
+Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+Imports ESRI.ArcGIS.SystemUI
+Imports TestSupport
+
+''' <summary>The terrain and sink commands of part 002: each runs from OnClick through the layer
+''' dialog into its work function, and ends where it first needs Spatial Analyst or a tool.</summary>
+Public Class TerrainCommandTests
+    Private Const NoSpatialAnalyst As String = "The Spatial Analyst licence is not available"
+
+    ''' <summary>A map with a DEM, a lake polygon and a stream line.</summary>
+    Private Shared Function NewSession(Optional ByVal lakeFields As String() = Nothing) As ArcMapSession
+        Dim s As New ArcMapSession
+        s.AddRasterLayer("Elevation", 10, 10, Function(r, c) 100 - r - c)
+        Dim lakes As IFeatureLayer = s.AddFeatureLayer("Lakes", esriGeometryType.esriGeometryPolygon, If(lakeFields, {"FILLELEV", "LEVELELEV", "HYDROID", "ISSINK"}))
+        Dim pg As New Polygon
+        For Each xy As Double() In {New Double() {20, 20}, New Double() {20, 40}, New Double() {40, 40}, New Double() {40, 20}}
+            pg.AddPoint(New ESRI.ArcGIS.Geometry.Point With {.X = xy(0), .Y = xy(1)})
+        Next
+        pg.Close()
+        Dim f As IFeature = lakes.FeatureClass.CreateFeature()
+        f.Shape = pg
+        f.Store()
+        Dim streams As IFeatureLayer = s.AddFeatureLayer("Streams", esriGeometryType.esriGeometryPolyline, "HYDROID", "FROMELEV", "TOELEV")
+        Dim pl As New Polyline
+        pl.AddPoint(New ESRI.ArcGIS.Geometry.Point With {.X = 5, .Y = 95})
+        pl.AddPoint(New ESRI.ArcGIS.Geometry.Point With {.X = 95, .Y = 5})
+        Dim g As IFeature = streams.FeatureClass.CreateFeature()
+        g.Shape = pl
+        g.Value(g.Fields.FindField("FROMELEV")) = "95"
+        g.Value(g.Fields.FindField("TOELEV")) = "5"
+        g.Value(g.Fields.FindField("HYDROID")) = "7"
+        g.Store()
+        Return s
+    End Function
+
+    ''' <summary>A step that fills the empty text boxes of a dialog with "1" and presses OK.</summary>
+    Private Shared Sub FillAndOK(ByVal frm As Form)
+        For Each tb As TextBox In DialogDriver.AllControls(frm).OfType(Of TextBox)()
+            If tb.Text = "" Then tb.Text = "1"
+        Next
+        DialogDriver.Click("OK")(frm)
+    End Sub
+
+    ''' <summary>Creates the command, hands it the application and clicks it; the layer dialog takes
+    ''' the first fitting layers, every later dialog is filled and confirmed. The dialogs' texts.</summary>
+    Private Shared Function Click(Of T As ICommand)(ByVal s As ArcMapSession, ParamArray steps As Action(Of Form)()) As String
+        Dim cmd As ICommand = Activator.CreateInstance(Of T)()
+        cmd.OnCreate(s.App)
+        Assert.Equal("ArcHydroNet", cmd.Category)
+        If steps.Length = 0 Then steps = {AddressOf ArcMapSession.AcceptLayers, AddressOf FillAndOK, AddressOf FillAndOK, AddressOf FillAndOK}
+        Dim d As New DialogDriver(steps)
+        d.Run(Sub() cmd.OnClick())
+        Return String.Join(vbLf, d.Texts)
+    End Function
+
+    Private Shared Function OutputClass(ByVal s As ArcMapSession, ByVal name As String) As IFeatureClass
+        Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactory().OpenFromFile(IO.Path.Combine(s.Folder, "Layers.gdb"), 0), IFeatureWorkspace)
+        Return ws.OpenFeatureClass(name)
+    End Function
+
+    <Fact>
+    Public Sub SinkPreScreen_AsksTheAreaThreshold_AndEndsAtSpatialAnalyst()
+        Dim texts As String = Click(Of ArcHydroNet.SinkPreScreen)(NewSession())
+        Assert.Contains("Sink Prescreening", texts)
+        Assert.Contains(NoSpatialAnalyst, texts)
+    End Sub
+
+    <Fact>
+    Public Sub SinkEval_CreatesItsOutputsWithTheirFields_AndEndsAtSpatialAnalyst()
+        Dim s As ArcMapSession = NewSession()
+        Dim texts As String = Click(Of ArcHydroNet.SinkEval)(s)
+        Assert.Contains(NoSpatialAnalyst, texts)
+        Dim sinks As IFeatureClass = OutputClass(s, "SinkPoly")
+        For Each f As String In {"HYDROID", "FILLDEPTH", "FILLAREA", "FILLVOLUME", "DRAINAREA"}
+            Assert.True(sinks.FindField(f) >= 0, f)
+        Next
+        Assert.Equal(esriGeometryType.esriGeometryPolygon, sinks.ShapeType)
+    End Sub
+
+    <Fact>
+    Public Sub DeprEval_EndsAtSpatialAnalyst()
+        Dim s As ArcMapSession = NewSession()
+        Assert.Contains(NoSpatialAnalyst, Click(Of ArcHydroNet.DeprEval)(s))
+        Assert.True(OutputClass(s, "Depression").FindField("FILLVOLUME") >= 0)
+    End Sub
+
+    <Fact>
+    Public Sub SinkBurn_OnAnEmptyLakeLayer_SaysSo()
+        Dim s As ArcMapSession = NewSession()
+        s.Map.DeleteLayer(s.Map.Layer(1))
+        s.AddFeatureLayer("EmptyLakes", esriGeometryType.esriGeometryPolygon, "FILLELEV", "LEVELELEV")
+        Assert.Contains("EmptyLakes is an empty feature class", Click(Of ArcHydroNet.SinkBurn)(s))
+    End Sub
+
+    <Fact>
+    Public Sub SinkBurn_AsksTheFillField_AndEndsAtSpatialAnalyst()
+        Dim chosen As String = Nothing
+        Dim texts As String = Click(Of ArcHydroNet.SinkBurn)(NewSession(),
+            AddressOf ArcMapSession.AcceptLayers,
+            Sub(frm)
+                Dim cbo As ComboBox = ArcMapSession.Control(Of ComboBox)(frm, "cboFillField")
+                chosen = String.Join(",", cbo.Items.Cast(Of String))
+                DialogDriver.Click("OK")(frm)
+            End Sub)
+        Assert.Equal("None", chosen.Split(","c).Last())
+        Assert.Contains("Level DEM", texts)
+        Assert.Contains(NoSpatialAnalyst, texts)
+    End Sub
+
+    <Fact>
+    Public Sub DerangedFlowDirection_EndsAtSpatialAnalyst()
+        Assert.Contains(NoSpatialAnalyst, Click(Of ArcHydroNet.DerangedFlowDirection)(NewSession()))
+    End Sub
+
+    <Fact>
+    Public Sub GenerateSinkGrid_WithoutSelection_OffersAllFeatures_AndEndsAtSpatialAnalyst()
+        Dim texts As String = Click(Of ArcHydroNet.GenerateSinkGrid)(NewSession())
+        Assert.Contains("There are no selected features in the layer Lakes", texts)
+        Assert.Contains(NoSpatialAnalyst, texts)
+    End Sub
+
+    <Fact>
+    Public Sub GenerateSinkGrid_WithASelectedLake_DoesNotAsk()
+        Dim s As ArcMapSession = NewSession()
+        CType(s.Map.Layer(1), IFeatureSelection).SelectFeatures(Nothing, esriSelectionResultEnum.esriSelectionResultNew, False)
+        Dim texts As String = Click(Of ArcHydroNet.GenerateSinkGrid)(s)
+        Assert.DoesNotContain("There are no selected features", texts)
+        Assert.Contains(NoSpatialAnalyst, texts)
+    End Sub
+
+    <Fact>
+    Public Sub GenerateSinkGrid_LakesWithoutIsSink_AreRefusedByTheDialog()
+        Dim texts As String = Click(Of ArcHydroNet.GenerateSinkGrid)(NewSession({"HYDROID"}))
+        Assert.Contains("Field ISSINK (ISSINK) is missing in Lakes", texts)
+        Assert.DoesNotContain(NoSpatialAnalyst, texts)
+    End Sub
+
+    <Fact>
+    Public Sub BowlingSinks_EndsAtSpatialAnalyst()
+        Dim s As ArcMapSession = NewSession()
+        Assert.Contains(NoSpatialAnalyst, Click(Of ArcHydroNet.BowlingSinks)(s))
+        Assert.True(OutputClass(s, "SinkPoint").FindField("HYDROID") >= 0)
+    End Sub
+
+    <Fact>
+    Public Sub BowlingSinksWithLine_EndsAtSpatialAnalyst()
+        Assert.Contains(NoSpatialAnalyst, Click(Of ArcHydroNet.BowlingSinksWithLine)(NewSession()))
+    End Sub
+
+    <Fact>
+    Public Sub GenerateCombinedLinkGrid_EndsAtSpatialAnalyst()
+        Assert.Contains(NoSpatialAnalyst, Click(Of ArcHydroNet.GenerateCombinedLinkGrid)(NewSession()))
+    End Sub
+
+    <Fact>
+    Public Sub AgreeSlopeBurn_WritesEditPoints_AndEndsAtTheTool()
+        Dim s As ArcMapSession = NewSession()
+        Assert.Contains("The geoprocessing tool PointToRaster_conversion is not available here", Click(Of ArcHydroNet.AgreeSlopeBurn)(s))
+        Dim points As IFeatureClass = OutputClass(s, "EditPoints")
+        Assert.True(points.FeatureCount(Nothing) > 0)
+        Assert.Equal(7, CInt(points.GetFeature(points.Search(Nothing, False).NextFeature().OID).Value(points.FindField("FEATUREID"))))
+    End Sub
+
+    <Fact>
+    Public Sub AgreeSlopeBurn_StreamWithoutElevations_IsRefused()
+        Dim s As ArcMapSession = NewSession()
+        Dim streams As IFeatureClass = CType(s.Map.Layer(0), IFeatureLayer).FeatureClass
+        Dim f As IFeature = streams.GetFeature(1)
+        f.Value(streams.FindField("FROMELEV")) = DBNull.Value
+        f.Store()
+        Dim texts As String = Click(Of ArcHydroNet.AgreeSlopeBurn)(s)
+        Assert.Contains("Null value found for From Elevation field", texts)
+        Assert.DoesNotContain("PointToRaster_conversion", texts)
+    End Sub
+
+    <Fact>
+    Public Sub FlowDirWithStreams_EndsAtItsOwnMessage()
+        Assert.Contains("Flow Direction with Streams failed", Click(Of ArcHydroNet.FlowDirWithStreams)(NewSession()))
+    End Sub
+
+    <Fact>
+    Public Sub CreateArcHydroGPTools_ReportsTheMissingFunctionFactory()
+        Assert.Contains("No geoprocessing function factory 'archydro'", Click(Of ArcHydroNet.CreateArcHydroGPTools)(NewSession()))
+    End Sub
+
+    <Fact>
+    Public Sub CancelledDialog_EndsQuietly()
+        Dim texts As String = Click(Of ArcHydroNet.SinkEval)(NewSession(), DialogDriver.Click("Cancel"))
+        Assert.Equal(1, texts.Split(CChar(vbLf)).Length)
+    End Sub
+End Class
