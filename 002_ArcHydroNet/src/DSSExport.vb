@@ -11,6 +11,7 @@ Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.Utility.BaseClasses
+Imports ESRI.ArcGIS.Utility.CATIDs
 Imports ESRI.ArcGIS.DataSourcesGDB
 Imports ESRI.ArcGIS.DataSourcesFile
 Imports ESRI.ArcGIS.DataSourcesRaster
@@ -32,6 +33,15 @@ Public Class DSSExport
     Public Const ClassId As String = "ce6ba0dd-6fa8-47e8-99c8-22719d8d3a12"
     Public Const InterfaceId As String = "dde5c588-a48e-4396-b1db-559e34aa75f4"
     Public Const EventsId As String = "3ec2d703-3d05-48f0-baa0-dec21e7d90fe"
+#End Region
+
+#Region "COMRegister"
+    <ComRegisterFunction()> Public Shared Sub Reg(ByVal regKey As String)
+        MxCommands.Register(regKey)
+    End Sub
+    <ComUnregisterFunction()> Public Shared Sub Unreg(ByVal regKey As String)
+        MxCommands.Unregister(regKey)
+    End Sub
 #End Region
 
 #Region "Class Members"

@@ -22,6 +22,7 @@ Imports ESRI.APWR.ApHydro
 Imports ESRI.ArcGIS.Editor
 Imports ESRI.ArcGIS.SystemUI
 Imports ESRI.ArcGIS.Utility.BaseClasses
+Imports ESRI.ArcGIS.Utility.CATIDs
 Imports ApFramework9
 
 <ComClass(DSSImport.ClassId, DSSImport.InterfaceId, DSSImport.EventsId)> Public Class DSSImport
@@ -31,6 +32,15 @@ Imports ApFramework9
     Public Const ClassId As String = "56393016-a6ce-43a7-8fec-8a04aadd13c0"
     Public Const InterfaceId As String = "fc8cc77e-1fcf-4e0e-bc79-6c649e0ba9ef"
     Public Const EventsId As String = "3e18a61f-5fc2-49f1-8f03-9ba817812ecc"
+#End Region
+
+#Region "COMRegister"
+    <ComRegisterFunction()> Public Shared Sub Reg(ByVal regKey As String)
+        MxCommands.Register(regKey)
+    End Sub
+    <ComUnregisterFunction()> Public Shared Sub Unreg(ByVal regKey As String)
+        MxCommands.Unregister(regKey)
+    End Sub
 #End Region
 
     'local variables to hold property value
