@@ -450,8 +450,7 @@ exitSub:
             ' The full path typed in the form is kept for the completion message.
             m_dssFilePath = frm.txtDSSFile.Text
 
-            ' WriteDSS and GenerateGageFile get only the file name. The full path in m_dssFilePath
-            ' is used only in the completion message.
+            ' WriteDSS and GenerateGageFile write to the full path chosen in the form.
             m_dSSFileName = dssFileName
             tsTypeID = frm.m_tsTypeID
 
@@ -633,9 +632,12 @@ exitSub:
             pStepProg.Message = "Creating DSS file..."
 
             ' The gage file is written only when WriteDSS reports success. The time-series table
-            ' supplies the values and the catalog table supplies the pathnames.
-            If exportHmsDSS.WriteDSS(m_dSSFileName, tsTbl, pTable) Then
-                exportHmsDSS.GenerateGageFile(apLayers, m_dSSFileName, dSsHmsSystemStartTime, dSsHmsSystemEndTime)
+            ' supplies the values and the catalog table supplies the pathnames. When nothing was
+            ' written (WriteDSS has said why), the result is not 0, so no success is reported.
+            If exportHmsDSS.WriteDSS(m_dssFilePath, tsTbl, pTable) Then
+                exportHmsDSS.GenerateGageFile(apLayers, m_dssFilePath, dSsHmsSystemStartTime, dSsHmsSystemEndTime)
+            Else
+                DSSExportPreparationWk = 20003
             End If
 
 

@@ -704,10 +704,10 @@ ErrorHandler:
         Dim I As Short
 
         For I = Len(SFileIn) To 1 Step -1
-            If InStr("\", Mid(SFileIn, I, 1)) Then Exit For
+            If InStr("\" & IO.Path.DirectorySeparatorChar, Mid(SFileIn, I, 1)) Then Exit For
         Next I
 
-        ' With no backslash the loop ends with I = 0 and the whole string is returned.
+        ' With no backslash (or path separator) the loop ends with I = 0 and the whole string is returned.
         ' "C:\data\a.dss" gives "a.dss".
         ParseFileName = Mid(SFileIn, I + 1, Len(SFileIn) - I)
     End Function

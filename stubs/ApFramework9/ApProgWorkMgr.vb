@@ -299,6 +299,11 @@ Namespace ApFramework9
             Return New FileGDBWorkspaceFactory().OpenFromFile(s, 0)
         End Function
 
+        ''' <summary>The XPath of the layer nodes of a map's view.</summary>
+        Private Function MapViewLayersPath(ByVal sConfig As String, ByVal sMap As String) As String
+            Return String.Join("/", {GetResString(ApKeyConstants.apResRootNodeName), sConfig, GetResString(ApKeyConstants.apResMapViews), If(IsNumeric(sMap), "Z" & sMap, sMap), GetResString(ApKeyConstants.apResLayersNode), GetResString(ApKeyConstants.apResLayerNode)})
+        End Function
+
         ''' <summary>The layer of the map view's layer list whose attribute sAttr is sValue.</summary>
         Public Function GetApLayerByTagName(ByVal sValue As String, ByVal sAttr As String, ByVal sPath As String) As ApLayer
             If mDoc Is Nothing Then Return Nothing
@@ -378,6 +383,9 @@ Namespace ApFramework9
                 dParams.SetValue(sMap, GetResString(ApKeyConstants.apResMapName))
             End If
             For Each l As ApLayer In apLayers
+                ' The map view's layer of the same tag says what kind of layer it is.
+                Dim known As ApLayer = GetApLayerByTagName(l.TagName, GetResString(ApKeyConstants.apResTagName), MapViewLayersPath(sConfig, sMap))
+                If known IsNot Nothing Then l.LayerType = known.LayerType
                 If l.ForInput Then l.CandidateLayers = Candidates(l)
             Next
 

@@ -28,3 +28,32 @@ Partial Public Class ArcMapSession
         DialogDriver.Click("OK")(frm)
     End Sub
 End Class
+
+Partial Public Class ArcMapSession
+    ''' <summary>A standalone table in the map; each field is "NAME" (text) or "NAME:type" with type
+    ''' int, double or date.</summary>
+    Public Function AddTable(ByVal name As String, ParamArray fieldSpecs As String()) As ITable
+        Dim flds As IFieldsEdit = New Fields
+        For Each spec As String In fieldSpecs
+            Dim parts As String() = spec.Split(":"c)
+            Dim f As IFieldEdit = New Field
+            f.Name_2 = parts(0)
+            If parts.Length > 1 Then
+                f.Type_2 = If(parts(1) = "int", esriFieldType.esriFieldTypeInteger, If(parts(1) = "date", esriFieldType.esriFieldTypeDate, esriFieldType.esriFieldTypeDouble))
+            End If
+            flds.AddField(f)
+        Next
+        Dim t As ITable = Workspace.CreateTable(name, flds, Nothing, Nothing, "")
+        CType(Map, ITableCollection).AddTable(t)
+        Return t
+    End Function
+
+    ''' <summary>Adds a row with the values by field name.</summary>
+    Public Shared Sub AddRow(ByVal t As ITable, ParamArray nameValues As Object())
+        Dim r As IRow = t.CreateRow()
+        For i As Integer = 0 To nameValues.Length - 1 Step 2
+            r.Value(t.FindField(CStr(nameValues(i)))) = nameValues(i + 1)
+        Next
+        r.Store()
+    End Sub
+End Class
