@@ -1,0 +1,50 @@
+Imports System.Windows.Forms
+Imports Xunit
+Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+Imports TestSupport
+
+''' <summary>The stream commands of part 002.</summary>
+Public Class StreamCommandTests
+    ''' <summary>Streams 1→2, 2→3 and 4→3 (FROM_NODE → TO_NODE), each a straight line.</summary>
+    Private Shared Function Streams(ByVal s As ArcMapSession) As IFeatureLayer
+        Dim layer As IFeatureLayer = s.AddFeatureLayer("Streams", esriGeometryType.esriGeometryPolyline)
+        Dim fc As IFeatureClass = layer.FeatureClass
+        For Each n As String In {"FROM_NODE", "TO_NODE"}
+            Dim fe As IFieldEdit = New Field
+            fe.Name_2 = n : fe.Type_2 = esriFieldType.esriFieldTypeInteger
+            fc.AddField(fe)
+        Next
+        For Each l As Double() In {New Double() {1, 2, 0, 100, 50, 100}, New Double() {2, 3, 50, 100, 100, 100}, New Double() {4, 3, 100, 0, 100, 100}}
+            Dim pl As New Polyline
+            pl.AddPoint(New ESRI.ArcGIS.Geometry.Point With {.X = l(2), .Y = l(3)})
+            pl.AddPoint(New ESRI.ArcGIS.Geometry.Point With {.X = l(4), .Y = l(5)})
+            Dim f As IFeature = fc.CreateFeature()
+            f.Shape = pl
+            f.Value(fc.FindField("FROM_NODE")) = CInt(l(0))
+            f.Value(fc.FindField("TO_NODE")) = CInt(l(1))
+            f.Store()
+        Next
+        Return layer
+    End Function
+
+    <Fact>
+    Public Sub DrainageLineSloping3D_WritesTheElevations()
+        Dim s As New ArcMapSession
+        Dim layer As IFeatureLayer = Streams(s)
+        Dim cmd As New ArcHydroNet.DrainageLineSloping3D
+        cmd.OnCreate(s.App)
+        Dim d As New DialogDriver(AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("OK"), DialogDriver.Click("OK"), DialogDriver.Click("OK"))
+        d.Run(Sub() cmd.OnClick())
+        Dim fc As IFeatureClass = layer.FeatureClass
+        Dim vals As New List(Of String)
+        For oid As Integer = 1 To 3
+            Dim f As IFeature = fc.GetFeature(oid)
+            vals.Add(f.Value(fc.FindField("FROMELEV")) & "/" & f.Value(fc.FindField("TOELEV")))
+        Next
+        Assert.Contains("Assign stream slope operation successfully completed.", String.Join(vbLf, d.Texts))
+        ' Each line drops by the drop elevation from its upstream end; the junction node 3 gets one elevation.
+        Assert.Equal({"10000/9990", "9990/9980", "10000/9990"}, vals.ToArray())
+    End Sub
+End Class
