@@ -47,4 +47,30 @@ Public Class StreamCommandTests
         ' Each line drops by the drop elevation from its upstream end; the junction node 3 gets one elevation.
         Assert.Equal({"10000/9990", "9990/9980", "10000/9990"}, vals.ToArray())
     End Sub
+    ''' <summary>A DEM, catchments and drainage lines with the fields the watershed commands read.</summary>
+    Private Shared Function Watershed() As ArcMapSession
+        Dim s As New ArcMapSession
+        s.AddRasterLayer("Elevation", 10, 10, Function(r, c) 100 - r - c)
+        s.AddFeatureLayer("Catchments", esriGeometryType.esriGeometryPolygon, "HYDROID", "GRIDID", "DRAINID", "DRAINAREA")
+        s.AddFeatureLayer("Lines", esriGeometryType.esriGeometryPolyline, "HYDROID", "DRAINID", "NEXTDOWNID")
+        Return s
+    End Function
+
+    Private Shared Function Click(Of T As ESRI.ArcGIS.SystemUI.ICommand)(ByVal s As ArcMapSession) As String
+        Dim cmd As ESRI.ArcGIS.SystemUI.ICommand = Activator.CreateInstance(Of T)()
+        cmd.OnCreate(s.App)
+        Dim d As New DialogDriver(AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("OK"), DialogDriver.Click("OK"))
+        d.Run(Sub() cmd.OnClick())
+        Return String.Join(vbLf, d.Texts)
+    End Function
+
+    <Fact>
+    Public Sub StreamLinkHydroRiver_EndsAtSpatialAnalyst()
+        Assert.Contains("The Spatial Analyst licence is not available", Click(Of ArcHydroNet.StreamLinkHydroRiver)(Watershed()))
+    End Sub
+
+    <Fact>
+    Public Sub PopulateDrainAreaforDL_EndsAtTheTool()
+        Assert.Contains("The geoprocessing tool MakeFeatureLayer_management is not available here", Click(Of ArcHydroNet.PopulateDrainAreaforDL)(Watershed()))
+    End Sub
 End Class
