@@ -447,7 +447,18 @@ Namespace ESRI.ArcGIS.Geodatabase
             mFeatureType = ft
             Dim i As Integer = mFields.FindField(mShapeField)
             If i >= 0 AndAlso mFields.Field(i).GeometryDef IsNot Nothing Then mShapeType = mFields.Field(i).GeometryDef.GeometryType
+            ' A geodatabase (a workspace not on disk as shapefiles) keeps each line's or polygon's length.
+            If ws.Folder Is Nothing AndAlso (mShapeType = esriGeometryType.esriGeometryPolyline OrElse mShapeType = esriGeometryType.esriGeometryPolygon) AndAlso mFields.FindField("SHAPE_Length") < 0 Then
+                Dim f As New Field
+                f.Name_2 = "SHAPE_Length" : f.Type_2 = esriFieldType.esriFieldTypeDouble
+                AddField(f)
+            End If
         End Sub
+        Friend ReadOnly Property LengthIndex As Integer
+            Get
+                Return If(mWorkspace.Folder Is Nothing, mFields.FindField("SHAPE_Length"), -1)
+            End Get
+        End Property
 
         Friend Overrides ReadOnly Property DatasetType As esriDatasetType
             Get
@@ -518,10 +529,10 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Function SelectFeatures(ByVal QueryFilter As IQueryFilter, ByVal selType As esriSelectionType, ByVal selOption As esriSelectionOption, ByVal selectionContainer As IWorkspace) As ISelectionSet Implements IFeatureClass.Select
             Return [Select](QueryFilter, selType, selOption, selectionContainer)
         End Function
-        ''' <summary>The field the host keeps the shapes' lengths in: none here (as in a shapefile), Nothing.</summary>
+        ''' <summary>The field the host keeps the shapes' lengths in: SHAPE_Length in a geodatabase, none (Nothing) in a shapefile.</summary>
         Public ReadOnly Property LengthField As IField Implements IFeatureClass.LengthField
             Get
-                Return Nothing
+                Return If(LengthIndex < 0, Nothing, mFields.Field(LengthIndex))
             End Get
         End Property
         ''' <summary>The field the host keeps the shapes' areas in: none here (as in a shapefile), Nothing.</summary>
@@ -663,6 +674,8 @@ Namespace ESRI.ArcGIS.Geodatabase
             End Get
             Set(ByVal g As IGeometry)
                 Values(ShapeIndex) = If(g Is Nothing, CObj(DBNull.Value), g)
+                Dim iLen As Integer = CType(mTable, MemFeatureClass).LengthIndex
+                If iLen >= 0 Then Widen() : Values(iLen) = If(TypeOf g Is ICurve AndAlso Not g.IsEmpty, CObj(CType(g, ICurve).Length), DBNull.Value)
             End Set
         End Property
         Public ReadOnly Property ShapeCopy As IGeometry Implements IFeature.ShapeCopy

@@ -11,7 +11,7 @@ Public Class StreamCommandTests
     Private Shared Function Streams(ByVal s As ArcMapSession) As IFeatureLayer
         Dim layer As IFeatureLayer = s.AddFeatureLayer("Streams", esriGeometryType.esriGeometryPolyline)
         Dim fc As IFeatureClass = layer.FeatureClass
-        For Each n As String In {"FROM_NODE", "TO_NODE"}
+        For Each n As String In {"HYDROID", "NEXTDOWNID", "FROM_NODE", "TO_NODE"}
             Dim fe As IFieldEdit = New Field
             fe.Name_2 = n : fe.Type_2 = esriFieldType.esriFieldTypeInteger
             fc.AddField(fe)
@@ -46,6 +46,28 @@ Public Class StreamCommandTests
         Assert.Contains("Assign stream slope operation successfully completed.", String.Join(vbLf, d.Texts))
         ' Each line drops by the drop elevation from its upstream end; the junction node 3 gets one elevation.
         Assert.Equal({"10000/9990", "9990/9980", "10000/9990"}, vals.ToArray())
+    End Sub
+    <Fact>
+    Public Sub HydroRiverFromDigitizedRiver_MakesDrainageLinesWithHydroIDsAndNodes()
+        Dim s As New ArcMapSession
+        Streams(s)
+        s.AddRasterLayer("Fdr", 10, 10, Function(r, c) 1)
+        ' The HydroIDs are drawn from the ID tables of the output geodatabase, set up beforehand.
+        Dim ws As IWorkspace = New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactory().OpenFromFile(IO.Path.Combine(s.Folder, "Layers.gdb"), 0)
+        Assert.True(ArcHydroNet.ApConfig.CreateIDTable(ws, ""))
+        Dim cmd As New ArcHydroNet.HydroRiverFromDigitizedRiver
+        cmd.OnCreate(s.App)
+        Dim d As New DialogDriver(AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("OK"))
+        d.Run(Sub() cmd.OnClick())
+        Assert.Contains("Drainage Line from Stream: 3 drainage line(s) created in DrainageLine.", String.Join(vbLf, d.Texts))
+        Dim fc As IFeatureClass = CType(ws, IFeatureWorkspace).OpenFeatureClass("DrainageLine")
+        Dim vals As New List(Of String)
+        For oid As Integer = 1 To 3
+            Dim f As IFeature = fc.GetFeature(oid)
+            vals.Add(String.Join("/", {"HYDROID", "GRIDID", "FROM_NODE", "TO_NODE"}.Select(Function(n) CStr(f.Value(fc.FindField(n))))))
+        Next
+        ' Consecutive HydroIDs; the junction at (100,100) is one node, sorted by length the ends get 1-4.
+        Assert.Equal({"1/1/1/2", "2/2/2/3", "3/3/4/3"}, vals.ToArray())
     End Sub
     ''' <summary>A DEM, catchments and drainage lines with the fields the watershed commands read.</summary>
     Private Shared Function Watershed() As ArcMapSession
