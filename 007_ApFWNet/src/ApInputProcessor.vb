@@ -365,10 +365,11 @@ L0:
                     ' The layer path is compared in upper case against the target location. For a
                     ' path of the form location\dataset\name, with location "C:\DATA\" and
                     ' "C:\DATA\MAP1\RIVERS" for name "Rivers", cutting the location gives
-                    ' "MAP1\RIVERS". Removing Len(name)+1 characters then leaves "MAP1".
+                    ' "MAP1\RIVERS". Removing Len(name)+1 characters then leaves "MAP1"; a layer right
+                    ' in the location leaves "".
                     If InStr(sFullPath, fullLocationPath) > 0 Then
                         sLayerDatasetPath = Right(sFullPath, Len(sFullPath) - Len(fullLocationPath))
-                        sLayerDatasetPath = Left(sLayerDatasetPath, Len(sLayerDatasetPath) - Len(sName) - 1)
+                        sLayerDatasetPath = Left(sLayerDatasetPath, Math.Max(0, Len(sLayerDatasetPath) - Len(sName) - 1))
 
                         If pApProgMgr.pUtilsSup.HasSameBaseName(sLayerDatasetPath, pApOutputLayer.TargetDatasets) Then _
                             bHasSameTargetDataset = True

@@ -118,7 +118,6 @@ Namespace ApFramework9
         PreStored = 0
         apLcUseExisting = 0
         ApChooseExisting = 0
-        ApMustExist = 0
         ApLayerMustExist = 0
         ApLayerToBeUpdated = 0
         apCollectonly = 0
@@ -141,6 +140,7 @@ Namespace ApFramework9
         apCanAppendToFC = 3
         alcAppendExisting = 3
         apAppend = 3
+        ApMustExist = 3
         AddFieldsToInputTable = 3
         PreStoredMerge = 3
         apSetNotUsed = 3
