@@ -318,7 +318,8 @@ Namespace ApFramework9
         ''' Makes a feature class in a feature dataset or workspace. Without fields it gets an object
         ''' id field (sOIDName) and a shape field (sShapeName) of the shape type, with the spatial
         ''' reference given, else the feature dataset's; given fields get those two when they lack
-        ''' them. CLSIDs, keyword, M and Z flags and grid size change nothing here.
+        ''' them. A geodatabase gets the unique ID tables it lacks. CLSIDs, keyword, M and Z flags and
+        ''' grid size change nothing here.
         ''' </summary>
         Public Function CreateDatasetFeatureClass(ByVal pContainer As Object, ByVal sName As String, ByVal featureType As esriFeatureType, ByVal shapeType As esriGeometryType,
                                                   Optional ByVal pFields As IFields = Nothing, Optional ByVal pCLSID As UID = Nothing, Optional ByVal pEXTCLSID As UID = Nothing,
@@ -353,6 +354,9 @@ Namespace ApFramework9
             Else
                 sShapeName = flds.Field(iShape).Name
             End If
+            ' A geodatabase that gets a new feature class is set up to give HydroIDs.
+            Dim ws As IWorkspace = If(TypeOf pContainer Is IFeatureDataset, CType(pContainer, IDataset).Workspace, TryCast(pContainer, IWorkspace))
+            If ws IsNot Nothing AndAlso ws.Type <> esriWorkspaceType.esriFileSystemWorkspace Then Call New ApProgWorkMgr().CreateUniqueIdTables(ws, Nothing, Nothing, "LAYERKEY", "HYDROID", "LAYERNAME", "", "IDNAME")
             If TypeOf pContainer Is IFeatureDataset Then
                 Return CType(pContainer, IFeatureDataset).CreateFeatureClass(sName, flds, pCLSID, pEXTCLSID, featureType, sShapeName, sKeyword)
             End If

@@ -52,15 +52,12 @@ Public Class StreamCommandTests
         Dim s As New ArcMapSession
         Streams(s)
         s.AddRasterLayer("Fdr", 10, 10, Function(r, c) 1)
-        ' The HydroIDs are drawn from the ID tables of the output geodatabase, set up beforehand.
-        Dim ws As IWorkspace = New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactory().OpenFromFile(IO.Path.Combine(s.Folder, "Layers.gdb"), 0)
-        Assert.True(ArcHydroNet.ApConfig.CreateIDTable(ws, ""))
         Dim cmd As New ArcHydroNet.HydroRiverFromDigitizedRiver
         cmd.OnCreate(s.App)
         Dim d As New DialogDriver(AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("OK"))
         d.Run(Sub() cmd.OnClick())
-        Assert.Contains("Drainage Line from Stream: 3 drainage line(s) created in DrainageLine.", String.Join(vbLf, d.Texts))
-        Dim fc As IFeatureClass = CType(ws, IFeatureWorkspace).OpenFeatureClass("DrainageLine")
+        Assert.True(String.Join(vbLf, d.Texts).Contains("Drainage Line from Stream: 3 drainage line(s) created in DrainageLine."), String.Join(vbLf, d.Texts))
+        Dim fc As IFeatureClass = CType(s.Map.Layer(0), IFeatureLayer).FeatureClass
         Dim vals As New List(Of String)
         For oid As Integer = 1 To 3
             Dim f As IFeature = fc.GetFeature(oid)

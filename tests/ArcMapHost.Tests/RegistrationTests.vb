@@ -17,7 +17,10 @@ Public Class RegistrationTests
         Dim captions As List(Of String) = host.CommandsByCategory()("ArcHydroNet").Select(Function(c) c.Caption).ToList()
         For Each c As String In {"Sink Selection", "Sink Prescreening", "Sink Evaluation", "Depression Evaluation", "Level DEM", "Deranged Flow Direction",
                                  "Sink Segmentation", "Flow Direction with Sinks", "Adjust Flow Direction in Lakes", "Combine Stream Link and Sink Link",
-                                 "Burn Stream Slope", "Flow Direction with Streams", "Create ArcHydro GP Tools"}
+                                 "Burn Stream Slope", "Flow Direction with Streams", "Create ArcHydro GP Tools",
+                                 "Assign Stream Slope", "Drainage Line from Stream", "Stream Segmentation from Drainage Line", "Populate DrainArea for Drainage Line",
+                                 "Basin Length", "Basin Length Points", "Main Flow Path", "Delineate from Multiple Inlets and Outlets",
+                                 "Batch Watershed Delineation for Polygons", "NHD Plus Delineation"}
             Assert.Contains(c, captions)
         Next
     End Sub
