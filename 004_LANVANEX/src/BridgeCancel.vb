@@ -3,7 +3,7 @@ Imports System.Runtime.InteropServices
 ''' <summary>
 ''' Keep this Guid identical to ClassId, because ArcMap finds saved toolbar entries by it.
 ''' </summary>
-<Guid("8a014974-7a48-4087-924b-0b04c9ecd5e4"), ClassInterface(ClassInterfaceType.None), ComClass(BridgeCancel.ClassId, BridgeCancel.InterfaceId, BridgeCancel.EventsId)> _
+<ComClass(BridgeCancel.ClassId, BridgeCancel.InterfaceId, BridgeCancel.EventsId)> _
 Public Class BridgeCancel
     Inherits ESRI.ArcGIS.Utility.BaseClasses.BaseCommand
 

@@ -3,7 +3,7 @@ Imports System.Runtime.InteropServices
 ''' <summary>
 ''' Keep this Guid identical to ClassId, because ArcMap finds saved toolbar entries by it.
 ''' </summary>
-<Guid("441f4c16-3cf5-4be4-92bc-b45fbd89c084"), ClassInterface(ClassInterfaceType.None), ComClass(BridgeFinish.ClassId, BridgeFinish.InterfaceId, BridgeFinish.EventsId)> _
+<ComClass(BridgeFinish.ClassId, BridgeFinish.InterfaceId, BridgeFinish.EventsId)> _
 Public Class BridgeFinish
     Inherits ESRI.ArcGIS.Utility.BaseClasses.BaseCommand
 

@@ -21,7 +21,7 @@ Imports ESRI.APWR.ApHydro
 ''' attributes. On the closing click it adds a HEP_LINE and a subelement row. Cancelling either
 ''' dialog deletes the edits still pending.
 ''' </summary>
-<Guid("dfc92320-7769-4859-84cf-2d5803e23ecc")> <ComClass(CreateHEP.ClassId, CreateHEP.InterfaceId, CreateHEP.EventsId)> <ClassInterface(ClassInterfaceType.None)> Public Class CreateHEP
+<ComClass(CreateHEP.ClassId, CreateHEP.InterfaceId, CreateHEP.EventsId)> Public Class CreateHEP
     Inherits ESRI.ArcGIS.Utility.BaseClasses.BaseTool
 
 #Region "COM GUIDs"
@@ -187,7 +187,7 @@ Imports ESRI.APWR.ApHydro
                 ' Layers are resolved on the first click. If the check fails, the user is prompted
                 ' through CreateHEPWp. If they cancel, m_apLayers is Nothing and the click is
                 ' dropped without a message.
-                bOK = LANVANEX.ApConfig.allLayersOk(m_apLayers, sErMsg)
+                bOK = ArcHydroNet.ApConfig.allLayersOk(m_apLayers, sErMsg)
 
                 If bOK = False Then
                     CreateHEPWp(1)
@@ -486,13 +486,13 @@ Imports ESRI.APWR.ApHydro
             Dim pApLayersNode As MSXML2.IXMLDOMNode = Nothing
             ' The HEPType node is chosen by a Name attribute equal to the combo text. It supplies
             ' the SubElementTable, Selection and HEPLine settings used below.
-            pHEPDataEntryNode = LANVANEX.ApConfig.apProgMgr.GetFunctionParamNode(ApConfig.configNodeName(""), "HEPDataEntry", "HEPTypes/HEPType[@Name='" & checkHEP & "']", "")
+            pHEPDataEntryNode = ArcHydroNet.ApConfig.apProgMgr.GetFunctionParamNode(ApConfig.configNodeName(""), "HEPDataEntry", "HEPTypes/HEPType[@Name='" & checkHEP & "']", "")
             If pHEPDataEntryNode Is Nothing Then
                 msgReturn = "HEPDataEntry Node not defined for " + checkHEP + "!"
                 Return 20003
             End If
 
-            pApLayersNode = LANVANEX.ApConfig.apProgMgr.GetFunctionParamNode(ApConfig.configNodeName(""), "HEPDataEntry", "ApLayers[@TagName='ApLayers']", "")
+            pApLayersNode = ArcHydroNet.ApConfig.apProgMgr.GetFunctionParamNode(ApConfig.configNodeName(""), "HEPDataEntry", "ApLayers[@TagName='ApLayers']", "")
 
             If pApLayersNode Is Nothing Then
                 msgReturn = "HEPDataEntry/ApLayers Node not defined!"
@@ -500,7 +500,7 @@ Imports ESRI.APWR.ApHydro
             End If
 
             Dim HEPApLayers As ApFramework9.ApLayers
-            HEPApLayers = LANVANEX.ApConfig.apProgMgr.GetApLayers(pApLayersNode, "TagName")
+            HEPApLayers = ArcHydroNet.ApConfig.apProgMgr.GetApLayers(pApLayersNode, "TagName")
 
             'pSpatialAnchorfeature will serve as the spatial record for this table item within the point table
             Dim pSpatialAnchorfeature As IFeature = Nothing

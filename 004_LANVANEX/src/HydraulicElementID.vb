@@ -30,9 +30,7 @@ Imports ApUniqueIDMgr
 '''<summary>
 ''' Assigns subelement IDs and junction/edge IDs to hydraulic element points.
 ''' </summary>
-<Guid("0e9fb7cd-424d-4978-969c-25a611797104"), _
-ClassInterface(ClassInterfaceType.None), _
-ComClass("0e9fb7cd-424d-4978-969c-25a611797104", "ecac9da6-eeff-4e11-8d94-41e5d889c43a", "847674ca-2324-419E-a4E5-6f95999c9277")> _
+<ComClass("0e9fb7cd-424d-4978-969c-25a611797104", "ecac9da6-eeff-4e11-8d94-41e5d889c43a", "847674ca-2324-419E-a4E5-6f95999c9277")> _
 Public Class HydraulicElementID
     Inherits BaseCommand
 

@@ -408,11 +408,11 @@ Namespace ESRI.ArcGIS.Geodatabase
     Public Interface IMemoryRelationshipClassFactory
         Function Open(ByVal Name As String, ByVal OriginClass As IObjectClass, ByVal OriginPrimaryKey As String, ByVal DestinationClass As IObjectClass, ByVal DestinationForeignKey As String, ByVal ForwardPathLabel As String, ByVal BackwardPathLabel As String, ByVal Cardinality As esriRelCardinality) As IRelationshipClass
     End Interface
-    ''' <summary>Joins are not rebuilt: Open refuses.</summary>
+    ''' <summary>Opens a relationship class held in memory (MemRelationshipClass).</summary>
     Public Class MemoryRelationshipClassFactory
         Implements IMemoryRelationshipClassFactory
         Public Function Open(ByVal Name As String, ByVal OriginClass As IObjectClass, ByVal OriginPrimaryKey As String, ByVal DestinationClass As IObjectClass, ByVal DestinationForeignKey As String, ByVal ForwardPathLabel As String, ByVal BackwardPathLabel As String, ByVal Cardinality As esriRelCardinality) As IRelationshipClass Implements IMemoryRelationshipClassFactory.Open
-            Throw New COMException("Joins (memory relationship classes) are not available here.")
+            Return New MemRelationshipClass(OriginClass, OriginPrimaryKey, DestinationClass, DestinationForeignKey, Cardinality)
         End Function
     End Class
     Public Class MemoryRelationshipClassFactoryClass : Inherits MemoryRelationshipClassFactory
