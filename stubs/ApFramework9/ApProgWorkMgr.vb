@@ -383,9 +383,9 @@ Namespace ApFramework9
                 dParams.SetValue(sMap, GetResString(ApKeyConstants.apResMapName))
             End If
             For Each l As ApLayer In apLayers
-                ' The map view's layer of the same tag says what kind of layer it is.
+                ' The map view's layer of the same tag says what kind of layer it is, and of what shape.
                 Dim known As ApLayer = GetApLayerByTagName(l.TagName, GetResString(ApKeyConstants.apResTagName), MapViewLayersPath(sConfig, sMap))
-                If known IsNot Nothing Then l.LayerType = known.LayerType
+                If known IsNot Nothing Then l.LayerType = known.LayerType : l.ShapeType = known.ShapeType
                 If l.ForInput Then l.CandidateLayers = Candidates(l)
             Next
 

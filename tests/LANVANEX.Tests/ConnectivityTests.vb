@@ -1,0 +1,62 @@
+Imports Xunit
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+Imports TestSupport
+
+Public Class ConnectivityTests
+    ''' <summary>Creates the command, OnCreate with the application, OnClick with the layer dialog accepted and every message answered; the texts shown.</summary>
+    Friend Shared Function Click(ByVal s As ArcMapSession, ByVal cmd As ESRI.ArcGIS.SystemUI.ICommand, ByVal inputs As String(), ParamArray more As Action(Of Windows.Forms.Form)()) As String
+        cmd.OnCreate(s.App)
+        Dim d As New DialogDriver({Choose(inputs)}.Concat(more).Concat({DialogDriver.Click("OK"), DialogDriver.Click("OK")}).ToArray())
+        d.Run(Sub() cmd.OnClick())
+        Return String.Join(vbLf, d.Texts)
+    End Function
+
+    ''' <summary>A step for the layer dialog: the input combos take these layers in order, then OK.</summary>
+    Friend Shared Function Choose(ByVal inputs As String()) As Action(Of Windows.Forms.Form)
+        Return Sub(frm)
+                   For i As Integer = 0 To inputs.Length - 1
+                       ArcMapSession.Control(Of Windows.Forms.ComboBox)(frm, "cboApInput" & (i + 1)).SelectedItem = inputs(i)
+                   Next
+                   ArcMapSession.AcceptLayers(frm)
+               End Sub
+    End Function
+
+    <Fact>
+    Public Sub CatJunctionConnectivity_WritesOneRowPerAreaAndJunctionInside()
+        Dim s As New ArcMapSession
+        Dim hj As IFeatureClass = Layer(s, "HydroJunction", esriGeometryType.esriGeometryPoint, "HYDROID:int")
+        Dim da As IFeatureClass = Layer(s, "DrainageArea", esriGeometryType.esriGeometryPolygon, "HYDROID:int")
+        Add(da, Square(0, 0, 10), "HYDROID", 100)
+        Add(da, Square(10, 0, 10), "HYDROID", 200)
+        Add(hj, Pt(5, 5), "HYDROID", 1)
+        Add(hj, Pt(15, 5), "HYDROID", 2)
+        Add(hj, Pt(12, 8), "HYDROID", 3)
+        ' On the boundary of both areas: inside neither.
+        Add(hj, Pt(10, 5), "HYDROID", 4)
+
+        Dim texts As String = Click(s, New LANVANEX.CatJunctionConnectivity, {"HydroJunction", "DrainageArea"})
+
+        Assert.Contains("3 connectivity established between Drainage Areas and HydroJunctions!", texts)
+        Assert.Equal({"100/1", "200/2", "200/3"}, Rows(MapTable(s, "DAJnConn"), "FEATUREID", "JUNCTIONID").ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub EdgeJunctionConnectivity_WritesTheJunctionsAtEachEdgesEnds()
+        Dim s As New ArcMapSession
+        Dim hj As IFeatureClass = Layer(s, "HydroJunction", esriGeometryType.esriGeometryPoint, "HYDROID:int")
+        Dim he As IFeatureClass = Layer(s, "HydroEdge", esriGeometryType.esriGeometryPolyline, "HYDROID:int")
+        Add(hj, Pt(0, 0), "HYDROID", 1)
+        Add(hj, Pt(10, 0), "HYDROID", 2)
+        Add(hj, Pt(10, 10), "HYDROID", 3)
+        Add(he, Line(0, 0, 10, 0), "HYDROID", 50)
+        Add(he, Line(10, 0, 5, 5, 10, 10), "HYDROID", 51)
+        ' Its downstream end meets no junction.
+        Add(he, Line(10, 10, 20, 20), "HYDROID", 52)
+
+        Dim texts As String = Click(s, New LANVANEX.EdgeJunctionConnectivity, {"HydroJunction", "HydroEdge"})
+
+        Assert.Contains("5 connectivity established between HydroEdges and HydroJunctions!", texts)
+        Assert.Equal({"50/1/2", "51/2/3", "52/3/"}, Rows(MapTable(s, "EdgeJnConn"), "FEATUREID", "FROMJNID", "TOJNID").ToArray())
+    End Sub
+End Class
