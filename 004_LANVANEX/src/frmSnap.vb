@@ -6,10 +6,10 @@
 Public Class frmSnap
     Inherits System.Windows.Forms.Form
 
-    Friend WithEvents lblSnap As New Label With {.Text = "Snap tolerance (map units):", .Location = New Drawing.Point(12, 15), .AutoSize = True}
-    Friend WithEvents txtSnap As New TextBox With {.Location = New Drawing.Point(170, 12), .Width = 90}
-    Friend WithEvents btnOK As New Button With {.Text = "OK", .Location = New Drawing.Point(104, 45)}
-    Friend WithEvents btnCancel As New Button With {.Text = "Cancel", .Location = New Drawing.Point(185, 45)}
+    Friend WithEvents lblSnap As New Label With {.Name = "lblSnap", .Text = "Snap tolerance (map units):", .Location = New Drawing.Point(12, 15), .AutoSize = True}
+    Friend WithEvents txtSnap As New TextBox With {.Name = "txtSnap", .Location = New Drawing.Point(170, 12), .Width = 90}
+    Friend WithEvents btnOK As New Button With {.Name = "btnOK", .Text = "OK", .Location = New Drawing.Point(104, 45)}
+    Friend WithEvents btnCancel As New Button With {.Name = "btnCancel", .Text = "Cancel", .Location = New Drawing.Point(185, 45)}
 
     Public Sub New()
         MyBase.New()
