@@ -572,6 +572,8 @@ Namespace ESRI.ArcGIS.Geometry
         End Sub
         Public Sub QueryPointAndDistance(ByVal extension As esriSegmentExtension, ByVal inPoint As IPoint, ByVal asRatio As Boolean, ByVal outPoint As IPoint, ByRef DistanceAlongCurve As Double, ByRef distanceFromCurve As Double, ByRef bRightSide As Boolean) Implements ICurve.QueryPointAndDistance
             Dim line As NTS.Geometry = ToNts(Me)
+            ' A polygon is measured along its rings.
+            If TypeOf line Is NTS.IPolygonal Then line = line.Boundary
             Dim idx As New NetTopologySuite.LinearReferencing.LengthIndexedLine(line)
             Dim d As Double = idx.Project(Coord(inPoint))
             Dim c As NTS.Coordinate = idx.ExtractPoint(d)

@@ -59,4 +59,30 @@ Public Class ConnectivityTests
         Assert.Contains("5 connectivity established between HydroEdges and HydroJunctions!", texts)
         Assert.Equal({"50/1/2", "51/2/3", "52/3/"}, Rows(MapTable(s, "EdgeJnConn"), "FEATUREID", "FROMJNID", "TOJNID").ToArray())
     End Sub
+
+    <Fact>
+    Public Sub ConnectHydroJunctions_EndsAtTheSpatialAnalystLicence()
+        Dim s As New ArcMapSession
+        s.AddRasterLayer("FlowDirGrid", 10, 1, Function(r, c) 1)
+        Dim da As IFeatureClass = Layer(s, "DrainageArea", esriGeometryType.esriGeometryPolygon, "HYDROID:int", "JUNCTIONID:int")
+        Add(da, Square(0, 0, 5), "HYDROID", 100, "JUNCTIONID", 2)
+        Add(da, Square(5, 0, 5), "HYDROID", 200, "JUNCTIONID", 3)
+        Dim db As IFeatureClass = Layer(s, "DrainageBoundary", esriGeometryType.esriGeometryPolyline, "HYDROID:int")
+        Add(db, Line(5, 0, 5, 5), "HYDROID", 7)
+        Dim hj As IFeatureClass = Layer(s, "HydroJunction", esriGeometryType.esriGeometryPoint, "HYDROID:int", "HYDRAULIC_TYPE_DESC", "JUNCTION_PLACEMENT_DESC", "CONNECTDONE:int")
+        Add(hj, Pt(5, 2), "HYDROID", 1, "HYDRAULIC_TYPE_DESC", "Inlet", "JUNCTION_PLACEMENT_DESC", "MAN")
+        Add(hj, Pt(1, 1), "HYDROID", 2)
+        Add(hj, Pt(9, 1), "HYDROID", 3)
+        Dim he As IFeatureClass = Layer(s, "HydroEdge", esriGeometryType.esriGeometryPolyline, "HYDROID:int", "DRAINID:int", "FLOWDIR:int", "EDGETYPE:int", "FTYPE", "ENABLED", "ISPREFERRED:int")
+        Layer(s, "BoundaryDrainageLine", esriGeometryType.esriGeometryPolyline, "DRAINID:int", "LINKID:int", "FTYPE")
+        Dim dc As ITable = s.AddTable("DrainConn", "FEATUREID:int", "FEATUREID1:int", "FEATUREID2:int", "CONNECTTYPE")
+        ArcMapSession.AddRow(dc, "FEATUREID", 7, "FEATUREID1", 100, "FEATUREID2", 200)
+
+        Dim texts As String = Click(s, New LANVANEX.ConnectHydroJunctions, {"FlowDirGrid", "DrainageArea", "DrainageBoundary", "HydroJunction", "HydroEdge", "BoundaryDrainageLine", "DrainConn"})
+
+        Assert.Contains("The Spatial Analyst licence is not available", texts)
+        ' The run stops at the cost path of the first area: no edge is written, the junction is not done.
+        Assert.Empty(Rows(CType(he, ITable), "HYDROID"))
+        Assert.Equal({"", "", ""}, Rows(CType(hj, ITable), "CONNECTDONE").ToArray())
+    End Sub
 End Class
