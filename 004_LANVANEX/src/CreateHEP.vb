@@ -1078,7 +1078,7 @@ Imports ESRI.APWR.ApHydro
 
                     miscUtils.SetupEditSession(source_class)
                     If Not IsDBNull(oHydroCode) Or Not IsDBNull(oSubElementIndexCount) Then
-                        Dim whereClause As String = hydroCodeField.Name & " = '" & Replace(oHydroCode & "", "'", "''") & " ' AND " & subelemIndexCntField.Name & " = " & oSubElementIndexCount
+                        Dim whereClause As String = hydroCodeField.Name & " = '" & Replace(oHydroCode & "", "'", "''") & "' AND " & subelemIndexCntField.Name & " = " & oSubElementIndexCount
                         Dim queryfilter As IQueryFilter = New QueryFilter
                         queryfilter.WhereClause = whereClause
                         Dim spatialFeature As IFeature

@@ -1030,7 +1030,7 @@ Public Class CreateHEPBridge
                                     queryFilter1 = New QueryFilter
                                     ' Single quotes in the code are doubled for the SQL literal,
                                     ' so O'Neil becomes 'O''Neil'.
-                                    queryFilter1.WhereClause = hepcodeField.Name & " = '" & Replace(Convert.ToString(codeVal), "'", "''") & " ' AND " & _
+                                    queryFilter1.WhereClause = hepcodeField.Name & " = '" & Replace(Convert.ToString(codeVal), "'", "''") & "' AND " & _
                                                                sbElmContCntField.Name & " = " & seContent
                                     pFeatureCursor = pubHEPFeatureClass.Search(queryFilter1, False)
 

@@ -296,7 +296,7 @@ Public Class frmEditAttributes
                                 queryfilter = New QueryFilterClass
                                 ' Single quotes inside the code are doubled so they cannot close
                                 ' the SQL literal early.
-                                queryfilter.WhereClause = hydrocode.Name & " = '" & Replace(CStr(hydrocodeValue), "'", "''") & " '"
+                                queryfilter.WhereClause = hydrocode.Name & " = '" & Replace(CStr(hydrocodeValue), "'", "''") & "'"
                                 .QueryFilter = queryfilter
                                 .Table = CType(fc, ITable)
                             End With

@@ -236,3 +236,22 @@ Namespace ESRI.ArcGIS.Framework
         End Sub
     End Class
 End Namespace
+
+Namespace ESRI.ArcGIS.Geodatabase
+    Partial Public Class MemFeatureClass
+        ''' <summary>A new feature's shape: an empty geometry of the class's type in its spatial reference.</summary>
+        Private Function WithEmptyShape(ByVal f As IFeature) As IFeature
+            Dim g As ESRI.ArcGIS.Geometry.IGeometry
+            Select Case ShapeType
+                Case ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint : g = New ESRI.ArcGIS.Geometry.Point
+                Case ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryMultipoint : g = New ESRI.ArcGIS.Geometry.Multipoint
+                Case ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolyline : g = New ESRI.ArcGIS.Geometry.Polyline
+                Case ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolygon : g = New ESRI.ArcGIS.Geometry.Polygon
+                Case Else : Return f
+            End Select
+            g.SpatialReference = SpatialReference
+            f.Shape = g
+            Return f
+        End Function
+    End Class
+End Namespace

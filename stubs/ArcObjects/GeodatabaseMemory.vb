@@ -484,7 +484,7 @@ Namespace ESRI.ArcGIS.Geodatabase
             End Get
         End Property
         Public Function CreateFeature() As IFeature Implements IFeatureClass.CreateFeature
-            Return CType(CreateRow(), IFeature)
+            Return WithEmptyShape(CType(CreateRow(), IFeature))
         End Function
         Public Function GetFeature(ByVal ID As Integer) As IFeature Implements IFeatureClass.GetFeature
             Return CType(GetRow(ID), IFeature)

@@ -540,6 +540,8 @@ Namespace ESRI.ArcGIS.Geometry
                 Return AllPoints.First()
             End Get
             Set(ByVal value As IPoint)
+                ' An empty curve becomes a segment of length 0 at the point.
+                If Parts.Count = 0 Then Parts.Add(New List(Of IPoint) From {value, value})
                 Parts(0)(0) = value
             End Set
         End Property
@@ -548,6 +550,7 @@ Namespace ESRI.ArcGIS.Geometry
                 Return AllPoints.Last()
             End Get
             Set(ByVal value As IPoint)
+                If Parts.Count = 0 Then Parts.Add(New List(Of IPoint) From {value, value})
                 Dim last As List(Of IPoint) = Parts(Parts.Count - 1)
                 last(last.Count - 1) = value
             End Set

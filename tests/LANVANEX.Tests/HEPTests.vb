@@ -1,0 +1,127 @@
+Imports System.Windows.Forms
+Imports Xunit
+Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.Display
+Imports ESRI.ArcGIS.Framework
+Imports ESRI.ArcGIS.ArcMapUI
+Imports ESRI.ArcGIS.esriSystem
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+Imports TestSupport
+
+Public Class HEPTests
+    ''' <summary>The HEP layers over a 10 x 10 DEM of value 50: a junction (HYDROCODE J1, HYDROID 7), an edge,
+    ''' the HEP points with SUBELEMENT_TYPE as subtype field (1 PIPE, 2 BRIDGE PIER), the HEP lines and the PIPE_BARREL table.</summary>
+    Friend Shared Function HEPSession() As ArcMapSession
+        Dim s As New ArcMapSession
+        s.AddRasterLayer("RawDEM", 10, 1, Function(r, c) 50)
+        Dim hj As IFeatureClass = Layer(s, "HydroJunction", esriGeometryType.esriGeometryPoint, "HYDROID:int", "HYDROCODE")
+        Add(hj, Pt(5, 5), "HYDROID", 7, "HYDROCODE", "J1")
+        Dim he As IFeatureClass = Layer(s, "HydroEdge", esriGeometryType.esriGeometryPolyline, "HYDROID:int", "HYDROCODE")
+        Add(he, Line(0, 0, 10, 10), "HYDROID", 8, "HYDROCODE", "E1")
+        Dim hep As IFeatureClass = Layer(s, "HYDRAULIC_ELEMENT_POINT", esriGeometryType.esriGeometryPoint, "HYDROCODE", "SUBELEMENT_TYPE:int", "POINT_TYPE_DESC",
+                                         "SUBELEMENT_INDEX_CNT:int", "ELEMENTZ:double", "SUBELEMENTID:int", "JUNCTIONID:int", "HYDROEDGEID:int")
+        Dim st As ISubtypes = CType(hep, ISubtypes)
+        st.SubtypeFieldName = "SUBELEMENT_TYPE"
+        st.AddSubtype(1, "PIPE")
+        st.AddSubtype(2, "BRIDGE PIER")
+        Layer(s, "HEP_LINE", esriGeometryType.esriGeometryPolyline, "SUBELEMENTID:int")
+        s.AddTable("PIPE_BARREL", "HYDROID:int", "HYDROCODE", "SUBELEMENT_INDEX_CNT:int", "USINVERT:double", "DSINVERT:double")
+        s.AddTable("BRIDGE", "HYDROID:int", "HYDROCODE", "SUBELEMENT_INDEX_CNT:int")
+        ' The map shows (0,0)-(10,10) on 100 x 100 pixels.
+        Dim dt As IDisplayTransformation = CType(s.App, IMxApplication).Display.FocusScreen.DisplayTransformation
+        Dim env As New Envelope
+        env.PutCoords(0, 0, 10, 10)
+        dt.VisibleBounds = env
+        dt.DeviceFrame = New tagRECT With {.left = 0, .top = 0, .right = 100, .bottom = 100}
+        Return s
+    End Function
+
+    Friend Shared Function FeatureClass(ByVal s As ArcMapSession, ByVal name As String) As IFeatureClass
+        For i As Integer = 0 To s.Map.LayerCount - 1
+            If s.Map.Layer(i).Name = name Then Return CType(s.Map.Layer(i), IFeatureLayer).FeatureClass
+        Next
+        Return Nothing
+    End Function
+
+    Friend Shared Sub SelectFirst(ByVal s As ArcMapSession, ByVal name As String)
+        For i As Integer = 0 To s.Map.LayerCount - 1
+            If s.Map.Layer(i).Name = name Then CType(s.Map.Layer(i), FeatureLayer).SelectedIDs.Add(1)
+        Next
+    End Sub
+
+    ''' <summary>The HEP types' drop-down that the toolbar shows (the form's Friend cboHEP).</summary>
+    Friend Shared Function Combo() As ComboBox
+        Return ArcMapSession.Control(Of ComboBox)(LANVANEX.ApConfigLANVANEX.FRM_HELPLIST, "cboHEP")
+    End Function
+
+    ''' <summary>The HEP list on the toolbar, created by the host (OnCreate), with this type picked.</summary>
+    Friend Shared Function PickHEP(ByVal s As ArcMapSession, ByVal sType As String) As LANVANEX.HEPList
+        Dim list As New LANVANEX.HEPList
+        list.OnCreate(s.App)
+        Combo().SelectedItem = sType
+        Return list
+    End Function
+
+    ''' <summary>A left click of the tool at the map point (x, y), its dialogs answered by the steps.</summary>
+    Friend Shared Function ClickAt(ByVal tool As ESRI.ArcGIS.SystemUI.ITool, ByVal x As Double, ByVal y As Double, ParamArray steps As Action(Of Form)()) As DialogDriver
+        Dim d As New DialogDriver(steps)
+        d.Run(Sub() tool.OnMouseDown(1, 0, CInt(x * 10), CInt(100 - y * 10)))
+        Return d
+    End Function
+
+    <Fact>
+    Public Sub HEPList_ListsTheConfiguredTypesAndMakesTheirToolCurrent()
+        Dim s As ArcMapSession = HEPSession()
+        PickHEP(s, "BRIDGE PIER")
+        Dim tool As Object = CType(s.App.CurrentTool, CommandItem).Command
+        Assert.IsType(Of LANVANEX.CreateHEPBridge)(tool)
+        Combo().SelectedItem = "PIPE"
+        Assert.IsType(Of LANVANEX.CreateHEP)(CType(s.App.CurrentTool, CommandItem).Command)
+        Assert.Equal({"PIPE", "BARREL", "BRIDGE PIER", "BRIDGE DECK", "BRIDGE OPENING"}, Combo().Items.Cast(Of String)().ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub CreateHEP_EverySecondClickAddsALineAndASubelementRow()
+        Dim s As ArcMapSession = HEPSession()
+        SelectFirst(s, "HydroJunction")
+        PickHEP(s, "PIPE")
+        Dim tool As New LANVANEX.CreateHEP
+        tool.OnCreate(s.App)
+        tool.OnClick()
+        Dim d1 As DialogDriver = ClickAt(tool, 2, 3, AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("OK"))
+        Dim d2 As DialogDriver = ClickAt(tool, 6, 3, DialogDriver.Click("OK"), DialogDriver.Click("OK"))
+        Dim hep As IFeatureClass = FeatureClass(s, "HYDRAULIC_ELEMENT_POINT")
+        Dim line As IFeatureClass = FeatureClass(s, "HEP_LINE")
+
+        ' Both points carry the junction's code and id, the DEM elevation and the new subelement's HydroID.
+        Assert.Equal({"J1/1/Upstream Invert of Culvert/1/50/1/7", "J1/1/Downstream Invert of Culvert/1/50/1/7"},
+                     Rows(CType(hep, ITable), "HYDROCODE", "SUBELEMENT_TYPE", "POINT_TYPE_DESC", "SUBELEMENT_INDEX_CNT", "ELEMENTZ", "SUBELEMENTID", "JUNCTIONID").ToArray())
+        Assert.Equal({"2,3", "6,3"}, {1, 2}.Select(Function(oid) CType(hep.GetFeature(oid).Shape, IPoint)).Select(Function(p) p.X & "," & p.Y).ToArray())
+        Assert.Equal({"1/J1/1/50/50"}, Rows(MapTable(s, "PIPE_BARREL"), "HYDROID", "HYDROCODE", "SUBELEMENT_INDEX_CNT", "USINVERT", "DSINVERT").ToArray())
+        Dim pl As IPolyline = CType(line.GetFeature(1).Shape, IPolyline)
+        Assert.Equal("2,3-6,3/1", pl.FromPoint.X & "," & pl.FromPoint.Y & "-" & pl.ToPoint.X & "," & pl.ToPoint.Y & "/" & Rows(CType(line, ITable), "SUBELEMENTID")(0))
+    End Sub
+
+    <Fact>
+    Public Sub CreateHEP_ACancelledSecondPointDeletesThePendingPoints()
+        Dim s As ArcMapSession = HEPSession()
+        SelectFirst(s, "HydroJunction")
+        PickHEP(s, "PIPE")
+        Dim tool As New LANVANEX.CreateHEP
+        tool.OnCreate(s.App)
+        tool.OnClick()
+        ClickAt(tool, 2, 3, AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("OK"))
+        ' After the first click only its point is stored.
+        Assert.Equal({"Upstream Invert of Culvert/"}, Rows(CType(FeatureClass(s, "HYDRAULIC_ELEMENT_POINT"), ITable), "POINT_TYPE_DESC", "SUBELEMENTID").ToArray())
+        Assert.Empty(Rows(CType(FeatureClass(s, "HEP_LINE"), ITable), "SUBELEMENTID"))
+
+        ' The second point's form is cancelled: the pending first point is deleted too.
+        ClickAt(tool, 4, 3, DialogDriver.Click("Cancel"))
+        Dim hep As IFeatureClass = FeatureClass(s, "HYDRAULIC_ELEMENT_POINT")
+
+        Assert.Empty(Rows(CType(hep, ITable), "POINT_TYPE_DESC"))
+        Assert.Empty(Rows(CType(FeatureClass(s, "HEP_LINE"), ITable), "SUBELEMENTID"))
+        Assert.Empty(Rows(MapTable(s, "PIPE_BARREL"), "HYDROID"))
+    End Sub
+End Class
