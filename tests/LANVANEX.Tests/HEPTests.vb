@@ -125,3 +125,26 @@ Public Class HEPTests
         Assert.Empty(Rows(MapTable(s, "PIPE_BARREL"), "HYDROID"))
     End Sub
 End Class
+
+Public Class HydraulicElementIDTests
+    <Fact>
+    Public Sub HydraulicElementID_GivesMissingHydroIDsAndStampsTheHEPPoints()
+        Dim s As ArcMapSession = HEPTests.HEPSession()
+        Dim hep As IFeatureClass = HEPTests.FeatureClass(s, "HYDRAULIC_ELEMENT_POINT")
+        Add(hep, Pt(1, 1), "HYDROCODE", "J1", "SUBELEMENT_INDEX_CNT", 1)
+        Add(hep, Pt(2, 2), "HYDROCODE", "E1", "SUBELEMENT_INDEX_CNT", 1)
+        Add(hep, Pt(3, 3), "HYDROCODE", "J1", "SUBELEMENT_INDEX_CNT", 2)
+        Dim pb As ITable = MapTable(s, "PIPE_BARREL")
+        pb.AddField(New Field With {.Name_2 = "JUNCTIONID", .Type_2 = esriFieldType.esriFieldTypeInteger})
+        pb.AddField(New Field With {.Name_2 = "HYDROEDGEID", .Type_2 = esriFieldType.esriFieldTypeInteger})
+        ' The first subelement has no HydroID yet.
+        ArcMapSession.AddRow(pb, "HYDROCODE", "J1", "SUBELEMENT_INDEX_CNT", 1)
+        ArcMapSession.AddRow(pb, "HYDROID", 500, "HYDROCODE", "E1", "SUBELEMENT_INDEX_CNT", 1)
+
+        Dim texts As String = ConnectivityTests.Click(s, New LANVANEX.HydraulicElementID, {"HYDRAULIC_ELEMENT_POINT", "HydroJunction", "HydroEdge", "PIPE_BARREL"}, DialogDriver.Click("OK"))
+
+        Assert.Contains("SubElement IDs assigned to 2 Hydraulic Element Point(s)!", texts)
+        Assert.Equal({"1/J1/7/", "500/E1//8"}, Rows(pb, "HYDROID", "HYDROCODE", "JUNCTIONID", "HYDROEDGEID").ToArray())
+        Assert.Equal({"1/7/", "500//8", "//"}, Rows(CType(hep, ITable), "SUBELEMENTID", "JUNCTIONID", "HYDROEDGEID").ToArray())
+    End Sub
+End Class
