@@ -869,7 +869,7 @@ Public Class CreateHEPBridge
                 gpUtil.CleanupEditSession(False)
 
                 m_deleteStringHEPPoint = ""
-                m_bridgeComplete = True
+                m_bridgeComplete = True : ApConfigLANVANEX.BOOL_BRIDGE_CANCEL = False
                 Exit Function
             End If
 

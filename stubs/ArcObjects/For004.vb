@@ -193,7 +193,7 @@ Namespace ESRI.ArcGIS.Framework
         End Function
     End Class
     ''' <summary>A bar of commands: each added command is made from the loaded class with the UID's
-    ''' ProgID (or full name) and created with the running application. Popup shows it as a menu.</summary>
+    ''' ProgID (or full name) and created with the running application. Popup shows it as a menu and runs the command chosen.</summary>
     Public Class CommandBar
         Implements ICommandBar
         Public ReadOnly Items As New List(Of ICommandItem)
@@ -211,12 +211,19 @@ Namespace ESRI.ArcGIS.Framework
         End Function
         Public Function Popup(Optional ByVal X As Integer = 0, Optional ByVal Y As Integer = 0) As ICommandItem Implements ICommandBar.Popup
             Dim menu As New System.Windows.Forms.ContextMenuStrip
+            Dim chosen As ICommandItem = Nothing
             For Each it As ICommandItem In Items
                 Dim c As ICommandItem = it
-                menu.Items.Add(it.Name, Nothing, Sub() c.Execute())
+                menu.Items.Add(it.Name, Nothing, Sub() chosen = c)
             Next
+            ' As in ArcMap, Popup returns once the menu is closed, after the chosen command ran.
             menu.Show(System.Windows.Forms.Cursor.Position)
-            Return Nothing
+            While menu.Visible
+                System.Windows.Forms.Application.DoEvents()
+                System.Threading.Thread.Sleep(10)
+            End While
+            If chosen IsNot Nothing Then chosen.Execute()
+            Return chosen
         End Function
     End Class
     ''' <summary>A command on a bar: Execute clicks it; Command is the command object (a tool for CurrentTool).</summary>

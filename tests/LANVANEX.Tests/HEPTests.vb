@@ -148,3 +148,21 @@ Public Class HydraulicElementIDTests
         Assert.Equal({"1/7/", "500//8", "//"}, Rows(CType(hep, ITable), "SUBELEMENTID", "JUNCTIONID", "HYDROEDGEID").ToArray())
     End Sub
 End Class
+
+Public Class BridgeTests
+    <Fact>
+    Public Sub CreateHEPBridge_APierClickStoresThePointAndItsBridgeRow()
+        Dim s As ArcMapSession = HEPTests.HEPSession()
+        HEPTests.SelectFirst(s, "HydroJunction")
+        HEPTests.PickHEP(s, "BRIDGE PIER")
+        Dim tool As ESRI.ArcGIS.SystemUI.ITool = CType(CType(s.App.CurrentTool, CommandItem).Command, ESRI.ArcGIS.SystemUI.ITool)
+        CType(tool, ESRI.ArcGIS.SystemUI.ICommand).OnClick()
+        Dim d As DialogDriver = HEPTests.ClickAt(tool, 4, 4, AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("OK"), DialogDriver.Click("OK"), DialogDriver.Click("OK"))
+        Dim hep As IFeatureClass = HEPTests.FeatureClass(s, "HYDRAULIC_ELEMENT_POINT")
+
+        ' A pier is finished at once: its point gets the junction's code and id, the subtype code and the new bridge row's HydroID.
+        Assert.Equal({"J1/2/1/50/1/7"}, Rows(CType(hep, ITable), "HYDROCODE", "SUBELEMENT_TYPE", "SUBELEMENT_INDEX_CNT", "ELEMENTZ", "SUBELEMENTID", "JUNCTIONID").ToArray())
+        Assert.Equal({"1/J1/1"}, Rows(MapTable(s, "BRIDGE"), "HYDROID", "HYDROCODE", "SUBELEMENT_INDEX_CNT").ToArray())
+        Assert.False(LANVANEX.ApConfigLANVANEX.BOOL_BRIDGE_FINISH)
+    End Sub
+End Class
