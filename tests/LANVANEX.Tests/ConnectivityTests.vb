@@ -85,4 +85,25 @@ Public Class ConnectivityTests
         Assert.Empty(Rows(CType(he, ITable), "HYDROID"))
         Assert.Equal({"", "", ""}, Rows(CType(hj, ITable), "CONNECTDONE").ToArray())
     End Sub
+
+    <Fact>
+    Public Sub EdgeJunctionConnectivity_LogsASecondJunctionAtAnEnd()
+        Dim s As New ArcMapSession
+        Dim hj As IFeatureClass = Layer(s, "HydroJunction", esriGeometryType.esriGeometryPoint, "HYDROID:int")
+        Dim he As IFeatureClass = Layer(s, "HydroEdge", esriGeometryType.esriGeometryPolyline, "HYDROID:int")
+        Add(hj, Pt(0, 0), "HYDROID", 1)
+        Add(hj, Pt(0, 0), "HYDROID", 9)
+        Add(hj, Pt(10, 0), "HYDROID", 2)
+        Add(he, Line(0, 0, 10, 0), "HYDROID", 50)
+        Dim since As Date = Date.Now.AddSeconds(-1)
+
+        Dim texts As String = Click(s, New LANVANEX.EdgeJunctionConnectivity, {"HydroJunction", "HydroEdge"})
+
+        ' The first junction found is kept; the log names the second, and opening it in Notepad fails here.
+        Assert.Equal({"50/1/2"}, Rows(MapTable(s, "EdgeJnConn"), "FEATUREID", "FROMJNID", "TOJNID").ToArray())
+        Dim log As String = IO.Directory.GetFiles(IO.Path.GetTempPath(), "EdgeJnConnectivity*.log").Where(Function(f) IO.File.GetLastWriteTime(f) >= since).Single()
+        Assert.Contains("More than one junction found at the from point of the edge with OID = 1. OID of the Junction  = 2", IO.File.ReadAllText(log))
+        Assert.Contains("EdgeJunctionConnectivity: File not found.", texts)
+        IO.File.Delete(log)
+    End Sub
 End Class
