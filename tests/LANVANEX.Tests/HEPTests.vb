@@ -147,6 +147,22 @@ Public Class HydraulicElementIDTests
         Assert.Equal({"1/J1/7/", "500/E1//8"}, Rows(pb, "HYDROID", "HYDROCODE", "JUNCTIONID", "HYDROEDGEID").ToArray())
         Assert.Equal({"1/7/", "500//8", "//"}, Rows(CType(hep, ITable), "SUBELEMENTID", "JUNCTIONID", "HYDROEDGEID").ToArray())
     End Sub
+
+    <Fact>
+    Public Sub HydraulicElementID_CancelledTableChoiceChangesNothing()
+        Dim s As ArcMapSession = HEPTests.HEPSession()
+        Dim hep As IFeatureClass = HEPTests.FeatureClass(s, "HYDRAULIC_ELEMENT_POINT")
+        Add(hep, Pt(1, 1), "HYDROCODE", "J1", "SUBELEMENT_INDEX_CNT", 1)
+        Dim pb As ITable = MapTable(s, "PIPE_BARREL")
+        pb.AddField(New Field With {.Name_2 = "JUNCTIONID", .Type_2 = esriFieldType.esriFieldTypeInteger})
+        pb.AddField(New Field With {.Name_2 = "HYDROEDGEID", .Type_2 = esriFieldType.esriFieldTypeInteger})
+        ArcMapSession.AddRow(pb, "HYDROCODE", "J1", "SUBELEMENT_INDEX_CNT", 1)
+
+        ConnectivityTests.Click(s, New LANVANEX.HydraulicElementID, {"HYDRAULIC_ELEMENT_POINT", "HydroJunction", "HydroEdge", "PIPE_BARREL"}, DialogDriver.Click("Cancel"))
+
+        Assert.Equal({"/J1//"}, Rows(pb, "HYDROID", "HYDROCODE", "JUNCTIONID", "HYDROEDGEID").ToArray())
+        Assert.Equal({"//"}, Rows(CType(hep, ITable), "SUBELEMENTID", "JUNCTIONID", "HYDROEDGEID").ToArray())
+    End Sub
 End Class
 
 Public Class BridgeTests
