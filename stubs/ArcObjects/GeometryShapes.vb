@@ -540,6 +540,8 @@ Namespace ESRI.ArcGIS.Geometry
                 Return AllPoints.First()
             End Get
             Set(ByVal value As IPoint)
+                ' An empty curve becomes a segment of length 0 at the point.
+                If Parts.Count = 0 Then Parts.Add(New List(Of IPoint) From {value, value})
                 Parts(0)(0) = value
             End Set
         End Property
@@ -548,6 +550,7 @@ Namespace ESRI.ArcGIS.Geometry
                 Return AllPoints.Last()
             End Get
             Set(ByVal value As IPoint)
+                If Parts.Count = 0 Then Parts.Add(New List(Of IPoint) From {value, value})
                 Dim last As List(Of IPoint) = Parts(Parts.Count - 1)
                 last(last.Count - 1) = value
             End Set
@@ -572,6 +575,8 @@ Namespace ESRI.ArcGIS.Geometry
         End Sub
         Public Sub QueryPointAndDistance(ByVal extension As esriSegmentExtension, ByVal inPoint As IPoint, ByVal asRatio As Boolean, ByVal outPoint As IPoint, ByRef DistanceAlongCurve As Double, ByRef distanceFromCurve As Double, ByRef bRightSide As Boolean) Implements ICurve.QueryPointAndDistance
             Dim line As NTS.Geometry = ToNts(Me)
+            ' A polygon is measured along its rings.
+            If TypeOf line Is NTS.IPolygonal Then line = line.Boundary
             Dim idx As New NetTopologySuite.LinearReferencing.LengthIndexedLine(line)
             Dim d As Double = idx.Project(Coord(inPoint))
             Dim c As NTS.Coordinate = idx.ExtractPoint(d)

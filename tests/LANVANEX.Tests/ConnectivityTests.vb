@@ -1,0 +1,109 @@
+Imports Xunit
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+Imports TestSupport
+
+Public Class ConnectivityTests
+    ''' <summary>Creates the command, OnCreate with the application, OnClick with the layer dialog accepted and every message answered; the texts shown.</summary>
+    Friend Shared Function Click(ByVal s As ArcMapSession, ByVal cmd As ESRI.ArcGIS.SystemUI.ICommand, ByVal inputs As String(), ParamArray more As Action(Of Windows.Forms.Form)()) As String
+        cmd.OnCreate(s.App)
+        Dim d As New DialogDriver({Choose(inputs)}.Concat(more).Concat({DialogDriver.Click("OK"), DialogDriver.Click("OK")}).ToArray())
+        d.Run(Sub() cmd.OnClick())
+        Return String.Join(vbLf, d.Texts)
+    End Function
+
+    ''' <summary>A step for the layer dialog: the input combos take these layers in order, then OK.</summary>
+    Friend Shared Function Choose(ByVal inputs As String()) As Action(Of Windows.Forms.Form)
+        Return Sub(frm)
+                   For i As Integer = 0 To inputs.Length - 1
+                       ArcMapSession.Control(Of Windows.Forms.ComboBox)(frm, "cboApInput" & (i + 1)).SelectedItem = inputs(i)
+                   Next
+                   ArcMapSession.AcceptLayers(frm)
+               End Sub
+    End Function
+
+    <Fact>
+    Public Sub CatJunctionConnectivity_WritesOneRowPerAreaAndJunctionInside()
+        Dim s As New ArcMapSession
+        Dim hj As IFeatureClass = Layer(s, "HydroJunction", esriGeometryType.esriGeometryPoint, "HYDROID:int")
+        Dim da As IFeatureClass = Layer(s, "DrainageArea", esriGeometryType.esriGeometryPolygon, "HYDROID:int")
+        Add(da, Square(0, 0, 10), "HYDROID", 100)
+        Add(da, Square(10, 0, 10), "HYDROID", 200)
+        Add(hj, Pt(5, 5), "HYDROID", 1)
+        Add(hj, Pt(15, 5), "HYDROID", 2)
+        Add(hj, Pt(12, 8), "HYDROID", 3)
+        ' On the boundary of both areas: inside neither.
+        Add(hj, Pt(10, 5), "HYDROID", 4)
+
+        Dim texts As String = Click(s, New LANVANEX.CatJunctionConnectivity, {"HydroJunction", "DrainageArea"})
+
+        Assert.Contains("3 connectivity established between Drainage Areas and HydroJunctions!", texts)
+        Assert.Equal({"100/1", "200/2", "200/3"}, Rows(MapTable(s, "DAJnConn"), "FEATUREID", "JUNCTIONID").ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub EdgeJunctionConnectivity_WritesTheJunctionsAtEachEdgesEnds()
+        Dim s As New ArcMapSession
+        Dim hj As IFeatureClass = Layer(s, "HydroJunction", esriGeometryType.esriGeometryPoint, "HYDROID:int")
+        Dim he As IFeatureClass = Layer(s, "HydroEdge", esriGeometryType.esriGeometryPolyline, "HYDROID:int")
+        Add(hj, Pt(0, 0), "HYDROID", 1)
+        Add(hj, Pt(10, 0), "HYDROID", 2)
+        Add(hj, Pt(10, 10), "HYDROID", 3)
+        Add(he, Line(0, 0, 10, 0), "HYDROID", 50)
+        Add(he, Line(10, 0, 5, 5, 10, 10), "HYDROID", 51)
+        ' Its downstream end meets no junction.
+        Add(he, Line(10, 10, 20, 20), "HYDROID", 52)
+
+        Dim texts As String = Click(s, New LANVANEX.EdgeJunctionConnectivity, {"HydroJunction", "HydroEdge"})
+
+        Assert.Contains("5 connectivity established between HydroEdges and HydroJunctions!", texts)
+        Assert.Equal({"50/1/2", "51/2/3", "52/3/"}, Rows(MapTable(s, "EdgeJnConn"), "FEATUREID", "FROMJNID", "TOJNID").ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ConnectHydroJunctions_EndsAtTheSpatialAnalystLicence()
+        Dim s As New ArcMapSession
+        s.AddRasterLayer("FlowDirGrid", 10, 1, Function(r, c) 1)
+        Dim da As IFeatureClass = Layer(s, "DrainageArea", esriGeometryType.esriGeometryPolygon, "HYDROID:int", "JUNCTIONID:int")
+        Add(da, Square(0, 0, 5), "HYDROID", 100, "JUNCTIONID", 2)
+        Add(da, Square(5, 0, 5), "HYDROID", 200, "JUNCTIONID", 3)
+        Dim db As IFeatureClass = Layer(s, "DrainageBoundary", esriGeometryType.esriGeometryPolyline, "HYDROID:int")
+        Add(db, Line(5, 0, 5, 5), "HYDROID", 7)
+        Dim hj As IFeatureClass = Layer(s, "HydroJunction", esriGeometryType.esriGeometryPoint, "HYDROID:int", "HYDRAULIC_TYPE_DESC", "JUNCTION_PLACEMENT_DESC", "CONNECTDONE:int")
+        Add(hj, Pt(5, 2), "HYDROID", 1, "HYDRAULIC_TYPE_DESC", "Inlet", "JUNCTION_PLACEMENT_DESC", "MAN")
+        Add(hj, Pt(1, 1), "HYDROID", 2)
+        Add(hj, Pt(9, 1), "HYDROID", 3)
+        Dim he As IFeatureClass = Layer(s, "HydroEdge", esriGeometryType.esriGeometryPolyline, "HYDROID:int", "DRAINID:int", "FLOWDIR:int", "EDGETYPE:int", "FTYPE", "ENABLED", "ISPREFERRED:int")
+        Layer(s, "BoundaryDrainageLine", esriGeometryType.esriGeometryPolyline, "DRAINID:int", "LINKID:int", "FTYPE")
+        Dim dc As ITable = s.AddTable("DrainConn", "FEATUREID:int", "FEATUREID1:int", "FEATUREID2:int", "CONNECTTYPE")
+        ArcMapSession.AddRow(dc, "FEATUREID", 7, "FEATUREID1", 100, "FEATUREID2", 200)
+
+        Dim texts As String = Click(s, New LANVANEX.ConnectHydroJunctions, {"FlowDirGrid", "DrainageArea", "DrainageBoundary", "HydroJunction", "HydroEdge", "BoundaryDrainageLine", "DrainConn"})
+
+        Assert.Contains("The Spatial Analyst licence is not available", texts)
+        ' The run stops at the cost path of the first area: no edge is written, the junction is not done.
+        Assert.Empty(Rows(CType(he, ITable), "HYDROID"))
+        Assert.Equal({"", "", ""}, Rows(CType(hj, ITable), "CONNECTDONE").ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub EdgeJunctionConnectivity_LogsASecondJunctionAtAnEnd()
+        Dim s As New ArcMapSession
+        Dim hj As IFeatureClass = Layer(s, "HydroJunction", esriGeometryType.esriGeometryPoint, "HYDROID:int")
+        Dim he As IFeatureClass = Layer(s, "HydroEdge", esriGeometryType.esriGeometryPolyline, "HYDROID:int")
+        Add(hj, Pt(0, 0), "HYDROID", 1)
+        Add(hj, Pt(0, 0), "HYDROID", 9)
+        Add(hj, Pt(10, 0), "HYDROID", 2)
+        Add(he, Line(0, 0, 10, 0), "HYDROID", 50)
+        Dim since As Date = Date.Now.AddSeconds(-1)
+
+        Dim texts As String = Click(s, New LANVANEX.EdgeJunctionConnectivity, {"HydroJunction", "HydroEdge"})
+
+        ' The first junction found is kept; the log names the second, and opening it in Notepad fails here.
+        Assert.Equal({"50/1/2"}, Rows(MapTable(s, "EdgeJnConn"), "FEATUREID", "FROMJNID", "TOJNID").ToArray())
+        Dim log As String = IO.Directory.GetFiles(IO.Path.GetTempPath(), "EdgeJnConnectivity*.log").Where(Function(f) IO.File.GetLastWriteTime(f) >= since).Single()
+        Assert.Contains("More than one junction found at the from point of the edge with OID = 1. OID of the Junction  = 2", IO.File.ReadAllText(log))
+        Assert.Contains("EdgeJunctionConnectivity: File not found.", texts)
+        IO.File.Delete(log)
+    End Sub
+End Class

@@ -1,0 +1,184 @@
+Imports System.Windows.Forms
+Imports Xunit
+Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.Display
+Imports ESRI.ArcGIS.Framework
+Imports ESRI.ArcGIS.ArcMapUI
+Imports ESRI.ArcGIS.esriSystem
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+Imports TestSupport
+
+Public Class HEPTests
+    ''' <summary>The HEP layers over a 10 x 10 DEM of value 50: a junction (HYDROCODE J1, HYDROID 7), an edge,
+    ''' the HEP points with SUBELEMENT_TYPE as subtype field (1 PIPE, 2 BRIDGE PIER), the HEP lines and the PIPE_BARREL table.</summary>
+    Friend Shared Function HEPSession() As ArcMapSession
+        Dim s As New ArcMapSession
+        s.AddRasterLayer("RawDEM", 10, 1, Function(r, c) 50)
+        Dim hj As IFeatureClass = Layer(s, "HydroJunction", esriGeometryType.esriGeometryPoint, "HYDROID:int", "HYDROCODE")
+        Add(hj, Pt(5, 5), "HYDROID", 7, "HYDROCODE", "J1")
+        Dim he As IFeatureClass = Layer(s, "HydroEdge", esriGeometryType.esriGeometryPolyline, "HYDROID:int", "HYDROCODE")
+        Add(he, Line(0, 0, 10, 10), "HYDROID", 8, "HYDROCODE", "E1")
+        Dim hep As IFeatureClass = Layer(s, "HYDRAULIC_ELEMENT_POINT", esriGeometryType.esriGeometryPoint, "HYDROCODE", "SUBELEMENT_TYPE:int", "POINT_TYPE_DESC",
+                                         "SUBELEMENT_INDEX_CNT:int", "ELEMENTZ:double", "SUBELEMENTID:int", "JUNCTIONID:int", "HYDROEDGEID:int")
+        Dim st As ISubtypes = CType(hep, ISubtypes)
+        st.SubtypeFieldName = "SUBELEMENT_TYPE"
+        st.AddSubtype(1, "PIPE")
+        st.AddSubtype(2, "BRIDGE PIER")
+        Layer(s, "HEP_LINE", esriGeometryType.esriGeometryPolyline, "SUBELEMENTID:int")
+        s.AddTable("PIPE_BARREL", "HYDROID:int", "HYDROCODE", "SUBELEMENT_INDEX_CNT:int", "USINVERT:double", "DSINVERT:double")
+        s.AddTable("BRIDGE", "HYDROID:int", "HYDROCODE", "SUBELEMENT_INDEX_CNT:int")
+        ' The map shows (0,0)-(10,10) on 100 x 100 pixels.
+        Dim dt As IDisplayTransformation = CType(s.App, IMxApplication).Display.FocusScreen.DisplayTransformation
+        Dim env As New Envelope
+        env.PutCoords(0, 0, 10, 10)
+        dt.VisibleBounds = env
+        dt.DeviceFrame = New tagRECT With {.left = 0, .top = 0, .right = 100, .bottom = 100}
+        Return s
+    End Function
+
+    Friend Shared Function FeatureClass(ByVal s As ArcMapSession, ByVal name As String) As IFeatureClass
+        For i As Integer = 0 To s.Map.LayerCount - 1
+            If s.Map.Layer(i).Name = name Then Return CType(s.Map.Layer(i), IFeatureLayer).FeatureClass
+        Next
+        Return Nothing
+    End Function
+
+    Friend Shared Sub SelectFirst(ByVal s As ArcMapSession, ByVal name As String)
+        For i As Integer = 0 To s.Map.LayerCount - 1
+            If s.Map.Layer(i).Name = name Then CType(s.Map.Layer(i), FeatureLayer).SelectedIDs.Add(1)
+        Next
+    End Sub
+
+    ''' <summary>The HEP types' drop-down that the toolbar shows (the form's Friend cboHEP).</summary>
+    Friend Shared Function Combo() As ComboBox
+        Return ArcMapSession.Control(Of ComboBox)(LANVANEX.ApConfigLANVANEX.FRM_HELPLIST, "cboHEP")
+    End Function
+
+    ''' <summary>The HEP list on the toolbar, created by the host (OnCreate), with this type picked.</summary>
+    Friend Shared Function PickHEP(ByVal s As ArcMapSession, ByVal sType As String) As LANVANEX.HEPList
+        Dim list As New LANVANEX.HEPList
+        list.OnCreate(s.App)
+        Combo().SelectedItem = sType
+        Return list
+    End Function
+
+    ''' <summary>A left click of the tool at the map point (x, y), its dialogs answered by the steps.</summary>
+    Friend Shared Function ClickAt(ByVal tool As ESRI.ArcGIS.SystemUI.ITool, ByVal x As Double, ByVal y As Double, ParamArray steps As Action(Of Form)()) As DialogDriver
+        Dim d As New DialogDriver(steps)
+        d.Run(Sub() tool.OnMouseDown(1, 0, CInt(x * 10), CInt(100 - y * 10)))
+        Return d
+    End Function
+
+    <Fact>
+    Public Sub HEPList_ListsTheConfiguredTypesAndMakesTheirToolCurrent()
+        Dim s As ArcMapSession = HEPSession()
+        PickHEP(s, "BRIDGE PIER")
+        Dim tool As Object = CType(s.App.CurrentTool, CommandItem).Command
+        Assert.IsType(Of LANVANEX.CreateHEPBridge)(tool)
+        Combo().SelectedItem = "PIPE"
+        Assert.IsType(Of LANVANEX.CreateHEP)(CType(s.App.CurrentTool, CommandItem).Command)
+        Assert.Equal({"PIPE", "BARREL", "BRIDGE PIER", "BRIDGE DECK", "BRIDGE OPENING"}, Combo().Items.Cast(Of String)().ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub CreateHEP_EverySecondClickAddsALineAndASubelementRow()
+        Dim s As ArcMapSession = HEPSession()
+        SelectFirst(s, "HydroJunction")
+        PickHEP(s, "PIPE")
+        Dim tool As New LANVANEX.CreateHEP
+        tool.OnCreate(s.App)
+        tool.OnClick()
+        Dim d1 As DialogDriver = ClickAt(tool, 2, 3, AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("OK"))
+        Dim d2 As DialogDriver = ClickAt(tool, 6, 3, DialogDriver.Click("OK"), DialogDriver.Click("OK"))
+        Dim hep As IFeatureClass = FeatureClass(s, "HYDRAULIC_ELEMENT_POINT")
+        Dim line As IFeatureClass = FeatureClass(s, "HEP_LINE")
+
+        ' Both points carry the junction's code and id, the DEM elevation and the new subelement's HydroID.
+        Assert.Equal({"J1/1/Upstream Invert of Culvert/1/50/1/7", "J1/1/Downstream Invert of Culvert/1/50/1/7"},
+                     Rows(CType(hep, ITable), "HYDROCODE", "SUBELEMENT_TYPE", "POINT_TYPE_DESC", "SUBELEMENT_INDEX_CNT", "ELEMENTZ", "SUBELEMENTID", "JUNCTIONID").ToArray())
+        Assert.Equal({"2,3", "6,3"}, {1, 2}.Select(Function(oid) CType(hep.GetFeature(oid).Shape, IPoint)).Select(Function(p) p.X & "," & p.Y).ToArray())
+        Assert.Equal({"1/J1/1/50/50"}, Rows(MapTable(s, "PIPE_BARREL"), "HYDROID", "HYDROCODE", "SUBELEMENT_INDEX_CNT", "USINVERT", "DSINVERT").ToArray())
+        Dim pl As IPolyline = CType(line.GetFeature(1).Shape, IPolyline)
+        Assert.Equal("2,3-6,3/1", pl.FromPoint.X & "," & pl.FromPoint.Y & "-" & pl.ToPoint.X & "," & pl.ToPoint.Y & "/" & Rows(CType(line, ITable), "SUBELEMENTID")(0))
+    End Sub
+
+    <Fact>
+    Public Sub CreateHEP_ACancelledSecondPointDeletesThePendingPoints()
+        Dim s As ArcMapSession = HEPSession()
+        SelectFirst(s, "HydroJunction")
+        PickHEP(s, "PIPE")
+        Dim tool As New LANVANEX.CreateHEP
+        tool.OnCreate(s.App)
+        tool.OnClick()
+        ClickAt(tool, 2, 3, AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("OK"))
+        ' After the first click only its point is stored.
+        Assert.Equal({"Upstream Invert of Culvert/"}, Rows(CType(FeatureClass(s, "HYDRAULIC_ELEMENT_POINT"), ITable), "POINT_TYPE_DESC", "SUBELEMENTID").ToArray())
+        Assert.Empty(Rows(CType(FeatureClass(s, "HEP_LINE"), ITable), "SUBELEMENTID"))
+
+        ' The second point's form is cancelled: the pending first point is deleted too.
+        ClickAt(tool, 4, 3, DialogDriver.Click("Cancel"))
+        Dim hep As IFeatureClass = FeatureClass(s, "HYDRAULIC_ELEMENT_POINT")
+
+        Assert.Empty(Rows(CType(hep, ITable), "POINT_TYPE_DESC"))
+        Assert.Empty(Rows(CType(FeatureClass(s, "HEP_LINE"), ITable), "SUBELEMENTID"))
+        Assert.Empty(Rows(MapTable(s, "PIPE_BARREL"), "HYDROID"))
+    End Sub
+End Class
+
+Public Class HydraulicElementIDTests
+    <Fact>
+    Public Sub HydraulicElementID_GivesMissingHydroIDsAndStampsTheHEPPoints()
+        Dim s As ArcMapSession = HEPTests.HEPSession()
+        Dim hep As IFeatureClass = HEPTests.FeatureClass(s, "HYDRAULIC_ELEMENT_POINT")
+        Add(hep, Pt(1, 1), "HYDROCODE", "J1", "SUBELEMENT_INDEX_CNT", 1)
+        Add(hep, Pt(2, 2), "HYDROCODE", "E1", "SUBELEMENT_INDEX_CNT", 1)
+        Add(hep, Pt(3, 3), "HYDROCODE", "J1", "SUBELEMENT_INDEX_CNT", 2)
+        Dim pb As ITable = MapTable(s, "PIPE_BARREL")
+        pb.AddField(New Field With {.Name_2 = "JUNCTIONID", .Type_2 = esriFieldType.esriFieldTypeInteger})
+        pb.AddField(New Field With {.Name_2 = "HYDROEDGEID", .Type_2 = esriFieldType.esriFieldTypeInteger})
+        ' The first subelement has no HydroID yet.
+        ArcMapSession.AddRow(pb, "HYDROCODE", "J1", "SUBELEMENT_INDEX_CNT", 1)
+        ArcMapSession.AddRow(pb, "HYDROID", 500, "HYDROCODE", "E1", "SUBELEMENT_INDEX_CNT", 1)
+
+        Dim texts As String = ConnectivityTests.Click(s, New LANVANEX.HydraulicElementID, {"HYDRAULIC_ELEMENT_POINT", "HydroJunction", "HydroEdge", "PIPE_BARREL"}, DialogDriver.Click("OK"))
+
+        Assert.Contains("SubElement IDs assigned to 2 Hydraulic Element Point(s)!", texts)
+        Assert.Equal({"1/J1/7/", "500/E1//8"}, Rows(pb, "HYDROID", "HYDROCODE", "JUNCTIONID", "HYDROEDGEID").ToArray())
+        Assert.Equal({"1/7/", "500//8", "//"}, Rows(CType(hep, ITable), "SUBELEMENTID", "JUNCTIONID", "HYDROEDGEID").ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub HydraulicElementID_CancelledTableChoiceChangesNothing()
+        Dim s As ArcMapSession = HEPTests.HEPSession()
+        Dim hep As IFeatureClass = HEPTests.FeatureClass(s, "HYDRAULIC_ELEMENT_POINT")
+        Add(hep, Pt(1, 1), "HYDROCODE", "J1", "SUBELEMENT_INDEX_CNT", 1)
+        Dim pb As ITable = MapTable(s, "PIPE_BARREL")
+        pb.AddField(New Field With {.Name_2 = "JUNCTIONID", .Type_2 = esriFieldType.esriFieldTypeInteger})
+        pb.AddField(New Field With {.Name_2 = "HYDROEDGEID", .Type_2 = esriFieldType.esriFieldTypeInteger})
+        ArcMapSession.AddRow(pb, "HYDROCODE", "J1", "SUBELEMENT_INDEX_CNT", 1)
+
+        ConnectivityTests.Click(s, New LANVANEX.HydraulicElementID, {"HYDRAULIC_ELEMENT_POINT", "HydroJunction", "HydroEdge", "PIPE_BARREL"}, DialogDriver.Click("Cancel"))
+
+        Assert.Equal({"/J1//"}, Rows(pb, "HYDROID", "HYDROCODE", "JUNCTIONID", "HYDROEDGEID").ToArray())
+        Assert.Equal({"//"}, Rows(CType(hep, ITable), "SUBELEMENTID", "JUNCTIONID", "HYDROEDGEID").ToArray())
+    End Sub
+End Class
+
+Public Class BridgeTests
+    <Fact>
+    Public Sub CreateHEPBridge_APierClickStoresThePointAndItsBridgeRow()
+        Dim s As ArcMapSession = HEPTests.HEPSession()
+        HEPTests.SelectFirst(s, "HydroJunction")
+        HEPTests.PickHEP(s, "BRIDGE PIER")
+        Dim tool As ESRI.ArcGIS.SystemUI.ITool = CType(CType(s.App.CurrentTool, CommandItem).Command, ESRI.ArcGIS.SystemUI.ITool)
+        CType(tool, ESRI.ArcGIS.SystemUI.ICommand).OnClick()
+        Dim d As DialogDriver = HEPTests.ClickAt(tool, 4, 4, AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("OK"), DialogDriver.Click("OK"), DialogDriver.Click("OK"))
+        Dim hep As IFeatureClass = HEPTests.FeatureClass(s, "HYDRAULIC_ELEMENT_POINT")
+
+        ' A pier is finished at once: its point gets the junction's code and id, the subtype code and the new bridge row's HydroID.
+        Assert.Equal({"J1/2/1/50/1/7"}, Rows(CType(hep, ITable), "HYDROCODE", "SUBELEMENT_TYPE", "SUBELEMENT_INDEX_CNT", "ELEMENTZ", "SUBELEMENTID", "JUNCTIONID").ToArray())
+        Assert.Equal({"1/J1/1"}, Rows(MapTable(s, "BRIDGE"), "HYDROID", "HYDROCODE", "SUBELEMENT_INDEX_CNT").ToArray())
+        Assert.False(LANVANEX.ApConfigLANVANEX.BOOL_BRIDGE_FINISH)
+    End Sub
+End Class
