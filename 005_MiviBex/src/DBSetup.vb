@@ -10,8 +10,6 @@ Imports System.Runtime.InteropServices
 ''' Set Database Connection.
 ''' </summary>
 ''' <remarks></remarks>
-<Guid("834cc339-accc-4558-b1ff-1693a4cb08d0")> _
-<ClassInterface(ClassInterfaceType.None)> _
 <ComClass(DBSetup.ClassId, DBSetup.InterfaceId, DBSetup.EventsId)> _
 Public Class DBSetup
    Inherits BaseCommand

@@ -13,8 +13,6 @@ Imports System.Runtime.InteropServices
 ''' A command to select the control layers for data management.
 ''' </summary>
 ''' <remarks></remarks>
-<Guid("16b121bd-5747-4f35-a402-83a88b385453")> _
-<ClassInterface(ClassInterfaceType.None)> _
 <ComClass(DataManagement.ClassId, DataManagement.InterfaceId, DataManagement.EventsId)> _
 Public Class DataManagement
    Inherits BaseCommand
