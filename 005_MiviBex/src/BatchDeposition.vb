@@ -65,7 +65,7 @@ Partial Public Class BatchDeposition
 
     Private m_helpTopic As String
 
-    Private m_connection As OleDbConnection
+    Private m_connection As DbConnection
 
     Private m_sourceValueList As New SortedList
     Private m_sourceDescList As New SortedList
@@ -150,7 +150,7 @@ Partial Public Class BatchDeposition
             '-set connectionstring
             Dim connectionString As String = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "MiviBex", "ConnectionString")
 
-            m_connection = New OleDbConnection(connectionString)
+            m_connection = ApConfigIXDEZO.NewConnection(connectionString)
 
             Try
 
@@ -310,10 +310,10 @@ returnValues:
         End Try
     End Function
 
-    Public Function GetBoundaryRange(ByVal connection As OleDbConnection, ByVal queryModelBoundary As String, ByVal queryBoundarySum As String, ByVal boundaryID As Long, ByRef minValue As Double, ByRef maxValue As Double, ByRef minbndid As Long, ByRef maxbndid As Long)
+    Public Function GetBoundaryRange(ByVal connection As DbConnection, ByVal queryModelBoundary As String, ByVal queryBoundarySum As String, ByVal boundaryID As Long, ByRef minValue As Double, ByRef maxValue As Double, ByRef minbndid As Long, ByRef maxbndid As Long)
         Try
-            Dim dataReader As OleDbDataReader
-            Dim command As New OleDbCommand
+            Dim dataReader As DbDataReader
+            Dim command As DbCommand
             Dim sourceIDList As New ArrayList
             Dim SourceSumList As New ArrayList
             Dim sourceID As Long
@@ -328,7 +328,7 @@ returnValues:
             hasValue = True
 
             'get the ids of the source at that boundary
-            command = New OleDbCommand(queryModelBoundary, m_connection)
+            command = ApConfigIXDEZO.NewCommand(queryModelBoundary, m_connection)
             ' A CommandTimeout of 0 means no time limit, so long aggregation queries are not cut
             ' off.
             command.CommandTimeout = 0
@@ -340,6 +340,7 @@ returnValues:
                     sourceID = dataReader.GetValue(0)
                     sourceIDList.Add(sourceID)
                 End While
+                dataReader.Close()
 
                 For i = 0 To sourceIDList.Count - 1
                     sourceID = sourceIDList.Item(i)
@@ -348,7 +349,7 @@ returnValues:
                     ' every source gets the same sum.
                     query = queryBoundarySum.Replace("Source_ID = " & boundaryID, "Source_ID = " & sourceID)
                     Try
-                        command = New OleDbCommand(query, m_connection)
+                        command = ApConfigIXDEZO.NewCommand(query, m_connection)
                         command.CommandTimeout = 0
                         queryRetVal = command.ExecuteScalar
                         ' A non-numeric result, such as a null sum, is skipped. A query that

@@ -63,7 +63,7 @@ Public Class GenerateDepositionChart
     Private m_mouseCursor As IMouseCursor
     Private m_apConfigIXDEZO As ApConfigIXDEZO
     Dim m_helpTopic As String
-    Dim m_connection As System.Data.OleDb.OleDbConnection
+    Dim m_connection As DbConnection
 
     Dim m_sourceValueList As New SortedList
     Dim m_sourceDescList As New SortedList
@@ -133,7 +133,7 @@ Public Class GenerateDepositionChart
 
             m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
             Dim sqlConnection As String = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "MiviBex", "ConnectionString")
-            m_connection = New OleDbConnection(sqlConnection)
+            m_connection = ApConfigIXDEZO.NewConnection(sqlConnection)
             Try
                 m_connection.Open()
             Catch ex As Exception
@@ -157,7 +157,7 @@ Public Class GenerateDepositionChart
                             MsgBox("SQL Connection string to the database is not defined.", vbOKOnly, m_caption)
                             Exit Sub
                         End If
-                        m_connection = New OleDbConnection(sqlConnection)
+                        m_connection = ApConfigIXDEZO.NewConnection(sqlConnection)
                         m_connection.Open()
                     End If
                 End If
@@ -296,7 +296,7 @@ Public Class GenerateDepositionChart
         Dim pCellFCur As IFeatureCursor
         Dim sourceCellCursor As IFeatureCursor
         Dim cellCursor As ICursor
-        Dim cmd As OleDbCommand
+        Dim cmd As DbCommand
         Dim aFeature As IFeature
         Dim cellID As Integer
         Dim cellAreaString As String
@@ -325,7 +325,7 @@ Public Class GenerateDepositionChart
             Dim valueField As ApField
             Dim categoryField As ApField
             Dim sql As String
-            Dim reader As OleDbDataReader
+            Dim reader As DbDataReader
             Dim pTableDouble As ITable
             Dim OIDString As String
             Dim area As Long
@@ -391,7 +391,7 @@ Public Class GenerateDepositionChart
             Dim sourceStr As String
             Dim domainStr As String
             Dim boundaryName As String
-            Dim cmd1 As OleDbCommand
+            Dim cmd1 As DbCommand
             Dim count As Integer
             Dim classMethod As String
             Dim classes As String
@@ -431,9 +431,10 @@ Public Class GenerateDepositionChart
             intersectTable = pDS.Name & "_INT"
             intersectString = "select * from " & intersectTable
             Try
-                cmd = New OleDbCommand(intersectString, m_connection)
+                cmd = ApConfigIXDEZO.NewCommand(intersectString, m_connection)
                 cmd.CommandTimeout = 0
                 reader = cmd.ExecuteReader
+                reader.Close()
             Catch ex As Exception
                 ApConfigG.ShowMessage("You need to run the function Intersect Study Area first.", m_caption, _
                     MessageBoxButtons.OK, MessageBoxIcon.None, MessageBoxDefaultButton.Button1, _
@@ -462,7 +463,7 @@ Public Class GenerateDepositionChart
                 ' cellID holds the study-area feature OID here. Every selected feature must have
                 ' intersect rows, and the first feature without any stops the command.
                 sql = "select count(*) from " & intersectTable & " where AREA_ID =" & cellID
-                cmd = New OleDbCommand(sql, m_connection)
+                cmd = ApConfigIXDEZO.NewCommand(sql, m_connection)
                 cmd.CommandTimeout = 0
                 count = cmd.ExecuteScalar
                 If count = 0 Then
@@ -550,11 +551,12 @@ Public Class GenerateDepositionChart
                 m_bndDescList.Clear()
                 m_groupValueList.Clear()
                 m_groupDescList.Clear()
+                m_groupSourceIDRef.Clear()
                 Dim frm As New frmSelectSources
                 Dim id As Object
                 Dim desc As String
 
-                cmd = New OleDbCommand(sql, m_connection)
+                cmd = ApConfigIXDEZO.NewCommand(sql, m_connection)
                 cmd.CommandTimeout = 0
                 i = 0
                 Try
@@ -579,12 +581,13 @@ Public Class GenerateDepositionChart
                         End If
 
                     Loop
+                    reader.Close()
 
                 Catch ex As Exception
                     msgReturn = ex.ToString
                     Exit Function
                 End Try
-                cmd = New OleDbCommand(sql2, m_connection)
+                cmd = ApConfigIXDEZO.NewCommand(sql2, m_connection)
                 cmd.CommandTimeout = 0
                 Try
                     reader = cmd.ExecuteReader
@@ -596,6 +599,7 @@ Public Class GenerateDepositionChart
                         m_bndValueList.Add(CStr(desc), CLng(id))
                         m_bndDescList.Add(CLng(id), CStr(desc))
                     Loop
+                    reader.Close()
                 Catch ex As Exception
                     msgReturn = ex.ToString
                     Exit Function
@@ -603,7 +607,7 @@ Public Class GenerateDepositionChart
 
                 groupSQL = "SELECT GROUP_ID, GROUP_NAME FROM GroupName"
 
-                cmd = New OleDbCommand(groupSQL, m_connection)
+                cmd = ApConfigIXDEZO.NewCommand(groupSQL, m_connection)
                 cmd.CommandTimeout = 0
 
                 ' A failing group query is ignored and leaves the group lists empty.
@@ -618,6 +622,7 @@ Public Class GenerateDepositionChart
                         frm.lbGroupsSources.Items.Add(groupName)
                         frm.lbGroupsDomain.Items.Add(groupName)
                     Loop
+                    reader.Close()
                 Catch ex As Exception
                 End Try
 
@@ -629,9 +634,9 @@ Public Class GenerateDepositionChart
 
                     Dim groupSourceIDSQL As String = "SELECT SOURCE_ID FROM GroupIDRef WHERE GROUP_ID = " & id  ' Group id
 
-                    Dim sRcmd As OleDbCommand = New OleDbCommand(groupSourceIDSQL, m_connection)
+                    Dim sRcmd As DbCommand = ApConfigIXDEZO.NewCommand(groupSourceIDSQL, m_connection)
                     Try
-                        Dim sReader As OleDbDataReader = sRcmd.ExecuteReader
+                        Dim sReader As DbDataReader = sRcmd.ExecuteReader
                         Dim sourceList As New SortedList
                         Do While (sReader.Read)
                             groupSourceID = sReader.GetValue(0)  ' Source id
@@ -639,6 +644,7 @@ Public Class GenerateDepositionChart
                             ' then gets no entry in m_groupSourceIDRef.
                             sourceList.Add(CLng(Trim(groupSourceID)), CLng(groupSourceID))
                         Loop
+                        sReader.Close()
                         m_groupSourceIDRef.Add(CLng(Trim(id)), sourceList)
                     Catch ex As Exception
 
@@ -682,7 +688,7 @@ Public Class GenerateDepositionChart
             i = 0
             Try
 
-                cmd = New OleDbCommand(getBoundaryIDSQL, m_connection)
+                cmd = ApConfigIXDEZO.NewCommand(getBoundaryIDSQL, m_connection)
                 cmd.CommandTimeout = 0
                 reader = cmd.ExecuteReader
                 Dim bIDValue As Object
@@ -699,6 +705,7 @@ Public Class GenerateDepositionChart
                     i = i + 1
 
                 Loop
+                reader.Close()
             Catch ex As Exception
 
             End Try
@@ -722,7 +729,7 @@ Public Class GenerateDepositionChart
             End If
 
             Try
-                cmd = New OleDbCommand(getBoundaryIDSQL, m_connection)
+                cmd = ApConfigIXDEZO.NewCommand(getBoundaryIDSQL, m_connection)
                 cmd.CommandTimeout = 0
                 countBytes = cmd.ExecuteNonQuery
 
@@ -740,7 +747,7 @@ Public Class GenerateDepositionChart
             getBoundaryIDSQL = getBoundaryIDSQL.Replace("TableName", intersectTable)
             getBoundaryIDSQL = getBoundaryIDSQL.Replace("AreaIDString", areaIDString)
             Try
-                cmd = New OleDbCommand(getBoundaryIDSQL, m_connection)
+                cmd = ApConfigIXDEZO.NewCommand(getBoundaryIDSQL, m_connection)
                 cmd.CommandTimeout = 0
                 countBytes = cmd.ExecuteNonQuery
 
@@ -759,7 +766,7 @@ Public Class GenerateDepositionChart
             End If
 
             Try
-                cmd = New OleDbCommand(getMaxDepositionSQL, m_connection)
+                cmd = ApConfigIXDEZO.NewCommand(getMaxDepositionSQL, m_connection)
                 cmd.CommandTimeout = 0
                 domainArea = cmd.ExecuteScalar
                 If IsNumeric(domainArea) Then
@@ -789,7 +796,7 @@ Public Class GenerateDepositionChart
                 Exit Function
             End If
             Try
-                cmd = New OleDbCommand(dropDepositionSetString, m_connection)
+                cmd = ApConfigIXDEZO.NewCommand(dropDepositionSetString, m_connection)
                 cmd.CommandTimeout = 0
                 countBytes = cmd.ExecuteNonQuery
             Catch ex As Exception
@@ -799,7 +806,7 @@ Public Class GenerateDepositionChart
             getDepositionChartSQL = getDepositionChartSQL & " " & cellIDString
 
             Try
-                cmd = New OleDbCommand(getDepositionChartSQL, m_connection)
+                cmd = ApConfigIXDEZO.NewCommand(getDepositionChartSQL, m_connection)
                 cmd.CommandTimeout = 0
                 countBytes = cmd.ExecuteNonQuery
 
@@ -816,7 +823,7 @@ Public Class GenerateDepositionChart
                 Exit Function
             End If
             Try
-                cmd = New OleDbCommand(dropDepositionChartString, m_connection)
+                cmd = ApConfigIXDEZO.NewCommand(dropDepositionChartString, m_connection)
                 cmd.CommandTimeout = 0
                 countBytes = cmd.ExecuteNonQuery
             Catch ex As Exception
@@ -831,7 +838,7 @@ Public Class GenerateDepositionChart
             End If
 
             Try
-                cmd = New OleDbCommand(dropDepositionMapString, m_connection)
+                cmd = ApConfigIXDEZO.NewCommand(dropDepositionMapString, m_connection)
                 cmd.CommandTimeout = 0
                 ' DepositionMap is dropped here and later opened by name for the map join. One of
                 ' the queries run after this point must therefore create it again.
@@ -847,7 +854,7 @@ Public Class GenerateDepositionChart
                 Exit Function
             End If
             Try
-                cmd = New OleDbCommand(getDepositionMapSQL, m_connection)
+                cmd = ApConfigIXDEZO.NewCommand(getDepositionMapSQL, m_connection)
                 cmd.CommandTimeout = 0
                 countBytes = cmd.ExecuteNonQuery
 
@@ -935,7 +942,7 @@ Public Class GenerateDepositionChart
             getTotalDepositionSQL = getTotalDepositionSQL & " " & allSourceIDString & " " & getBoundaryIDStringSQL
             Dim groupSourceIDHashTable As Hashtable = New Hashtable
             Try
-                cmd = New OleDbCommand(getTotalDepositionSQL, m_connection)
+                cmd = ApConfigIXDEZO.NewCommand(getTotalDepositionSQL, m_connection)
                 cmd.CommandTimeout = 0
                 reader = cmd.ExecuteReader
 
@@ -958,8 +965,8 @@ Public Class GenerateDepositionChart
                     Else
                         If i <= sliceSources - 1 Then
                             ' the values of group
-                            If "" & ApConfigG.HashtableGetValue(groupNameHashTable, cellValue, Nothing, True) <> "" Then
-                                groupID = ApConfigG.HashtableGetValue(groupNameHashTable, cellValue, Nothing, True)  ' groupNameHashTable contains the key as the source id
+                            If "" & ApConfigG.HashtableGetValue(groupNameHashTable, CStr(cellValue), Nothing, True) <> "" Then
+                                groupID = ApConfigG.HashtableGetValue(groupNameHashTable, CStr(cellValue), Nothing, True)  ' groupNameHashTable contains the key as the source id
                                 ' and a value of the group id
                                 ' use the groupID as key and the sum of all sources of a specific cell as the value
                                 If "" & ApConfigG.HashtableGetValue(groupSourceIDHashTable, CStr(groupID), Nothing, True) <> "" Then
@@ -1017,6 +1024,7 @@ Public Class GenerateDepositionChart
                     i = i + 1
 
                 Loop
+                reader.Close()
             Catch ex As Exception
                 msgReturn = ex.ToString
                 Exit Function
@@ -1037,7 +1045,7 @@ Public Class GenerateDepositionChart
                 getSumDepositionDomainSQL = getSumDepositionDomainSQL & " " & domainIDString
 
                 Try
-                    cmd = New OleDbCommand(getSumDepositionDomainSQL, m_connection)
+                    cmd = ApConfigIXDEZO.NewCommand(getSumDepositionDomainSQL, m_connection)
                     cmd.CommandTimeout = 0
                     sumDomain = cmd.ExecuteScalar
 
@@ -1093,7 +1101,7 @@ Public Class GenerateDepositionChart
             If boundaryName = "None" Then
                 BndId = -999
                 getBoundaryDepositionSQL = getBoundaryDepositionSQL.Replace("BoundaryID", "-999")
-                cmd = New OleDbCommand(getDepositionSourcesSQL, m_connection)
+                cmd = ApConfigIXDEZO.NewCommand(getDepositionSourcesSQL, m_connection)
                 cmd.CommandTimeout = 0
                 Try
                     countBytes = cmd.ExecuteNonQuery
@@ -1103,7 +1111,7 @@ Public Class GenerateDepositionChart
                 End Try
             Else
                 Try
-                    cmd = New OleDbCommand(selectedBoundarySQL, m_connection)
+                    cmd = ApConfigIXDEZO.NewCommand(selectedBoundarySQL, m_connection)
                     cmd.CommandTimeout = 0
                     reader = cmd.ExecuteReader
                     ' Only the first row is used. A value that is not numeric is kept as read and
@@ -1117,9 +1125,10 @@ Public Class GenerateDepositionChart
                             Exit Do
                         End If
                     Loop
+                    reader.Close()
                     getBoundaryDepositionSQL = getBoundaryDepositionSQL.Replace("BoundaryID", CStr(BndId))
                     Try
-                        cmd = New OleDbCommand(getBoundaryDepositionSQL, m_connection)
+                        cmd = ApConfigIXDEZO.NewCommand(getBoundaryDepositionSQL, m_connection)
                         cmd.CommandTimeout = 0
                         ' If this query fails, effSOI stays 0 and the boundary contributes
                         ' nothing.
@@ -1188,7 +1197,7 @@ Public Class GenerateDepositionChart
                     End If
 
                     getTotalDepositionSQL = getTotalDepositionSQL.Replace("BoundaryID", CStr(BndId))
-                    cmd = New OleDbCommand(getTotalDepositionSQL, m_connection)
+                    cmd = ApConfigIXDEZO.NewCommand(getTotalDepositionSQL, m_connection)
                     cmd.CommandTimeout = 0
                     Try
                         countBytes = cmd.ExecuteNonQuery
@@ -1220,7 +1229,7 @@ Public Class GenerateDepositionChart
                 Exit Function
             End If
 
-            cmd = New OleDbCommand(getMaxDepositionSQL, m_connection)
+            cmd = ApConfigIXDEZO.NewCommand(getMaxDepositionSQL, m_connection)
             cmd.CommandTimeout = 0
             Try
                 maxValue = cmd.ExecuteScalar
@@ -1235,7 +1244,7 @@ Public Class GenerateDepositionChart
                 Exit Function
             End If
 
-            cmd = New OleDbCommand(getMinDepositionSQL, m_connection)
+            cmd = ApConfigIXDEZO.NewCommand(getMinDepositionSQL, m_connection)
             cmd.CommandTimeout = 0
             Try
                 minValue = cmd.ExecuteScalar
@@ -1404,12 +1413,12 @@ Public Class GenerateDepositionChart
     ''' largest numeric sums through minValue and maxValue. Sums that are not numeric or fail are
     ''' skipped. With no numeric sum, minValue and maxValue are left unchanged.
     ''' </summary>
-    Function GetBoundaryRange(ByVal connection As System.Data.OleDb.OleDbConnection, ByVal queryModelBoundary As String, ByVal queryBoundarySum As String, ByVal boundaryID As Long, ByRef minValue As Double, ByRef maxValue As Double)
+    Function GetBoundaryRange(ByVal connection As DbConnection, ByVal queryModelBoundary As String, ByVal queryBoundarySum As String, ByVal boundaryID As Long, ByRef minValue As Double, ByRef maxValue As Double)
 
         Try
-            Dim cmd1 As OleDbCommand = New OleDbCommand
+            Dim cmd1 As DbCommand
             Dim modelBoundaryID As Long
-            Dim reader1 As OleDbDataReader
+            Dim reader1 As DbDataReader
             Dim i1 As Long
             Dim boundarySum As Double
             Dim sumString As String
@@ -1419,7 +1428,7 @@ Public Class GenerateDepositionChart
             Dim tempValue As Double
             Dim hasRange As Boolean = True
 
-            cmd1 = New OleDbCommand(queryModelBoundary, m_connection)
+            cmd1 = ApConfigIXDEZO.NewCommand(queryModelBoundary, m_connection)
             cmd1.CommandTimeout = 0
             Try
                 reader1 = cmd1.ExecuteReader
@@ -1427,6 +1436,7 @@ Public Class GenerateDepositionChart
                     modelBoundaryID = reader1.GetValue(0)
                     modelBoundaryList.Add(modelBoundaryID)
                 Loop
+                reader1.Close()
                 For i1 = 0 To modelBoundaryList.Count - 1
                     modelBoundaryID = modelBoundaryList.Item(i1)
                     ' The sum query is re-pointed at each model boundary by plain text replacement
@@ -1436,7 +1446,7 @@ Public Class GenerateDepositionChart
                     ' returns the same sum.
                     sumString = queryBoundarySum.Replace("Source_ID = " & boundaryID, "Source_ID = " & modelBoundaryID)
                     Try
-                        cmd1 = New OleDbCommand(sumString, m_connection)
+                        cmd1 = ApConfigIXDEZO.NewCommand(sumString, m_connection)
                         cmd1.CommandTimeout = 0
                         sumObject = cmd1.ExecuteScalar
                         If IsNumeric(sumObject) Then

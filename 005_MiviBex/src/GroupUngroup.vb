@@ -113,7 +113,7 @@ Public Class GroupUngroup
             m_activeView = DirectCast(m_map, IActiveView)
             m_mouseCursor = New MouseCursor
 
-            Dim workspace As OleDbConnection
+            Dim workspace As DbConnection
             Dim connStr As String
 
 
@@ -121,7 +121,7 @@ Public Class GroupUngroup
 
             m_mouseCursor.SetCursor(2)
 
-            workspace = New OleDbConnection(connStr)
+            workspace = ApConfigIXDEZO.NewConnection(connStr)
 
             Try
                 m_app.StatusBar.Message(0) = "Trying to connect to database using connection string..."
@@ -151,7 +151,7 @@ Public Class GroupUngroup
                     ' Only one retry is made with the dialog's string; a second failure shows that
                     ' string and stops.
                     connStr = ApConfigIXDEZO.frmConnection.cboConnString.Text
-                    workspace = New OleDbConnection(connStr)
+                    workspace = ApConfigIXDEZO.NewConnection(connStr)
                     m_app.StatusBar.Message(0) = "Trying to connect to database using connection string..."
 
                     workspace.Open()

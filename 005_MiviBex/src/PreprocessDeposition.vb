@@ -103,8 +103,8 @@ Public Class PreprocessDeposition
     '------------------------------------------------------------------------------------------------
     Overrides Sub OnClick()
 
-        Dim comd As OleDbCommand 'set command
-        Dim cn As OleDbConnection
+        Dim comd As DbCommand 'set command
+        Dim cn As DbConnection
         Dim strConnection As String
         Dim tblSQLQueryString As ITable
         Dim strDropTotal As String
@@ -180,7 +180,7 @@ Public Class PreprocessDeposition
             End If
 
             m_mouseCursor.SetCursor(2)
-            cn = New OleDbConnection(strConnection)
+            cn = ApConfigIXDEZO.NewConnection(strConnection)
 
             Try
                 m_app.StatusBar.Message(0) = "Trying to connect to database using connection string..."
@@ -200,7 +200,7 @@ Public Class PreprocessDeposition
                 End If
                 Try
                     strConnection = frmCon.cboConnString.Text
-                    cn = New OleDbConnection(strConnection)
+                    cn = ApConfigIXDEZO.NewConnection(strConnection)
                     m_app.StatusBar.Message(0) = "Trying to connect to database using connection string..."
                     cn.Open()
                 Catch ex2 As Exception
@@ -216,7 +216,7 @@ Public Class PreprocessDeposition
             m_mouseCursor.SetCursor(2)
             m_app.StatusBar.Message(0) = "Execute queries..."
             'execute drop total
-            comd = New OleDbCommand(strDropTotal, cn)
+            comd = ApConfigIXDEZO.NewCommand(strDropTotal, cn)
             ' A timeout of 0 makes ADO.NET wait without limit for the query to finish.
             comd.CommandTimeout = 0 'no time out
             Try
@@ -224,18 +224,18 @@ Public Class PreprocessDeposition
             Catch ex As Exception
             End Try
             'execute drop fraction
-            comd = New OleDbCommand(strDropFraction, cn)
+            comd = ApConfigIXDEZO.NewCommand(strDropFraction, cn)
             comd.CommandTimeout = 0 'no time out
             Try
                 lngRows = comd.ExecuteNonQuery()
             Catch ex As Exception
             End Try
             'execute select boundary, strSelectBdry
-            Dim drDeposition As OleDbDataReader
+            Dim drDeposition As DbDataReader
             Dim dataValue As Object
             m_mouseCursor.SetCursor(2)
             'execute select bdry
-            comd = New OleDbCommand(strSelectBdry, cn)
+            comd = ApConfigIXDEZO.NewCommand(strSelectBdry, cn)
             comd.CommandTimeout = 0 'no time out
             Dim strErrMessage As String
             Try
@@ -253,6 +253,7 @@ Public Class PreprocessDeposition
                     End If
                     iBdryID = iBdryID + 1
                 End While
+                drDeposition.Close()
             Catch ex As Exception
                 Debug.Print(strErrMessage)
             End Try
@@ -276,7 +277,7 @@ Public Class PreprocessDeposition
                 strComputeTotal = strComputeTotal.Replace("WHERE Source_ID NOT IN ", "") 'take total value based on all source boundaries
             End If
 
-            comd = New OleDbCommand(strComputeTotal, cn)
+            comd = ApConfigIXDEZO.NewCommand(strComputeTotal, cn)
             comd.CommandTimeout = 0 'no time out
             Try
                 lngRows = comd.ExecuteNonQuery()
@@ -303,7 +304,7 @@ Public Class PreprocessDeposition
                 strComputeFraction = strComputeFraction.Replace("AND ModelResult.Source_ID NOT IN ", "")
             End If
             Try
-                comd = New OleDbCommand(strComputeFraction, cn)
+                comd = ApConfigIXDEZO.NewCommand(strComputeFraction, cn)
                 comd.CommandTimeout = 0 'no time out
                 lngRows = comd.ExecuteNonQuery()
             Catch ex As Exception

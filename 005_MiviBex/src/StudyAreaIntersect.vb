@@ -33,7 +33,7 @@ Public Class StudyAreaIntersect
     End Sub
 #End Region
 
-    Private m_connection As OleDbConnection
+    Private m_connection As DbConnection
 
 #Region "COM GUIDs"
     Public Const ClassId As String = "beda1f37-d269-436f-87a6-8872eb83c913"
@@ -121,7 +121,7 @@ Public Class StudyAreaIntersect
             End If
 
             ' Set the connection to the database
-            m_connection = New OleDbConnection(l_connString)
+            m_connection = ApConfigIXDEZO.NewConnection(l_connString)
 
             'Open connection to the database
             Try
@@ -262,7 +262,7 @@ Public Class StudyAreaIntersect
 
             Dim pTable As ITable
             pTable = ApConfigIXDEZO.SQLQueryTable
-            Dim intSQLCommand As New OleDbCommand
+            Dim intSQLCommand As DbCommand
 
             ' Create table for storing intersection fractions
             Dim pDataset As IDataset
@@ -279,7 +279,7 @@ Public Class StudyAreaIntersect
             Dim errMessage As String
 
             Try
-                intSQLCommand = New OleDbCommand(SQLQueryString, m_connection)
+                intSQLCommand = ApConfigIXDEZO.NewCommand(SQLQueryString, m_connection)
                 intSQLCommand.CommandTimeout = 0
                 numCellIDRecords = intSQLCommand.ExecuteNonQuery
             Catch ex As Exception
@@ -391,7 +391,7 @@ Public Class StudyAreaIntersect
                     Try
                         pQuery = checkAreaIDCellID.Replace("CellID", CStr(saCellVal))
                         pQuery = pQuery.Replace("AreaID", areaFeatureID)
-                        intSQLCommand = New OleDbCommand(pQuery, m_connection)
+                        intSQLCommand = ApConfigIXDEZO.NewCommand(pQuery, m_connection)
                         intSQLCommand.CommandTimeout = 0
                         pCount = intSQLCommand.ExecuteScalar
                     Catch ex As Exception
@@ -404,7 +404,7 @@ Public Class StudyAreaIntersect
                             insertAreaInt = updateAreaInt.Replace("CellID", CStr(saCellVal))
                             insertAreaInt = insertAreaInt.Replace("AreaID", areaFeatureID)
                             insertAreaInt = insertAreaInt.Replace("AreaFraction", fraction)
-                            intSQLCommand = New OleDbCommand(insertAreaInt, m_connection)
+                            intSQLCommand = ApConfigIXDEZO.NewCommand(insertAreaInt, m_connection)
                             intSQLCommand.CommandTimeout = 0
                             numCellIDRecords = intSQLCommand.ExecuteNonQuery
                         Catch ex As Exception
@@ -509,7 +509,7 @@ Public Class StudyAreaIntersect
                         Try
                             pQuery = checkAreaIDCellID.Replace("CellID", CStr(saCellVal))
                             pQuery = pQuery.Replace("AreaID", areaFeatureID)
-                            intSQLCommand = New OleDbCommand(pQuery, m_connection)
+                            intSQLCommand = ApConfigIXDEZO.NewCommand(pQuery, m_connection)
                             intSQLCommand.CommandTimeout = 0
                             pCount = intSQLCommand.ExecuteScalar
                         Catch ex As Exception
@@ -522,7 +522,7 @@ Public Class StudyAreaIntersect
                                 insertAreaInt = updateAreaInt.Replace("CellID", CStr(saCellVal))
                                 insertAreaInt = insertAreaInt.Replace("AreaID", areaFeatureID)
                                 insertAreaInt = insertAreaInt.Replace("AreaFraction", fraction)
-                                intSQLCommand = New OleDbCommand(insertAreaInt, m_connection)
+                                intSQLCommand = ApConfigIXDEZO.NewCommand(insertAreaInt, m_connection)
                                 intSQLCommand.CommandTimeout = 0
                                 numCellIDRecords = intSQLCommand.ExecuteNonQuery
                             Catch ex As Exception
