@@ -46,12 +46,13 @@ End Namespace
 Namespace ESRI.ArcGIS.DataSourcesGDB
     Partial Public Class AccessWorkspaceFactory
         ''' <summary>The in-memory database at the path; when the path is a folder on disk, its DataSet XML files
-        ''' (EPASQLString.xml holding table EPASQLString...) are read in as tables the first time.</summary>
+        ''' (EPASQLString.xml holding table EPASQLString...) are read in as the tables it does not hold yet.</summary>
         Public Overrides Function OpenFromFile(ByVal fileName As String, ByVal hWnd As Integer) As IWorkspace
-            Dim isNew As Boolean = MemWorkspace.Find(fileName) Is Nothing
             Dim ws As MemWorkspace = MemWorkspace.Open(fileName, WorkspaceType, Me)
-            If isNew AndAlso IO.Directory.Exists(fileName) Then
-                For Each f As String In IO.Directory.GetFiles(fileName, "*.xml")
+            Dim sFolder As String = MemWorkspace.Key(fileName)
+            If IO.Directory.Exists(sFolder) Then
+                For Each f As String In IO.Directory.GetFiles(sFolder, "*.xml")
+                    If ws.FindDataset(IO.Path.GetFileNameWithoutExtension(f)) IsNot Nothing Then Continue For
                     Dim ds As New DataSet
                     Try
                         ds.ReadXml(f, XmlReadMode.ReadSchema)
