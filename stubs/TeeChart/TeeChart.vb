@@ -1,11 +1,50 @@
 ' Stand-in for the TeeChart chart controls (README: stubs): TeeChart for .NET (Steema.TeeChart) and the
 ' TeeChart ActiveX (TeeChart, AxTeeChart), with only the members part 005's chart forms call. Each chart
-' control holds a System.Windows.Forms.DataVisualization chart: series points, titles and the marks'
-' style are handed on to it, and an export saves its image. The look-only settings the designer
-' writes (3D aspect, bevels, gradients, fonts, shadows) are kept and not drawn.
+' control draws its pie itself with System.Drawing (Mono's System.Windows.Forms.DataVisualization is not
+' implemented: its collections throw NotImplementedException): the header, the sub-header, one slice per
+' point and a legend of the points' labels and marks; an export saves that drawing. The look-only
+' settings the designer writes (3D aspect, bevels, gradients, fonts, shadows) are kept and not drawn.
 Imports System.Drawing
+Imports System.Drawing.Imaging
 Imports System.Windows.Forms
-Imports DV = System.Windows.Forms.DataVisualization.Charting
+
+''' <summary>The drawing of a pie chart: titles, slices from the points (label, value) and a legend of marks.</summary>
+Friend Module PieDrawing
+    Private ReadOnly Colors As Color() = {Color.SteelBlue, Color.OrangeRed, Color.SeaGreen, Color.Gold, Color.MediumPurple, Color.Sienna, Color.HotPink, Color.Gray, Color.Olive, Color.Teal}
+
+    Friend Sub Draw(ByVal g As Graphics, ByVal r As Rectangle, ByVal header As String, ByVal subHeader As String, ByVal points As List(Of KeyValuePair(Of String, Double)), ByVal mark As Func(Of Integer, String))
+        g.Clear(Color.White)
+        Using f As New Font(FontFamily.GenericSansSerif, 10), fb As New Font(FontFamily.GenericSansSerif, 11, FontStyle.Bold)
+            g.DrawString(header, fb, Brushes.Black, r.Left + 4, r.Top + 4)
+            g.DrawString(subHeader, f, Brushes.Black, r.Left + 4, r.Top + 24)
+            Dim total As Double = points.Sum(Function(p) Math.Max(p.Value, 0))
+            Dim d As Integer = Math.Max(10, Math.Min(r.Width \ 2, r.Height - 80))
+            Dim pie As New Rectangle(r.Left + 10, r.Top + 60, d, d)
+            Dim start As Single = -90
+            For i As Integer = 0 To points.Count - 1
+                Dim sweep As Single = If(total > 0, CSng(360 * Math.Max(points(i).Value, 0) / total), 0)
+                Using b As New SolidBrush(Colors(i Mod Colors.Length))
+                    g.FillPie(b, pie, start, sweep)
+                    g.FillRectangle(b, pie.Right + 20, pie.Top + i * 18, 12, 12)
+                End Using
+                g.DrawString(points(i).Key & "  " & mark(i), f, Brushes.Black, pie.Right + 36, pie.Top + i * 18 - 2)
+                start += sweep
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>Saves the control's drawing in the format (vector and other formats the drawing can't write as PNG).</summary>
+    Friend Sub Save(ByVal c As Control, ByVal fileName As String, ByVal format As ImageFormat)
+        Using bmp As New Bitmap(Math.Max(c.Width, 1), Math.Max(c.Height, 1)), g As Graphics = Graphics.FromImage(bmp)
+            CType(c, IDrawn).DrawOn(g, New Rectangle(0, 0, bmp.Width, bmp.Height))
+            bmp.Save(fileName, format)
+        End Using
+    End Sub
+End Module
+
+Friend Interface IDrawn
+    Sub DrawOn(ByVal g As Graphics, ByVal r As Rectangle)
+End Interface
 
 Namespace Steema.TeeChart
     Public Enum LegendAlignments : Left : Right : Top : Bottom : End Enum
@@ -41,12 +80,8 @@ Namespace Steema.TeeChart
         Public Property Visible As Boolean
     End Class
 
-    ''' <summary>A header, sub-header or legend title: its text is the chart title's text.</summary>
+    ''' <summary>A header, sub-header or legend title: its text (Lines joined by line breaks).</summary>
     Public Class Title
-        Private ReadOnly mTitle As DV.Title
-        Friend Sub New(ByVal t As DV.Title)
-            mTitle = t
-        End Sub
         Public ReadOnly Property Bevel As New Bevel
         Public ReadOnly Property Brush As New ChartBrush
         Public ReadOnly Property Font As New ChartFont
@@ -55,18 +90,12 @@ Namespace Steema.TeeChart
         Public Property AdjustFrame As Boolean
         Public Property Alignment As StringAlignment
         Public Property Color As Color
+        Public Property Text As String = ""
+        Public Property Visible As Boolean = True
         Public ReadOnly Property Gradient As Gradient
             Get
                 Return Brush.Gradient
             End Get
-        End Property
-        Public Property Text As String
-            Get
-                Return mTitle.Text
-            End Get
-            Set(ByVal value As String)
-                mTitle.Text = value
-            End Set
         End Property
         Public Property Lines As String()
             Get
@@ -76,14 +105,6 @@ Namespace Steema.TeeChart
                 Text = String.Join(vbLf, value)
             End Set
         End Property
-        Public Property Visible As Boolean
-            Get
-                Return mTitle.Visible
-            End Get
-            Set(ByVal value As Boolean)
-                mTitle.Visible = value
-            End Set
-        End Property
     End Class
 
     Public Class Legend
@@ -91,7 +112,7 @@ Namespace Steema.TeeChart
         Public ReadOnly Property Brush As New ChartBrush
         Public Property LegendStyle As LegendStyles
         Public Property TextStyle As LegendTextStyles
-        Public ReadOnly Property Title As New Title(New DV.Title)
+        Public ReadOnly Property Title As New Title
     End Class
     Public Class ChartPanel
         Public ReadOnly Property Brush As New ChartBrush
@@ -117,49 +138,32 @@ Namespace Steema.TeeChart
     Public Class Axes
         Public ReadOnly Property Left As New Axis
     End Class
-
     Public Class SeriesCollection
-        Private ReadOnly mChart As DV.Chart
-        Private ReadOnly mList As New List(Of Styles.Series)
-        Friend Sub New(ByVal c As DV.Chart)
-            mChart = c
-        End Sub
-        Public Sub Add(ByVal s As Styles.Series)
-            mList.Add(s)
-            mChart.Series.Add(s.Points)
-        End Sub
-        Default Public ReadOnly Property Item(ByVal index As Integer) As Styles.Series
-            Get
-                Return mList(index)
-            End Get
-        End Property
+        Inherits List(Of Styles.Series)
     End Class
     Public Class ToolsCollection
         Inherits List(Of Tools.Tool)
     End Class
 
-    ''' <summary>The chart control: a DataVisualization chart with a header and a sub-header title.</summary>
+    ''' <summary>The chart control: draws its first series as a pie under the header and sub-header.</summary>
     Public Class TChart
         Inherits UserControl
-        Private ReadOnly mChart As New DV.Chart With {.Dock = DockStyle.Fill}
-        Public Sub New()
-            mChart.ChartAreas.Add(New DV.ChartArea("Pie"))
-            mChart.Legends.Add(New DV.Legend("Legend"))
-            mChart.Titles.Add(New DV.Title)
-            mChart.Titles.Add(New DV.Title)
-            Controls.Add(mChart)
-            Header = New Title(mChart.Titles(0))
-            SubHeader = New Title(mChart.Titles(1))
-            Series = New SeriesCollection(mChart)
-        End Sub
+        Implements IDrawn
         Public ReadOnly Property Aspect As New Aspect
         Public ReadOnly Property Axes As New Axes
-        Public ReadOnly Property Header As Title
-        Public ReadOnly Property SubHeader As Title
+        Public ReadOnly Property Header As New Title
+        Public ReadOnly Property SubHeader As New Title
         Public ReadOnly Property Legend As New Legend
         Public ReadOnly Property Panel As New ChartPanel
-        Public ReadOnly Property Series As SeriesCollection
+        Public ReadOnly Property Series As New SeriesCollection
         Public ReadOnly Property Tools As New ToolsCollection
+        Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
+            DrawOn(e.Graphics, ClientRectangle)
+        End Sub
+        Private Sub DrawOn(ByVal g As Graphics, ByVal r As Rectangle) Implements IDrawn.DrawOn
+            If Series.Count = 0 Then Return
+            PieDrawing.Draw(g, r, Header.Text, If(SubHeader.Visible, SubHeader.Text, ""), Series(0).Points, AddressOf Series(0).Mark)
+        End Sub
     End Class
 
     Public Class ChartController
@@ -200,48 +204,22 @@ Namespace Steema.TeeChart.Styles
         Public Property Style As PointerStyles
         Public Property Visible As Boolean
     End Class
-    ''' <summary>The marks of a series: their style sets the points' label (value, percent or text).</summary>
+    ''' <summary>The marks of a series: their style chooses what each slice's mark shows.</summary>
     Public Class SeriesMarks
-        Private ReadOnly mSeries As Series
-        Private mStyle As MarksStyles
-        Friend Sub New(ByVal s As Series)
-            mSeries = s
-        End Sub
         Public Property ArrowLength As Integer
         Public ReadOnly Property Callout As New Callout
         Public Property Style As MarksStyles
-            Get
-                Return mStyle
-            End Get
-            Set(ByVal value As MarksStyles)
-                mStyle = value
-                mSeries.UpdateLabel()
-            End Set
-        End Property
     End Class
     Public Class ValueList
         Public Property DataMember As String
         Public Property Order As ValueListOrder
     End Class
 
-    ''' <summary>A series: its points are a DataVisualization series' points (label as X, value as Y).</summary>
+    ''' <summary>A series: its points (label, value) in the order added.</summary>
     Public Class Series
-        Friend ReadOnly Points As New DV.Series With {.ChartType = DV.SeriesChartType.Pie}
-        Private mPercentFormat As String = "0.##%"
-        Public Sub New()
-            Marks = New SeriesMarks(Me)
-            UpdateLabel()
-        End Sub
-        Public ReadOnly Property Marks As SeriesMarks
-        Public Property PercentFormat As String
-            Get
-                Return mPercentFormat
-            End Get
-            Set(ByVal value As String)
-                mPercentFormat = value
-                UpdateLabel()
-            End Set
-        End Property
+        Friend ReadOnly Points As New List(Of KeyValuePair(Of String, Double))
+        Public ReadOnly Property Marks As New SeriesMarks
+        Public Property PercentFormat As String = "0.##%"
         Public Property Title As String
         Public ReadOnly Property Brush As New ChartBrush
         Public Property Color As Color
@@ -252,18 +230,28 @@ Namespace Steema.TeeChart.Styles
         Public ReadOnly Property XValues As New ValueList
         Public ReadOnly Property YValues As New ValueList
         Public Sub Clear()
-            Points.Points.Clear()
+            Points.Clear()
         End Sub
         Public Function Add(ByVal value As Double, ByVal text As String) As Integer
-            Return Points.Points.AddXY(text, value)
+            Points.Add(New KeyValuePair(Of String, Double)(text, value))
+            Return Points.Count - 1
         End Function
-        Friend Sub UpdateLabel()
+        ''' <summary>The points as "label=mark", in order (the chart's legend).</summary>
+        Public ReadOnly Property LegendItems As String()
+            Get
+                Return Enumerable.Range(0, Points.Count).Select(Function(i) Points(i).Key & "=" & Mark(i)).ToArray()
+            End Get
+        End Property
+        ''' <summary>A point's mark as the marks' style asks: its value, its share of the total, or its label.</summary>
+        Friend Function Mark(ByVal index As Integer) As String
             Select Case Marks.Style
-                Case MarksStyles.Percent : Points.Label = "#PERCENT{" & mPercentFormat.Replace("%", "") & "}"
-                Case MarksStyles.Label : Points.Label = "#VALX"
-                Case Else : Points.Label = "#VALY"
+                Case MarksStyles.Percent
+                    Dim total As Double = Points.Sum(Function(p) p.Value)
+                    Return If(total = 0, "", (Points(index).Value / total).ToString(PercentFormat, Globalization.CultureInfo.InvariantCulture))
+                Case MarksStyles.Label : Return Points(index).Key
+                Case Else : Return Points(index).Value.ToString(Globalization.CultureInfo.InvariantCulture)
             End Select
-        End Sub
+        End Function
     End Class
 
     Public Class MarksPie
@@ -288,67 +276,60 @@ Namespace Steema.TeeChart.Styles
 End Namespace
 
 Namespace TeeChart
-    ''' <summary>The ActiveX chart's strings: item 0 is the title's text.</summary>
+    ''' <summary>The ActiveX chart's strings: the lines of a title.</summary>
     Public Class IStrings
-        Private ReadOnly mTitle As DV.Title
-        Friend Sub New(ByVal t As DV.Title)
-            mTitle = t
-        End Sub
+        Friend ReadOnly Lines As New List(Of String)
         Public Property ControlDefault(ByVal index As Integer) As String
             Get
-                Return mTitle.Text.Split(ControlChars.Lf)(index)
+                Return Lines(index)
             End Get
             Set(ByVal value As String)
-                Dim lines As New List(Of String)(mTitle.Text.Split(ControlChars.Lf))
-                While lines.Count <= index : lines.Add("") : End While
-                lines(index) = value
-                mTitle.Text = String.Join(vbLf, lines)
+                While Lines.Count <= index : Lines.Add("") : End While
+                Lines(index) = value
             End Set
         End Property
     End Class
     Public Class ITitles
-        Friend Sub New(ByVal t As DV.Title)
-            Text = New IStrings(t)
-        End Sub
-        Public ReadOnly Property Text As IStrings
+        Public ReadOnly Property Text As New IStrings
     End Class
     Public Class IPieSeries
         Public Property AutoMarkPosition As Boolean
     End Class
     Public Class ISeries
-        Friend ReadOnly Points As New DV.Series With {.ChartType = DV.SeriesChartType.Pie, .Label = "#VALY"}
+        Friend ReadOnly Points As New List(Of KeyValuePair(Of String, Double))
         Public ReadOnly Property asPie As New IPieSeries
         Public Sub Clear()
-            Points.Points.Clear()
+            Points.Clear()
         End Sub
         ''' <summary>Adds a slice; the colour (clTeeColor asks for the default one) is the chart's own.</summary>
         Public Function Add(ByVal value As Double, ByVal label As String, ByVal color As UInteger) As Integer
-            Return Points.Points.AddXY(label, value)
+            Points.Add(New KeyValuePair(Of String, Double)(label, value))
+            Return Points.Count - 1
         End Function
     End Class
-    ''' <summary>One export format: saves the chart's image in that format (vector formats as PNG).</summary>
+    ''' <summary>One export format: saves the chart's drawing (metafile, PCX, EPS and PDF as PNG).</summary>
     Public Class IExportFormat
-        Private ReadOnly mChart As DV.Chart
-        Private ReadOnly mFormat As DV.ChartImageFormat
-        Friend Sub New(ByVal c As DV.Chart, ByVal f As DV.ChartImageFormat)
+        Private ReadOnly mChart As Control
+        Private ReadOnly mFormat As ImageFormat
+        Friend Sub New(ByVal c As Control, ByVal f As ImageFormat)
             mChart = c
             mFormat = f
         End Sub
         Public Property Enhanced As Boolean
         Public Sub SaveToFile(ByVal fileName As String)
-            mChart.SaveImage(fileName, If(mFormat = DV.ChartImageFormat.Emf AndAlso Enhanced, DV.ChartImageFormat.EmfPlus, mFormat))
+            PieDrawing.Save(mChart, fileName, mFormat)
         End Sub
     End Class
     Public Class IExport
-        Friend Sub New(ByVal c As DV.Chart)
-            asBMP = New IExportFormat(c, DV.ChartImageFormat.Bmp)
-            asJPEG = New IExportFormat(c, DV.ChartImageFormat.Jpeg)
-            asMetafile = New IExportFormat(c, DV.ChartImageFormat.Emf)
-            asGIF = New IExportFormat(c, DV.ChartImageFormat.Gif)
-            asPNG = New IExportFormat(c, DV.ChartImageFormat.Png)
-            asPCX = New IExportFormat(c, DV.ChartImageFormat.Png)
-            asEPS = New IExportFormat(c, DV.ChartImageFormat.Png)
-            asPDF = New IExportFormat(c, DV.ChartImageFormat.Png)
+        Friend Sub New(ByVal c As Control)
+            asBMP = New IExportFormat(c, ImageFormat.Bmp)
+            asJPEG = New IExportFormat(c, ImageFormat.Jpeg)
+            asMetafile = New IExportFormat(c, ImageFormat.Png)
+            asGIF = New IExportFormat(c, ImageFormat.Gif)
+            asPNG = New IExportFormat(c, ImageFormat.Png)
+            asPCX = New IExportFormat(c, ImageFormat.Png)
+            asEPS = New IExportFormat(c, ImageFormat.Png)
+            asPDF = New IExportFormat(c, ImageFormat.Png)
         End Sub
         Public ReadOnly Property asBMP As IExportFormat
         Public ReadOnly Property asJPEG As IExportFormat
@@ -365,23 +346,14 @@ Namespace AxTeeChart
     ''' <summary>The ActiveX chart as a Windows Forms control: one pie series, header and sub-header.</summary>
     Public Class AxTChart
         Inherits UserControl
-        Implements System.ComponentModel.ISupportInitialize
-        Private ReadOnly mChart As New DV.Chart With {.Dock = DockStyle.Fill}
+        Implements System.ComponentModel.ISupportInitialize, IDrawn
         Private ReadOnly mSeries As New TeeChart.ISeries
         Public Sub New()
-            mChart.ChartAreas.Add(New DV.ChartArea("Pie"))
-            mChart.Legends.Add(New DV.Legend("Legend"))
-            mChart.Titles.Add(New DV.Title)
-            mChart.Titles.Add(New DV.Title)
-            mChart.Series.Add(mSeries.Points)
-            Controls.Add(mChart)
-            Header = New TeeChart.ITitles(mChart.Titles(0))
-            SubHeader = New TeeChart.ITitles(mChart.Titles(1))
-            Export = New TeeChart.IExport(mChart)
+            Export = New TeeChart.IExport(Me)
         End Sub
         Public Property OcxState As AxHost.State
-        Public ReadOnly Property Header As TeeChart.ITitles
-        Public ReadOnly Property SubHeader As TeeChart.ITitles
+        Public ReadOnly Property Header As New TeeChart.ITitles
+        Public ReadOnly Property SubHeader As New TeeChart.ITitles
         Public ReadOnly Property Export As TeeChart.IExport
         Public Function Series(ByVal index As Integer) As TeeChart.ISeries
             If index <> 0 Then Throw New ArgumentOutOfRangeException(NameOf(index))
@@ -394,6 +366,12 @@ Namespace AxTeeChart
         Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
         End Sub
         Public Sub EndInit() Implements System.ComponentModel.ISupportInitialize.EndInit
+        End Sub
+        Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
+            DrawOn(e.Graphics, ClientRectangle)
+        End Sub
+        Private Sub DrawOn(ByVal g As Graphics, ByVal r As Rectangle) Implements IDrawn.DrawOn
+            PieDrawing.Draw(g, r, String.Join(vbLf, Header.Text.Lines), String.Join(vbLf, SubHeader.Text.Lines), mSeries.Points, Function(i) mSeries.Points(i).Value.ToString(Globalization.CultureInfo.InvariantCulture))
         End Sub
     End Class
 End Namespace

@@ -1,0 +1,121 @@
+Imports System.Windows.Forms
+Imports Xunit
+Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.Geodatabase
+Imports TestSupport
+
+''' <summary>Display Deposition and Batch Deposition on study area 1, which holds 80% of cell 1 and 40% of cell 2.</summary>
+Public Class DisplayTests
+    Private Shared Function Session(ByRef area As IFeatureLayer) As ArcMapSession
+        ResetDatabase()
+        Execute("CREATE TABLE StudyArea_INT (CELL_ID integer, AREA_ID integer, AREAFRACTION double precision);" &
+                "INSERT INTO StudyArea_INT VALUES (1, 1, 0.8), (2, 1, 0.4), (4, 2, 0.25)")
+        Dim s As New ArcMapSession
+        AddModelGrid(s)
+        area = AddStudyArea(s, {0, 1, 15, 9}, {15, 15, 20, 20})
+        Return s
+    End Function
+
+    ''' <summary>The rows of a table of the map as "value|value".</summary>
+    Private Shared Function TableRows(ByVal s As ArcMapSession, ByVal name As String, ParamArray fields As String()) As List(Of String)
+        Dim tables As IStandaloneTableCollection = CType(s.Map, IStandaloneTableCollection)
+        Dim t As ITable = Enumerable.Range(0, tables.StandaloneTableCount).Select(Function(i) tables.StandaloneTable(i)).First(Function(x) x.Name = name).Table
+        Dim result As New List(Of String)
+        Dim c As ICursor = t.Search(Nothing, False)
+        Dim r As IRow = c.NextRow
+        While r IsNot Nothing
+            result.Add(String.Join("|", fields.Select(Function(f) Convert.ToString(r.Value(t.FindField(f)), Globalization.CultureInfo.InvariantCulture))))
+            r = c.NextRow
+        End While
+        Return result
+    End Function
+
+    Private Shared Function ChooseLayers() As Action(Of Form)
+        Return Sub(frm)
+                   ArcMapSession.Control(Of ComboBox)(frm, "cboApInput1").SelectedItem = "StudyArea"
+                   ArcMapSession.Control(Of ComboBox)(frm, "cboApInput2").SelectedItem = "ModelGrid"
+                   DialogDriver.Click("OK")(frm)
+               End Sub
+    End Function
+
+    ''' <summary>Runs Display Deposition on study area 1: all contributors, the boundary, the chart; then the
+    ''' legend of the chart shown.</summary>
+    Private Shared Function Display(ByVal s As ArcMapSession, ByVal boundary As String, ByVal groups As String()) As String()
+        Dim cmd As New MiviBex.GenerateDepositionChart
+        cmd.OnCreate(s.App)
+        Dim driver As New DialogDriver(ChooseLayers(),
+            Sub(frm)
+                ArcMapSession.Control(Of RadioButton)(frm, "radContributors").Checked = True
+                Dim lbg As ListBox = ArcMapSession.Control(Of ListBox)(frm, "lbGroupsSources")
+                For Each g As String In groups
+                    lbg.SetSelected(lbg.Items.IndexOf(g), True)
+                Next
+                Dim lb As ListBox = ArcMapSession.Control(Of ListBox)(frm, "lbContributors")
+                For i As Integer = 0 To lb.Items.Count - 1
+                    lb.SetSelected(i, True)
+                Next
+                ArcMapSession.Control(Of ComboBox)(frm, "cboBndSource").SelectedItem = boundary
+                ArcMapSession.Control(Of CheckBox)(frm, "chkChart").Checked = True
+                ArcMapSession.Control(Of CheckBox)(frm, "chkMap").Checked = False
+                DialogDriver.Click("OK")(frm)
+            End Sub)
+        driver.Run(Sub() cmd.OnClick())
+        Dim chart As MiviBex.frmTeeChartPro3 = Application.OpenForms.OfType(Of MiviBex.frmTeeChartPro3)().Last()
+        Dim legend As String() = DialogDriver.AllControls(chart).OfType(Of Steema.TeeChart.TChart)().First().Series(0).LegendItems
+        chart.Close()
+        Return legend
+    End Function
+
+    <Fact>
+    Public Sub DisplayDeposition_ChartsTheSourcesAndTheBoundaryOfTheSelectedArea()
+        Dim area As IFeatureLayer = Nothing
+        Dim s As ArcMapSession = Session(area)
+        SelectFeatures(area, 1)
+
+        Dim legend As String() = Display(s, "Global background", {})
+
+        ' Each source's deposition is its cells' deposition times the cells' area fractions: 40 x 0.8 + 30 x 0.4 = 44.
+        Assert.Equal({"Plant A=44", "Plant B=28", "Incinerator C=16", "Global background=9.6", "Smelter D=6"}, legend)
+        Assert.Equal({"Plant A|44", "Plant B|28", "Incinerator C|16", "Smelter D|6", "Global background|9.6"}, TableRows(s, "GraphValues", "SOURCE_NAME", "CELL_VALUE"))
+        ' The map's total per km2 of each cell (144 km2): cell 1 holds 32 + 16 + 8 + 4 + 6.4.
+        Assert.Equal({"1|0.461", "2|0.258"}, Rows("SELECT Cell_ID, Total_Value FROM DepositionMap ORDER BY 1"))
+    End Sub
+
+    <Fact>
+    Public Sub DisplayDeposition_MergesTheSourcesOfASelectedGroupIntoOneSlice()
+        Dim area As IFeatureLayer = Nothing
+        Dim s As ArcMapSession = Session(area)
+        SelectFeatures(area, 1)
+        Execute("INSERT INTO GroupName VALUES (1, 'Plants'); INSERT INTO GroupIDRef VALUES (1, 1), (1, 2)")
+
+        Dim legend As String() = Display(s, "None", {"Plants"})
+
+        Assert.Equal({"Plants=72", "Incinerator C=16", "Smelter D=6"}, legend)
+    End Sub
+
+    <Fact>
+    Public Sub BatchDeposition_WritesTheDepositionOfEachSourceForEachStudyArea()
+        Dim area As IFeatureLayer = Nothing
+        Dim s As ArcMapSession = Session(area)
+        Dim cmd As New MiviBex.BatchDeposition
+        cmd.OnCreate(s.App)
+        Dim driver As New DialogDriver(
+            Sub(frm)
+                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput1").SelectedItem = "StudyArea"
+                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput2").SelectedItem = "ModelGrid"
+                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput3").SelectedItem = "StudyArea"
+                DialogDriver.Click("OK")(frm)
+            End Sub,
+            Sub(frm)
+                ArcMapSession.Control(Of TextBox)(frm, "txtOutputPath").Text = s.Folder
+                DialogDriver.Click("OK")(frm)
+            End Sub,
+            DialogDriver.Click("OK"))
+        driver.Run(Sub() cmd.OnClick())
+
+        Assert.Contains(driver.Texts, Function(t) t.Contains("Batch Deposition wrote 12 rows for 2 study area features"))
+        Assert.Equal({"1|Plant A|44", "1|Plant B|28", "1|Incinerator C|16", "1|Global background|9.6", "1|Smelter D|6", "1|Regional background|4",
+                      "2|Incinerator C|10", "2|Plant A|5", "2|Smelter D|5", "2|Plant B|2.5", "2|Global background|2", "2|Regional background|0.5"},
+                     TableRows(s, "BatchGraphValues", "AREA_ID", "SOURCE_NAME", "CELL_VALUE"))
+    End Sub
+End Class
