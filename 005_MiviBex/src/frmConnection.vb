@@ -7,9 +7,9 @@
 Public Class frmConnection
     Inherits System.Windows.Forms.Form
     Public m_cancel As Boolean = True
-    Friend WithEvents cboConnString As New ComboBox With {.Location = New Point(12, 28), .Width = 460}
-    Friend WithEvents btnOK As New Button With {.Text = "OK", .Location = New Point(316, 60), .DialogResult = DialogResult.OK}
-    Friend WithEvents btnCancel As New Button With {.Text = "Cancel", .Location = New Point(397, 60), .DialogResult = DialogResult.Cancel}
+    Friend WithEvents cboConnString As New ComboBox With {.Name = "cboConnString", .Location = New Point(12, 28), .Width = 460}
+    Friend WithEvents btnOK As New Button With {.Name = "btnOK", .Text = "OK", .Location = New Point(316, 60), .DialogResult = DialogResult.OK}
+    Friend WithEvents btnCancel As New Button With {.Name = "btnCancel", .Text = "Cancel", .Location = New Point(397, 60), .DialogResult = DialogResult.Cancel}
 
     Public Sub New()
         Text = "Set Database Connection"

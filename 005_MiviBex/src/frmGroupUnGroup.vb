@@ -13,12 +13,12 @@ Public Class frmGroupUnGroup
     Private m_connection As DbConnection
     Private ReadOnly m_sourceIDs As New SortedList
     Private ReadOnly m_groupIDs As New SortedList
-    Friend WithEvents lbSources As New ListBox With {.Location = New Point(12, 28), .Size = New Size(220, 240), .SelectionMode = SelectionMode.MultiExtended}
-    Friend WithEvents lbGroups As New ListBox With {.Location = New Point(252, 28), .Size = New Size(220, 200), .SelectionMode = SelectionMode.MultiExtended}
-    Friend WithEvents txtGroupName As New TextBox With {.Location = New Point(252, 248), .Width = 220}
-    Friend WithEvents btnGroup As New Button With {.Text = "Group", .Location = New Point(12, 284)}
-    Friend WithEvents btnUngroup As New Button With {.Text = "Ungroup", .Location = New Point(93, 284)}
-    Friend WithEvents btnClose As New Button With {.Text = "Close", .Location = New Point(397, 284), .DialogResult = DialogResult.Cancel}
+    Friend WithEvents lbSources As New ListBox With {.Name = "lbSources", .Location = New Point(12, 28), .Size = New Size(220, 240), .SelectionMode = SelectionMode.MultiExtended}
+    Friend WithEvents lbGroups As New ListBox With {.Name = "lbGroups", .Location = New Point(252, 28), .Size = New Size(220, 200), .SelectionMode = SelectionMode.MultiExtended}
+    Friend WithEvents txtGroupName As New TextBox With {.Name = "txtGroupName", .Location = New Point(252, 248), .Width = 220}
+    Friend WithEvents btnGroup As New Button With {.Name = "btnGroup", .Text = "Group", .Location = New Point(12, 284)}
+    Friend WithEvents btnUngroup As New Button With {.Name = "btnUngroup", .Text = "Ungroup", .Location = New Point(93, 284)}
+    Friend WithEvents btnClose As New Button With {.Name = "btnClose", .Text = "Close", .Location = New Point(397, 284), .DialogResult = DialogResult.Cancel}
 
     Public Sub New()
         Text = "Group/Ungroup Sources"

@@ -88,8 +88,8 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Case esriSpatialRelEnum.esriSpatialRelTouches : Return a.Touches(b)
                 Case esriSpatialRelEnum.esriSpatialRelOverlaps : Return a.Overlaps(b)
                 Case esriSpatialRelEnum.esriSpatialRelCrosses : Return a.Crosses(b)
-                Case esriSpatialRelEnum.esriSpatialRelWithin : Return a.Covers(b)
-                Case esriSpatialRelEnum.esriSpatialRelContains : Return b.Covers(a)
+                Case esriSpatialRelEnum.esriSpatialRelWithin : Return b.Covers(a)
+                Case esriSpatialRelEnum.esriSpatialRelContains : Return b.Contains(a)
                 Case Else : Return a.Intersects(b)
             End Select
         End Function
