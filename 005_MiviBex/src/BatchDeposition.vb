@@ -183,6 +183,7 @@ Partial Public Class BatchDeposition
                                 MsgBox("SQL Connection string to the database is not defined.", MsgBoxStyle.OkOnly, m_caption)
                                 Exit Sub
                             End If
+                            m_connection = ApConfigIXDEZO.NewConnection(connectionString) : m_connection.Open()
                         End If
                     End If
 

@@ -7,7 +7,7 @@ Imports ESRI.ArcGIS.Geometry
 Imports TestSupport
 
 Public Module Deposition
-    Public Const ConnectionString As String = "Host=localhost;Port=5432;Database=mivibex;Username=mivibex;Password=mivibex"
+    Public Const ConnectionString As String = "Host=localhost;Port=5432;Database=mivibex;Username=mivibex;Password=mivibex;Persist Security Info=true"
 
     ''' <summary>Runs the shipped schema scripts: the database holds their rows only.</summary>
     Public Sub ResetDatabase()
