@@ -94,6 +94,25 @@ Public Class DisplayTests
     End Sub
 
     <Fact>
+    Public Sub DisplayDeposition_AsksForIntersectStudyAreaFirst_AndForASelection()
+        ResetDatabase()
+        Dim s As New ArcMapSession
+        AddModelGrid(s)
+        AddStudyArea(s, {0, 1, 15, 9})
+        Dim cmd As New MiviBex.GenerateDepositionChart
+        cmd.OnCreate(s.App)
+        Dim noTable As New DialogDriver(ChooseLayers(), DialogDriver.Click("OK"))
+        noTable.Run(Sub() cmd.OnClick())
+        Execute("CREATE TABLE StudyArea_INT (CELL_ID integer, AREA_ID integer, AREAFRACTION double precision)")
+        Dim noSelection As New DialogDriver(ChooseLayers(), DialogDriver.Click("OK"))
+        noSelection.Run(Sub() cmd.OnClick())
+
+        Assert.Contains(noTable.Texts, Function(t) t.Contains("You need to run the function Intersect Study Area first."))
+        Assert.Contains(noSelection.Texts, Function(t) t.Contains("There are no selected features in layer StudyArea."))
+        Assert.Empty(Application.OpenForms.OfType(Of MiviBex.frmTeeChartPro3)())
+    End Sub
+
+    <Fact>
     Public Sub BatchDeposition_WritesTheDepositionOfEachSourceForEachStudyArea()
         Dim area As IFeatureLayer = Nothing
         Dim s As ArcMapSession = Session(area)
