@@ -15,11 +15,11 @@ Friend Module PieDrawing
     Friend Sub Draw(ByVal g As Graphics, ByVal r As Rectangle, ByVal header As String, ByVal subHeader As String, ByVal points As List(Of KeyValuePair(Of String, Double)), ByVal mark As Func(Of Integer, String))
         g.Clear(Color.White)
         Using f As New Font(FontFamily.GenericSansSerif, 10), fb As New Font(FontFamily.GenericSansSerif, 11, FontStyle.Bold)
-            g.DrawString(header, fb, Brushes.Black, r.Left + 4, r.Top + 4)
-            g.DrawString(subHeader, f, Brushes.Black, r.Left + 4, r.Top + 24)
+            g.DrawString(header, fb, Brushes.Black, r.Left + 4, r.Top + 30)
+            g.DrawString(subHeader, f, Brushes.Black, r.Left + 4, r.Top + 50)
             Dim total As Double = points.Sum(Function(p) Math.Max(p.Value, 0))
-            Dim d As Integer = Math.Max(10, Math.Min(r.Width \ 2, r.Height - 80))
-            Dim pie As New Rectangle(r.Left + 10, r.Top + 60, d, d)
+            Dim d As Integer = Math.Max(10, Math.Min(r.Width \ 2, r.Height - 110))
+            Dim pie As New Rectangle(r.Left + 10, r.Top + 90, d, d)
             Dim start As Single = -90
             For i As Integer = 0 To points.Count - 1
                 Dim sweep As Single = If(total > 0, CSng(360 * Math.Max(points(i).Value, 0) / total), 0)
