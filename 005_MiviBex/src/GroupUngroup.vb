@@ -166,6 +166,7 @@ Public Class GroupUngroup
             ' Reached only after an Open succeeded, so only a string that connected is written
             ' back.
             ApConfig.apProgMgr.SetFunctionParam(ApConfig.configNodeName, "MiviBex", "ConnectionString", connStr)
+            workspace.Close()
 
             ' The form is reused between clicks while the shared reference is set.
             If ApConfigIXDEZO.frmGroupUnGroup Is Nothing Then
