@@ -4,7 +4,7 @@
 # part 005 (deposition tables) and part 003 (ID counters). Run as root: bash 005_MiviBex/startdb.sh
 set -euo pipefail
 cd "$(dirname "$0")/.."
-if ! command -v pg_lsclusters >/dev/null; then
+if [ -z "$(pg_lsclusters -h 2>/dev/null)" ]; then
   apt-get update
   DEBIAN_FRONTEND=noninteractive apt-get install -y --no-install-recommends postgresql
 fi
