@@ -253,7 +253,7 @@ Namespace ESRI.ArcGIS.Carto
                 Return mRelClass
             End Get
         End Property
-        ''' <summary>Keeps the join (Nothing removes it); the layer's table stays its feature class.</summary>
+        ''' <summary>Keeps the join (Nothing removes it), which the layer as an ITable shows; DisplayTable stays its feature class.</summary>
         Public Sub DisplayRelationshipClass(ByVal relClass As IRelationshipClass, ByVal JoinType As esriJoinType) Implements IDisplayRelationshipClass.DisplayRelationshipClass
             mRelClass = relClass
         End Sub

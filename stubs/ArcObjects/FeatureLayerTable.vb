@@ -1,5 +1,6 @@
 ' Part of the ArcObjects stand-in (README: stubs): a feature layer is also the table of its
-' feature class (ITable), as the host's feature layer is; every call goes to the feature class.
+' feature class (ITable), as the host's feature layer is; every call goes to the feature class, or to
+' the table of the join the layer shows (JoinFor005.vb).
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Geodatabase
 
@@ -9,7 +10,7 @@ Namespace ESRI.ArcGIS.Carto
 
         Private ReadOnly Property Table As ITable
             Get
-                Return CType(FeatureClass, ITable)
+                Return If(JoinedTable(), CType(FeatureClass, ITable))
             End Get
         End Property
         Private ReadOnly Property TableFields As IFields Implements IClass.Fields
