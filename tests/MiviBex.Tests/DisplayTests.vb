@@ -38,9 +38,9 @@ Public Class DisplayTests
                End Sub
     End Function
 
-    ''' <summary>Runs Display Deposition on study area 1: all contributors, the boundary, the chart; then the
-    ''' legend of the chart shown.</summary>
-    Private Shared Function Display(ByVal s As ArcMapSession, ByVal boundary As String, ByVal groups As String()) As String()
+    ''' <summary>Runs Display Deposition on study area 1: all contributors, the boundary, the chart, and the map
+    ''' in that many classes when mapClasses is given; then the legend of the chart shown.</summary>
+    Private Shared Function Display(ByVal s As ArcMapSession, ByVal boundary As String, ByVal groups As String(), Optional ByVal mapClasses As String = Nothing) As String()
         Dim cmd As New MiviBex.GenerateDepositionChart
         cmd.OnCreate(s.App)
         Dim driver As New DialogDriver(ChooseLayers(),
@@ -56,7 +56,8 @@ Public Class DisplayTests
                 Next
                 ArcMapSession.Control(Of ComboBox)(frm, "cboBndSource").SelectedItem = boundary
                 ArcMapSession.Control(Of CheckBox)(frm, "chkChart").Checked = True
-                ArcMapSession.Control(Of CheckBox)(frm, "chkMap").Checked = False
+                ArcMapSession.Control(Of CheckBox)(frm, "chkMap").Checked = mapClasses IsNot Nothing
+                If mapClasses IsNot Nothing Then ArcMapSession.Control(Of ComboBox)(frm, "cboClasses").Text = mapClasses
                 DialogDriver.Click("OK")(frm)
             End Sub)
         driver.Run(Sub() cmd.OnClick())
@@ -79,6 +80,21 @@ Public Class DisplayTests
         Assert.Equal({"Plant A|44", "Plant B|28", "Incinerator C|16", "Smelter D|6", "Global background|9.6"}, TableRows(s, "GraphValues", "SOURCE_NAME", "CELL_VALUE"))
         ' The map's total per km2 of each cell (144 km2): cell 1 holds 32 + 16 + 8 + 4 + 6.4.
         Assert.Equal({"1|0.461", "2|0.258"}, Rows("SELECT Cell_ID, Total_Value FROM DepositionMap ORDER BY 1"))
+    End Sub
+
+    <Fact>
+    Public Sub DisplayDeposition_ShadesTheModelGridByItsTotalDeposition()
+        Dim area As IFeatureLayer = Nothing
+        Dim s As ArcMapSession = Session(area)
+        SelectFeatures(area, 1)
+
+        Display(s, "Global background", {}, "2")
+
+        ' The grid joined to DepositionMap: cells 1 and 2 hold totals, 3 and 4 none.
+        Dim grid As IGeoFeatureLayer = CType(Enumerable.Range(0, s.Map.LayerCount).Select(Function(i) s.Map.Layer(i)).First(Function(l) l.Name = "ModelGrid"), IGeoFeatureLayer)
+        Dim r As IClassBreaksRenderer = CType(grid.Renderer, IClassBreaksRenderer)
+        Assert.Equal("Total_Value", r.Field)
+        Assert.Equal({0.258, 0.461}, Enumerable.Range(0, r.BreakCount).Select(Function(i) Math.Round(r.Break(i), 3)))
     End Sub
 
     <Fact>
