@@ -233,7 +233,7 @@ Partial Public Class ApConfigImpact
     ''' fields dropped, and optionally sets a new spatial reference. If a feature class with the
     ''' target name exists, it is returned instead. Errors are shown in a message box.
     ''' </summary>
-    Public Shared Function CopyFeatureClassRoot(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByVal bExist As Boolean, ByVal dParams As dCollection, ByVal cExcludedFields As ApFields, Optional ByVal pSpRefIn As ISpatialReference = Nothing, Optional ByVal OutputSpatialRef As ISpatialReference = Nothing) As IFeatureClass
+    Public Overloads Shared Function CopyFeatureClassRoot(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByVal bExist As Boolean, ByVal dParams As dCollection, ByVal cExcludedFields As ApFields, Optional ByVal pSpRefIn As ISpatialReference = Nothing, Optional ByVal OutputSpatialRef As ISpatialReference = Nothing) As IFeatureClass
 
         Dim pTo As IFeatureClass
         Try

@@ -366,7 +366,7 @@ Partial Public Class ApConfigImpact : Inherits ApConfig
             pEnv = pActiveView.Extent
 
             sXmlConfig = ApConfigBasic.HashtableGetString(htParams, ApConfigImpact.K_XMLCONFIG, "")
-            sCFGName = get_ConfigNodeName(sXmlConfig)
+            sCFGName = configNodeName(sXmlConfig)
 
             'check for user specified nIntervals
 

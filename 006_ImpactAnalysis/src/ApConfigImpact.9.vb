@@ -189,7 +189,7 @@ Partial Public Class ApConfigImpact
         Dim pFieldsEdit As IFieldsEdit
         Dim pFieldWKSpc As IFeatureWorkspace
         Dim pFeatureClassNew As IFeatureClass
-        Dim pClone As ESRI.ArcGIS.esriSystem.IClone
+        Dim pClone As ESRI.ArcGIS.Geometry.IClone
         Dim pExcludedFields As IFields
         Dim pExcludedFieldsEdit As IFieldsEdit
 

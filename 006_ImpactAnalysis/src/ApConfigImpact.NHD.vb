@@ -38,7 +38,7 @@ Partial Public Class ApConfigImpact
             Optional ByVal FromProjText As String = "", Optional ByVal FromProjFileName As String = "") As IGeometry
 
         Dim ticksStart As Long = DateTime.Now.Ticks
-        Dim ipClone As ESRI.ArcGIS.esriSystem.IClone
+        Dim ipClone As ESRI.ArcGIS.Geometry.IClone
         Dim ipProjGeom As IGeometry = Nothing
         Try
             ' The source reference is taken from ipFromSpRef, then FromProjText, then

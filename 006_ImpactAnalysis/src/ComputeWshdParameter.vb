@@ -33,7 +33,7 @@ Imports System.IO.Path
 
 
 
-<ComClass(ComputeWshdParameter.ClassId, ComputeWshdParameter.InterfaceId, ComputeWshdParameter.EventsId), ClassInterface(ClassInterfaceType.None)> _
+<ComClass(ComputeWshdParameter.ClassId, ComputeWshdParameter.InterfaceId, ComputeWshdParameter.EventsId)> _
 Partial Public Class ComputeWshdParameter
     Inherits ESRI.ArcGIS.Utility.BaseClasses.BaseCommand
     ''' <summary>

@@ -24,7 +24,7 @@ Imports WSHPTools9
 ''' Toolbar command that opens the data management dialog for the control layers of the active
 ''' ImpactAnalysis dataset.
 ''' </summary>
-<ComClass(DataManagement.ClassId, DataManagement.InterfaceId, DataManagement.EventsId), ClassInterface(ClassInterfaceType.None)> _
+<ComClass(DataManagement.ClassId, DataManagement.InterfaceId, DataManagement.EventsId)> _
 Public Class DataManagement
     Inherits ESRI.ArcGIS.Utility.BaseClasses.BaseCommand
 

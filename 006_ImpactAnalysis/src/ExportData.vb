@@ -9,8 +9,7 @@ Imports System.Runtime.InteropServices
 ''' <summary>
 ''' ClassId must match the Guid attribute, because COM registration uses it.
 ''' </summary>
-<ComClass(ExportData.ClassId, ExportData.InterfaceId, ExportData.EventsId), _
- Guid("18ee8802-29d3-4209-a060-5424fb904d83"), ClassInterface(ClassInterfaceType.None)> _
+<ComClass(ExportData.ClassId, ExportData.InterfaceId, ExportData.EventsId)> _
 Public Class ExportData
     Inherits BaseCommand
 

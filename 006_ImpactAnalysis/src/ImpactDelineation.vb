@@ -28,9 +28,7 @@ Imports ApDataObjects
 ''' ArcMap tool. OnClick binds layers and reads the config, OnMouseDown records the impact point,
 ''' and OnMouseUp traces the watershed and writes the user's attributes.
 ''' </summary>
-<Guid("90fbf635-c49a-42ea-8915-d4b152f96479"), _
-	ClassInterface(ClassInterfaceType.None), _
-	ComClass(ImpactDelineation.ClassId, ImpactDelineation.InterfaceId, ImpactDelineation.EventsId)> _
+<ComClass(ImpactDelineation.ClassId, ImpactDelineation.InterfaceId, ImpactDelineation.EventsId)> _
 Public Class ImpactDelineation
     Inherits BaseTool
 #Region "COM GUIDs"

@@ -111,7 +111,7 @@ Public Class MenuImpactAnalysis
     Public ReadOnly Property ItemCount() As Integer Implements IMenuDef.ItemCount
         Get
             ' ArcMap asks GetItemInfo for positions 0 to ItemCount - 1.
-            ItemCount = 5
+            ItemCount = 4
         End Get
     End Property
 

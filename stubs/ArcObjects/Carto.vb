@@ -279,7 +279,7 @@ Namespace ESRI.ArcGIS.Carto
 
     Public Interface IActiveView
         Property Extent As IEnvelope
-        ReadOnly Property FocusMap As IMap
+        Property FocusMap As IMap
         ReadOnly Property ExportFrame As tagRECT
         ReadOnly Property GraphicsContainer As IGraphicsContainer
         ReadOnly Property ScreenDisplay As ESRI.ArcGIS.Display.IScreenDisplay
@@ -372,7 +372,7 @@ Namespace ESRI.ArcGIS.Carto
                 mExtent = value
             End Set
         End Property
-        Public MustOverride ReadOnly Property FocusMap As IMap Implements IActiveView.FocusMap
+        Public MustOverride ReadOnly Property FocusMap As IMap
         Public ReadOnly Property ExportFrame As tagRECT Implements IActiveView.ExportFrame
             Get
                 Return mFrame
