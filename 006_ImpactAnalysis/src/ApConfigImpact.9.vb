@@ -449,12 +449,13 @@ Partial Public Class ApConfigImpact
                     And Not pField.Type = esriFieldType.esriFieldTypeOID _
                     And Not pField.Type = esriFieldType.esriFieldTypeGlobalID _
                 Then
-                    ' With htNames, the output field name is the key and the value is the source
-                    ' field name. Fields without an entry get "" and are skipped. Exclusions and
-                    ' the area or length check are not applied in this branch.
+                    ' htNames maps each source field name to its output name, so the source field
+                    ' is the key whose value is the output field name. Fields without an entry
+                    ' are skipped. Exclusions and the area or length check are not applied in
+                    ' this branch.
                     If Not htNames Is Nothing Then
                         '*** try to get column name by the destination table column name
-                        s = HashtableGetString(htNames, pField.Name, "")
+                        s = htNames.Keys.Cast(Of Object)().Where(Function(k) CStr(htNames(k)) = pField.Name).Select(Function(k) CStr(k)).FirstOrDefault()
                         bValid = True
                     Else
 

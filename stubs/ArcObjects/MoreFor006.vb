@@ -74,7 +74,23 @@ Namespace ESRI.ArcGIS.Geodatabase
         ReadOnly Property NameExists(ByVal Type As esriDatasetType, ByVal Name As String) As Boolean
     End Interface
     Partial Public Class MemWorkspace
-        Implements IWorkspace2
+        Implements IWorkspace2, IWorkspaceEdit
+        Private mBeingEdited As Boolean
+        ''' <summary>Edits are written at once here: an edit session only keeps its state, and
+        ''' stopping it without saving undoes nothing.</summary>
+        Public Sub StartEditing(ByVal withUndoRedo As Boolean) Implements IWorkspaceEdit.StartEditing
+            mBeingEdited = True
+        End Sub
+        Public Sub StopEditing(ByVal saveEdits As Boolean) Implements IWorkspaceEdit.StopEditing
+            mBeingEdited = False
+        End Sub
+        Public Sub StartEditOperation() Implements IWorkspaceEdit.StartEditOperation
+        End Sub
+        Public Sub StopEditOperation() Implements IWorkspaceEdit.StopEditOperation
+        End Sub
+        Public Function IsBeingEdited() As Boolean Implements IWorkspaceEdit.IsBeingEdited
+            Return mBeingEdited
+        End Function
         Public ReadOnly Property NameExists(ByVal Type As esriDatasetType, ByVal Name As String) As Boolean Implements IWorkspace2.NameExists
             Get
                 Return Datasets.Exists(Function(t) String.Equals(t.Name, Name, StringComparison.OrdinalIgnoreCase))

@@ -1,0 +1,143 @@
+Imports System.IO
+Imports System.Windows.Forms
+Imports Xunit
+Imports ESRI.ArcGIS.Carto
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+Imports TestSupport
+
+Public Class ExportTests
+    ''' <summary>Two watersheds, each with its impact points (WSHDID = the watershed's HYDROID).</summary>
+    Private Shared Sub Build(ByVal s As ArcMapSession)
+        Dim w As IFeatureLayer = AddLayer(s, "ImpactWatershed", esriGeometryType.esriGeometryPolygon, "NAME", "HYDROID:int")
+        Dim p As IFeatureLayer = AddLayer(s, "ImpactPoint", esriGeometryType.esriGeometryPoint, "NAME", "WSHDID:int", "DESCRIPTION")
+        AddFeature(w, Square(0, 0, 10), "NAME", "Creek", "HYDROID", 1)
+        AddFeature(w, Square(10, 0, 10), "NAME", "River", "HYDROID", 2)
+        AddFeature(p, Pt(5, 5), "NAME", "P1", "WSHDID", 1, "DESCRIPTION", "spill at the bridge")
+        AddFeature(p, Pt(6, 6), "NAME", "P2", "WSHDID", 1, "DESCRIPTION", "culvert")
+        AddFeature(p, Pt(15, 5), "NAME", "P3", "WSHDID", 2, "DESCRIPTION", "outfall")
+    End Sub
+
+    Private Shared Function Run(ByVal s As ArcMapSession, ByVal outDir As String, ByVal outputType As Integer) As DialogDriver
+        Dim cmd As New ImpactAnalysis.ExportData
+        cmd.OnCreate(s.App)
+        Dim driver As New DialogDriver(
+            Sub(frm)
+                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput1").SelectedItem = "ImpactWatershed"
+                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput2").SelectedItem = "ImpactPoint"
+                DialogDriver.Click("OK")(frm)
+            End Sub,
+            Sub(frm)
+                Dim f As ImpactAnalysis.frmExportData = CType(frm, ImpactAnalysis.frmExportData)
+                f.txtOutputPath.Text = outDir
+                f.cboExportType.SelectedIndex = outputType
+                DialogDriver.Click("OK")(frm)
+            End Sub,
+            DialogDriver.Click("OK"))
+        driver.Run(Sub() cmd.OnClick())
+        Return driver
+    End Function
+
+    Private Shared Function Selected(ByVal s As ArcMapSession, ByVal where As String) As String
+        Build(s)
+        SelectWhere(CType(s.Map.Layer(1), IFeatureLayer), where)
+        Dim outDir As String = Path.Combine(s.Folder, "out")
+        Directory.CreateDirectory(outDir)
+        Return outDir
+    End Function
+
+    <Fact>
+    Public Sub ExportData_CopiesTheSelectedWatershedAndItsPointsToShapefiles()
+        Dim s As New ArcMapSession
+        Dim outDir As String = Selected(s, "HYDROID = 1")
+
+        Dim driver As DialogDriver = Run(s, outDir, 0)
+
+        Assert.Contains("Export Analysis Data: Export Analysis Data successfully completed!", driver.Texts)
+        Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactory().OpenFromFile(outDir, 0), IFeatureWorkspace)
+        Dim sheds As String() = Directory.GetFiles(outDir, "Creek_*_ImpactWatershed.shp")
+        Assert.Single(sheds)
+        Assert.Equal({"Creek"}, Values(CType(ws.OpenFeatureClass(Path.GetFileNameWithoutExtension(sheds(0))), ITable), "NAME"))
+        Dim pts As ITable = CType(ws.OpenFeatureClass(Path.GetFileNameWithoutExtension(Directory.GetFiles(outDir, "Creek_*_ImpactPoint.shp")(0))), ITable)
+        Assert.Equal({"P1", "P2"}, Values(pts, "NAME"))
+        ' DESCRIPTION is cut to the ten characters of a shapefile field name, and keeps its values.
+        Assert.Equal({"spill at the bridge", "culvert"}, Values(pts, "DESCRIPTIO"))
+    End Sub
+
+    <Fact>
+    Public Sub ExportData_ToADatabase_CopiesIntoANewMdbNamedByTheWatershed()
+        Dim s As New ArcMapSession
+        Dim outDir As String = Selected(s, "HYDROID = 2")
+
+        Dim driver As DialogDriver = Run(s, outDir, 1)
+        Assert.Contains("Export Analysis Data: Export Analysis Data successfully completed!", driver.Texts)
+        Assert.Empty(Directory.GetFiles(outDir, "*.shp"))
+        ' The stand-in keeps a database in memory, registered by its path.
+        Dim reg As IDictionary = CType(GetType(ESRI.ArcGIS.Geodatabase.MemWorkspace).GetField("Registry", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), IDictionary)
+        Dim mdb As String = reg.Keys.Cast(Of String)().Single(Function(k) k.StartsWith(outDir & "/River_") AndAlso k.EndsWith(".mdb"))
+        Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactory().OpenFromFile(mdb, 0), IFeatureWorkspace)
+        Assert.Equal({"P3"}, Values(CType(ws.OpenFeatureClass("ImpactPoint"), ITable), "NAME"))
+        Assert.Equal({"outfall"}, Values(CType(ws.OpenFeatureClass("ImpactPoint"), ITable), "DESCRIPTION"))
+    End Sub
+
+    <Fact>
+    Public Sub ExportData_WithoutOneSelectedWatershed_AsksForOneAndWritesNothing()
+        Dim s As New ArcMapSession
+        Dim outDir As String = Selected(s, "HYDROID > 0")
+
+        Dim driver As DialogDriver = Run(s, outDir, 0)
+
+        Assert.Contains(driver.Texts, Function(t) t.Contains("You must select one and only one feature to process from ImpactWatershed."))
+        Assert.Empty(Directory.GetFileSystemEntries(outDir))
+    End Sub
+
+    <Fact>
+    Public Sub ExportData_CancelledInItsForm_WritesNothing()
+        Dim s As New ArcMapSession
+        Dim outDir As String = Selected(s, "HYDROID = 1")
+        Dim cmd As New ImpactAnalysis.ExportData
+        cmd.OnCreate(s.App)
+        Dim driver As New DialogDriver(
+            Sub(frm)
+                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput1").SelectedItem = "ImpactWatershed"
+                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput2").SelectedItem = "ImpactPoint"
+                DialogDriver.Click("OK")(frm)
+            End Sub,
+            Sub(frm)
+                CType(frm, ImpactAnalysis.frmExportData).txtOutputPath.Text = outDir
+                DialogDriver.Click("Cancel")(frm)
+            End Sub)
+        driver.Run(Sub() cmd.OnClick())
+
+        Assert.Equal(2, driver.Texts.Count)
+        Assert.Empty(Directory.GetFileSystemEntries(outDir))
+    End Sub
+
+    <Fact>
+    Public Sub AHExportData_ExportsThroughTheChosenExport()
+        Dim s As New ArcMapSession
+        Dim outDir As String = Selected(s, "HYDROID = 1")
+        Dim cmd As New ImpactAnalysis.AHExportData
+        cmd.OnCreate(s.App)
+        Dim driver As New DialogDriver(
+            Sub(frm)
+                Assert.Equal("Watershed", CType(frm, ImpactAnalysis.frmSelectDataExport).cboExportType.SelectedItem)
+                DialogDriver.Click("OK")(frm)
+            End Sub,
+            Sub(frm)
+                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput1").SelectedItem = "ImpactWatershed"
+                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput2").SelectedItem = "ImpactPoint"
+                DialogDriver.Click("OK")(frm)
+            End Sub,
+            Sub(frm)
+                CType(frm, ImpactAnalysis.frmExportData).txtOutputPath.Text = outDir
+                DialogDriver.Click("OK")(frm)
+            End Sub,
+            DialogDriver.Click("OK"))
+        driver.Run(Sub() cmd.OnClick())
+
+        Assert.Contains("Export Data: Export Data successfully completed!", driver.Texts)
+        Assert.Single(Directory.GetFiles(outDir, "Creek_*_ImpactWatershed.shp"))
+        Assert.Single(Directory.GetFiles(outDir, "Creek_*_ImpactPoint.shp"))
+    End Sub
+End Class
