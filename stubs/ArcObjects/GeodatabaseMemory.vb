@@ -76,6 +76,7 @@ Namespace ESRI.ArcGIS.Geodatabase
                 all.AddRange(Datasets.Where(Function(t) t.FeatureDatasetOf Is Nothing))
                 all.AddRange(FeatureDatasets)
                 all.AddRange(Rasters)
+                all.AddRange(Networks)
                 Return New DatasetEnum(all.Where(Function(d) DatasetType = esriDatasetType.esriDTAny OrElse d.Type = DatasetType))
             End Get
         End Property

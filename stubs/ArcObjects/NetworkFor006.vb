@@ -181,3 +181,147 @@ Namespace ESRI.ArcGIS.NetworkAnalysis
         End Sub
     End Class
 End Namespace
+
+Namespace ESRI.ArcGIS.Geodatabase
+    Partial Public Class MemWorkspace
+        Friend ReadOnly Networks As New List(Of MemGeometricNetwork)
+        ''' <summary>The stand-in's way to build a geometric network (ArcMap's network loader is not
+        ''' rebuilt): the edges are the features of the given line classes.</summary>
+        Public Function CreateGeometricNetwork(ByVal sName As String, ByVal edgeClasses As IFeatureClass()) As IGeometricNetwork
+            Dim n As New MemGeometricNetwork(Me, sName, edgeClasses)
+            Networks.Add(n)
+            Return n
+        End Function
+    End Class
+
+    Public Class FeatureClassEnum
+        Implements IEnumFeatureClass
+        Private ReadOnly mItems As List(Of IFeatureClass)
+        Private mPos As Integer
+        Public Sub New(ByVal items As IEnumerable(Of IFeatureClass))
+            mItems = items.ToList()
+        End Sub
+        Public Function [Next]() As IFeatureClass Implements IEnumFeatureClass.Next
+            If mPos >= mItems.Count Then Return Nothing
+            mPos += 1
+            Return mItems(mPos - 1)
+        End Function
+        Public Sub Reset() Implements IEnumFeatureClass.Reset
+            mPos = 0
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' A geometric network: each feature of its edge classes is an edge (element ids from 1 in
+    ''' class and object id order), each distinct end point of an edge a junction (ids from 1).
+    ''' It has no weights. Tracing on it is not rebuilt: the solvers find no elements.
+    ''' </summary>
+    Public Class MemGeometricNetwork
+        Implements IGeometricNetwork, INetwork, INetElements, INetSchema, IDataset
+        Private ReadOnly mWorkspace As MemWorkspace
+        Private ReadOnly mName As String
+        Private ReadOnly mClasses As IFeatureClass()
+        Private ReadOnly mEdges As New List(Of Integer())         ' {class id, object id}
+        Private ReadOnly mJunctions As New List(Of IPoint)
+
+        Friend Sub New(ByVal ws As MemWorkspace, ByVal sName As String, ByVal classes As IFeatureClass())
+            mWorkspace = ws : mName = sName : mClasses = classes
+            For Each fc As IFeatureClass In classes
+                Dim cur As IFeatureCursor = fc.Search(Nothing, False)
+                Dim f As IFeature = cur.NextFeature
+                Do Until f Is Nothing
+                    mEdges.Add({fc.ObjectClassID, f.OID})
+                    Dim c As ICurve = CType(f.Shape, ICurve)
+                    For Each p As IPoint In {c.FromPoint, c.ToPoint}
+                        If JunctionAt(p) = 0 Then mJunctions.Add(p)
+                    Next
+                    f = cur.NextFeature
+                Loop
+            Next
+        End Sub
+
+        Private Function JunctionAt(ByVal p As IPoint) As Integer
+            Return mJunctions.FindIndex(Function(j) Math.Abs(j.X - p.X) < 0.000000001 AndAlso Math.Abs(j.Y - p.Y) < 0.000000001) + 1
+        End Function
+
+        Public ReadOnly Property Network As INetwork Implements IGeometricNetwork.Network
+            Get
+                Return Me
+            End Get
+        End Property
+        Public ReadOnly Property ClassesByType(ByVal FeatureType As esriFeatureType) As IEnumFeatureClass Implements IGeometricNetwork.ClassesByType
+            Get
+                Return New FeatureClassEnum(If(FeatureType = esriFeatureType.esriFTSimpleEdge, mClasses, New IFeatureClass() {}))
+            End Get
+        End Property
+        ''' <summary>The junction at the point; 0 when there is none.</summary>
+        Public ReadOnly Property JunctionElement(ByVal Point As IPoint) As Integer Implements IGeometricNetwork.JunctionElement
+            Get
+                Return JunctionAt(Point)
+            End Get
+        End Property
+        Public Function GetEID(ByVal UserClassID As Integer, ByVal UserID As Integer, ByVal UserSubID As Integer, ByVal ElementType As esriElementType) As Integer Implements INetElements.GetEID
+            If ElementType <> esriElementType.esriETEdge Then Return 0
+            Return mEdges.FindIndex(Function(e) e(0) = UserClassID AndAlso e(1) = UserID) + 1
+        End Function
+        ''' <summary>The class and object id of an edge; junctions belong to no feature here.</summary>
+        Public Sub QueryIDs(ByVal EID As Integer, ByVal ElementType As esriElementType, ByRef UserClassID As Integer, ByRef UserID As Integer, ByRef UserSubID As Integer) Implements INetElements.QueryIDs
+            UserClassID = 0 : UserID = 0 : UserSubID = 0
+            If ElementType = esriElementType.esriETEdge AndAlso EID >= 1 AndAlso EID <= mEdges.Count Then
+                UserClassID = mEdges(EID - 1)(0) : UserID = mEdges(EID - 1)(1)
+            End If
+        End Sub
+        Public ReadOnly Property WeightCount As Integer Implements INetSchema.WeightCount
+            Get
+                Return 0
+            End Get
+        End Property
+        Public ReadOnly Property Weight(ByVal WeightID As Integer) As INetWeight Implements INetSchema.Weight
+            Get
+                Return Nothing
+            End Get
+        End Property
+        Public ReadOnly Property WeightByName(ByVal WeightName As String) As INetWeight Implements INetSchema.WeightByName
+            Get
+                Return Nothing
+            End Get
+        End Property
+
+        Public ReadOnly Property Name As String Implements IDataset.Name, IDataset.BrowseName
+            Get
+                Return mName
+            End Get
+        End Property
+        Public ReadOnly Property Type As esriDatasetType Implements IDataset.Type
+            Get
+                Return esriDatasetType.esriDTGeometricNetwork
+            End Get
+        End Property
+        Public ReadOnly Property Category As String Implements IDataset.Category
+            Get
+                Return "Geometric Network"
+            End Get
+        End Property
+        Public ReadOnly Property Workspace As IWorkspace Implements IDataset.Workspace
+            Get
+                Return mWorkspace
+            End Get
+        End Property
+        Public Function CanDelete() As Boolean Implements IDataset.CanDelete
+            Return True
+        End Function
+        Public Sub Delete() Implements IDataset.Delete
+            mWorkspace.Networks.Remove(Me)
+        End Sub
+        Public ReadOnly Property Subsets As IEnumDataset Implements IDataset.Subsets
+            Get
+                Return New DatasetEnum(mClasses.Cast(Of IDataset)())
+            End Get
+        End Property
+        Public ReadOnly Property FullName As IName Implements IDataset.FullName
+            Get
+                Return New DatasetFullName(mWorkspace.PathName & "/" & mName)
+            End Get
+        End Property
+    End Class
+End Namespace
