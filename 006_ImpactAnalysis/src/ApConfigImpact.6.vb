@@ -802,7 +802,7 @@ Partial Public Class ApConfigImpact
                 write2Log("(pWorkspace)=" & pWorkspace.PathName, False, -1, True)
                 write2Log("(pUniqueIDGen is nothing)=" & (cPointID Is Nothing), False, -1, True)
             End If
-            lHydroID = cPointID.GetNextID(pWorkspace, FN_HYDROID)
+            lHydroID = cPointID.GetNextID(pWorkspace, FN_HYDROID, 2)
             If apMouthHydroID.index >= 0 Then
                 pDelinPnt.Value(apMouthHydroID.index) = lHydroID
             End If

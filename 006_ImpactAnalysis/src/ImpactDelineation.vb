@@ -397,8 +397,8 @@ Public Class ImpactDelineation
             ' the delineation produced no watershed or point.
             settings = ApConfigImpact.doGlobalDelineationWork(m_point, m_map, True, settings)
 
-            lWshdOID = ApConfigBasic.HashtableGetValue(settings, "MOID", -1, True)
-            lPntOID = ApConfigBasic.HashtableGetValue(settings, "PNTOID", -1, True)
+            lWshdOID = If(ApConfigBasic.HashtableGetValue(settings, "MOID", -1, True), -1)
+            lPntOID = If(ApConfigBasic.HashtableGetValue(settings, "PNTOID", -1, True), -1)
             'get the global watershed point id, and watershed OID
             If lWshdOID <> -1 And lPntOID <> -1 Then
                 Dim watershedLayer As ApLayer

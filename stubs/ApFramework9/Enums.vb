@@ -135,12 +135,12 @@ Namespace ApFramework9
         apCanOverwrite = 1
         ' 2: an existing dataset asks for another name
         apCanPrompt = 2
-        apPrompt = 2
         apSpecificName = 2
         ' 3: a feature class created when missing, else appended to after asking
         apCanAppendToFC = 3
         alcAppendExisting = 3
         apAppend = 3
+        apPrompt = 3
         AddFieldsToInputTable = 3
         PreStoredMerge = 3
         apSetNotUsed = 3
