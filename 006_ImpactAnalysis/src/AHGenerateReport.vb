@@ -123,6 +123,7 @@ Partial Public Class AHGenerateReport
             End If
             ' The chosen report name selects the ApReport node by TagName in the XPath below.
             m_activereportnode = report.cboReportType.SelectedItem
+            m_ReportNodePath = "FrameworkConfig/" & ApConfig.configNodeName("") & "/ApFunctions/ApFunction[@TagName='GenerateReport']/ApReports/ApReport[@TagName='" & m_activereportnode & "']"
 
             pnode = ApConfig.apProgMgr.GetFunctionParamNode(ApConfig.configNodeName(""), "GenerateReport", "ApReports/ApReport[@TagName='" & m_activereportnode & "']/ApFields[@TagName='Bookmarks']")
             If Not pnode Is Nothing Then

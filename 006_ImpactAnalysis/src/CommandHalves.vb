@@ -116,12 +116,8 @@ Friend Module ImpactWp
         doc.SaveAs(sFile)
         doc.Close()
         objWord.Quit()
-        ReportFile = sFile
         Return True
     End Function
-
-    ''' <summary>The file the last report was saved to.</summary>
-    Public ReportFile As String
 End Module
 
 Partial Public Class ComputePointParameter

@@ -612,7 +612,7 @@ ExitNextField:
             If Not dWshParams Is Nothing Then
                 For Each pApField In cApFields
                     pWshParam = dWshParams.GetValue(pApField.Name)
-                    sValue = pWshParam.Evaluate(Nothing, cApFields, False, "", dSupportingData, Nothing)
+                    If pWshParam IsNot Nothing Then sValue = pWshParam.Evaluate(Nothing, cApFields, False, "", dSupportingData, Nothing)
                 Next
             End If
 
