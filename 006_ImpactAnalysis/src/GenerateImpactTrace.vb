@@ -722,8 +722,10 @@ Public Class GenerateImpactTrace
 
                 ' The hashtable passes inputs to doRaindropTrace and is replaced by its return
                 ' value. The outputs read below are RETURNMSG, TRACEPATH, FIELDLIST,
-                ' DISTTONETWORK, CUTRACEPATHCURSOR and INTERSECTPOINT.
+                ' DISTTONETWORK, CUTRACEPATHCURSOR and INTERSECTPOINT; the previous point's
+                ' RETURNMSG is dropped first, since doRaindropTrace does not overwrite it.
                 pPoint = pFeature.ShapeCopy
+                IDHashtable.Remove("RETURNMSG")
 
                 'Run the raindrop trace
                 IDHashtable = ApConfigImpact.doRaindropTrace(pPoint, m_map, True, IDHashtable)

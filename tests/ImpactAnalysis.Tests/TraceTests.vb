@@ -79,7 +79,7 @@ Public Class TraceTests
                 ArcMapSession.Control(Of ComboBox)(frm, "cboApInput3").SelectedItem = "CUPolygon"
                 ArcMapSession.Control(Of TextBox)(frm, "txtApOutput1").Text = sOutput
                 DialogDriver.Click("OK")(frm)
-            End Sub, DialogDriver.Click("OK"), DialogDriver.Click("OK"), DialogDriver.Click("OK"))
+            End Sub, DialogDriver.Click("OK"), DialogDriver.Click("OK"), DialogDriver.Click("OK"), DialogDriver.Click("OK"))
         driver.Run(Sub() cmd.OnClick())
         Return driver
     End Function
@@ -105,16 +105,20 @@ Public Class TraceTests
         Dim s As New ArcMapSession
         Dim pts As IFeatureLayer = Build(s)
         AddFeature(pts, Pt(5, 30), "NAME", "P2", "HYDROID", 8)
-        SelectWhere(pts, "HYDROID = 8")
         Dim fdr As String = Path.Combine(s.Folder, "cu", "0101")
         Directory.CreateDirectory(fdr)
         File.WriteAllText(Path.Combine(fdr, "Fdr.asc"), "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf & "cellsize 10" & vbLf & "1 1" & vbLf & "1 1" & vbLf)
 
         Dim driver As DialogDriver = RunGenerate(s)
 
-        ' No network line lies near the point: the path to the network is sought down the flow
-        ' directions of its unit, which needs the Spatial Analyst licence; the job reports that.
-        Assert.Contains(driver.Texts, Function(t) t.StartsWith("Generate Impact Trace: System.Runtime.InteropServices.COMException") AndAlso t.Contains("The Spatial Analyst licence is not available"))
+        ' P1 lies on the network line: its trace finds nothing. No network line lies near P2: the
+        ' path to the network is sought down the flow directions of its unit, which needs the
+        ' Spatial Analyst licence; the job reports each point's own message.
+        Assert.Equal(5, driver.Texts.Count)
+        Assert.Equal("Generate Impact Trace: Trace does not return any feature.", driver.Texts(2))
+        Assert.StartsWith("Generate Impact Trace: System.Runtime.InteropServices.COMException", driver.Texts(3))
+        Assert.Contains("The Spatial Analyst licence is not available", driver.Texts(3))
+        Assert.Equal({7, 8}, Values(Layer(s, "ImpactTrace"), "IMPACTID").Select(Function(v) CInt(v)))
         Assert.Contains("Generate Impact Trace: Generate Impact Trace successfully completed", driver.Texts)
     End Sub
 
