@@ -61,7 +61,8 @@ Friend Module ImpactWp
     ''' <summary>
     ''' Writes the report of one feature: the title and date, a table of the report fields (the
     ''' ApFields under sReportNodePath, else all attribute fields) with the feature's values, and
-    ''' for every other feature layer of apLayers a table of its features that touch the feature.
+    ''' a map picture of the report layer around the feature, and for every other feature layer of
+    ''' apLayers a table of its features that touch the feature.
     ''' The document is saved as a text file in ReportDir (else the temp folder), named by the
     ''' feature's NAME and the time; True when it is written.
     ''' </summary>
@@ -93,6 +94,12 @@ Friend Module ImpactWp
             Next
         End If
         ImpactUtilities.CreateTableFromRecordset(objWord, doc.Range(), Nothing, sText)
+
+        ' The map of the report layer around the feature, as a 96 dpi bitmap.
+        Dim pReportLayer As IFeatureLayer = TryCast(apLayers.GetApLayerByTagName("REPORTLAYER").pLayer, IFeatureLayer)
+        Dim pMxDoc As ESRI.ArcGIS.ArcMapUI.IMxDocument = CType(ApConfig.pApp.Document, ESRI.ArcGIS.ArcMapUI.IMxDocument)
+        Dim sImage As String = ImpactUtilities.ExportView2Image(pMxDoc, pMxDoc.FocusMap, pReportLayer, 96, pFeature.Shape.Envelope, ".bmp", 6)
+        If sImage <> "" Then doc.Range().InlineShapes.AddPicture(sImage)
 
         For Each l As ApLayer In apLayers
             Dim fl As IFeatureLayer = TryCast(l.pLayer, IFeatureLayer)

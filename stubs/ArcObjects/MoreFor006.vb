@@ -344,7 +344,8 @@ Namespace ESRI.ArcGIS.Carto
     End Interface
     ''' <summary>A frame on the page that shows a map.</summary>
     Public Class MapFrame
-        Implements IMapFrame
+        Implements IMapFrame, IElementProperties
+        Public Property Name As String = "" Implements IElementProperties.Name
         Public Property Geometry As IGeometry Implements IElement.Geometry
         Public Property Map As IMap Implements IMapFrame.Map
     End Class

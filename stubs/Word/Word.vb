@@ -74,6 +74,7 @@ Namespace Microsoft.Office.Interop.Word
         Public Sub InsertAfter(ByVal s As String)
             Text &= s
         End Sub
+        Public ReadOnly Property InlineShapes As New InlineShapes(Me)
         Public Sub InsertParagraphAfter()
             Text &= vbCr
         End Sub
@@ -90,6 +91,18 @@ Namespace Microsoft.Office.Interop.Word
             End If
             Return t
         End Function
+    End Class
+
+    ''' <summary>The pictures of a range: each is kept as a line naming its file.</summary>
+    Public Class InlineShapes
+        Private ReadOnly mRange As Range
+        Friend Sub New(ByVal r As Range)
+            mRange = r
+        End Sub
+        Public Sub AddPicture(ByVal FileName As String, Optional ByVal LinkToFile As Object = Nothing, Optional ByVal SaveWithDocument As Object = Nothing)
+            If Not System.IO.File.Exists(FileName) Then Throw New System.IO.FileNotFoundException("The picture was not found.", FileName)
+            mRange.InsertAfter("[Picture: " & FileName & "]" & vbCr)
+        End Sub
     End Class
 
     Public Class Cell

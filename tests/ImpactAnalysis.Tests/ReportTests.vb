@@ -47,6 +47,10 @@ Public Class ReportTests
         Assert.Contains("Name" & vbTab & "River" & vbCrLf & "Description" & vbTab & "lower river" & vbCrLf & "HydroID" & vbTab & "2" & vbCrLf, report)
         Assert.Contains("ImpactPoint" & vbCrLf & "OBJECTID" & vbTab & "NAME" & vbTab & "WSHDID" & vbCrLf & "2" & vbTab & "P3" & vbTab & "2" & vbCrLf, report)
         Assert.DoesNotContain("P1", report)
+        ' The map of the report layer, exported and resized into an image file.
+        Dim m As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(report, "\[Picture: (.*\.bmp)\]")
+        Assert.True(m.Success, report)
+        Assert.True(New FileInfo(m.Groups(1).Value).Length > 0)
     End Sub
 
     <Fact>
