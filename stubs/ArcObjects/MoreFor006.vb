@@ -259,9 +259,8 @@ Namespace ESRI.ArcGIS.esriSystem
         Public Function ValueToString(ByVal Value As Double) As String Implements INumberFormat.ValueToString
             Dim s As String
             If RoundingOption = esriRoundingOptionEnum.esriRoundNumberOfDecimals Then
-                s = Math.Round(Value, RoundingValue).ToString(If(UseSeparator, "N", "F") & If(ZeroPad, RoundingValue, 0).ToString() & If(ZeroPad, "", ""), Globalization.CultureInfo.InvariantCulture)
-                If Not ZeroPad AndAlso UseSeparator Then s = Math.Round(Value, RoundingValue).ToString("#,##0." & New String("#"c, Math.Max(RoundingValue, 1)), Globalization.CultureInfo.InvariantCulture).TrimEnd("."c)
-                If Not ZeroPad AndAlso Not UseSeparator Then s = Math.Round(Value, RoundingValue).ToString(Globalization.CultureInfo.InvariantCulture)
+                Dim sDecimals As String = If(RoundingValue > 0, "." & New String(If(ZeroPad, "0"c, "#"c), RoundingValue), "")
+                s = Math.Round(Value, RoundingValue).ToString(If(UseSeparator, "#,##0", "0") & sDecimals, Globalization.CultureInfo.InvariantCulture)
             Else
                 s = Value.ToString("G" & Math.Max(RoundingValue, 1), Globalization.CultureInfo.InvariantCulture)
             End If
