@@ -10,12 +10,19 @@ Public Class ExportTests
     ''' <summary>Two watersheds, each with its impact points (WSHDID = the watershed's HYDROID).</summary>
     Private Shared Sub Build(ByVal s As ArcMapSession)
         Dim w As IFeatureLayer = AddLayer(s, "ImpactWatershed", esriGeometryType.esriGeometryPolygon, "NAME", "HYDROID:int")
-        Dim p As IFeatureLayer = AddLayer(s, "ImpactPoint", esriGeometryType.esriGeometryPoint, "NAME", "WSHDID:int", "DESCRIPTION")
+        Dim p As IFeatureLayer = AddLayer(s, "ImpactPoint", esriGeometryType.esriGeometryPoint, "NAME", "WSHDID:int", "DESCRIPTION", "HYDROID:int")
+        Dim t As IFeatureLayer = AddLayer(s, "ImpactTrace", esriGeometryType.esriGeometryPolyline, "IMPACTID:int")
+        Dim notes As ITable = s.AddTable("PointNotes", "POINTID:int", "NOTE")
         AddFeature(w, Square(0, 0, 10), "NAME", "Creek", "HYDROID", 1)
         AddFeature(w, Square(10, 0, 10), "NAME", "River", "HYDROID", 2)
-        AddFeature(p, Pt(5, 5), "NAME", "P1", "WSHDID", 1, "DESCRIPTION", "spill at the bridge")
-        AddFeature(p, Pt(6, 6), "NAME", "P2", "WSHDID", 1, "DESCRIPTION", "culvert")
-        AddFeature(p, Pt(15, 5), "NAME", "P3", "WSHDID", 2, "DESCRIPTION", "outfall")
+        AddFeature(p, Pt(5, 5), "NAME", "P1", "WSHDID", 1, "DESCRIPTION", "spill at the bridge", "HYDROID", 11)
+        AddFeature(p, Pt(6, 6), "NAME", "P2", "WSHDID", 1, "DESCRIPTION", "culvert", "HYDROID", 12)
+        AddFeature(p, Pt(15, 5), "NAME", "P3", "WSHDID", 2, "DESCRIPTION", "outfall", "HYDROID", 13)
+        Dim line As New Polyline
+        line.AddPoint(Pt(5, 5)) : line.AddPoint(Pt(5, -5))
+        AddFeature(t, line, "IMPACTID", 11)
+        ArcMapSession.AddRow(notes, "POINTID", 12, "NOTE", "seen from the road")
+        ArcMapSession.AddRow(notes, "POINTID", 13, "NOTE", "sampled")
     End Sub
 
     Private Shared Function Run(ByVal s As ArcMapSession, ByVal outDir As String, ByVal outputType As Integer) As DialogDriver
@@ -40,7 +47,7 @@ Public Class ExportTests
 
     Private Shared Function Selected(ByVal s As ArcMapSession, ByVal where As String) As String
         Build(s)
-        SelectWhere(CType(s.Map.Layer(1), IFeatureLayer), where)
+        SelectWhere(CType(ArcHydroNet.ApConfig.apProgMgr.pUtils.GetpLayerByName(s.Map, "ImpactWatershed"), IFeatureLayer), where)
         Dim outDir As String = Path.Combine(s.Folder, "out")
         Directory.CreateDirectory(outDir)
         Return outDir
@@ -52,7 +59,6 @@ Public Class ExportTests
         Dim outDir As String = Selected(s, "HYDROID = 1")
 
         Dim driver As DialogDriver = Run(s, outDir, 0)
-
         Assert.Contains("Export Analysis Data: Export Analysis Data successfully completed!", driver.Texts)
         Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactory().OpenFromFile(outDir, 0), IFeatureWorkspace)
         Dim sheds As String() = Directory.GetFiles(outDir, "Creek_*_ImpactWatershed.shp")
@@ -62,6 +68,11 @@ Public Class ExportTests
         Assert.Equal({"P1", "P2"}, Values(pts, "NAME"))
         ' DESCRIPTION is cut to the ten characters of a shapefile field name, and keeps its values.
         Assert.Equal({"spill at the bridge", "culvert"}, Values(pts, "DESCRIPTIO"))
+        ' The points' traces and notes, related through the points' HYDROID.
+        Dim traces As ITable = CType(ws.OpenFeatureClass(Path.GetFileNameWithoutExtension(Directory.GetFiles(outDir, "Creek_*_ImpactTrace.shp")(0))), ITable)
+        Assert.Equal({11}, Values(traces, "IMPACTID").Select(Function(v) CInt(v)))
+        Dim notes As ITable = ws.OpenTable(Path.GetFileNameWithoutExtension(Directory.GetFiles(outDir, "Creek_*_PointNotes.dbf")(0)))
+        Assert.Equal({"seen from the road"}, Values(notes, "NOTE"))
     End Sub
 
     <Fact>
