@@ -28,9 +28,7 @@ Imports ApDataObjects
 ''' ArcMap tool. OnClick binds layers and reads the config, OnMouseDown records the impact point,
 ''' and OnMouseUp traces the watershed and writes the user's attributes.
 ''' </summary>
-<Guid("90fbf635-c49a-42ea-8915-d4b152f96479"), _
-	ClassInterface(ClassInterfaceType.None), _
-	ComClass(ImpactDelineation.ClassId, ImpactDelineation.InterfaceId, ImpactDelineation.EventsId)> _
+<ComClass(ImpactDelineation.ClassId, ImpactDelineation.InterfaceId, ImpactDelineation.EventsId)> _
 Public Class ImpactDelineation
     Inherits BaseTool
 #Region "COM GUIDs"
@@ -399,8 +397,8 @@ Public Class ImpactDelineation
             ' the delineation produced no watershed or point.
             settings = ApConfigImpact.doGlobalDelineationWork(m_point, m_map, True, settings)
 
-            lWshdOID = ApConfigBasic.HashtableGetValue(settings, "MOID", -1, True)
-            lPntOID = ApConfigBasic.HashtableGetValue(settings, "PNTOID", -1, True)
+            lWshdOID = If(ApConfigBasic.HashtableGetValue(settings, "MOID", -1, True), -1)
+            lPntOID = If(ApConfigBasic.HashtableGetValue(settings, "PNTOID", -1, True), -1)
             'get the global watershed point id, and watershed OID
             If lWshdOID <> -1 And lPntOID <> -1 Then
                 Dim watershedLayer As ApLayer
