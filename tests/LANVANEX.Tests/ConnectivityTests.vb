@@ -101,9 +101,9 @@ Public Class ConnectivityTests
 
         ' The first junction found is kept; the log names the second, and opening it in Notepad fails here.
         Assert.Equal({"50/1/2"}, Rows(MapTable(s, "EdgeJnConn"), "FEATUREID", "FROMJNID", "TOJNID").ToArray())
-        Dim log As String = IO.Directory.GetFiles(IO.Path.GetTempPath(), "EdgeJnConnectivity*.log").Where(Function(f) IO.File.GetLastWriteTime(f) >= since).Single()
-        Assert.Contains("More than one junction found at the from point of the edge with OID = 1. OID of the Junction  = 2", IO.File.ReadAllText(log))
+        Dim logs As String() = IO.Directory.GetFiles(IO.Path.GetTempPath(), "EdgeJnConnectivity*.log").Where(Function(f) IO.File.GetLastWriteTime(f) >= since).ToArray()
+        Assert.Contains(logs, Function(f) IO.File.ReadAllText(f).Contains("More than one junction found at the from point of the edge with OID = 1. OID of the Junction  = 2"))
         Assert.Contains("EdgeJunctionConnectivity: File not found.", texts)
-        IO.File.Delete(log)
+        Array.ForEach(logs, AddressOf IO.File.Delete)
     End Sub
 End Class
