@@ -55,7 +55,7 @@ Public Class MainForm
         MainMenuStrip = menu
         AddHandler mMap.Paint, AddressOf PaintMap
         AddHandler mMap.MouseDown, Sub(s, e) If mActiveTool IsNot Nothing Then SetDisplay() : mActiveTool.OnMouseDown(ButtonOf(e), 0, e.X, e.Y)
-        AddHandler mMap.MouseUp, Sub(s, e) If mActiveTool IsNot Nothing Then SetDisplay() : mActiveTool.OnMouseUp(ButtonOf(e), 0, e.X, e.Y)
+        AddHandler mMap.MouseUp, Sub(s, e) If mActiveTool IsNot Nothing Then SetDisplay() : mActiveTool.OnMouseUp(ButtonOf(e), 0, e.X, e.Y) : If e.Button = MouseButtons.Right Then mActiveTool.OnContextMenu(e.X, e.Y)
         Dim timer As New Timer With {.Interval = 300}
         AddHandler timer.Tick, AddressOf RefreshState
         timer.Start()

@@ -209,6 +209,14 @@ Namespace ESRI.ArcGIS.Framework
             Items.Insert(If(TypeOf index Is Integer, Math.Min(CInt(index), Items.Count), Items.Count), item)
             Return item
         End Function
+        ''' <summary>The pop-up menu on screen now, Nothing when none is: a caller on the UI thread (a
+        ''' timer, as a dialog is driven) can click one of its items while Popup waits.</summary>
+        Public Shared ReadOnly Property Shown As System.Windows.Forms.ContextMenuStrip
+            Get
+                Return mShown
+            End Get
+        End Property
+        Private Shared mShown As System.Windows.Forms.ContextMenuStrip
         Public Function Popup(Optional ByVal X As Integer = 0, Optional ByVal Y As Integer = 0) As ICommandItem Implements ICommandBar.Popup
             Dim menu As New System.Windows.Forms.ContextMenuStrip
             Dim chosen As ICommandItem = Nothing
@@ -217,11 +225,17 @@ Namespace ESRI.ArcGIS.Framework
                 menu.Items.Add(it.Name, Nothing, Sub() chosen = c)
             Next
             ' As in ArcMap, Popup returns once the menu is closed, after the chosen command ran.
-            menu.Show(System.Windows.Forms.Cursor.Position)
-            While menu.Visible
-                System.Windows.Forms.Application.DoEvents()
-                System.Threading.Thread.Sleep(10)
-            End While
+            mShown = menu
+            Try
+                menu.Show(System.Windows.Forms.Cursor.Position)
+                While menu.Visible
+                    System.Windows.Forms.Application.DoEvents()
+                    System.Threading.Thread.Sleep(10)
+                End While
+            Finally
+                mShown = Nothing
+                menu.Dispose()
+            End Try
             If chosen IsNot Nothing Then chosen.Execute()
             Return chosen
         End Function
