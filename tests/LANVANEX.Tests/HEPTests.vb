@@ -11,7 +11,7 @@ Imports TestSupport
 
 Public Class HEPTests
     ''' <summary>The HEP layers over a 10 x 10 DEM of value 50: a junction (HYDROCODE J1, HYDROID 7), an edge,
-    ''' the HEP points with SUBELEMENT_TYPE as subtype field (1 PIPE, 2 BRIDGE PIER), the HEP lines and the PIPE_BARREL table.</summary>
+    ''' the HEP points with SUBELEMENT_TYPE as subtype field (1 PIPE, 2 BRIDGE PIER, 3 BRIDGE DECK), the HEP lines and the PIPE_BARREL table.</summary>
     Friend Shared Function HEPSession() As ArcMapSession
         Dim s As New ArcMapSession
         s.AddRasterLayer("RawDEM", 10, 1, Function(r, c) 50)
@@ -25,6 +25,7 @@ Public Class HEPTests
         st.SubtypeFieldName = "SUBELEMENT_TYPE"
         st.AddSubtype(1, "PIPE")
         st.AddSubtype(2, "BRIDGE PIER")
+        st.AddSubtype(3, "BRIDGE DECK")
         Layer(s, "HEP_LINE", esriGeometryType.esriGeometryPolyline, "SUBELEMENTID:int")
         s.AddTable("PIPE_BARREL", "HYDROID:int", "HYDROCODE", "SUBELEMENT_INDEX_CNT:int", "USINVERT:double", "DSINVERT:double")
         s.AddTable("BRIDGE", "HYDROID:int", "HYDROCODE", "SUBELEMENT_INDEX_CNT:int")
@@ -67,6 +68,25 @@ Public Class HEPTests
     Friend Shared Function ClickAt(ByVal tool As ESRI.ArcGIS.SystemUI.ITool, ByVal x As Double, ByVal y As Double, ParamArray steps As Action(Of Form)()) As DialogDriver
         Dim d As New DialogDriver(steps)
         d.Run(Sub() tool.OnMouseDown(1, 0, CInt(x * 10), CInt(100 - y * 10)))
+        Return d
+    End Function
+
+    ''' <summary>A right click of the tool: the item of its pop-up menu with that text is clicked, then its dialogs are answered by the steps.</summary>
+    Friend Shared Function RightClick(ByVal tool As ESRI.ArcGIS.SystemUI.ITool, ByVal sItem As String, ParamArray steps As Action(Of Form)()) As DialogDriver
+        Dim d As New DialogDriver(steps)
+        Dim t As New Timer With {.Interval = 50}
+        AddHandler t.Tick, Sub()
+                               Dim m As ContextMenuStrip = CommandBar.Shown
+                               If m Is Nothing Then Return
+                               t.Stop()
+                               m.Items.Cast(Of ToolStripItem)().First(Function(i) i.Text = sItem).PerformClick()
+                           End Sub
+        t.Start()
+        Try
+            d.Run(Sub() tool.OnContextMenu(50, 50))
+        Finally
+            t.Dispose()
+        End Try
         Return d
     End Function
 
@@ -180,5 +200,65 @@ Public Class BridgeTests
         Assert.Equal({"J1/2/1/50/1/7"}, Rows(CType(hep, ITable), "HYDROCODE", "SUBELEMENT_TYPE", "SUBELEMENT_INDEX_CNT", "ELEMENTZ", "SUBELEMENTID", "JUNCTIONID").ToArray())
         Assert.Equal({"1/J1/1"}, Rows(MapTable(s, "BRIDGE"), "HYDROID", "HYDROCODE", "SUBELEMENT_INDEX_CNT").ToArray())
         Assert.False(LANVANEX.ApConfigLANVANEX.BOOL_BRIDGE_FINISH)
+    End Sub
+
+    ''' <summary>The Create HEP Bridge Type tool with BRIDGE DECK picked, after left clicks at the map points (x1, y1, x2, y2, ...).</summary>
+    Private Shared Function DeckClicks(ByVal s As ArcMapSession, ParamArray xy As Double()) As ESRI.ArcGIS.SystemUI.ITool
+        HEPTests.SelectFirst(s, "HydroJunction")
+        HEPTests.PickHEP(s, "BRIDGE DECK")
+        Dim tool As ESRI.ArcGIS.SystemUI.ITool = CType(CType(s.App.CurrentTool, CommandItem).Command, ESRI.ArcGIS.SystemUI.ITool)
+        CType(tool, ESRI.ArcGIS.SystemUI.ICommand).OnClick()
+        HEPTests.ClickAt(tool, xy(0), xy(1), AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("OK"))
+        For i As Integer = 2 To xy.Length - 1 Step 2
+            HEPTests.ClickAt(tool, xy(i), xy(i + 1), DialogDriver.Click("OK"))
+        Next
+        Return tool
+    End Function
+
+    <Fact>
+    Public Sub CreateHEPBridge_ADeckFinishedFromItsMenuStoresItsBridgeRowAndStampsThePoints()
+        Dim s As ArcMapSession = HEPTests.HEPSession()
+        Dim tool As ESRI.ArcGIS.SystemUI.ITool = DeckClicks(s, 2, 3, 6, 3)
+        Dim hep As ITable = CType(HEPTests.FeatureClass(s, "HYDRAULIC_ELEMENT_POINT"), ITable)
+        ' Until Finish the points wait with no subelement and no bridge row.
+        Assert.Equal({"J1/3/1//7", "J1/3/1//7"}, Rows(hep, "HYDROCODE", "SUBELEMENT_TYPE", "SUBELEMENT_INDEX_CNT", "SUBELEMENTID", "JUNCTIONID").ToArray())
+        Assert.Empty(Rows(MapTable(s, "BRIDGE"), "HYDROID"))
+
+        Dim d As DialogDriver = HEPTests.RightClick(tool, "Finish", DialogDriver.Click("OK"))
+
+        ' Finish opens the bridge row's form; the row gets a new HydroID, the junction's code and the deck's index, and both points its HydroID.
+        Assert.Equal({"SubElement Table - BRIDGE DECK: "}, d.Texts)
+        Assert.Equal({"1/J1/1"}, Rows(MapTable(s, "BRIDGE"), "HYDROID", "HYDROCODE", "SUBELEMENT_INDEX_CNT").ToArray())
+        Assert.Equal({"J1/3/1/50/1/7", "J1/3/1/50/1/7"}, Rows(hep, "HYDROCODE", "SUBELEMENT_TYPE", "SUBELEMENT_INDEX_CNT", "ELEMENTZ", "SUBELEMENTID", "JUNCTIONID").ToArray())
+        Assert.Equal({"2,3", "6,3"}, {1, 2}.Select(Function(oid) CType(CType(hep, IFeatureClass).GetFeature(oid).Shape, IPoint)).Select(Function(p) p.X & "," & p.Y).ToArray())
+        Assert.False(LANVANEX.ApConfigLANVANEX.BOOL_BRIDGE_FINISH)
+    End Sub
+
+    <Fact>
+    Public Sub CreateHEPBridge_CancelFromItsMenuDeletesThePendingPointsOnlyWhenConfirmed()
+        Dim s As ArcMapSession = HEPTests.HEPSession()
+        Dim tool As ESRI.ArcGIS.SystemUI.ITool = DeckClicks(s, 2, 3, 6, 3)
+        Dim hep As ITable = CType(HEPTests.FeatureClass(s, "HYDRAULIC_ELEMENT_POINT"), ITable)
+
+        ' Answering No keeps the points.
+        Dim d As DialogDriver = HEPTests.RightClick(tool, "Cancel", DialogDriver.Click("No"))
+        Assert.Equal({"LANVANEX: Digitized HEPs will be deleted. Do you want to continue?"}, d.Texts)
+        Assert.Equal(2, Rows(hep, "HYDROCODE").Count)
+
+        HEPTests.RightClick(tool, "Cancel", DialogDriver.Click("Yes"))
+        Assert.Empty(Rows(hep, "HYDROCODE"))
+        Assert.Empty(Rows(MapTable(s, "BRIDGE"), "HYDROID"))
+        Assert.False(LANVANEX.ApConfigLANVANEX.BOOL_BRIDGE_CANCEL)
+    End Sub
+
+    <Fact>
+    Public Sub CreateHEPBridge_ACancelledBridgeFormAfterFinishDropsTheRowAndThePoints()
+        Dim s As ArcMapSession = HEPTests.HEPSession()
+        Dim tool As ESRI.ArcGIS.SystemUI.ITool = DeckClicks(s, 2, 3, 6, 3)
+
+        HEPTests.RightClick(tool, "Finish", DialogDriver.Click("Cancel"))
+
+        Assert.Empty(Rows(MapTable(s, "BRIDGE"), "HYDROID"))
+        Assert.Empty(Rows(CType(HEPTests.FeatureClass(s, "HYDRAULIC_ELEMENT_POINT"), ITable), "HYDROCODE"))
     End Sub
 End Class
