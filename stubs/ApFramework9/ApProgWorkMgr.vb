@@ -319,31 +319,7 @@ Namespace ApFramework9
         Public Function CreateUniqueIdTables(ByVal pWorkspace As IWorkspace, ByVal sNamespace As Object, ByVal sComponent As Object,
                                              ByVal sLayerKeyField As String, ByVal sIDField As String, ByVal sLayerNameField As String,
                                              ByVal sUnused As String, ByVal sIDNameField As String) As Boolean
-            Dim fws As IFeatureWorkspace = CType(pWorkspace, IFeatureWorkspace)
-            If mUtils.GetpTableInWorkspace(pWorkspace, "APUNIQUEID") Is Nothing Then
-                Dim t As ITable = fws.CreateTable("APUNIQUEID", NewFields({sIDNameField, "LASTID"}), Nothing, Nothing, "")
-                For Each sName As String In {sIDField, "OTHERS"}
-                    Dim r As IRow = t.CreateRow()
-                    r.Value(t.FindField(sIDNameField)) = sName
-                    r.Value(t.FindField("LASTID")) = 0
-                    r.Store()
-                Next
-            End If
-            If mUtils.GetpTableInWorkspace(pWorkspace, "LAYERKEYTABLE") Is Nothing Then
-                fws.CreateTable("LAYERKEYTABLE", NewFields({sLayerNameField, sLayerKeyField, sIDNameField}), Nothing, Nothing, "")
-            End If
-            Return True
-        End Function
-
-        Private Shared Function NewFields(ByVal names As String()) As IFields
-            Dim flds As IFieldsEdit = New Fields
-            For Each s As String In names
-                Dim f As IFieldEdit = New Field
-                f.Name_2 = s
-                If s = "LASTID" Then f.Type_2 = esriFieldType.esriFieldTypeInteger
-                flds.AddField(f)
-            Next
-            Return flds
+            Return mUtils.CreateIdTables(pWorkspace, sLayerKeyField, sIDField, sLayerNameField, sIDNameField)
         End Function
 
         ''' <summary>Records an output layer's key in the layer key table (one row per layer name).</summary>

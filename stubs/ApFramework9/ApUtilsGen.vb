@@ -271,6 +271,37 @@ Namespace ApFramework9
             Return CType(GetDatasetByName(0, "", "*", sName, esriDatasetType.esriDTFeatureClass, pWorkspace), IFeatureClass)
         End Function
 
+        ''' <summary>Makes the counter table APUNIQUEID (IDNAME, LASTID, with the HYDROID and OTHERS
+        ''' counters at 0) and the layer key table LAYERKEYTABLE where the workspace lacks them.</summary>
+        Friend Function CreateIdTables(ByVal pWorkspace As IWorkspace, ByVal sLayerKeyField As String, ByVal sIDField As String,
+                                       ByVal sLayerNameField As String, ByVal sIDNameField As String) As Boolean
+            Dim fws As IFeatureWorkspace = CType(pWorkspace, IFeatureWorkspace)
+            If GetpTableInWorkspace(pWorkspace, "APUNIQUEID") Is Nothing Then
+                Dim t As ITable = fws.CreateTable("APUNIQUEID", NewFields({sIDNameField, "LASTID"}), Nothing, Nothing, "")
+                For Each sName As String In {sIDField, "OTHERS"}
+                    Dim r As IRow = t.CreateRow()
+                    r.Value(t.FindField(sIDNameField)) = sName
+                    r.Value(t.FindField("LASTID")) = 0
+                    r.Store()
+                Next
+            End If
+            If GetpTableInWorkspace(pWorkspace, "LAYERKEYTABLE") Is Nothing Then
+                fws.CreateTable("LAYERKEYTABLE", NewFields({sLayerNameField, sLayerKeyField, sIDNameField}), Nothing, Nothing, "")
+            End If
+            Return True
+        End Function
+
+        Private Shared Function NewFields(ByVal names As String()) As IFields
+            Dim flds As IFieldsEdit = New Fields
+            For Each s As String In names
+                Dim f As IFieldEdit = New Field
+                f.Name_2 = s
+                If s = "LASTID" Then f.Type_2 = esriFieldType.esriFieldTypeInteger
+                flds.AddField(f)
+            Next
+            Return flds
+        End Function
+
         ''' <summary>The table or feature class of that name in the workspace; Nothing when there is none.</summary>
         Public Function GetpTableInWorkspace(ByVal pWorkspace As IWorkspace, ByVal sName As String) As ITable
             If pWorkspace Is Nothing Then Return Nothing
@@ -356,7 +387,7 @@ Namespace ApFramework9
             End If
             ' A geodatabase that gets a new feature class is set up to give HydroIDs.
             Dim ws As IWorkspace = If(TypeOf pContainer Is IFeatureDataset, CType(pContainer, IDataset).Workspace, TryCast(pContainer, IWorkspace))
-            If ws IsNot Nothing AndAlso ws.Type <> esriWorkspaceType.esriFileSystemWorkspace Then Call New ApProgWorkMgr().CreateUniqueIdTables(ws, Nothing, Nothing, "LAYERKEY", "HYDROID", "LAYERNAME", "", "IDNAME")
+            If ws IsNot Nothing AndAlso ws.Type <> esriWorkspaceType.esriFileSystemWorkspace Then CreateIdTables(ws, "LAYERKEY", "HYDROID", "LAYERNAME", "IDNAME")
             If TypeOf pContainer Is IFeatureDataset Then
                 Return CType(pContainer, IFeatureDataset).CreateFeatureClass(sName, flds, pCLSID, pEXTCLSID, featureType, sShapeName, sKeyword)
             End If
