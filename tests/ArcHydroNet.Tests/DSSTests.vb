@@ -11,11 +11,7 @@ Public Class DSSTests
         Dim s As New ArcMapSession
         Dim gauges As IFeatureLayer = s.AddFeatureLayer("Gauges", esriGeometryType.esriGeometryPoint, "NAME", "HYDROID")
         For i As Integer = 1 To 2
-            Dim f As IFeature = gauges.FeatureClass.CreateFeature()
-            f.Shape = New ESRI.ArcGIS.Geometry.Point With {.X = i * 10, .Y = 5}
-            f.Value(f.Fields.FindField("NAME")) = "G" & i
-            f.Value(f.Fields.FindField("HYDROID")) = CStr(100 + i)
-            f.Store()
+            AddFeature(gauges.FeatureClass, Pt(i * 10, 5), "NAME", "G" & i, "HYDROID", CStr(100 + i))
         Next
         Dim ts As ITable = s.AddTable("TimeSeries", "FEATUREID:int", "TSTYPEID:int", "TSDATETIME:date", "TSVALUE:double")
         For i As Integer = 1 To 2

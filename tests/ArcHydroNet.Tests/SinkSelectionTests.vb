@@ -8,26 +8,9 @@ Imports TestSupport
 Public Class SinkSelectionTests
     ''' <summary>A polygon layer Sinks with one square per fill depth, the other fill values 100.</summary>
     Private Shared Function Sinks(ByVal s As ArcMapSession, ParamArray depths As Double()) As IFeatureLayer
-        Dim layer As IFeatureLayer = s.AddFeatureLayer("Sinks", esriGeometryType.esriGeometryPolygon)
-        Dim fc As IFeatureClass = layer.FeatureClass
-        For Each f As String In {"FILLDEPTH", "FILLAREA", "FILLVOLUME", "DRAINAREA"}
-            Dim fe As IFieldEdit = New Field
-            fe.Name_2 = f : fe.Type_2 = esriFieldType.esriFieldTypeDouble
-            fc.AddField(fe)
-        Next
+        Dim layer As IFeatureLayer = s.AddFeatureLayer("Sinks", esriGeometryType.esriGeometryPolygon, "FILLDEPTH:double", "FILLAREA:double", "FILLVOLUME:double", "DRAINAREA:double")
         For i As Integer = 0 To depths.Length - 1
-            Dim pg As New Polygon
-            For Each xy As Double() In {New Double() {i, 0}, New Double() {i, 1}, New Double() {i + 1, 1}, New Double() {i + 1, 0}}
-                pg.AddPoint(New ESRI.ArcGIS.Geometry.Point With {.X = xy(0), .Y = xy(1)})
-            Next
-            pg.Close()
-            Dim ft As IFeature = fc.CreateFeature()
-            ft.Shape = pg
-            ft.Value(fc.FindField("FILLDEPTH")) = depths(i)
-            For Each f As String In {"FILLAREA", "FILLVOLUME", "DRAINAREA"}
-                ft.Value(fc.FindField(f)) = 100
-            Next
-            ft.Store()
+            AddFeature(layer.FeatureClass, Square(i, 0, 1), "FILLDEPTH", depths(i), "FILLAREA", 100, "FILLVOLUME", 100, "DRAINAREA", 100)
         Next
         Return layer
     End Function

@@ -9,22 +9,9 @@ Imports TestSupport
 Public Class StreamCommandTests
     ''' <summary>Streams 1→2, 2→3 and 4→3 (FROM_NODE → TO_NODE), each a straight line.</summary>
     Private Shared Function Streams(ByVal s As ArcMapSession) As IFeatureLayer
-        Dim layer As IFeatureLayer = s.AddFeatureLayer("Streams", esriGeometryType.esriGeometryPolyline)
-        Dim fc As IFeatureClass = layer.FeatureClass
-        For Each n As String In {"HYDROID", "NEXTDOWNID", "FROM_NODE", "TO_NODE"}
-            Dim fe As IFieldEdit = New Field
-            fe.Name_2 = n : fe.Type_2 = esriFieldType.esriFieldTypeInteger
-            fc.AddField(fe)
-        Next
+        Dim layer As IFeatureLayer = s.AddFeatureLayer("Streams", esriGeometryType.esriGeometryPolyline, "HYDROID:int", "NEXTDOWNID:int", "FROM_NODE:int", "TO_NODE:int")
         For Each l As Double() In {New Double() {1, 2, 0, 100, 50, 100}, New Double() {2, 3, 50, 100, 100, 100}, New Double() {4, 3, 100, 0, 100, 100}}
-            Dim pl As New Polyline
-            pl.AddPoint(New ESRI.ArcGIS.Geometry.Point With {.X = l(2), .Y = l(3)})
-            pl.AddPoint(New ESRI.ArcGIS.Geometry.Point With {.X = l(4), .Y = l(5)})
-            Dim f As IFeature = fc.CreateFeature()
-            f.Shape = pl
-            f.Value(fc.FindField("FROM_NODE")) = CInt(l(0))
-            f.Value(fc.FindField("TO_NODE")) = CInt(l(1))
-            f.Store()
+            AddFeature(layer.FeatureClass, LineThrough(l(2), l(3), l(4), l(5)), "FROM_NODE", CInt(l(0)), "TO_NODE", CInt(l(1)))
         Next
         Return layer
     End Function

@@ -16,24 +16,9 @@ Public Class TerrainCommandTests
         Dim s As New ArcMapSession
         s.AddRasterLayer("Elevation", 10, 10, Function(r, c) 100 - r - c)
         Dim lakes As IFeatureLayer = s.AddFeatureLayer("Lakes", esriGeometryType.esriGeometryPolygon, If(lakeFields, {"FILLELEV", "LEVELELEV", "HYDROID", "ISSINK"}))
-        Dim pg As New Polygon
-        For Each xy As Double() In {New Double() {20, 20}, New Double() {20, 40}, New Double() {40, 40}, New Double() {40, 20}}
-            pg.AddPoint(New ESRI.ArcGIS.Geometry.Point With {.X = xy(0), .Y = xy(1)})
-        Next
-        pg.Close()
-        Dim f As IFeature = lakes.FeatureClass.CreateFeature()
-        f.Shape = pg
-        f.Store()
+        AddFeature(lakes.FeatureClass, Square(20, 20, 20))
         Dim streams As IFeatureLayer = s.AddFeatureLayer("Streams", esriGeometryType.esriGeometryPolyline, "HYDROID", "FROMELEV", "TOELEV")
-        Dim pl As New Polyline
-        pl.AddPoint(New ESRI.ArcGIS.Geometry.Point With {.X = 5, .Y = 95})
-        pl.AddPoint(New ESRI.ArcGIS.Geometry.Point With {.X = 95, .Y = 5})
-        Dim g As IFeature = streams.FeatureClass.CreateFeature()
-        g.Shape = pl
-        g.Value(g.Fields.FindField("FROMELEV")) = "95"
-        g.Value(g.Fields.FindField("TOELEV")) = "5"
-        g.Value(g.Fields.FindField("HYDROID")) = "7"
-        g.Store()
+        AddFeature(streams.FeatureClass, LineThrough(5, 95, 95, 5), "FROMELEV", "95", "TOELEV", "5", "HYDROID", "7")
         Return s
     End Function
 

@@ -6,26 +6,16 @@ Imports TestSupport
 
 ''' <summary>The basin length, main flow path and watershed delineation commands of part 002.</summary>
 Public Class WatershedCommandTests
-    Private Shared ReadOnly IntFields As String() = {"HYDROID", "GRIDID", "DRAINID", "SRCTYPE", "SNAPON", "FROM_NODE", "TO_NODE", "NEXTDOWNID", "COMID", "GRID_CODE", "BATCHDONE"}
+    Private Shared ReadOnly Fields As String() = {"NAME", "DESCRIPTION", "HYDROID:int", "GRIDID:int", "DRAINID:int", "SRCTYPE:int", "SNAPON:int", "FROM_NODE:int", "TO_NODE:int",
+                                                  "NEXTDOWNID:int", "COMID:int", "GRID_CODE:int", "BATCHDONE:int", "DRAINAREA:double"}
 
     ''' <summary>A 10 x 10 grid of 10 m cells and one polygon, point and line layer, each with the integer fields the commands read.</summary>
     Private Shared Function Basins(ByRef polys As IFeatureClass, ByRef pts As IFeatureClass) As ArcMapSession
         Dim s As New ArcMapSession
         s.AddRasterLayer("Elevation", 10, 10, Function(r, c) 100 - r - c)
-        Dim fcs As New List(Of IFeatureClass)
-        For Each kind As Object() In {New Object() {"Basins", esriGeometryType.esriGeometryPolygon}, New Object() {"Points", esriGeometryType.esriGeometryPoint}, New Object() {"Lines", esriGeometryType.esriGeometryPolyline}}
-            Dim fc As IFeatureClass = s.AddFeatureLayer(CStr(kind(0)), CType(kind(1), esriGeometryType), "NAME", "DESCRIPTION").FeatureClass
-            For Each n As String In IntFields
-                Dim fe As IFieldEdit = New Field
-                fe.Name_2 = n : fe.Type_2 = esriFieldType.esriFieldTypeInteger
-                fc.AddField(fe)
-            Next
-            Dim fd As IFieldEdit = New Field
-            fd.Name_2 = "DRAINAREA" : fd.Type_2 = esriFieldType.esriFieldTypeDouble
-            fc.AddField(fd)
-            fcs.Add(fc)
-        Next
-        polys = fcs(0) : pts = fcs(1)
+        polys = s.AddFeatureLayer("Basins", esriGeometryType.esriGeometryPolygon, Fields).FeatureClass
+        pts = s.AddFeatureLayer("Points", esriGeometryType.esriGeometryPoint, Fields).FeatureClass
+        s.AddFeatureLayer("Lines", esriGeometryType.esriGeometryPolyline, Fields)
         Return s
     End Function
 
@@ -34,29 +24,6 @@ Public Class WatershedCommandTests
             If s.Map.Layer(i).Name = "Lines" Then Return CType(s.Map.Layer(i), IFeatureLayer).FeatureClass
         Next
         Return Nothing
-    End Function
-
-    Private Shared Function Square(ByVal x As Double, ByVal y As Double, ByVal size As Double) As IPolygon
-        Dim p As New Polygon
-        For Each xy As Double() In {New Double() {x, y}, New Double() {x, y + size}, New Double() {x + size, y + size}, New Double() {x + size, y}}
-            p.AddPoint(New ESRI.ArcGIS.Geometry.Point With {.X = xy(0), .Y = xy(1)})
-        Next
-        p.Close()
-        Return p
-    End Function
-
-    Private Shared Function Add(ByVal fc As IFeatureClass, ByVal shape As IGeometry, ParamArray nameValues As Object()) As IFeature
-        Dim f As IFeature = fc.CreateFeature()
-        f.Shape = shape
-        For i As Integer = 0 To nameValues.Length - 1 Step 2
-            f.Value(fc.FindField(CStr(nameValues(i)))) = nameValues(i + 1)
-        Next
-        f.Store()
-        Return f
-    End Function
-
-    Private Shared Function Pt(ByVal x As Double, ByVal y As Double) As IPoint
-        Return New ESRI.ArcGIS.Geometry.Point With {.X = x, .Y = y}
     End Function
 
     ''' <summary>Clicks the command, accepts the layers and answers every further question with OK.</summary>
@@ -71,9 +38,9 @@ Public Class WatershedCommandTests
     Public Sub BasinLength_EndsAtSpatialAnalyst()
         Dim polys As IFeatureClass = Nothing, pts As IFeatureClass = Nothing
         Dim s As ArcMapSession = Basins(polys, pts)
-        Add(polys, Square(10, 10, 60), "HYDROID", 7)
-        Add(pts, Pt(15, 65), "DRAINID", 7, "SRCTYPE", 1)
-        Add(pts, Pt(65, 15), "DRAINID", 7, "SRCTYPE", 0)
+        AddFeature(polys, Square(10, 10, 60), "HYDROID", 7)
+        AddFeature(pts, Pt(15, 65), "DRAINID", 7, "SRCTYPE", 1)
+        AddFeature(pts, Pt(65, 15), "DRAINID", 7, "SRCTYPE", 0)
         Assert.Contains("The Spatial Analyst licence is not available", Click(New ArcHydroNet.BasinLength, s))
     End Sub
 
@@ -81,11 +48,11 @@ Public Class WatershedCommandTests
     Public Sub BasinLength_OneCellBasinGetsItsRowAndABasinWithoutInletIsLeft()
         Dim polys As IFeatureClass = Nothing, pts As IFeatureClass = Nothing
         Dim s As ArcMapSession = Basins(polys, pts)
-        Add(polys, Square(20, 20, 10), "HYDROID", 7)
-        Add(pts, Pt(22, 22), "DRAINID", 7, "SRCTYPE", 1)
-        Add(pts, Pt(28, 28), "DRAINID", 7, "SRCTYPE", 0)
-        Add(polys, Square(40, 40, 50), "HYDROID", 9)
-        Add(pts, Pt(45, 45), "DRAINID", 9, "SRCTYPE", 0)
+        AddFeature(polys, Square(20, 20, 10), "HYDROID", 7)
+        AddFeature(pts, Pt(22, 22), "DRAINID", 7, "SRCTYPE", 1)
+        AddFeature(pts, Pt(28, 28), "DRAINID", 7, "SRCTYPE", 0)
+        AddFeature(polys, Square(40, 40, 50), "HYDROID", 9)
+        AddFeature(pts, Pt(45, 45), "DRAINID", 9, "SRCTYPE", 0)
         Assert.Contains("Basin Length computation successfully completed.", Click(New ArcHydroNet.BasinLength, s))
         Dim fc As IFeatureClass = CType(s.Map.Layer(0), IFeatureLayer).FeatureClass
         Assert.Equal("BasinLength", fc.AliasName)
@@ -99,10 +66,8 @@ Public Class WatershedCommandTests
     Public Sub BasinLengthPoints_EndsAtSpatialAnalyst()
         Dim polys As IFeatureClass = Nothing, pts As IFeatureClass = Nothing
         Dim s As ArcMapSession = Basins(polys, pts)
-        Add(polys, Square(10, 10, 60), "HYDROID", 7)
-        Dim line As New Polyline
-        line.AddPoint(Pt(15, 65)) : line.AddPoint(Pt(65, 15))
-        Add(Lines(s), line, "DRAINID", 7)
+        AddFeature(polys, Square(10, 10, 60), "HYDROID", 7)
+        AddFeature(Lines(s), LineThrough(15, 65, 65, 15), "DRAINID", 7)
         Assert.Contains("The Spatial Analyst licence is not available", Click(New ArcHydroNet.BasinLengthPoints, s))
     End Sub
 
@@ -110,8 +75,8 @@ Public Class WatershedCommandTests
     Public Sub MainChannel_EndsAtSpatialAnalyst()
         Dim polys As IFeatureClass = Nothing, pts As IFeatureClass = Nothing
         Dim s As ArcMapSession = Basins(polys, pts)
-        Add(polys, Square(10, 10, 60), "HYDROID", 7)
-        Add(pts, Pt(65, 15), "DRAINID", 7, "SRCTYPE", 0)
+        AddFeature(polys, Square(10, 10, 60), "HYDROID", 7)
+        AddFeature(pts, Pt(65, 15), "DRAINID", 7, "SRCTYPE", 0)
         Assert.Contains("The Spatial Analyst licence is not available", Click(New ArcHydroNet.MainChannel, s))
     End Sub
 
@@ -119,8 +84,8 @@ Public Class WatershedCommandTests
     Public Sub MultiPointsDelineation_EndsAtTheDelineationAndClosesItsEdits()
         Dim polys As IFeatureClass = Nothing, pts As IFeatureClass = Nothing
         Dim s As ArcMapSession = Basins(polys, pts)
-        Add(pts, Pt(65, 15), "NAME", "Out", "DESCRIPTION", "outlet", "SRCTYPE", 0, "SNAPON", 0)
-        Add(pts, Pt(15, 65), "NAME", "In", "DESCRIPTION", "inlet", "SRCTYPE", 1, "SNAPON", 0)
+        AddFeature(pts, Pt(65, 15), "NAME", "Out", "DESCRIPTION", "outlet", "SRCTYPE", 0, "SNAPON", 0)
+        AddFeature(pts, Pt(15, 65), "NAME", "In", "DESCRIPTION", "inlet", "SRCTYPE", 1, "SNAPON", 0)
         Assert.Contains("Watershed could not be delineated from the outlet points!", Click(New ArcHydroNet.MultiPointsDelineation, s))
         Assert.Equal(ESRI.ArcGIS.Editor.esriEditState.esriStateNotEditing, ArcHydroNet.ApConfig.Editor.EditState)
     End Sub
@@ -129,8 +94,8 @@ Public Class WatershedCommandTests
     Public Sub PolygonDelineation_MarksFailedPolygonsAndSkipsDoneOnes()
         Dim polys As IFeatureClass = Nothing, pts As IFeatureClass = Nothing
         Dim s As ArcMapSession = Basins(polys, pts)
-        Dim todo As IFeature = Add(polys, Square(10, 10, 30), "BATCHDONE", 0)
-        Dim done As IFeature = Add(polys, Square(50, 50, 30), "BATCHDONE", 1)
+        Dim todo As IFeature = AddFeature(polys, Square(10, 10, 30), "BATCHDONE", 0)
+        Dim done As IFeature = AddFeature(polys, Square(50, 50, 30), "BATCHDONE", 1)
         Assert.Contains("0 batch polygon(s) processed from  2 polygon(s)", Click(New ArcHydroNet.PolygonDelineation, s))
         Dim i As Integer = polys.FindField("BATCHDONE")
         Assert.Equal(-1, CInt(polys.GetFeature(todo.OID).Value(i)))
@@ -141,13 +106,11 @@ Public Class WatershedCommandTests
     Public Sub NHDPlusDelineation_MapClickMarksThePointAndEndsAtSpatialAnalyst()
         Dim polys As IFeatureClass = Nothing, pts As IFeatureClass = Nothing
         Dim s As ArcMapSession = Basins(polys, pts)
-        Add(polys, Square(10, 10, 60), "COMID", 5, "GRID_CODE", 1)
+        AddFeature(polys, Square(10, 10, 60), "COMID", 5, "GRID_CODE", 1)
         s.AddTable("NHDFlow", "FROMCOMID:int", "TOCOMID:int")
         ' A flowline through the map point under pixel (40, 40).
         Dim mp As IPoint = CType(s.App, ESRI.ArcGIS.ArcMapUI.IMxApplication).Display.FocusScreen.DisplayTransformation.ToMapPoint(40, 40)
-        Dim line As New Polyline
-        line.AddPoint(Pt(mp.X - 30, mp.Y)) : line.AddPoint(Pt(mp.X + 30, mp.Y))
-        Add(Lines(s), line, "COMID", 5)
+        AddFeature(Lines(s), LineThrough(mp.X - 30, mp.Y, mp.X + 30, mp.Y), "COMID", 5)
         Dim tool As New ArcHydroNet.NHDPlusDelineation
         tool.OnCreate(s.App)
         tool.OnClick()

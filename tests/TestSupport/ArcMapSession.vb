@@ -42,14 +42,10 @@ Partial Public Class ArcMapSession
         End Get
     End Property
 
-    ''' <summary>A feature class with the given text fields, added to the map as a layer of the same name.</summary>
-    Public Function AddFeatureLayer(ByVal name As String, ByVal shape As esriGeometryType, ParamArray fieldNames As String()) As IFeatureLayer
-        Dim flds As IFieldsEdit = New Fields
-        For Each s As String In fieldNames
-            Dim f As IFieldEdit = New Field
-            f.Name_2 = s
-            flds.AddField(f)
-        Next
+    ''' <summary>A feature class, added to the map as a layer of the same name; each field is "NAME"
+    ''' (text) or "NAME:type" with type int, double or date.</summary>
+    Public Function AddFeatureLayer(ByVal name As String, ByVal shape As esriGeometryType, ParamArray fieldSpecs As String()) As IFeatureLayer
+        Dim flds As IFieldsEdit = FieldsOf(fieldSpecs)
         Dim g As IFieldEdit = New Field
         Dim gd As IGeometryDefEdit = New GeometryDef
         gd.GeometryType_2 = shape

@@ -33,6 +33,13 @@ Partial Public Class ArcMapSession
     ''' <summary>A standalone table in the map; each field is "NAME" (text) or "NAME:type" with type
     ''' int, double or date.</summary>
     Public Function AddTable(ByVal name As String, ParamArray fieldSpecs As String()) As ITable
+        Dim t As ITable = Workspace.CreateTable(name, FieldsOf(fieldSpecs), Nothing, Nothing, "")
+        CType(Map, ITableCollection).AddTable(t)
+        Return t
+    End Function
+
+    ''' <summary>The fields "NAME" (text) or "NAME:type" with type int, double or date.</summary>
+    Private Shared Function FieldsOf(ByVal fieldSpecs As String()) As IFieldsEdit
         Dim flds As IFieldsEdit = New Fields
         For Each spec As String In fieldSpecs
             Dim parts As String() = spec.Split(":"c)
@@ -43,17 +50,54 @@ Partial Public Class ArcMapSession
             End If
             flds.AddField(f)
         Next
-        Dim t As ITable = Workspace.CreateTable(name, flds, Nothing, Nothing, "")
-        CType(Map, ITableCollection).AddTable(t)
-        Return t
+        Return flds
     End Function
 
     ''' <summary>Adds a row with the values by field name.</summary>
     Public Shared Sub AddRow(ByVal t As ITable, ParamArray nameValues As Object())
         Dim r As IRow = t.CreateRow()
-        For i As Integer = 0 To nameValues.Length - 1 Step 2
-            r.Value(t.FindField(CStr(nameValues(i)))) = nameValues(i + 1)
-        Next
+        Features.SetValues(r, nameValues)
         r.Store()
     End Sub
 End Class
+
+''' <summary>Features and shapes the tests build.</summary>
+Public Module Features
+    ''' <summary>Adds a feature with the shape and the values by field name.</summary>
+    Public Function AddFeature(ByVal fc As IFeatureClass, ByVal shape As IGeometry, ParamArray nameValues As Object()) As IFeature
+        Dim f As IFeature = fc.CreateFeature()
+        f.Shape = shape
+        SetValues(f, nameValues)
+        f.Store()
+        Return f
+    End Function
+
+    Friend Sub SetValues(ByVal r As IRow, ByVal nameValues As Object())
+        For i As Integer = 0 To nameValues.Length - 1 Step 2
+            r.Value(r.Fields.FindField(CStr(nameValues(i)))) = nameValues(i + 1)
+        Next
+    End Sub
+
+    Public Function Pt(ByVal x As Double, ByVal y As Double) As IPoint
+        Return New ESRI.ArcGIS.Geometry.Point With {.X = x, .Y = y}
+    End Function
+
+    ''' <summary>The square with lower left corner (x, y).</summary>
+    Public Function Square(ByVal x As Double, ByVal y As Double, ByVal size As Double) As IPolygon
+        Dim pg As New Polygon
+        For Each xy As Double() In {New Double() {x, y}, New Double() {x, y + size}, New Double() {x + size, y + size}, New Double() {x + size, y}}
+            pg.AddPoint(Pt(xy(0), xy(1)))
+        Next
+        pg.Close()
+        Return pg
+    End Function
+
+    ''' <summary>The line through the points x1, y1, x2, y2, ...</summary>
+    Public Function LineThrough(ParamArray xy As Double()) As IPolyline
+        Dim pl As New Polyline
+        For i As Integer = 0 To xy.Length - 1 Step 2
+            pl.AddPoint(Pt(xy(i), xy(i + 1)))
+        Next
+        Return pl
+    End Function
+End Module
