@@ -109,8 +109,8 @@ Public Class HEPTests
         Dim tool As New LANVANEX.CreateHEP
         tool.OnCreate(s.App)
         tool.OnClick()
-        Dim d1 As DialogDriver = ClickAt(tool, 2, 3, AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("OK"))
-        Dim d2 As DialogDriver = ClickAt(tool, 6, 3, DialogDriver.Click("OK"), DialogDriver.Click("OK"))
+        ClickAt(tool, 2, 3, AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("OK"))
+        ClickAt(tool, 6, 3, DialogDriver.Click("OK"), DialogDriver.Click("OK"))
         Dim hep As IFeatureClass = FeatureClass(s, "HYDRAULIC_ELEMENT_POINT")
         Dim line As IFeatureClass = FeatureClass(s, "HEP_LINE")
 
@@ -193,7 +193,7 @@ Public Class BridgeTests
         HEPTests.PickHEP(s, "BRIDGE PIER")
         Dim tool As ESRI.ArcGIS.SystemUI.ITool = CType(CType(s.App.CurrentTool, CommandItem).Command, ESRI.ArcGIS.SystemUI.ITool)
         CType(tool, ESRI.ArcGIS.SystemUI.ICommand).OnClick()
-        Dim d As DialogDriver = HEPTests.ClickAt(tool, 4, 4, AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("OK"), DialogDriver.Click("OK"), DialogDriver.Click("OK"))
+        HEPTests.ClickAt(tool, 4, 4, AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("OK"), DialogDriver.Click("OK"), DialogDriver.Click("OK"))
         Dim hep As IFeatureClass = HEPTests.FeatureClass(s, "HYDRAULIC_ELEMENT_POINT")
 
         ' A pier is finished at once: its point gets the junction's code and id, the subtype code and the new bridge row's HydroID.
