@@ -1,7 +1,7 @@
 ' Part of the ArcObjects stand-in (README: stubs), added for part 005: colour ramps (colours interpolated
 ' between their end colours), fill and line symbols, the class breaks renderer, the table histogram and
 ' the classification methods (equal interval, quantile, geometrical interval, natural breaks), the style
-' gallery, the renderer property page's class id, GxLayer files and the OLE DB workspace factory.
+' gallery and the renderer property page's class id.
 ' Drawing is not rebuilt: symbols and renderers keep their settings.
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Display
