@@ -39,15 +39,17 @@ Public Class ImpactDialogBase
         ClientSize = New Size(380, mTop + 40)
     End Sub
 
-    ''' <summary>The TagName attributes of the children of node named sChild, in order.</summary>
-    Protected Shared Function TagNames(ByVal node As MSXML2.IXMLDOMNode, ByVal sChild As String) As List(Of String)
-        Dim l As New List(Of String)
-        If node Is Nothing Then Return l
+    ''' <summary>A row whose list holds the TagName attributes of the children of node named
+    ''' sChild, in order, with sActive (else the first) chosen.</summary>
+    Protected Function AddTagCombo(ByVal sLabel As String, ByVal node As MSXML2.IXMLDOMNode, ByVal sChild As String, ByVal sActive As String) As ComboBox
+        Dim cbo As ComboBox = AddRow(sLabel, New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList})
+        If node Is Nothing Then Return cbo
         Dim nl As MSXML2.IXMLDOMNodeList = node.selectNodes(sChild)
         For i As Integer = 0 To nl.length - 1
-            l.Add(CStr(CType(nl.item(i), MSXML2.IXMLDOMElement).getAttribute("TagName")))
+            cbo.Items.Add(CStr(CType(nl.item(i), MSXML2.IXMLDOMElement).getAttribute("TagName")))
         Next
-        Return l
+        If cbo.Items.Count > 0 Then cbo.SelectedIndex = Math.Max(0, cbo.Items.IndexOf(sActive))
+        Return cbo
     End Function
 End Class
 
@@ -87,10 +89,7 @@ Public Class frmSelectDataExport
     Public cboExportType As ComboBox
     Public Sub New(ByVal configNode As MSXML2.IXMLDOMNode, ByVal sActive As String)
         MyBase.New("Export Data")
-        cboExportType = AddRow("Export", New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList})
-        Dim l = TagNames(configNode, "ApExport")
-        cboExportType.Items.AddRange(l.ToArray())
-        If l.Count > 0 Then cboExportType.SelectedIndex = Math.Max(0, l.IndexOf(sActive))
+        cboExportType = AddTagCombo("Export", configNode, "ApExport", sActive)
         AddButtons()
     End Sub
 End Class
@@ -101,10 +100,7 @@ Public Class frmSelectReport
     Public cboReportType As ComboBox
     Public Sub New(ByVal configNode As MSXML2.IXMLDOMNode, ByVal sActive As String)
         MyBase.New("Generate Report")
-        cboReportType = AddRow("Report", New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList})
-        Dim l = TagNames(configNode, "ApReport")
-        cboReportType.Items.AddRange(l.ToArray())
-        If l.Count > 0 Then cboReportType.SelectedIndex = Math.Max(0, l.IndexOf(sActive))
+        cboReportType = AddTagCombo("Report", configNode, "ApReport", sActive)
         AddButtons()
     End Sub
 End Class
