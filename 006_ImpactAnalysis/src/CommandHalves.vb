@@ -86,11 +86,11 @@ Friend Module ImpactWp
         If cFields IsNot Nothing AndAlso cFields.Count > 0 Then
             For Each f As ApField In cFields
                 Dim i As Integer = pFields.FindField(f.Name)
-                If i >= 0 Then sText &= f.Alias & vbTab & CStr(If(IsDBNull(pFeature.Value(i)), "", pFeature.Value(i))) & vbCr
+                If i >= 0 Then sText &= f.Alias & vbTab & ImpactUtilities.Object2String(pFeature.Value(i)) & vbCr
             Next
         Else
             For i As Integer = 0 To pFields.FieldCount - 1
-                If pFields.Field(i).Type <> esriFieldType.esriFieldTypeGeometry Then sText &= pFields.Field(i).AliasName & vbTab & CStr(If(IsDBNull(pFeature.Value(i)), "", pFeature.Value(i))) & vbCr
+                If pFields.Field(i).Type <> esriFieldType.esriFieldTypeGeometry Then sText &= pFields.Field(i).AliasName & vbTab & ImpactUtilities.Object2String(pFeature.Value(i)) & vbCr
             Next
         End If
         ImpactUtilities.CreateTableFromRecordset(objWord, doc.Range(), Nothing, sText)
