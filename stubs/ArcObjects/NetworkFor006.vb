@@ -320,7 +320,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Property
         Public ReadOnly Property FullName As IName Implements IDataset.FullName
             Get
-                Return New DatasetFullName(mWorkspace.PathName & "/" & mName)
+                Return New DatasetFullName(DataSource.PathOf(Me))
             End Get
         End Property
     End Class
