@@ -27,7 +27,7 @@ Namespace WSHPTools9
         Public Function Evaluate(ByVal pGeometry As Object, ByVal cApFields As ApFields, ByVal bSilent As Boolean, ByVal sMsg As String,
                                  ByVal dSupportingData As dCollection, ByVal pOther As Object) As String
             Dim s As String = pOperator.Evaluate(Me, cApFields, dSupportingData)
-            Dim f As ApField = cApFields.GetApFieldByName(sKeys)
+            Dim f As ApField = Field(cApFields)
             If f IsNot Nothing Then f.Value = s
             Return s
         End Function
