@@ -29,11 +29,7 @@ Public Class ExportTests
         Dim cmd As New ImpactAnalysis.ExportData
         cmd.OnCreate(s.App)
         Dim driver As New DialogDriver(
-            Sub(frm)
-                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput1").SelectedItem = "ImpactWatershed"
-                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput2").SelectedItem = "ImpactPoint"
-                DialogDriver.Click("OK")(frm)
-            End Sub,
+            AddressOf BindWatershedAndPoints,
             Sub(frm)
                 Dim f As ImpactAnalysis.frmExportData = CType(frm, ImpactAnalysis.frmExportData)
                 f.txtOutputPath.Text = outDir
@@ -109,11 +105,7 @@ Public Class ExportTests
         Dim cmd As New ImpactAnalysis.ExportData
         cmd.OnCreate(s.App)
         Dim driver As New DialogDriver(
-            Sub(frm)
-                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput1").SelectedItem = "ImpactWatershed"
-                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput2").SelectedItem = "ImpactPoint"
-                DialogDriver.Click("OK")(frm)
-            End Sub,
+            AddressOf BindWatershedAndPoints,
             Sub(frm)
                 CType(frm, ImpactAnalysis.frmExportData).txtOutputPath.Text = outDir
                 DialogDriver.Click("Cancel")(frm)
@@ -135,11 +127,7 @@ Public Class ExportTests
                 Assert.Equal("Watershed", CType(frm, ImpactAnalysis.frmSelectDataExport).cboExportType.SelectedItem)
                 DialogDriver.Click("OK")(frm)
             End Sub,
-            Sub(frm)
-                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput1").SelectedItem = "ImpactWatershed"
-                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput2").SelectedItem = "ImpactPoint"
-                DialogDriver.Click("OK")(frm)
-            End Sub,
+            AddressOf BindWatershedAndPoints,
             Sub(frm)
                 CType(frm, ImpactAnalysis.frmExportData).txtOutputPath.Text = outDir
                 DialogDriver.Click("OK")(frm)

@@ -43,6 +43,13 @@ Friend Module Layers
         Return f
     End Function
 
+    ''' <summary>A step for the layer dialog: ImpactWatershed and ImpactPoint as inputs 1 and 2, then OK.</summary>
+    Sub BindWatershedAndPoints(ByVal frm As System.Windows.Forms.Form)
+        ArcMapSession.Control(Of System.Windows.Forms.ComboBox)(frm, "cboApInput1").SelectedItem = "ImpactWatershed"
+        ArcMapSession.Control(Of System.Windows.Forms.ComboBox)(frm, "cboApInput2").SelectedItem = "ImpactPoint"
+        DialogDriver.Click("OK")(frm)
+    End Sub
+
     Sub SelectWhere(ByVal layer As IFeatureLayer, ByVal where As String)
         Dim qf As New QueryFilter With {.WhereClause = where}
         CType(layer, IFeatureSelection).SelectFeatures(qf, esriSelectionResultEnum.esriSelectionResultNew, False)

@@ -16,12 +16,11 @@ Public Class ParameterTests
         Return pts
     End Function
 
-    Private Shared Function BindPoints(ByVal frm As Form) As Boolean
+    Private Shared Sub BindPoints(ByVal frm As Form)
         ArcMapSession.Control(Of ComboBox)(frm, "cboApInput1").SelectedItem = "ImpactPoint"
         ArcMapSession.Control(Of ComboBox)(frm, "cboApInput2").SelectedItem = "CUPolygon"
         DialogDriver.Click("OK")(frm)
-        Return True
-    End Function
+    End Sub
 
     Private Shared Function Strings(ByVal t As ITable, ByVal field As String) As String()
         Return Values(t, field).Select(Function(v) If(IsDBNull(v) OrElse v Is Nothing, "", CStr(v))).ToArray()
@@ -33,7 +32,7 @@ Public Class ParameterTests
         Dim pts As IFeatureLayer = Build(s)
         Dim cmd As New ImpactAnalysis.ComputePointParameter
         cmd.OnCreate(s.App)
-        Dim driver As New DialogDriver(Sub(frm) BindPoints(frm), DialogDriver.Click("OK"), DialogDriver.Click("OK"))
+        Dim driver As New DialogDriver(AddressOf BindPoints, DialogDriver.Click("OK"), DialogDriver.Click("OK"))
         driver.Run(Sub() cmd.OnClick())
 
         Assert.Contains("Characterize Impact Point: Characterize Impact Point successfully completed!", driver.Texts)
@@ -51,7 +50,7 @@ Public Class ParameterTests
         x.setAttribute("AdditionalParams", "COMPMETHOD=X")
         Dim cmd As New ImpactAnalysis.ComputePointParameter
         cmd.OnCreate(s.App)
-        Dim driver As New DialogDriver(DialogDriver.Click("OK"), Sub(frm) BindPoints(frm), DialogDriver.Click("OK"), DialogDriver.Click("OK"))
+        Dim driver As New DialogDriver(DialogDriver.Click("OK"), AddressOf BindPoints, DialogDriver.Click("OK"), DialogDriver.Click("OK"))
         driver.Run(Sub() cmd.OnClick())
 
         Assert.Contains(driver.Texts, Function(t) t.Contains("Custom operation CUSTOPNAME not defined in the XML for the parameter POINTX. This parameter will not be computed."))
@@ -73,7 +72,7 @@ Public Class ParameterTests
                 Assert.Equal({"POINTX", "POINTY", "CUNAME"}, l.Items.Cast(Of String)())
                 l.SetItemChecked(0, True) : l.SetItemChecked(2, True)
                 DialogDriver.Click("OK")(frm)
-            End Sub, Sub(frm) BindPoints(frm), DialogDriver.Click("OK"))
+            End Sub, AddressOf BindPoints, DialogDriver.Click("OK"))
         driver.Run(Sub() cmd.OnClick())
 
         Assert.Equal({"2.50", ""}, Strings(pts.FeatureClass, "POINTX"))

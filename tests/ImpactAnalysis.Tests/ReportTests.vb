@@ -24,11 +24,7 @@ Public Class ReportTests
         Dim cmd As New ImpactAnalysis.GenerateReport
         cmd.OnCreate(s.App)
         Dim driver As New DialogDriver(
-            Sub(frm)
-                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput1").SelectedItem = "ImpactWatershed"
-                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput2").SelectedItem = "ImpactPoint"
-                DialogDriver.Click("OK")(frm)
-            End Sub, DialogDriver.Click("OK"))
+            AddressOf BindWatershedAndPoints, DialogDriver.Click("OK"))
         driver.Run(Sub() cmd.OnClick())
         Return driver
     End Function
@@ -76,11 +72,7 @@ Public Class ReportTests
                 Assert.Equal("Watershed", CType(frm, ImpactAnalysis.frmSelectReport).cboReportType.SelectedItem)
                 DialogDriver.Click("OK")(frm)
             End Sub,
-            Sub(frm)
-                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput1").SelectedItem = "ImpactWatershed"
-                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput2").SelectedItem = "ImpactPoint"
-                DialogDriver.Click("OK")(frm)
-            End Sub, DialogDriver.Click("OK"))
+            AddressOf BindWatershedAndPoints, DialogDriver.Click("OK"))
         driver.Run(Sub() cmd.OnClick())
 
         Assert.Contains("Generate Report: Generate Report successfully completed!", driver.Texts)
