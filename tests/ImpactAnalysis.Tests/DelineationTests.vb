@@ -24,9 +24,7 @@ Public Class DelineationTests
         For Each c As String In {"Catchment", "AdjointCatchment"}
             Dim lyr As IFeatureLayer = AddLayer(s, c, esriGeometryType.esriGeometryPolygon, "HYDROID:int")
             Dim fc As IFeatureClass = ws.CreateFeatureClass(c, lyr.FeatureClass.Fields, Nothing, Nothing, esriFeatureType.esriFTSimple, "SHAPE", "")
-            Dim f As IFeature = fc.CreateFeature()
-            f.Shape = Square(-50, -50, 100)
-            f.Store()
+            Features.AddFeature(fc, Square(-50, -50, 100))
             s.Map.DeleteLayer(lyr)
         Next
         ArcHydroNet.ApConfig.apProgMgr.pXMLMgr.GetNodeByName(Dataset & "/ApFunction[@TagName='GlobalPointDelineation']/DataPath").text = data

@@ -18,9 +18,7 @@ Public Class ExportTests
         AddFeature(p, Pt(5, 5), "NAME", "P1", "WSHDID", 1, "DESCRIPTION", "spill at the bridge", "HYDROID", 11)
         AddFeature(p, Pt(6, 6), "NAME", "P2", "WSHDID", 1, "DESCRIPTION", "culvert", "HYDROID", 12)
         AddFeature(p, Pt(15, 5), "NAME", "P3", "WSHDID", 2, "DESCRIPTION", "outfall", "HYDROID", 13)
-        Dim line As New Polyline
-        line.AddPoint(Pt(5, 5)) : line.AddPoint(Pt(5, -5))
-        AddFeature(t, line, "IMPACTID", 11)
+        AddFeature(t, LineThrough(5, 5, 5, -5), "IMPACTID", 11)
         ArcMapSession.AddRow(notes, "POINTID", 12, "NOTE", "seen from the road")
         ArcMapSession.AddRow(notes, "POINTID", 13, "NOTE", "sampled")
     End Sub

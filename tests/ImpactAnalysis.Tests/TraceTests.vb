@@ -40,13 +40,7 @@ Public Class TraceTests
         g.Name_2 = "SHAPE" : g.Type_2 = esriFieldType.esriFieldTypeGeometry : g.GeometryDef_2 = gd
         flds.AddField(g)
         Dim fc As IFeatureClass = ws.CreateFeatureClass("NHDFlowline", flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "SHAPE", "")
-        Dim line As New Polyline
-        line.AddPoint(Pt(0, 0)) : line.AddPoint(Pt(20, 0))
-        Dim ft As IFeature = fc.CreateFeature()
-        ft.Shape = line
-        ft.Value(fc.FindField("REACHCODE")) = "01010001000001"
-        ft.Value(fc.FindField("GNIS_NAME")) = "Mill Creek"
-        ft.Store()
+        Features.AddFeature(fc, LineThrough(0, 0, 20, 0), "REACHCODE", "01010001000001", "GNIS_NAME", "Mill Creek")
         CType(ws, MemWorkspace).CreateGeometricNetwork("HYDRO_NET", {fc})
 
         SetConfig(Dataset & "/ApFunction[@TagName='GlobalPointDelineation']/DataPath", data)

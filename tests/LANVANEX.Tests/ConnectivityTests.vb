@@ -27,13 +27,13 @@ Public Class ConnectivityTests
         Dim s As New ArcMapSession
         Dim hj As IFeatureClass = Layer(s, "HydroJunction", esriGeometryType.esriGeometryPoint, "HYDROID:int")
         Dim da As IFeatureClass = Layer(s, "DrainageArea", esriGeometryType.esriGeometryPolygon, "HYDROID:int")
-        Add(da, Square(0, 0, 10), "HYDROID", 100)
-        Add(da, Square(10, 0, 10), "HYDROID", 200)
-        Add(hj, Pt(5, 5), "HYDROID", 1)
-        Add(hj, Pt(15, 5), "HYDROID", 2)
-        Add(hj, Pt(12, 8), "HYDROID", 3)
+        AddFeature(da, Square(0, 0, 10), "HYDROID", 100)
+        AddFeature(da, Square(10, 0, 10), "HYDROID", 200)
+        AddFeature(hj, Pt(5, 5), "HYDROID", 1)
+        AddFeature(hj, Pt(15, 5), "HYDROID", 2)
+        AddFeature(hj, Pt(12, 8), "HYDROID", 3)
         ' On the boundary of both areas: inside neither.
-        Add(hj, Pt(10, 5), "HYDROID", 4)
+        AddFeature(hj, Pt(10, 5), "HYDROID", 4)
 
         Dim texts As String = Click(s, New LANVANEX.CatJunctionConnectivity, {"HydroJunction", "DrainageArea"})
 
@@ -46,13 +46,13 @@ Public Class ConnectivityTests
         Dim s As New ArcMapSession
         Dim hj As IFeatureClass = Layer(s, "HydroJunction", esriGeometryType.esriGeometryPoint, "HYDROID:int")
         Dim he As IFeatureClass = Layer(s, "HydroEdge", esriGeometryType.esriGeometryPolyline, "HYDROID:int")
-        Add(hj, Pt(0, 0), "HYDROID", 1)
-        Add(hj, Pt(10, 0), "HYDROID", 2)
-        Add(hj, Pt(10, 10), "HYDROID", 3)
-        Add(he, Line(0, 0, 10, 0), "HYDROID", 50)
-        Add(he, Line(10, 0, 5, 5, 10, 10), "HYDROID", 51)
+        AddFeature(hj, Pt(0, 0), "HYDROID", 1)
+        AddFeature(hj, Pt(10, 0), "HYDROID", 2)
+        AddFeature(hj, Pt(10, 10), "HYDROID", 3)
+        AddFeature(he, LineThrough(0, 0, 10, 0), "HYDROID", 50)
+        AddFeature(he, LineThrough(10, 0, 5, 5, 10, 10), "HYDROID", 51)
         ' Its downstream end meets no junction.
-        Add(he, Line(10, 10, 20, 20), "HYDROID", 52)
+        AddFeature(he, LineThrough(10, 10, 20, 20), "HYDROID", 52)
 
         Dim texts As String = Click(s, New LANVANEX.EdgeJunctionConnectivity, {"HydroJunction", "HydroEdge"})
 
@@ -65,14 +65,14 @@ Public Class ConnectivityTests
         Dim s As New ArcMapSession
         s.AddRasterLayer("FlowDirGrid", 10, 1, Function(r, c) 1)
         Dim da As IFeatureClass = Layer(s, "DrainageArea", esriGeometryType.esriGeometryPolygon, "HYDROID:int", "JUNCTIONID:int")
-        Add(da, Square(0, 0, 5), "HYDROID", 100, "JUNCTIONID", 2)
-        Add(da, Square(5, 0, 5), "HYDROID", 200, "JUNCTIONID", 3)
+        AddFeature(da, Square(0, 0, 5), "HYDROID", 100, "JUNCTIONID", 2)
+        AddFeature(da, Square(5, 0, 5), "HYDROID", 200, "JUNCTIONID", 3)
         Dim db As IFeatureClass = Layer(s, "DrainageBoundary", esriGeometryType.esriGeometryPolyline, "HYDROID:int")
-        Add(db, Line(5, 0, 5, 5), "HYDROID", 7)
+        AddFeature(db, LineThrough(5, 0, 5, 5), "HYDROID", 7)
         Dim hj As IFeatureClass = Layer(s, "HydroJunction", esriGeometryType.esriGeometryPoint, "HYDROID:int", "HYDRAULIC_TYPE_DESC", "JUNCTION_PLACEMENT_DESC", "CONNECTDONE:int")
-        Add(hj, Pt(5, 2), "HYDROID", 1, "HYDRAULIC_TYPE_DESC", "Inlet", "JUNCTION_PLACEMENT_DESC", "MAN")
-        Add(hj, Pt(1, 1), "HYDROID", 2)
-        Add(hj, Pt(9, 1), "HYDROID", 3)
+        AddFeature(hj, Pt(5, 2), "HYDROID", 1, "HYDRAULIC_TYPE_DESC", "Inlet", "JUNCTION_PLACEMENT_DESC", "MAN")
+        AddFeature(hj, Pt(1, 1), "HYDROID", 2)
+        AddFeature(hj, Pt(9, 1), "HYDROID", 3)
         Dim he As IFeatureClass = Layer(s, "HydroEdge", esriGeometryType.esriGeometryPolyline, "HYDROID:int", "DRAINID:int", "FLOWDIR:int", "EDGETYPE:int", "FTYPE", "ENABLED", "ISPREFERRED:int")
         Layer(s, "BoundaryDrainageLine", esriGeometryType.esriGeometryPolyline, "DRAINID:int", "LINKID:int", "FTYPE")
         Dim dc As ITable = s.AddTable("DrainConn", "FEATUREID:int", "FEATUREID1:int", "FEATUREID2:int", "CONNECTTYPE")
@@ -91,10 +91,10 @@ Public Class ConnectivityTests
         Dim s As New ArcMapSession
         Dim hj As IFeatureClass = Layer(s, "HydroJunction", esriGeometryType.esriGeometryPoint, "HYDROID:int")
         Dim he As IFeatureClass = Layer(s, "HydroEdge", esriGeometryType.esriGeometryPolyline, "HYDROID:int")
-        Add(hj, Pt(0, 0), "HYDROID", 1)
-        Add(hj, Pt(0, 0), "HYDROID", 9)
-        Add(hj, Pt(10, 0), "HYDROID", 2)
-        Add(he, Line(0, 0, 10, 0), "HYDROID", 50)
+        AddFeature(hj, Pt(0, 0), "HYDROID", 1)
+        AddFeature(hj, Pt(0, 0), "HYDROID", 9)
+        AddFeature(hj, Pt(10, 0), "HYDROID", 2)
+        AddFeature(he, LineThrough(0, 0, 10, 0), "HYDROID", 50)
         Dim since As Date = Date.Now.AddSeconds(-1)
 
         Dim texts As String = Click(s, New LANVANEX.EdgeJunctionConnectivity, {"HydroJunction", "HydroEdge"})

@@ -8,11 +8,11 @@ Public Class SnapTests
     ''' <summary>A boundary line y = 0 from x 0 to 10 and three junctions: an Inlet 1 above it, an Inlet 5 above it, a Manhole 1 above it.</summary>
     Private Shared Function Junctions(ByVal s As ArcMapSession) As IFeatureClass
         Dim db As IFeatureClass = Layer(s, "DrainageBoundary", esriGeometryType.esriGeometryPolyline)
-        Add(db, Line(0, 0, 10, 0))
+        AddFeature(db, LineThrough(0, 0, 10, 0))
         Dim hj As IFeatureClass = Layer(s, "HydroJunction", esriGeometryType.esriGeometryPoint, "HYDRAULIC_TYPE_DESC", "INCLUDECONNECT_DESC:int")
-        Add(hj, Pt(5, 1), "HYDRAULIC_TYPE_DESC", "Inlet")
-        Add(hj, Pt(5, 5), "HYDRAULIC_TYPE_DESC", "Inlet")
-        Add(hj, Pt(3, 1), "HYDRAULIC_TYPE_DESC", "Manhole")
+        AddFeature(hj, Pt(5, 1), "HYDRAULIC_TYPE_DESC", "Inlet")
+        AddFeature(hj, Pt(5, 5), "HYDRAULIC_TYPE_DESC", "Inlet")
+        AddFeature(hj, Pt(3, 1), "HYDRAULIC_TYPE_DESC", "Manhole")
         Return hj
     End Function
 

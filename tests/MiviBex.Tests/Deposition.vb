@@ -55,17 +55,11 @@ Public Module Deposition
     ''' <summary>Layer ModelGrid: cells 1 (0-10, 0-10), 2 (10-20, 0-10), 3 (0-10, 10-20), 4 (10-20, 10-20).</summary>
     Public Function AddModelGrid(ByVal s As ArcMapSession) As IFeatureLayer
         Dim layer As IFeatureLayer = s.AddFeatureLayer("ModelGrid", esriGeometryType.esriGeometryPolygon)
-        Dim fc As IFeatureClass = layer.FeatureClass
-        Dim fe As IFieldEdit = New Field
-        fe.Name_2 = "CELL_ID" : fe.Type_2 = esriFieldType.esriFieldTypeInteger
-        fc.AddField(fe)
+        ArcMapSession.AddFields(layer.FeatureClass, "CELL_ID:int")
         Dim id As Integer = 1
         For Each y As Integer In {0, 10}
             For Each x As Integer In {0, 10}
-                Dim ft As IFeature = fc.CreateFeature()
-                ft.Shape = Square(x, y, x + 10, y + 10)
-                ft.Value(fc.FindField("CELL_ID")) = id
-                ft.Store()
+                AddFeature(layer.FeatureClass, Square(x, y, x + 10, y + 10), "CELL_ID", id)
                 id += 1
             Next
         Next
@@ -76,9 +70,7 @@ Public Module Deposition
     Public Function AddStudyArea(ByVal s As ArcMapSession, ParamArray rects As Double()()) As IFeatureLayer
         Dim layer As IFeatureLayer = s.AddFeatureLayer("StudyArea", esriGeometryType.esriGeometryPolygon, "NAME")
         For Each r As Double() In rects
-            Dim ft As IFeature = layer.FeatureClass.CreateFeature()
-            ft.Shape = Square(r(0), r(1), r(2), r(3))
-            ft.Store()
+            AddFeature(layer.FeatureClass, Square(r(0), r(1), r(2), r(3)))
         Next
         Return layer
     End Function

@@ -38,6 +38,14 @@ Partial Public Class ArcMapSession
         Return t
     End Function
 
+    ''' <summary>Adds the fields "NAME" (text) or "NAME:type" to a table or feature class, after the fields it has.</summary>
+    Public Shared Sub AddFields(ByVal t As IClass, ParamArray fieldSpecs As String())
+        Dim flds As IFields = FieldsOf(fieldSpecs)
+        For i As Integer = 0 To flds.FieldCount - 1
+            t.AddField(flds.Field(i))
+        Next
+    End Sub
+
     ''' <summary>The fields "NAME" (text) or "NAME:type" with type int, double or date.</summary>
     Private Shared Function FieldsOf(ByVal fieldSpecs As String()) As IFieldsEdit
         Dim flds As IFieldsEdit = New Fields
