@@ -110,9 +110,7 @@ Public Class Host
     Public Function Resolve(ByVal sProgId As String) As Type
         For Each asm As Assembly In mAssemblies
             For Each t As Type In asm.GetExportedTypes()
-                Dim p As ProgIdAttribute = CType(Attribute.GetCustomAttribute(t, GetType(ProgIdAttribute)), ProgIdAttribute)
-                If (p IsNot Nothing AndAlso String.Equals(p.Value, sProgId, StringComparison.OrdinalIgnoreCase)) OrElse
-                   String.Equals(t.FullName, sProgId, StringComparison.OrdinalIgnoreCase) Then Return t
+                If ESRI.ArcGIS.Framework.ProgIds.Names(t, sProgId) Then Return t
             Next
         Next
         Return Nothing

@@ -199,9 +199,7 @@ Namespace ESRI.ArcGIS.Framework
         Public ReadOnly Items As New List(Of ICommandItem)
         Public Function Add(ByVal uid As ESRI.ArcGIS.esriSystem.UID, Optional ByVal index As Object = Nothing) As ICommandItem Implements ICommandBar.Add
             Dim sId As String = CStr(uid.Value)
-            Dim t As Type = AppDomain.CurrentDomain.GetAssemblies().SelectMany(Function(a) a.GetTypes()).FirstOrDefault(
-                Function(x) String.Equals(x.FullName, sId, StringComparison.OrdinalIgnoreCase) OrElse
-                    String.Equals(CType(Attribute.GetCustomAttribute(x, GetType(ProgIdAttribute)), ProgIdAttribute)?.Value, sId, StringComparison.OrdinalIgnoreCase))
+            Dim t As Type = AppDomain.CurrentDomain.GetAssemblies().SelectMany(Function(a) a.GetTypes()).FirstOrDefault(Function(x) ProgIds.Names(x, sId))
             If t Is Nothing Then Throw New COMException("No command with the ProgID " & sId)
             Dim cmd As ESRI.ArcGIS.SystemUI.ICommand = CType(Activator.CreateInstance(t), ESRI.ArcGIS.SystemUI.ICommand)
             cmd.OnCreate(Application.Current)

@@ -308,12 +308,8 @@ Namespace ESRI.ArcGIS.Framework
         End Property
         ''' <summary>The loaded extension whose ProgID or full class name is the UID's value.</summary>
         Public Overrides Function FindExtensionByCLSID(ByVal extensionCLSID As UID) As IExtension
-            Dim sId As String = CStr(extensionCLSID.Value)
             For Each e As Object In mExtensions
-                Dim t As Type = e.GetType()
-                Dim progId As ProgIdAttribute = CType(Attribute.GetCustomAttribute(t, GetType(ProgIdAttribute)), ProgIdAttribute)
-                If String.Equals(t.FullName, sId, StringComparison.OrdinalIgnoreCase) OrElse
-                   (progId IsNot Nothing AndAlso String.Equals(progId.Value, sId, StringComparison.OrdinalIgnoreCase)) Then Return CType(e, IExtension)
+                If ProgIds.Names(e.GetType(), CStr(extensionCLSID.Value)) Then Return CType(e, IExtension)
             Next
             Return Nothing
         End Function
@@ -324,4 +320,14 @@ Namespace ESRI.ArcGIS.Framework
             mDoc.Save(mPath)
         End Sub
     End Class
+
+    ''' <summary>How a ProgID finds its class here, where there is no COM registry: by the class's
+    ''' ProgId attribute or its full name, without case.</summary>
+    Public Module ProgIds
+        Public Function Names(ByVal t As Type, ByVal sId As String) As Boolean
+            Dim progId As ProgIdAttribute = CType(Attribute.GetCustomAttribute(t, GetType(ProgIdAttribute)), ProgIdAttribute)
+            Return String.Equals(t.FullName, sId, StringComparison.OrdinalIgnoreCase) OrElse
+                (progId IsNot Nothing AndAlso String.Equals(progId.Value, sId, StringComparison.OrdinalIgnoreCase))
+        End Function
+    End Module
 End Namespace
