@@ -24,10 +24,11 @@ Public Class MapExporter
 
     ''' <summary>
     ''' Supplies a window handle for activating the template's views, since no application window
-    ''' exists when the template is opened with MapReader.
+    ''' exists when the template is opened with MapReader. user32's desktop window can't be had
+    ''' here: the handle is 0, as the stand-in application's hWnd.
     ''' </summary>
-    <DllImport("user32.dll", EntryPoint:="GetDesktopWindow")> _
     Public Shared Function GetDesktopWindow() As IntPtr
+        Return IntPtr.Zero
     End Function
 
     Protected Shared _log As ILog = LogManager.GetLogger(MethodBase.GetCurrentMethod().DeclaringType)
@@ -314,6 +315,7 @@ FIN_Ext:
                             If pParam IsNot Nothing Then
                                 Try
                                     If TypeOf pLayer Is IFeatureLayer Then
+                                        pInputDataset = Nothing
                                         Try
                                             ' RuntimeValue is a dataset path string resolved by
                                             ' GPUtilities. A failed open shows a modal message

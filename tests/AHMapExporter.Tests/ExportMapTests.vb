@@ -6,6 +6,7 @@ Imports ESRI.ArcGIS.DataSourcesGDB
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports AHMapExporter
+Imports TestSupport
 
 Public Class ExportMapTests
     Private ReadOnly mDir As String = Path.Combine(Path.GetTempPath(), "mapexp_" & Guid.NewGuid().ToString("N"))
@@ -80,6 +81,44 @@ Public Class ExportMapTests
         Assert.False(File.Exists(sOut))
         Assert.Equal("Flood map", CType(CType(doc.PageLayout, PageLayout).Elements(0), ITextElement).Text)
         Assert.Same(oldClass, CType(doc.FocusMap.Layer(0), IFeatureLayer).FeatureClass)
+    End Sub
+
+    <Fact>
+    Public Sub ExportMap_FromADocumentFile_ExportsItsPageWithTheNewSourceAndText()
+        Dim oldClass As IFeatureClass = Nothing
+        Dim sDocument As String = Path.Combine(mDir, "map.mxd")
+        Call New ESRI.ArcGIS.Framework.Application(NewDocument(oldClass)).SaveDocument(sDocument)
+        NewFeatureClass(Path.Combine(mDir, "new.gdb"), "STREETS", "A", "B")
+        Dim sOut As String = Path.Combine(mDir, "map.png")
+        Dim dialogs As New DialogDriver
+
+        Dim sRes As String = dialogs.Run(Function() New MapExporter().ExportMap(sDocument, sOut,
+            "roads;" & Path.Combine(mDir, "new.gdb", "Streets") & ";;NAME = 'A'", "$$TITLE;Flood map", "", "0;0;100;50"))
+
+        ' The document read from the file is closed and the stand-in draws nothing: the new source
+        ' opened and selected without a message, and the page of the file was written.
+        Assert.Equal(sOut, sRes)
+        Assert.Empty(dialogs.Texts)
+        Using img As System.Drawing.Image = System.Drawing.Image.FromFile(sOut)
+            Assert.Equal(510, img.Width)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ExportMap_ALayerWhoseNewSourceCannotBeOpened_KeepsItsOwnDataset()
+        Dim oldClass As IFeatureClass = Nothing
+        Dim doc As MxDocument = NewDocument(oldClass)
+        ' Streets comes first in the map, so Roads follows a layer that got its new source.
+        doc.FocusMap.AddLayer(New FeatureLayer With {.Name = "Streets", .FeatureClass = NewFeatureClass(Path.Combine(mDir, "old.gdb"), "Streets")})
+        Dim newClass As IFeatureClass = NewFeatureClass(Path.Combine(mDir, "new.gdb"), "STREETS")
+        Dim dialogs As New DialogDriver
+
+        dialogs.Run(Function() New MapExporter().ExportMap("", Path.Combine(mDir, "map.png"),
+            "Streets;" & Path.Combine(mDir, "new.gdb", "Streets") & "|Roads;" & Path.Combine(mDir, "missing.gdb", "Roads"), "", "", "", pMxDoc:=doc))
+
+        Assert.Same(newClass, CType(doc.FocusMap.Layer(0), IFeatureLayer).FeatureClass)
+        Assert.Same(oldClass, CType(doc.FocusMap.Layer(1), IFeatureLayer).FeatureClass)
+        Assert.Contains("Cannot open feature class from string", Assert.Single(dialogs.Texts))
     End Sub
 
     Public Sub New()
