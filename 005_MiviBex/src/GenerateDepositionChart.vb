@@ -941,6 +941,8 @@ Public Class GenerateDepositionChart
 
             getTotalDepositionSQL = getTotalDepositionSQL & " " & allSourceIDString & " " & getBoundaryIDStringSQL
             Dim groupSourceIDHashTable As Hashtable = New Hashtable
+            ' The rows of the previous run go: a group row found below must be this run's.
+            tTable.DeleteSearchedRows(Nothing)
             Try
                 cmd = ApConfigIXDEZO.NewCommand(getTotalDepositionSQL, m_connection)
                 cmd.CommandTimeout = 0
