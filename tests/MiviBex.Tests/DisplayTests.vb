@@ -105,8 +105,12 @@ Public Class DisplayTests
         Execute("INSERT INTO GroupName VALUES (1, 'Plants'); INSERT INTO GroupIDRef VALUES (1, 1), (1, 2)")
 
         Dim legend As String() = Display(s, "None", {"Plants"})
+        ' A second run in the session charts and writes the same values: the first run's group row is gone.
+        Dim again As String() = Display(s, "None", {"Plants"})
 
         Assert.Equal({"Plants=72", "Incinerator C=16", "Smelter D=6"}, legend)
+        Assert.Equal(legend, again)
+        Assert.Equal({"Plants|72", "Incinerator C|16", "Smelter D|6"}, TableRows(s, "GraphValues", "SOURCE_NAME", "CELL_VALUE"))
     End Sub
 
     <Fact>
@@ -128,10 +132,8 @@ Public Class DisplayTests
         Assert.Empty(Application.OpenForms.OfType(Of MiviBex.frmTeeChartPro3)())
     End Sub
 
-    <Fact>
-    Public Sub BatchDeposition_WritesTheDepositionOfEachSourceForEachStudyArea()
-        Dim area As IFeatureLayer = Nothing
-        Dim s As ArcMapSession = Session(area)
+    ''' <summary>Runs Batch Deposition with the study areas' AREA_CODE as ID into folder, PNG or the result table only.</summary>
+    Private Shared Function Batch(ByVal s As ArcMapSession, ByVal folder As String, ByVal tableOnly As Boolean) As List(Of String)
         Dim cmd As New MiviBex.BatchDeposition
         cmd.OnCreate(s.App)
         Dim driver As New DialogDriver(
@@ -142,15 +144,46 @@ Public Class DisplayTests
                 DialogDriver.Click("OK")(frm)
             End Sub,
             Sub(frm)
-                ArcMapSession.Control(Of TextBox)(frm, "txtOutputPath").Text = s.Folder
+                ArcMapSession.Control(Of TextBox)(frm, "txtOutputPath").Text = folder
+                ArcMapSession.Control(Of ComboBox)(frm, "cboFileType").Text = "PNG"
+                ArcMapSession.Control(Of ComboBox)(frm, "cboIDField").Text = "AREA_CODE"
+                ArcMapSession.Control(Of CheckBox)(frm, "checkResultTableOnly").Checked = tableOnly
                 DialogDriver.Click("OK")(frm)
             End Sub,
             DialogDriver.Click("OK"))
         driver.Run(Sub() cmd.OnClick())
+        Return driver.Texts
+    End Function
 
-        Assert.Contains(driver.Texts, Function(t) t.Contains("Batch Deposition wrote 12 rows for 2 study area features"))
-        Assert.Equal({"1|Plant A|44", "1|Plant B|28", "1|Incinerator C|16", "1|Global background|9.6", "1|Smelter D|6", "1|Regional background|4",
-                      "2|Incinerator C|10", "2|Plant A|5", "2|Smelter D|5", "2|Plant B|2.5", "2|Global background|2", "2|Regional background|0.5"},
+    <Fact>
+    Public Sub BatchDeposition_WritesTheRowsPieChartAndMapOfEachStudyAreaUnderItsID()
+        ResetDatabase()
+        Execute("CREATE TABLE StudyArea_INT (CELL_ID integer, AREA_ID integer, AREAFRACTION double precision);" &
+                "INSERT INTO StudyArea_INT VALUES (1, 1, 0.8), (2, 1, 0.4), (4, 2, 0.25);" &
+                "INSERT INTO GroupName VALUES (1, 'Plants'); INSERT INTO GroupIDRef VALUES (1, 1), (1, 2)")
+        Dim s As New ArcMapSession
+        AddModelGrid(s)
+        Dim area As IFeatureLayer = s.AddFeatureLayer("StudyArea", ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolygon, "AREA_CODE:int")
+        AddFeature(area.FeatureClass, Square(0, 1, 15, 9), "AREA_CODE", 11)
+        AddFeature(area.FeatureClass, Square(15, 15, 20, 20), "AREA_CODE", 22)
+        AddFeature(area.FeatureClass, Square(30, 30, 40, 40), "AREA_CODE", 33)
+        Dim tableOnly As String = IO.Directory.CreateDirectory(IO.Path.Combine(s.Folder, "table")).FullName
+        Dim maps As String = IO.Directory.CreateDirectory(IO.Path.Combine(s.Folder, "maps")).FullName
+
+        Batch(s, tableOnly, True)
+        Dim texts As List(Of String) = Batch(s, maps, False)
+
+        Assert.Contains(texts, Function(t) t.Contains("Batch Deposition wrote 10 rows for 3 study area features into BatchGraphValues and 4 files into " & maps & ".") AndAlso
+                            t.Contains("Study area 33 has no cells of the model grid"))
+        Assert.Empty(IO.Directory.GetFiles(tableOnly))
+        Assert.Equal({"11_Map.png", "11_PieChart.png", "22_Map.png", "22_PieChart.png"}, IO.Directory.GetFiles(maps).Select(Function(f) IO.Path.GetFileName(f)).OrderBy(Function(f) f, StringComparer.Ordinal))
+        Using pie As Drawing.Image = Drawing.Image.FromFile(IO.Path.Combine(maps, "11_PieChart.png"))
+            Assert.Equal(New Drawing.Size(400, 300), pie.Size)
+        End Using
+        ' The group's sources are one row, the boundaries the two ends of the background range; the second run
+        ' replaced the rows of the first.
+        Assert.Equal({"11|Plants|72", "11|Incinerator C|16", "11|Smelter D|6", "11|Regional background|4", "11|Global background|9.6",
+                      "22|Incinerator C|10", "22|Plants|7.5", "22|Smelter D|5", "22|Regional background|0.5", "22|Global background|2"},
                      TableRows(s, "BatchGraphValues", "AREA_ID", "SOURCE_NAME", "CELL_VALUE"))
     End Sub
 End Class
