@@ -183,6 +183,7 @@ Namespace ESRI.ArcGIS.Carto
         Private ReadOnly mLabels As New AnnotateLayerPropertiesCollection
         Private mDisplayField As String = ""
         Private mRelClass As IRelationshipClass
+        Private mJoinType As esriJoinType
         Private ReadOnly mLegend As New LegendGroup
         Private mSelectionColor As IColor
 
@@ -253,9 +254,10 @@ Namespace ESRI.ArcGIS.Carto
                 Return mRelClass
             End Get
         End Property
-        ''' <summary>Keeps the join (Nothing removes it), which the layer as an ITable shows; DisplayTable stays its feature class.</summary>
+        ''' <summary>Keeps the join (Nothing removes it) and its type, which the layer as an ITable shows; DisplayTable stays its feature class.</summary>
         Public Sub DisplayRelationshipClass(ByVal relClass As IRelationshipClass, ByVal JoinType As esriJoinType) Implements IDisplayRelationshipClass.DisplayRelationshipClass
             mRelClass = relClass
+            mJoinType = JoinType
         End Sub
         Public ReadOnly Property Extent As IEnvelope Implements IGeoDataset.Extent
             Get

@@ -448,13 +448,24 @@ Namespace ESRI.ArcGIS.Geodatabase
             mFeatureType = ft
             Dim i As Integer = mFields.FindField(mShapeField)
             If i >= 0 AndAlso mFields.Field(i).GeometryDef IsNot Nothing Then mShapeType = mFields.Field(i).GeometryDef.GeometryType
-            ' A geodatabase (a workspace not on disk as shapefiles) keeps each line's or polygon's length.
+            ' A geodatabase (a workspace not on disk as shapefiles) keeps each line's or polygon's length,
+            ' and each polygon's area.
             If ws.Folder Is Nothing AndAlso (mShapeType = esriGeometryType.esriGeometryPolyline OrElse mShapeType = esriGeometryType.esriGeometryPolygon) AndAlso mFields.FindField("SHAPE_Length") < 0 Then
                 Dim f As New Field
                 f.Name_2 = "SHAPE_Length" : f.Type_2 = esriFieldType.esriFieldTypeDouble
                 AddField(f)
             End If
+            If ws.Folder Is Nothing AndAlso mShapeType = esriGeometryType.esriGeometryPolygon AndAlso mFields.FindField("SHAPE_Area") < 0 Then
+                Dim f As New Field
+                f.Name_2 = "SHAPE_Area" : f.Type_2 = esriFieldType.esriFieldTypeDouble
+                AddField(f)
+            End If
         End Sub
+        Friend ReadOnly Property AreaIndex As Integer
+            Get
+                Return If(mWorkspace.Folder Is Nothing, mFields.FindField("SHAPE_Area"), -1)
+            End Get
+        End Property
         Friend ReadOnly Property LengthIndex As Integer
             Get
                 Return If(mWorkspace.Folder Is Nothing, mFields.FindField("SHAPE_Length"), -1)
@@ -536,10 +547,10 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Return If(LengthIndex < 0, Nothing, mFields.Field(LengthIndex))
             End Get
         End Property
-        ''' <summary>The field the host keeps the shapes' areas in: none here (as in a shapefile), Nothing.</summary>
+        ''' <summary>The field the host keeps the polygons' areas in: SHAPE_Area in a geodatabase, none (Nothing) in a shapefile.</summary>
         Public ReadOnly Property AreaField As IField Implements IFeatureClass.AreaField
             Get
-                Return Nothing
+                Return If(AreaIndex < 0, Nothing, mFields.Field(AreaIndex))
             End Get
         End Property
         Public ReadOnly Property Extent As IEnvelope Implements IGeoDataset.Extent
@@ -677,6 +688,8 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Values(ShapeIndex) = If(g Is Nothing, CObj(DBNull.Value), g)
                 Dim iLen As Integer = CType(mTable, MemFeatureClass).LengthIndex
                 If iLen >= 0 Then Widen() : Values(iLen) = If(TypeOf g Is ICurve AndAlso Not g.IsEmpty, CObj(CType(g, ICurve).Length), DBNull.Value)
+                Dim iArea As Integer = CType(mTable, MemFeatureClass).AreaIndex
+                If iArea >= 0 Then Widen() : Values(iArea) = If(TypeOf g Is IArea AndAlso Not g.IsEmpty, CObj(CType(g, IArea).Area), DBNull.Value)
             End Set
         End Property
         Public ReadOnly Property ShapeCopy As IGeometry Implements IFeature.ShapeCopy

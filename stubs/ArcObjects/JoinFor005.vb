@@ -6,9 +6,9 @@ Namespace ESRI.ArcGIS.Geodatabase
     Partial Public Class MemRelationshipClass
         ''' <summary>The left outer join of the origin's rows (their object ids and fields kept) with the
         ''' destination's fields: each row takes the first destination row whose key equals its own, nulls
-        ''' when none. A destination field whose name the origin has is named table.field. Built in memory
-        ''' when asked, so it shows the rows as they are then.</summary>
-        Friend Function JoinedTable() As ITable
+        ''' when none (an inner join leaves that row out). A destination field whose name the origin has is
+        ''' named table.field. Built in memory when asked, so it shows the rows as they are then.</summary>
+        Friend Function JoinedTable(ByVal bInner As Boolean) As ITable
             Dim origin As ITable = CType(mOrigin, ITable), dest As ITable = CType(mDest, ITable)
             Dim fields As IFieldsEdit = CType(CType(origin.Fields, IClone).Clone(), IFieldsEdit)
             Dim destIndex As New List(Of Integer)
@@ -46,6 +46,9 @@ Namespace ESRI.ArcGIS.Geodatabase
                     For j As Integer = 0 To destIndex.Count - 1
                         jr.Values(nOrigin + j) = d.Value(destIndex(j))
                     Next
+                ElseIf bInner Then
+                    r = cur.NextRow()
+                    Continue While
                 End If
                 jr.mOID = r.OID
                 joined.StoreRow(jr)
@@ -61,7 +64,7 @@ Namespace ESRI.ArcGIS.Carto
         ''' <summary>The table of the join the layer shows; Nothing without one.</summary>
         Private Function JoinedTable() As ESRI.ArcGIS.Geodatabase.ITable
             Dim rc As ESRI.ArcGIS.Geodatabase.MemRelationshipClass = TryCast(mRelClass, ESRI.ArcGIS.Geodatabase.MemRelationshipClass)
-            Return If(rc Is Nothing, Nothing, rc.JoinedTable())
+            Return If(rc Is Nothing, Nothing, rc.JoinedTable(mJoinType = esriJoinType.esriLeftInnerJoin))
         End Function
     End Class
 End Namespace
