@@ -287,7 +287,7 @@ Public Class PopulateDrainAreaforDL
                 ' The dataset is addressed as workspace path plus layer name, so the layer name
                 ' must equal the feature class name. Later expressions also use it as the join
                 ' prefix.
-                responseArray.Add(cLayer.TargetLocation & "\" & cLayer.Name)
+                responseArray.Add(cLayer.TargetLocation & IO.Path.DirectorySeparatorChar & cLayer.Name)
                 responseArray.Add(c_hydroId.Name)
                 responseArray.Add("")
                 responseArray.Add("NON_UNIQUE")
@@ -305,7 +305,7 @@ Public Class PopulateDrainAreaforDL
 
             Try
                 responseArray = New VarArray()
-                responseArray.Add(cLayer.TargetLocation & "\" & cLayer.Name)
+                responseArray.Add(cLayer.TargetLocation & IO.Path.DirectorySeparatorChar & cLayer.Name)
                 responseArray.Add(c_catchId.Name)
                 responseArray.Add("")
                 responseArray.Add("NON_UNIQUE")
@@ -322,7 +322,7 @@ Public Class PopulateDrainAreaforDL
 
             Try
                 responseArray = New VarArray()
-                responseArray.Add(aLayer.TargetLocation & "\" & aLayer.Name)
+                responseArray.Add(aLayer.TargetLocation & IO.Path.DirectorySeparatorChar & aLayer.Name)
                 responseArray.Add(a_catchID.Name)
                 responseArray.Add("")
                 responseArray.Add("NON_UNIQUE")
@@ -339,7 +339,7 @@ Public Class PopulateDrainAreaforDL
 
             Try
                 responseArray = New VarArray()
-                responseArray.Add(dLayer.TargetLocation & "\" & dLayer.Name)
+                responseArray.Add(dLayer.TargetLocation & IO.Path.DirectorySeparatorChar & dLayer.Name)
                 responseArray.Add(hydroId.Name)
                 responseArray.Add("")
                 responseArray.Add("NON_UNIQUE")
@@ -351,7 +351,7 @@ Public Class PopulateDrainAreaforDL
             End Try
             responseArray = New VarArray()
 
-            responseArray.Add(cLayer.TargetLocation & "\" & cLayer.Name)
+            responseArray.Add(cLayer.TargetLocation & IO.Path.DirectorySeparatorChar & cLayer.Name)
             responseArray.Add(cLayer.Name & "_ML1")
             responseArray.Add("")
 
@@ -371,7 +371,7 @@ Public Class PopulateDrainAreaforDL
             responseArray = New VarArray()
             responseArray.Add(cLayer.Name & "_ML1")
             responseArray.Add(c_catchId.Name)
-            responseArray.Add(aLayer.TargetLocation & "\" & aLayer.Name)
+            responseArray.Add(aLayer.TargetLocation & IO.Path.DirectorySeparatorChar & aLayer.Name)
             responseArray.Add(a_catchID.Name)
             ' KEEP_COMMON keeps only catchments whose GRIDID appears in AdjointCatchment, so the
             ' next calculation changes only those.
@@ -408,7 +408,7 @@ Public Class PopulateDrainAreaforDL
 
 
             responseArray = New VarArray()
-            responseArray.Add(dLayer.TargetLocation & "\" & dLayer.Name)
+            responseArray.Add(dLayer.TargetLocation & IO.Path.DirectorySeparatorChar & dLayer.Name)
             responseArray.Add(dLayer.Name & "_ML1")
             responseArray.Add("")
             gp.Execute("MakeFeatureLayer_management", responseArray, trackCancel)
@@ -416,7 +416,7 @@ Public Class PopulateDrainAreaforDL
             responseArray = New VarArray()
             responseArray.Add(dLayer.Name & "_ML1")
             responseArray.Add(hydroId.Name)
-            responseArray.Add(cLayer.TargetLocation & "\" & cLayer.Name)
+            responseArray.Add(cLayer.TargetLocation & IO.Path.DirectorySeparatorChar & cLayer.Name)
             responseArray.Add(c_hydroId.Name)
             ' No join type is given here, so the tool default applies, unlike the catchment join.
             gpResult = gp.Execute("AddJoin_management", responseArray, trackCancel)

@@ -1,7 +1,7 @@
 ' Stand-in for ESRI.ArcGIS.Geoprocessing, part of the ArcObjects stand-in for the ArcMap host
-' (README: stubs): GPUtilities opens datasets from their path strings; tools (run by name through
-' the GeoProcessor, or through the ArcToolbox extension of ESRI.ArcGIS.GeoprocessingUI) are not
-' rebuilt and refuse to run.
+' (README: stubs): GPUtilities opens datasets from their path strings; tools run by name through
+' the GeoProcessor, or through the ArcToolbox extension of ESRI.ArcGIS.GeoprocessingUI, as
+' GeoprocessingTools.vb does them.
 Imports System.Runtime.InteropServices
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.esriSystem
@@ -82,22 +82,22 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Sub AddToolbox(ByVal toolbox As String)
         Function Execute(ByVal Name As String, ByVal parameters As IVariantArray, ByVal TrackCancel As ITrackCancel) As IGeoProcessorResult
     End Interface
-    ''' <summary>Runs tools by name. Tools are not rebuilt: Execute records the run (the tool's
-    ''' parameters, then an error saying the tool is not available here) and throws a COMException
-    ''' with that error. Toolboxes added are only kept.</summary>
+    ''' <summary>Runs tools by name (GeoprocessingTools.vb); the layers a run makes are kept for
+    ''' the later runs of this geoprocessor. A tool that fails throws a COMException with its error.
+    ''' Toolboxes added are only kept.</summary>
     Public Class GeoProcessor
         Implements IGeoProcessor
         Private ReadOnly mToolboxes As New List(Of String)
+        Private ReadOnly mRunner As New GPToolRunner
         Public Property AddOutputsToMap As Boolean = True Implements IGeoProcessor.AddOutputsToMap
         Public Sub AddToolbox(ByVal toolbox As String) Implements IGeoProcessor.AddToolbox
             If Not mToolboxes.Contains(toolbox, StringComparer.OrdinalIgnoreCase) Then mToolboxes.Add(toolbox)
         End Sub
         Public Function Execute(ByVal Name As String, ByVal parameters As IVariantArray, ByVal TrackCancel As ITrackCancel) As IGeoProcessorResult Implements IGeoProcessor.Execute
-            Dim r As New GeoProcessorResult
             Dim values As IEnumerable(Of Object) = If(TypeOf parameters Is VarArray, CType(parameters, VarArray).Items, New List(Of Object))
-            r.AddMessage(0, "Executing: " & Name & " " & String.Join(" ", values.Select(Function(v) If(v Is Nothing, "#", v.ToString()))))
-            r.AddMessage(2, "The geoprocessing tool " & Name & " is not available here.")
-            Throw New COMException(r.GetMessage(r.MessageCount - 1))
+            Dim r As GeoProcessorResult = mRunner.Run(Name, values)
+            If r.MaxSeverity >= 2 Then Throw New COMException(r.GetMessage(r.MessageCount - 1))
+            Return r
         End Function
     End Class
     Public Class GeoProcessorClass : Inherits GeoProcessor
@@ -222,8 +222,9 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Sub
     End Class
 
-    ''' <summary>A geoprocessing tool known by its name. Tools are not rebuilt: Validate reports
-    ''' that the tool is not available here and Execute refuses. Its parameters take any text.</summary>
+    ''' <summary>A geoprocessing tool known by its name; its parameters take any text, and Execute
+    ''' runs it on their texts (GeoprocessingTools.vb). Validate reports why a tool can't run here
+    ''' (no licence, not rebuilt), as Execute does.</summary>
     Public Class GPTool
         Implements IGPTool
         Private ReadOnly mName As String
@@ -244,19 +245,17 @@ Namespace ESRI.ArcGIS.Geoprocessing
                 Return mParams
             End Get
         End Property
-        Private ReadOnly Property NotAvailable As String
-            Get
-                Return "The geoprocessing tool " & mName & " is not available here."
-            End Get
-        End Property
         Public Function Validate(ByVal paramValues As ESRI.ArcGIS.esriSystem.IArray, ByVal updateValues As Boolean, ByVal envMgr As Object) As IGPMessages Implements IGPTool.Validate
             Dim m As New GPMessages
-            m.AddError(1, NotAvailable)
+            If GPToolRunner.Refusal(mName) IsNot Nothing Then m.AddError(1, GPToolRunner.Refusal(mName))
             Return m
         End Function
         Public Sub Execute(ByVal paramValues As ESRI.ArcGIS.esriSystem.IArray, ByVal TrackCancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As Object, ByVal message As IGPMessages) Implements IGPTool.Execute
-            If message IsNot Nothing Then message.AddError(1, NotAvailable)
-            Throw New Runtime.InteropServices.COMException(NotAvailable)
+            Dim values = Enumerable.Range(0, paramValues.Count).Select(Function(i) CObj(CType(paramValues.Element(i), IGPParameter).Value.GetAsText()))
+            Dim r As GeoProcessorResult = New GPToolRunner().Run(mName, values)
+            If r.MaxSeverity < 2 Then Return
+            If message IsNot Nothing Then message.AddError(1, r.GetMessage(r.MessageCount - 1))
+            Throw New Runtime.InteropServices.COMException(r.GetMessage(r.MessageCount - 1))
         End Sub
     End Class
 End Namespace
@@ -268,7 +267,8 @@ Namespace ESRI.ArcGIS.GeoprocessingUI
     Public Interface IArcToolboxExtension
         ReadOnly Property ArcToolbox As IArcToolbox
     End Interface
-    ''' <summary>The ArcToolbox extension: it hands out tools by name, none of which runs here.</summary>
+    ''' <summary>The ArcToolbox extension: it hands out the tools of the system toolboxes by name;
+    ''' the product's own toolbox can't be had, so its tools are not found (Nothing).</summary>
     <Runtime.InteropServices.ProgId("esriGeoprocessingUI.ArcToolboxExtension")>
     Public Class ArcToolboxExtension
         Implements IArcToolboxExtension, IArcToolbox, ESRI.ArcGIS.Framework.IExtension
@@ -278,6 +278,7 @@ Namespace ESRI.ArcGIS.GeoprocessingUI
             End Get
         End Property
         Public Function GetToolbyNameString(ByVal Name As String) As ESRI.ArcGIS.Geoprocessing.IGPTool Implements IArcToolbox.GetToolbyNameString
+            If Not ESRI.ArcGIS.Geoprocessing.GPToolRunner.IsSystemTool(Name) Then Return Nothing
             Return New ESRI.ArcGIS.Geoprocessing.GPTool(Name)
         End Function
         Public ReadOnly Property Name As String Implements ESRI.ArcGIS.Framework.IExtension.Name

@@ -76,7 +76,21 @@ Public Class StreamCommandTests
     End Sub
 
     <Fact>
-    Public Sub PopulateDrainAreaforDL_EndsAtTheTool()
-        Assert.Contains("The geoprocessing tool MakeFeatureLayer_management is not available here", Click(Of ArcHydroNet.PopulateDrainAreaforDL)(Watershed()))
+    Public Sub PopulateDrainAreaforDL_AddsTheAdjointAreaAndCopiesItToTheLines()
+        Dim s As New ArcMapSession
+        Dim catchments As IFeatureClass = s.AddFeatureLayer("Catchment", esriGeometryType.esriGeometryPolygon, "HYDROID:int", "GRIDID:int", "DRAINAREA:double").FeatureClass
+        Dim adjoint As IFeatureClass = s.AddFeatureLayer("AdjointCatchment", esriGeometryType.esriGeometryPolygon, "GRIDID:int").FeatureClass
+        Dim lines As IFeatureClass = s.AddFeatureLayer("DrainageLine", esriGeometryType.esriGeometryPolyline, "HYDROID:int", "DRAINID:int").FeatureClass
+        AddFeature(catchments, Square(0, 0, 10), "HYDROID", 1, "GRIDID", 11)
+        AddFeature(catchments, Square(10, 0, 20), "HYDROID", 2, "GRIDID", 12)
+        AddFeature(adjoint, Square(0, 20, 30), "GRIDID", 12)
+        For Each id As Integer In {1, 2, 3}
+            AddFeature(lines, LineThrough(id, 0, id, 5), "HYDROID", 20 + id, "DRAINID", id)
+        Next
+        Assert.Contains("Populate DrainArea for Drainage Line successfully completed.", Click(Of ArcHydroNet.PopulateDrainAreaforDL)(s))
+        Dim DrainArea As Func(Of IFeatureClass, Integer, Object) = Function(fc, oid) fc.GetFeature(oid).Value(fc.FindField("DRAINAREA"))
+        ' Its own area, plus the adjoint catchment's where one has its GRIDID; a line takes its catchment's.
+        Assert.Equal({100.0, 1300.0}, {DrainArea(catchments, 1), DrainArea(catchments, 2)})
+        Assert.Equal({100.0, 1300.0, DBNull.Value}, {DrainArea(lines, 1), DrainArea(lines, 2), DrainArea(lines, 3)})
     End Sub
 End Class

@@ -142,12 +142,29 @@ Public Class TerrainCommandTests
     End Sub
 
     <Fact>
-    Public Sub AgreeSlopeBurn_WritesEditPoints_AndEndsAtTheTool()
+    Public Sub AgreeSlopeBurn_WritesEditPointsAndTheirRaster_AndEndsAtSpatialAnalyst()
         Dim s As ArcMapSession = NewSession()
-        Assert.Contains("The geoprocessing tool PointToRaster_conversion is not available here", Click(Of ArcHydroNet.AgreeSlopeBurn)(s))
+        Assert.Contains(NoSpatialAnalyst, Click(Of ArcHydroNet.AgreeSlopeBurn)(s))
         Dim points As IFeatureClass = OutputClass(s, "EditPoints")
         Assert.True(points.FeatureCount(Nothing) > 0)
         Assert.Equal(7, CInt(points.GetFeature(points.Search(Nothing, False).NextFeature().OID).Value(points.FindField("FEATUREID"))))
+        ' The edit point raster in the temporary folder: the points' ELEVNEW in cells of the DEM's size.
+        Dim rasters As IEnumDataset = CType(New ESRI.ArcGIS.DataSourcesRaster.RasterWorkspaceFactory().OpenFromFile(IO.Path.GetTempPath(), 0), IWorkspace).Datasets(esriDatasetType.esriDTRasterDataset)
+        Dim raster As MemRaster = Nothing
+        Dim d As IDataset = rasters.Next()
+        While d IsNot Nothing
+            If d.Name.StartsWith("EditPt") Then raster = CType(d, MemRaster)
+            d = rasters.Next()
+        End While
+        Dim elev As New List(Of Double)
+        Dim cur As IFeatureCursor = points.Search(Nothing, False)
+        Dim f As IFeature = cur.NextFeature()
+        While f IsNot Nothing
+            elev.Add(CDbl(f.Value(points.FindField("ELEVNEW"))))
+            f = cur.NextFeature()
+        End While
+        Assert.Equal(10.0, raster.CellSize)
+        Assert.Equal(elev.Min(), New ESRI.ArcGIS.DataSourcesRaster.RasterStatistics(raster).Minimum)
     End Sub
 
     <Fact>
@@ -159,12 +176,12 @@ Public Class TerrainCommandTests
         f.Store()
         Dim texts As String = Click(Of ArcHydroNet.AgreeSlopeBurn)(s)
         Assert.Contains("Null value found for From Elevation field", texts)
-        Assert.DoesNotContain("PointToRaster_conversion", texts)
+        Assert.DoesNotContain(NoSpatialAnalyst, texts)
     End Sub
 
     <Fact>
-    Public Sub FlowDirWithStreams_EndsAtItsOwnMessage()
-        Assert.Contains("Flow Direction with Streams failed", Click(Of ArcHydroNet.FlowDirWithStreams)(NewSession()))
+    Public Sub FlowDirWithStreams_AsksForItsToolbox()
+        Assert.Contains("Please make sure the Arc Hydro Tools toolbox has been added", Click(Of ArcHydroNet.FlowDirWithStreams)(NewSession()))
     End Sub
 
     <Fact>
