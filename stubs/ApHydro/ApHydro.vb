@@ -138,9 +138,15 @@ Namespace ESRI.APWR.ApHydro
             Return ReturnMetersPerLinearUnit(pDataset, sMsg)
         End Function
 
-        ''' <summary>Elevations are taken in the dataset's own units: 1.</summary>
+        ''' <summary>Meters per z unit of the dataset's spatial reference; 1 and a message when it has no z unit.</summary>
         Public Shared Function ReturnZUnitFactor(ByVal pDataset As Object, ByVal pMap As IMap, ByRef sMsg As String) As Double
-            Return 1
+            Dim gds As IGeoDataset = TryCast(pDataset, IGeoDataset)
+            Dim sr As ISpatialReference = If(gds Is Nothing, Nothing, gds.SpatialReference)
+            If sr Is Nothing OrElse sr.ZCoordinateUnit Is Nothing Then
+                sMsg = "The spatial reference has no z unit."
+                Return 1
+            End If
+            Return sr.ZCoordinateUnit.MetersPerUnit
         End Function
     End Class
 

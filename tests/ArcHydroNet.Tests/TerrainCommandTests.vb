@@ -55,9 +55,11 @@ Public Class TerrainCommandTests
     End Sub
 
     <Fact>
-    Public Sub SinkEval_CreatesItsOutputsWithTheirFields_AndEndsAtSpatialAnalyst()
+    Public Sub SinkEval_AsksForTheLinearUnit_CreatesItsOutputsWithTheirFields_AndEndsAtSpatialAnalyst()
         Dim s As ArcMapSession = NewSession()
-        Dim texts As String = Click(Of ArcHydroNet.SinkEval)(s)
+        Dim texts As String = Click(Of ArcHydroNet.SinkEval)(s, AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("Yes"))
+        ' The DEM's spatial reference has no z unit.
+        Assert.Contains("Spatial reference does not have a z unit factor", texts)
         Assert.Contains(NoSpatialAnalyst, texts)
         Dim sinks As IFeatureClass = OutputClass(s, "SinkPoly")
         For Each f As String In {"HYDROID", "FILLDEPTH", "FILLAREA", "FILLVOLUME", "DRAINAREA"}
@@ -69,7 +71,7 @@ Public Class TerrainCommandTests
     <Fact>
     Public Sub DeprEval_EndsAtSpatialAnalyst()
         Dim s As ArcMapSession = NewSession()
-        Assert.Contains(NoSpatialAnalyst, Click(Of ArcHydroNet.DeprEval)(s))
+        Assert.Contains(NoSpatialAnalyst, Click(Of ArcHydroNet.DeprEval)(s, AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("Yes")))
         Assert.True(OutputClass(s, "Depression").FindField("FILLVOLUME") >= 0)
     End Sub
 
