@@ -441,7 +441,7 @@ Partial Public Class ApConfig
                     If m_AppPath = "" Then
                         sAppPath = getAppPath()
                     End If
-                    m_AppPath = IIf(Right(m_AppPath, 1) = "\", m_AppPath, m_AppPath & "\")
+                    m_AppPath = IIf(Right(m_AppPath, 1) = IO.Path.DirectorySeparatorChar, m_AppPath, m_AppPath & IO.Path.DirectorySeparatorChar)
                     sAppPath = m_AppPath
                     pUID = New UID
                     pUID.Value = K_ApFramework9PROGID

@@ -173,6 +173,17 @@ Public Class TerrainCommandTests
     End Sub
 
     <Fact>
+    Public Sub CreateArcHydroGPTools_LeavesTheToolboxBesideTheAssembliesAsItIs()
+        Dim tbx As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ArcHydro Tools.tbx")
+        IO.File.WriteAllText(tbx, "")
+        Try
+            Assert.Contains(tbx & " already exist and will not be created!", Click(Of ArcHydroNet.CreateArcHydroGPTools)(NewSession()))
+        Finally
+            IO.File.Delete(tbx)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub CancelledDialog_EndsQuietly()
         Dim texts As String = Click(Of ArcHydroNet.SinkEval)(NewSession(), DialogDriver.Click("Cancel"))
         Assert.Equal(1, texts.Split(CChar(vbLf)).Length)
