@@ -357,11 +357,11 @@ L0:
                 ' Text boxes are zero-based, while cOutputLayers is indexed from 1.
                 pApOutputLayer = cOutputLayers.item(iIndex + 1)
                 pLayer = pUtils.GetpLayerByName(pApProgMgr.pMap, sName, False)
-                fullLocationPath = UCase(GetPathNameWithBackSlash(GetPathNameWithBackSlash(pApOutputLayer.TargetLocation)))
+                fullLocationPath = UCase(pApOutputLayer.TargetLocation.Replace("\", IO.Path.DirectorySeparatorChar).TrimEnd(IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar)
                 bHasSameTargetDataset = False
                 If pLayer Is Nothing = False Then
 
-                    sFullPath = UCase(pUtils.GetLayerPath(pLayer))
+                    sFullPath = UCase(pUtils.GetLayerPath(pLayer)).Replace("\", IO.Path.DirectorySeparatorChar)
                     ' The layer path is compared in upper case against the target location. For a
                     ' path of the form location\dataset\name, with location "C:\DATA\" and
                     ' "C:\DATA\MAP1\RIVERS" for name "Rivers", cutting the location gives

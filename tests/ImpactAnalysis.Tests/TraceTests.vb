@@ -95,6 +95,22 @@ Public Class TraceTests
     End Sub
 
     <Fact>
+    Public Sub GenerateImpactTrace_AgainAppendsToTheMapsTraceLayerInTheOutputLocation()
+        Dim s As New ArcMapSession
+        Build(s)
+        ' The output location, as written in the configuration, ends with the path separator.
+        SetConfig("FrameworkConfig/ArcHydroTools/ProgParams/VectorLocation", Path.Combine(s.Folder, "out.gdb") & Path.DirectorySeparatorChar)
+        RunGenerate(s)
+
+        ' ImpactTrace is now a map layer in the output location: the second run takes it as its
+        ' output and writes the point's trace into it again.
+        Dim driver As DialogDriver = RunGenerate(s)
+
+        Assert.Contains("Generate Impact Trace: Generate Impact Trace successfully completed", driver.Texts)
+        Assert.Equal({7}, Values(Layer(s, "ImpactTrace"), "IMPACTID").Select(Function(v) CInt(v)))
+    End Sub
+
+    <Fact>
     Public Sub GenerateImpactTrace_AwayFromTheNetwork_EndsAtTheSpatialAnalystLicence()
         Dim s As New ArcMapSession
         Dim pts As IFeatureLayer = Build(s)
