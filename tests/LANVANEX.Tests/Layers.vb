@@ -10,18 +10,6 @@ Friend Module Layers
         ArcMapSession.AddFields(fc, specs)
         Return fc
     End Function
-
-    ''' <summary>Each row of the table as "v1/v2/..." of the named fields.</summary>
-    Friend Function Rows(ByVal t As ITable, ParamArray fields As String()) As List(Of String)
-        Dim result As New List(Of String)
-        Dim c As ICursor = t.Search(Nothing, False)
-        Dim r As IRow = c.NextRow()
-        While r IsNot Nothing
-            result.Add(String.Join("/", fields.Where(Function(f) t.FindField(f) >= 0).Select(Function(f) Convert.ToString(r.Value(t.FindField(f)), Globalization.CultureInfo.InvariantCulture))))
-            r = c.NextRow()
-        End While
-        Return result
-    End Function
 End Module
 
 Friend Module Outputs

@@ -71,6 +71,18 @@ End Class
 
 ''' <summary>Features and shapes the tests build.</summary>
 Public Module Features
+    ''' <summary>Each row of the table as "v1/v2/..." of the named fields.</summary>
+    Public Function Rows(ByVal t As ITable, ParamArray fields As String()) As List(Of String)
+        Dim result As New List(Of String)
+        Dim c As ICursor = t.Search(Nothing, False)
+        Dim r As IRow = c.NextRow()
+        While r IsNot Nothing
+            result.Add(String.Join("/", fields.Where(Function(f) t.FindField(f) >= 0).Select(Function(f) Convert.ToString(r.Value(t.FindField(f)), Globalization.CultureInfo.InvariantCulture))))
+            r = c.NextRow()
+        End While
+        Return result
+    End Function
+
     ''' <summary>Adds a feature with the shape and the values by field name.</summary>
     Public Function AddFeature(ByVal fc As IFeatureClass, ByVal shape As IGeometry, ParamArray nameValues As Object()) As IFeature
         Dim f As IFeature = fc.CreateFeature()
