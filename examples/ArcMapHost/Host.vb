@@ -124,8 +124,6 @@ Public Class Host
     End Function
 
     Private Function CreateItem(ByVal t As Type) As ICommand
-        Dim cmd As ICommand = TryCast(Activator.CreateInstance(t), ICommand)
-        If cmd IsNot Nothing Then cmd.OnCreate(App)
-        Return cmd
+        Return If(GetType(ICommand).IsAssignableFrom(t), App.Command(t), Nothing)
     End Function
 End Class

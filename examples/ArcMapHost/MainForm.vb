@@ -1,6 +1,6 @@
 ' The host's window: each registered toolbar with its items (menus as drop-downs), the commands
 ' registered only in MxCommands offered by category, a map panel that hands mouse clicks to the
-' active tool, and the status bar's message.
+' application's current tool, and the status bar's message.
 Imports System.Drawing
 Imports System.Windows.Forms
 Imports ESRI.ArcGIS.Carto
@@ -16,7 +16,6 @@ Public Class MainForm
     Private ReadOnly mStatus As New ToolStripStatusLabel
     Private ReadOnly mButtons As New Dictionary(Of ToolStripItem, ICommand)
     Private ReadOnly mByProgId As New Dictionary(Of String, ToolStripItem)(StringComparer.OrdinalIgnoreCase)
-    Private mActiveTool As ITool
 
     Public Sub New(ByVal host As Host, ByVal sStartProgId As String)
         mHost = host
@@ -54,8 +53,8 @@ Public Class MainForm
         Controls.Add(menu)
         MainMenuStrip = menu
         AddHandler mMap.Paint, AddressOf PaintMap
-        AddHandler mMap.MouseDown, Sub(s, e) If mActiveTool IsNot Nothing Then SetDisplay() : mActiveTool.OnMouseDown(ButtonOf(e), 0, e.X, e.Y)
-        AddHandler mMap.MouseUp, Sub(s, e) If mActiveTool IsNot Nothing Then SetDisplay() : mActiveTool.OnMouseUp(ButtonOf(e), 0, e.X, e.Y) : If e.Button = MouseButtons.Right Then mActiveTool.OnContextMenu(e.X, e.Y)
+        AddHandler mMap.MouseDown, Sub(s, e) If CurrentTool IsNot Nothing Then CallItem(Sub() CurrentTool.OnMouseDown(ButtonOf(e), 0, e.X, e.Y))
+        AddHandler mMap.MouseUp, Sub(s, e) If CurrentTool IsNot Nothing Then CallItem(Sub() CurrentTool.OnMouseUp(ButtonOf(e), 0, e.X, e.Y)) : If e.Button = MouseButtons.Right Then mMap.Capture = False : CallItem(Sub() CurrentTool.OnContextMenu(e.X, e.Y))
         Dim timer As New Timer With {.Interval = 300}
         AddHandler timer.Tick, AddressOf RefreshState
         timer.Start()
@@ -99,21 +98,37 @@ Public Class MainForm
         AddHandler item.Click, Sub() Click(cmd)
     End Sub
 
-    ''' <summary>A tool becomes the active tool; every command then gets OnClick.</summary>
+    ''' <summary>A tool becomes the application's current tool (which clicks it); any other command gets OnClick.</summary>
     Private Sub Click(ByVal cmd As ICommand)
-        If TypeOf cmd Is ITool Then
-            If mActiveTool IsNot Nothing AndAlso mActiveTool IsNot cmd Then mActiveTool.Deactivate()
-            mActiveTool = CType(cmd, ITool)
-        End If
+        CallItem(Sub() If TypeOf cmd Is ITool Then mHost.App.CurrentTool = New ESRI.ArcGIS.Framework.CommandItem(cmd) Else cmd.OnClick())
+    End Sub
+
+    ''' <summary>The application's current tool, which gets the map's mouse events.</summary>
+    Private ReadOnly Property CurrentTool As ITool
+        Get
+            Return TryCast(TryCast(mHost.App.CurrentTool, ESRI.ArcGIS.Framework.CommandItem)?.Command, ITool)
+        End Get
+    End Property
+
+    ''' <summary>Runs a call into a command or tool. The window is usable again after it: under Mono a
+    ''' modal dialog that ends with Hide() leaves the other forms disabled.</summary>
+    Private Sub CallItem(ByVal [call] As Action)
         SetDisplay()
-        cmd.OnClick()
-        mMap.Invalidate()
+        Try
+            [call]()
+        Finally
+            For Each f As Form In System.Windows.Forms.Application.OpenForms
+                f.Enabled = True
+            Next
+            mMap.Invalidate()
+        End Try
     End Sub
 
     Private Sub RefreshState(ByVal sender As Object, ByVal e As EventArgs)
         For Each kv As KeyValuePair(Of ToolStripItem, ICommand) In mButtons
             Try
                 kv.Key.Enabled = kv.Value.Enabled
+                If TypeOf kv.Key Is ToolStripButton Then CType(kv.Key, ToolStripButton).Checked = kv.Value Is CurrentTool
             Catch ex As Exception
                 kv.Key.Enabled = False
             End Try

@@ -192,8 +192,8 @@ Namespace ESRI.ArcGIS.Framework
             Return New CommandBar()
         End Function
     End Class
-    ''' <summary>A bar of commands: each added command is made from the loaded class with the UID's
-    ''' ProgID (or full name) and created with the running application. Popup shows it as a menu and runs the command chosen.</summary>
+    ''' <summary>A bar of commands: each added command is the running application's command of the
+    ''' loaded class with the UID's ProgID (or full name). Popup shows it as a menu and runs the command chosen.</summary>
     Public Class CommandBar
         Implements ICommandBar
         Public ReadOnly Items As New List(Of ICommandItem)
@@ -201,9 +201,7 @@ Namespace ESRI.ArcGIS.Framework
             Dim sId As String = CStr(uid.Value)
             Dim t As Type = AppDomain.CurrentDomain.GetAssemblies().SelectMany(Function(a) a.GetTypes()).FirstOrDefault(Function(x) ProgIds.Names(x, sId))
             If t Is Nothing Then Throw New COMException("No command with the ProgID " & sId)
-            Dim cmd As ESRI.ArcGIS.SystemUI.ICommand = CType(Activator.CreateInstance(t), ESRI.ArcGIS.SystemUI.ICommand)
-            cmd.OnCreate(Application.Current)
-            Dim item As New CommandItem(cmd)
+            Dim item As New CommandItem(Application.Current.Command(t))
             Items.Insert(If(TypeOf index Is Integer, Math.Min(CInt(index), Items.Count), Items.Count), item)
             Return item
         End Function

@@ -1,5 +1,5 @@
 ' Stand-in for ESRI.ArcGIS.Framework, part of the ArcObjects stand-in for the ArcMap host
-' (README: stubs): the application with its document, status bar, extensions and current tool, and
+' (README: stubs): the application with its document, status bar, extensions, commands and current tool, and
 ' AppRef, which reaches the running application.
 Imports System.Runtime.InteropServices
 Imports ESRI.ArcGIS.ArcMapUI
@@ -298,14 +298,29 @@ Namespace ESRI.ArcGIS.Framework
                 Return mStatusBar
             End Get
         End Property
+        ''' <summary>The tool the map's mouse events go to. As in ArcMap, a new current tool first
+        ''' deactivates the old one (which may refuse: it then stays current), then is clicked (OnClick).</summary>
         Public Overrides Property CurrentTool As ICommandItem
             Get
                 Return mTool
             End Get
             Set(ByVal value As ICommandItem)
+                Dim old As ESRI.ArcGIS.SystemUI.ITool = TryCast(TryCast(mTool, CommandItem)?.Command, ESRI.ArcGIS.SystemUI.ITool)
+                If old IsNot Nothing AndAlso old IsNot TryCast(value, CommandItem)?.Command AndAlso Not old.Deactivate() Then Return
                 mTool = value
+                If value IsNot Nothing Then value.Execute()
             End Set
         End Property
+        Private ReadOnly mCommands As New Dictionary(Of Type, ESRI.ArcGIS.SystemUI.ICommand)
+        ''' <summary>The application's command of this class, made and created (OnCreate) when first
+        ''' asked for: as in ArcMap, each command exists once, whichever bar or menu holds it.</summary>
+        Public Function Command(ByVal t As Type) As ESRI.ArcGIS.SystemUI.ICommand
+            If Not mCommands.ContainsKey(t) Then
+                mCommands(t) = CType(Activator.CreateInstance(t), ESRI.ArcGIS.SystemUI.ICommand)
+                mCommands(t).OnCreate(Me)
+            End If
+            Return mCommands(t)
+        End Function
         ''' <summary>The loaded extension whose ProgID or full class name is the UID's value.</summary>
         Public Overrides Function FindExtensionByCLSID(ByVal extensionCLSID As UID) As IExtension
             For Each e As Object In mExtensions
