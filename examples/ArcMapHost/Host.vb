@@ -27,11 +27,21 @@ Public Class Host
         App.AddExtension(New ESRI.ArcGIS.GeoprocessingUI.ArcToolboxExtension)
     End Sub
 
-    ''' <summary>Adds a dataset to the map: a shapefile as a feature layer, a dBASE table as a
-    ''' standalone table, an ASCII grid as a raster layer.</summary>
+    ''' <summary>Adds a dataset to the map: a shapefile or a geodatabase's feature class as a feature
+    ''' layer, a dBASE table or a geodatabase's table as a standalone table, an ASCII grid as a raster layer.</summary>
     Public Sub AddData(ByVal sPath As String)
         sPath = Path.GetFullPath(sPath)
         Dim sFolder As String = Path.GetDirectoryName(sPath), sName As String = Path.GetFileNameWithoutExtension(sPath)
+        If IsGeodatabase(sFolder) Then
+            Dim ws As IFeatureWorkspace = CType(New ApFramework9.ApUtilsGen().OpenVectorWorkSpace(sFolder), IFeatureWorkspace)
+            Dim t As ITable = ws.OpenTable(Path.GetFileName(sPath))
+            If TypeOf t Is IFeatureClass Then
+                Doc.FocusMap.AddLayer(New FeatureLayer With {.Name = Path.GetFileName(sPath), .FeatureClass = CType(t, IFeatureClass)})
+            Else
+                CType(Doc.FocusMap, ITableCollection).AddTable(t)
+            End If
+            Return
+        End If
         Select Case Path.GetExtension(sPath).ToLowerInvariant()
             Case ".shp"
                 Dim ws As IFeatureWorkspace = CType(New ShapefileWorkspaceFactory().OpenFromFile(sFolder, 0), IFeatureWorkspace)
@@ -48,6 +58,12 @@ Public Class Host
                 Throw New ArgumentException("Not a shapefile, dBASE table or ASCII grid: " & sPath)
         End Select
     End Sub
+
+    ''' <summary>True for the path of a file (.gdb) or personal (.mdb) geodatabase.</summary>
+    Public Shared Function IsGeodatabase(ByVal sPath As String) As Boolean
+        Dim sExt As String = Path.GetExtension(If(sPath, "")).ToLowerInvariant()
+        Return sExt = ".gdb" OrElse sExt = ".mdb"
+    End Function
 
     ''' <summary>Loads the part assemblies in the folder and runs each class's ComRegisterFunction
     ''' with its registry key, as registration does.</summary>

@@ -1,4 +1,4 @@
-' Starts the host: ArcMapHost [document.mxd] [data.shp|table.dbf|grid.asc ...] [ProgID]
+' Starts the host: ArcMapHost [document.mxd] [data.shp|table.dbf|grid.asc|db.gdb/name|db.mdb/name ...] [ProgID]
 ' The datasets are added to the map; the document, when named, is saved there so that the
 ' commands that need a saved document run; a ProgID is clicked once the window is up.
 Imports System.IO
@@ -14,7 +14,8 @@ Public Module Program
             Select Case Path.GetExtension(a).ToLowerInvariant()
                 Case ".mxd" : sDocument = Path.GetFullPath(a)
                 Case ".shp", ".dbf", ".asc" : host.AddData(a)
-                Case Else : sProgId = a
+                Case Else
+                    If Host.IsGeodatabase(Path.GetDirectoryName(a)) Then host.AddData(a) Else sProgId = a
             End Select
         Next
         If sDocument <> "" Then host.App.SaveDocument(sDocument)

@@ -47,7 +47,8 @@ Namespace ESRI.ArcGIS.Geodatabase
 End Namespace
 
 Namespace ESRI.ArcGIS.DataSourcesGDB
-    ''' <summary>Opens the in-memory workspace kept under a path; the path needs no file on disk.</summary>
+    ''' <summary>Opens the in-memory workspace kept under a path; the path needs no file on disk
+    ''' (file and personal geodatabases are folders on disk: DataSourcesFor005.vb).</summary>
     Public MustInherit Class MemWorkspaceFactory
         Implements IWorkspaceFactory
         Public MustOverride ReadOnly Property WorkspaceType As esriWorkspaceType Implements IWorkspaceFactory.WorkspaceType

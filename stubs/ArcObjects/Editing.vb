@@ -48,8 +48,11 @@ Namespace ESRI.ArcGIS.Editor
         Public Sub StartEditing(ByVal Workspace As IWorkspace) Implements IEditor.StartEditing
             If mWorkspace IsNot Nothing Then Throw New Runtime.InteropServices.COMException("An edit session is already open.")
             mWorkspace = Workspace
+            If TypeOf Workspace Is MemWorkspace Then CType(Workspace, MemWorkspace).BeginEdits()
         End Sub
+        ''' <summary>Ends the session; without saving, the workspace's rows are put back as they were at its start.</summary>
         Public Sub StopEditing(ByVal saveChanges As Boolean) Implements IEditor.StopEditing
+            If TypeOf mWorkspace Is MemWorkspace Then CType(mWorkspace, MemWorkspace).EndEdits(saveChanges)
             mWorkspace = Nothing
             mInOperation = False
         End Sub

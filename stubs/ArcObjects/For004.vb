@@ -48,14 +48,15 @@ Namespace ESRI.ArcGIS.Geodatabase
     Partial Public Class MemTable
         Implements ISubtypes
         Private mSubtypeField As String = ""
-        Private ReadOnly mSubtypes As New SortedDictionary(Of Integer, String)
-        Private ReadOnly mSubtypeDomains As New Dictionary(Of String, IDomain)(StringComparer.OrdinalIgnoreCase)
+        Friend ReadOnly mSubtypes As New SortedDictionary(Of Integer, String)
+        Friend ReadOnly mSubtypeDomains As New Dictionary(Of String, IDomain)(StringComparer.OrdinalIgnoreCase)
         Public Property SubtypeFieldName As String Implements ISubtypes.SubtypeFieldName
             Get
                 Return mSubtypeField
             End Get
             Set(ByVal value As String)
                 mSubtypeField = If(value, "")
+                mWorkspace.WriteDatabaseMeta()
             End Set
         End Property
         Public ReadOnly Property HasSubtype As Boolean Implements ISubtypes.HasSubtype
@@ -66,6 +67,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Property DefaultSubtypeCode As Integer Implements ISubtypes.DefaultSubtypeCode
         Public Sub AddSubtype(ByVal SubtypeCode As Integer, ByVal SubtypeName As String) Implements ISubtypes.AddSubtype
             mSubtypes(SubtypeCode) = SubtypeName
+            mWorkspace.WriteDatabaseMeta()
         End Sub
         Public ReadOnly Property Subtypes As IEnumSubtype Implements ISubtypes.Subtypes
             Get
@@ -82,6 +84,7 @@ Namespace ESRI.ArcGIS.Geodatabase
             End Get
             Set(ByVal value As IDomain)
                 mSubtypeDomains(SubtypeCode & "|" & FieldName) = value
+                mWorkspace.WriteDatabaseMeta()
             End Set
         End Property
     End Class

@@ -122,10 +122,12 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Function AddDomain(ByVal Domain As IDomain) As Integer Implements IWorkspaceDomains.AddDomain
             If DomainByName(Domain.Name) IsNot Nothing Then Throw New COMException("The domain already exists: " & Domain.Name, &H80040351)
             Domains.Add(Domain)
+            WriteDatabaseMeta()
             Return Domains.Count
         End Function
         Public Sub DeleteDomain(ByVal Name As String) Implements IWorkspaceDomains.DeleteDomain
             Domains.RemoveAll(Function(d) String.Equals(d.Name, Name, StringComparison.OrdinalIgnoreCase))
+            WriteDatabaseMeta()
         End Sub
 
         ''' <summary>An in-memory workspace has one version: reconciling finds no conflicts.</summary>

@@ -73,14 +73,61 @@ Namespace ESRI.ArcGIS.Geodatabase
     Partial Public Class MemWorkspace
         Implements IWorkspace2, IWorkspaceEdit
         Private mBeingEdited As Boolean
-        ''' <summary>Edits are written at once here: an edit session only keeps its state, and
-        ''' stopping it without saving undoes nothing.</summary>
+        ''' <summary>An edit session keeps a copy of each table's rows as they were when it started
+        ''' (the editor's session and this one are the same); stopping it without saving puts them
+        ''' back, and a table of a folder or geodatabase on disk is written when the session saves.</summary>
         Public Sub StartEditing(ByVal withUndoRedo As Boolean) Implements IWorkspaceEdit.StartEditing
             mBeingEdited = True
+            BeginEdits()
         End Sub
         Public Sub StopEditing(ByVal saveEdits As Boolean) Implements IWorkspaceEdit.StopEditing
             mBeingEdited = False
+            EndEdits(saveEdits)
         End Sub
+        Private mEditDepth As Integer
+        Private mSaved As Dictionary(Of MemTable, Tuple(Of DataTable, Integer))
+        Private ReadOnly mUnwritten As New HashSet(Of MemTable)
+        Friend Sub BeginEdits()
+            mEditDepth += 1
+            If mEditDepth > 1 Then Return
+            mSaved = New Dictionary(Of MemTable, Tuple(Of DataTable, Integer))
+            For Each t As MemTable In Datasets
+                Dim copy As DataTable = t.Data.Copy()
+                For Each dr As DataRow In copy.Rows
+                    For i As Integer = 0 To copy.Columns.Count - 1
+                        If TypeOf dr(i) Is IClone Then dr(i) = CType(dr(i), IClone).Clone()
+                    Next
+                Next
+                mSaved(t) = Tuple.Create(copy, t.mNextOID)
+            Next
+        End Sub
+        Friend Sub EndEdits(ByVal save As Boolean)
+            If mEditDepth = 0 Then Return
+            mEditDepth -= 1
+            If mEditDepth > 0 Then Return
+            Dim saved As Dictionary(Of MemTable, Tuple(Of DataTable, Integer)) = mSaved
+            mSaved = Nothing
+            If Not save Then
+                For Each kv As KeyValuePair(Of MemTable, Tuple(Of DataTable, Integer)) In saved
+                    kv.Key.Data.Rows.Clear()
+                    For Each dr As DataRow In kv.Value.Item1.Rows
+                        kv.Key.Data.ImportRow(dr)
+                    Next
+                    kv.Key.mNextOID = kv.Value.Item2
+                Next
+                mUnwritten.Clear()
+            End If
+            For Each t As MemTable In mUnwritten.ToList()
+                DatasetChanged(t)
+            Next
+            mUnwritten.Clear()
+        End Sub
+        ''' <summary>True (and the table noted) when an open edit session holds the table's changes.</summary>
+        Private Function Deferred(ByVal t As MemTable) As Boolean
+            If mSaved Is Nothing OrElse Not mSaved.ContainsKey(t) Then Return False
+            mUnwritten.Add(t)
+            Return True
+        End Function
         Public Sub StartEditOperation() Implements IWorkspaceEdit.StartEditOperation
         End Sub
         Public Sub StopEditOperation() Implements IWorkspaceEdit.StopEditOperation

@@ -190,6 +190,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Function CreateGeometricNetwork(ByVal sName As String, ByVal edgeClasses As IFeatureClass()) As IGeometricNetwork
             Dim n As New MemGeometricNetwork(Me, sName, edgeClasses)
             Networks.Add(n)
+            WriteDatabaseMeta()
             Return n
         End Function
     End Class

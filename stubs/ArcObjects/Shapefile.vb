@@ -60,14 +60,17 @@ Namespace ESRI.ArcGIS.Geodatabase
             Next
         End Sub
 
-        ''' <summary>A table or feature class of a folder on disk is written to its files again.</summary>
+        ''' <summary>A table or feature class of a folder or geodatabase on disk is written to its files
+        ''' again; one that an open edit session holds is written when the session saves.</summary>
         Friend Sub DatasetChanged(ByVal t As MemTable)
-            If Folder Is Nothing OrElse Not Datasets.Contains(t) Then Return
-            ShapefileFiles.Write(t)
+            If (Folder Is Nothing AndAlso DbFolder Is Nothing) OrElse mLoading OrElse Not Datasets.Contains(t) OrElse Deferred(t) Then Return
+            If Folder IsNot Nothing Then ShapefileFiles.Write(t)
+            If DbFolder IsNot Nothing Then WriteDatabaseTable(t) : WriteDatabaseMeta()
         End Sub
-        ''' <summary>A deleted table or feature class of a folder on disk loses its files.</summary>
+        ''' <summary>A deleted table or feature class of a folder or geodatabase on disk loses its files.</summary>
         Friend Sub DatasetDeleted(ByVal t As MemTable)
             If Folder IsNot Nothing Then ShapefileFiles.DeleteFiles(Folder, t.Name, False)
+            If DbFolder IsNot Nothing Then DeleteDatabaseTable(t)
         End Sub
 
         ''' <summary>The object id field's name: FID in a shapefile, OID in a dBASE table, else OBJECTID.</summary>
@@ -377,7 +380,7 @@ Namespace ESRI.ArcGIS.Geodatabase
             Return esriGeometryType.esriGeometryNull
         End Function
 
-        Private Function DimensionOf(ByVal gt As esriGeometryType) As Integer
+        Friend Function DimensionOf(ByVal gt As esriGeometryType) As Integer
             Select Case gt
                 Case esriGeometryType.esriGeometryPoint, esriGeometryType.esriGeometryMultipoint : Return 0
                 Case esriGeometryType.esriGeometryPolyline : Return 1
