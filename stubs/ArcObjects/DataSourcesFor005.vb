@@ -112,7 +112,8 @@ Namespace ESRI.ArcGIS.Geodatabase
         ''' <summary>Puts a copy of a DataTable (its columns and rows) into the workspace as a table, in place of
         ''' any dataset of that name. A column's extended properties may give its field type (FieldType, e.g.
         ''' esriFieldTypeOID), its shapes' kind (GeometryType: the column holds shapes as WKT and the table is
-        ''' a feature class) and its domain (Domain); an integer column OBJECTID is the object id.</summary>
+        ''' a feature class) and its domain (Domain); an integer column OBJECTID is the object id. The table's
+        ''' extended property FeatureDataset names the feature dataset a feature class is in.</summary>
         Friend Sub LoadTable(ByVal dt As DataTable)
             Datasets.RemoveAll(Function(t) String.Equals(t.Name, dt.TableName, StringComparison.OrdinalIgnoreCase))
             Dim fields As New Fields
@@ -163,6 +164,11 @@ Namespace ESRI.ArcGIS.Geodatabase
                     table.StoreRow(r)
                     table.mNextOID = Math.Max(table.mNextOID, r.mOID + 1)
                 Next
+                Dim sFeatureDataset As String = CStr(dt.ExtendedProperties("FeatureDataset"))
+                If sFeatureDataset <> "" AndAlso TypeOf table Is MemFeatureClass Then
+                    If Not FeatureDatasets.Exists(Function(d) SameName(d.Name, sFeatureDataset)) Then CreateFeatureDataset(sFeatureDataset, Nothing)
+                    CType(table, MemFeatureClass).mFeatureDataset = CType(OpenFeatureDataset(sFeatureDataset), MemFeatureDataset)
+                End If
             Finally
                 mLoading = wasLoading
             End Try
@@ -173,6 +179,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Private Sub WriteDatabaseTable(ByVal t As MemTable)
             Dim dt As New DataTable(t.Name)
             Dim fc As MemFeatureClass = TryCast(t, MemFeatureClass)
+            If fc IsNot Nothing AndAlso fc.FeatureDatasetOf IsNot Nothing Then dt.ExtendedProperties("FeatureDataset") = fc.FeatureDatasetOf.Name
             For i As Integer = 0 To t.mFields.FieldCount - 1
                 Dim f As IField = t.mFields.Field(i)
                 Dim dataType As System.Type = If(TypeOf f Is Field, CType(f, Field).DataType(), GetType(String))
@@ -187,7 +194,7 @@ Namespace ESRI.ArcGIS.Geodatabase
                 For i As Integer = 0 To dt.Columns.Count - 1
                     Dim v As Object = src(i)
                     If TypeOf v Is Geometry.IGeometry Then
-                        v = If(CType(v, Geometry.IGeometry).IsEmpty, DBNull.Value, CObj(Geometry.NtsConvert.ToNts(CType(v, Geometry.IGeometry)).AsText()))
+                        v = If(CType(v, Geometry.IGeometry).IsEmpty, DBNull.Value, CObj(New NetTopologySuite.IO.WKTWriter(2).Write(Geometry.NtsConvert.ToNts(CType(v, Geometry.IGeometry)))))
                     ElseIf Not IsDBNull(v) AndAlso dt.Columns(i).DataType Is GetType(String) AndAlso Not TypeOf v Is String Then
                         v = DBNull.Value
                     End If

@@ -459,6 +459,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Sub Delete() Implements IDataset.Delete
             For Each t As MemTable In Classes
                 mWorkspace.Datasets.Remove(t)
+                mWorkspace.DatasetDeleted(t)
             Next
             mWorkspace.FeatureDatasets.Remove(Me)
         End Sub
@@ -470,6 +471,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Function CreateFeatureClass(ByVal Name As String, ByVal Fields As IFields, ByVal CLSID As UID, ByVal EXTCLSID As UID, ByVal FeatureType As esriFeatureType, ByVal ShapeFieldName As String, ByVal ConfigKeyword As String) As IFeatureClass Implements IFeatureDataset.CreateFeatureClass
             Dim fc As MemFeatureClass = CType(mWorkspace.CreateFeatureClass(Name, Fields, CLSID, EXTCLSID, FeatureType, ShapeFieldName, ConfigKeyword), MemFeatureClass)
             fc.mFeatureDataset = Me
+            mWorkspace.DatasetChanged(fc)
             Return fc
         End Function
         Public ReadOnly Property Extent As IEnvelope Implements IGeoDataset.Extent
