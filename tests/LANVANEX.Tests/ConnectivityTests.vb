@@ -81,9 +81,11 @@ Public Class ConnectivityTests
         Dim texts As String = Click(s, New LANVANEX.ConnectHydroJunctions, {"FlowDirGrid", "DrainageArea", "DrainageBoundary", "HydroJunction", "HydroEdge", "BoundaryDrainageLine", "DrainConn"})
 
         Assert.Contains("The Spatial Analyst licence is not available", texts)
-        ' The run stops at the cost path of the first area: no edge is written, the junction is not done.
+        ' The run stops at the cost path of the first area and its edit session is stopped without
+        ' saving: no edge is written, the junction is not done, the connection rows are as they were.
         Assert.Empty(Rows(CType(he, ITable), "HYDROID"))
         Assert.Equal({"", "", ""}, Rows(CType(hj, ITable), "CONNECTDONE").ToArray())
+        Assert.Equal({"7/100/200/"}, Rows(dc, "FEATUREID", "FEATUREID1", "FEATUREID2", "CONNECTTYPE").ToArray())
     End Sub
 
     <Fact>

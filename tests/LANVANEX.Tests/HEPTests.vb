@@ -124,6 +124,39 @@ Public Class HEPTests
     End Sub
 
     <Fact>
+    Public Sub CreateHEP_OnAGeodatabaseReadFromDisk_IsWrittenBackWithItsLongFieldNamesSubtypesAndShapes()
+        Dim s As ArcMapSession = HEPSession()
+        s.UseDataFromDisk()
+        SelectFirst(s, "HydroJunction")
+        PickHEP(s, "PIPE")
+        Dim tool As New LANVANEX.CreateHEP
+        tool.OnCreate(s.App)
+        tool.OnClick()
+        ClickAt(tool, 2, 3, AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("OK"))
+        ClickAt(tool, 6, 3, DialogDriver.Click("OK"), DialogDriver.Click("OK"))
+
+        Dim ws As IFeatureWorkspace = ArcMapSession.ReadBack(IO.Path.Combine(s.Folder, "disk.gdb"), "after.gdb")
+        Dim hep As IFeatureClass = ws.OpenFeatureClass("HYDRAULIC_ELEMENT_POINT")
+        Assert.Equal({"J1/1/Upstream Invert of Culvert/1/50/1/7", "J1/1/Downstream Invert of Culvert/1/50/1/7"},
+                     Rows(CType(hep, ITable), "HYDROCODE", "SUBELEMENT_TYPE", "POINT_TYPE_DESC", "SUBELEMENT_INDEX_CNT", "ELEMENTZ", "SUBELEMENTID", "JUNCTIONID").ToArray())
+        Assert.Equal({esriFieldType.esriFieldTypeInteger, esriFieldType.esriFieldTypeDouble}, {"SUBELEMENT_INDEX_CNT", "ELEMENTZ"}.Select(Function(f) hep.Fields.Field(hep.FindField(f)).Type).ToArray())
+        Assert.Equal({"2,3", "6,3"}, {1, 2}.Select(Function(oid) CType(hep.GetFeature(oid).Shape, IPoint)).Select(Function(p) p.X & "," & p.Y).ToArray())
+        Dim st As ISubtypes = CType(hep, ISubtypes)
+        Dim names As New List(Of String), code As Integer
+        Dim e As IEnumSubtype = st.Subtypes
+        Dim sName As String = e.Next(code)
+        While sName IsNot Nothing
+            names.Add(code & " " & sName)
+            sName = e.Next(code)
+        End While
+        Assert.Equal("SUBELEMENT_TYPE", st.SubtypeFieldName)
+        Assert.Equal({"1 PIPE", "2 BRIDGE PIER", "3 BRIDGE DECK"}, names.ToArray())
+        Assert.Equal({"1/J1/1/50/50"}, Rows(ws.OpenTable("PIPE_BARREL"), "HYDROID", "HYDROCODE", "SUBELEMENT_INDEX_CNT", "USINVERT", "DSINVERT").ToArray())
+        Dim pl As IPolyline = CType(ws.OpenFeatureClass("HEP_LINE").GetFeature(1).Shape, IPolyline)
+        Assert.Equal("2,3-6,3", pl.FromPoint.X & "," & pl.FromPoint.Y & "-" & pl.ToPoint.X & "," & pl.ToPoint.Y)
+    End Sub
+
+    <Fact>
     Public Sub CreateHEP_ACancelledSecondPointDeletesThePendingPoints()
         Dim s As ArcMapSession = HEPSession()
         SelectFirst(s, "HydroJunction")

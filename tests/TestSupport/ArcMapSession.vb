@@ -66,3 +66,29 @@ Partial Public Class ArcMapSession
         Return CType(frm.Controls.Find(name, True)(0), C)
     End Function
 End Class
+
+Partial Public Class ArcMapSession
+    ''' <summary>A geodatabase as it is on disk: its folder copied to sCopy beside it and opened from there.</summary>
+    Public Shared Function ReadBack(ByVal sGdb As String, ByVal sCopy As String) As IFeatureWorkspace
+        Dim sTo As String = Path.Combine(Path.GetDirectoryName(sGdb), sCopy)
+        Directory.CreateDirectory(sTo)
+        For Each f As String In Directory.GetFiles(sGdb)
+            File.Copy(f, Path.Combine(sTo, Path.GetFileName(f)))
+        Next
+        Dim f2 As IWorkspaceFactory = If(Path.GetExtension(sTo) = ".mdb", CType(New AccessWorkspaceFactory, IWorkspaceFactory), New FileGDBWorkspaceFactory)
+        Return CType(f2.OpenFromFile(sTo, 0), IFeatureWorkspace)
+    End Function
+
+    ''' <summary>The map's layers and tables take their data from data.gdb as written on disk (read back as disk.gdb).</summary>
+    Public Sub UseDataFromDisk()
+        Dim ws As IFeatureWorkspace = ReadBack(Path.Combine(Folder, "data.gdb"), "disk.gdb")
+        For i As Integer = 0 To Map.LayerCount - 1
+            Dim fl As FeatureLayer = TryCast(Map.Layer(i), FeatureLayer)
+            If fl IsNot Nothing Then fl.FeatureClass = ws.OpenFeatureClass(fl.Name)
+        Next
+        Dim tc As ITableCollection = CType(Map, ITableCollection)
+        Dim names As List(Of String) = Enumerable.Range(0, tc.TableCount).Select(Function(i) CType(tc.Table(i), IDataset).Name).ToList()
+        tc.RemoveAllTables()
+        names.ForEach(Sub(n) tc.AddTable(ws.OpenTable(n)))
+    End Sub
+End Class
