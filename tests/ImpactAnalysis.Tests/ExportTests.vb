@@ -77,10 +77,8 @@ Public Class ExportTests
         Dim driver As DialogDriver = Run(s, outDir, 1)
         Assert.Contains("Export Analysis Data: Export Analysis Data successfully completed!", driver.Texts)
         Assert.Empty(Directory.GetFiles(outDir, "*.shp"))
-        ' The stand-in keeps a database in memory, registered by its path.
-        Dim reg As IDictionary = CType(GetType(ESRI.ArcGIS.Geodatabase.MemWorkspace).GetField("Registry", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), IDictionary)
-        Dim mdb As String = reg.Keys.Cast(Of String)().Single(Function(k) k.StartsWith(outDir & "/River_") AndAlso k.EndsWith(".mdb"))
-        Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactory().OpenFromFile(mdb, 0), IFeatureWorkspace)
+        ' The database is a folder on disk; read back from there, it holds the rows.
+        Dim ws As IFeatureWorkspace = ArcMapSession.ReadBack(Directory.GetDirectories(outDir, "River_*.mdb").Single(), "copy.mdb")
         Assert.Equal({"P3"}, Values(CType(ws.OpenFeatureClass("ImpactPoint"), ITable), "NAME"))
         Assert.Equal({"outfall"}, Values(CType(ws.OpenFeatureClass("ImpactPoint"), ITable), "DESCRIPTION"))
     End Sub
