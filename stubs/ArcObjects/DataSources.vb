@@ -16,7 +16,8 @@ Namespace ESRI.ArcGIS.Geodatabase
         ''' <summary>The dataset at a path, looked for in the workspace of each parent folder in turn (a
         ''' feature dataset sits between a geodatabase and its feature classes). Paths compare
         ''' case-insensitively, as on the host. A folder on disk holding a file of the dataset
-        ''' (rivers.shp, dem.asc...) is opened as a workspace; the name may carry the file's extension.</summary>
+        ''' (rivers.shp, dem.asc...), or a geodatabase folder (.gdb, .mdb), is opened as a workspace;
+        ''' the name may carry the file's extension.</summary>
         Friend Function Open(ByVal sPath As String, ByVal bThrow As Boolean) As IDataset
             Dim sName As String = MemWorkspace.Key(sPath)
             Dim sWs As String = sName
@@ -27,6 +28,10 @@ Namespace ESRI.ArcGIS.Geodatabase
                 Dim t As IDataset = FindIn(MemWorkspace.Find(sWs), sDataset)
                 If t Is Nothing AndAlso ShapefileFiles.HasDataset(sWs, sDataset) Then
                     t = FindIn(MemWorkspace.OpenFolder(sWs, esriWorkspaceType.esriFileSystemWorkspace, New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactory), sDataset)
+                End If
+                Dim sExt As String = IO.Path.GetExtension(sWs).ToLowerInvariant()
+                If t Is Nothing AndAlso (sExt = ".gdb" OrElse sExt = ".mdb") AndAlso IO.Directory.Exists(If(ShapefileFiles.RealPath(sWs), "")) Then
+                    t = FindIn(CType(If(sExt = ".gdb", New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactory().OpenFromFile(sWs, 0), New ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactory().OpenFromFile(sWs, 0)), MemWorkspace), sDataset)
                 End If
                 If t IsNot Nothing Then Return t
                 iSep = sWs.LastIndexOf("/"c)
