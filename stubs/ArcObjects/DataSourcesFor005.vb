@@ -75,8 +75,14 @@ Namespace ESRI.ArcGIS.Geodatabase
                         If DomainByName(g.Key) Is Nothing Then Domains.Add(New CodedValueDomain(g.Key, g.Select(Function(r) Tuple.Create(CodeOf(g, r("Code")), CStr(r("Name")))).ToList()))
                     Next
                 End If
-                For Each t As DataTable In tables
-                    LoadTable(t)
+                For Each t As DataTable In tables.ToList()
+                    Try
+                        LoadTable(t)
+                    Catch ex As Exception
+                        Trace.WriteLine("Not read: " & t.TableName & ".xml (" & ex.Message & ")")
+                        Datasets.RemoveAll(Function(x) String.Equals(x.Name, t.TableName, StringComparison.OrdinalIgnoreCase))
+                        tables.Remove(t)
+                    End Try
                 Next
                 If meta.TryGetValue("GDB_Subtypes", dt) Then
                     For Each r As DataRow In dt.Rows
@@ -92,7 +98,7 @@ Namespace ESRI.ArcGIS.Geodatabase
                 If meta.TryGetValue("GDB_Networks", dt) Then
                     For Each g In dt.Rows.Cast(Of DataRow).GroupBy(Function(r) CStr(r("NetworkName")))
                         If Networks.Exists(Function(n) SameName(n.Name, g.Key)) Then Continue For
-                        CreateGeometricNetwork(g.Key, g.Select(Function(r) OpenFeatureClass(CStr(r("ClassName")))).ToArray())
+                        CreateGeometricNetwork(g.Key, g.Select(Function(r) TryCast(FindDataset(CStr(r("ClassName"))), IFeatureClass)).Where(Function(c) c IsNot Nothing).ToArray())
                     Next
                 End If
             Finally
