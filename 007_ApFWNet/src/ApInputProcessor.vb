@@ -1763,7 +1763,7 @@ ERR_Renamed:
             sPathName = pWorkspace.PathName
             sPathName = GetPathNameWithBackSlash(sPathName)
             sPathName = sPathName & oApLayer.TargetDatasets
-            lPathResult = MakeSureDirectoryPathExists(sPathName)
+            lPathResult = MakeSureDirectoryPathExists(GetPathNameWithBackSlash(sPathName))
 
             pOutputDataset = pUtils.GetDatasetByName(0, sPathName, "", oApLayer.Name, esriDatasetType.esriDTFeatureClass, pWorkspace)
             pFeatureDataset = pUtils.OpenShapeFileWorkSpace(sPathName, 0)

@@ -9,14 +9,14 @@ Imports TestSupport
 
 Public Class LayerDialogTests
     ''' <summary>The six dialog parameters every command passes, keyed by the framework's key strings.</summary>
-    Private Shared Function Params() As dCollection
+    Private Shared Function Params(Optional ByVal sMap As String = "") As dCollection
         Dim mgr As ApProgWorkMgr = ApConfig.apProgMgr
         Dim d As New dCollection
         d.Add("Test tool", mgr.GetResString(ApKeyConstants.apResTitle))
         d.Add("", mgr.GetResString(ApKeyConstants.apResHelpFileName))
         d.Add("", mgr.GetResString(ApKeyConstants.apResHelpTopic))
         d.Add(0, mgr.GetResString(ApKeyConstants.apResVerify))
-        d.Add("", mgr.GetResString(ApKeyConstants.apResMapName))
+        d.Add(sMap, mgr.GetResString(ApKeyConstants.apResMapName))
         d.Add(ApConfig.configNodeName, mgr.GetResString(ApKeyConstants.apResConfigNodeName))
         Return d
     End Function
@@ -53,6 +53,29 @@ Public Class LayerDialogTests
         Dim output As ApLayer = layers.GetApLayerByTagName("Watershed")
         Assert.Equal("Shed1", output.Name)
         Assert.Equal(IO.Path.Combine(s.Folder, "Layers.gdb"), output.TargetLocation)
+    End Sub
+
+    <Fact>
+    Public Sub Dialog_OutputIntoAFolderOfShapefiles_IsWrittenInTheFolderNamedAfterTheMap()
+        Dim s As New ArcMapSession
+        s.AddFeatureLayer("Catchment", esriGeometryType.esriGeometryPolygon)
+        Dim shapes As String = IO.Path.Combine(s.Folder, "shapes")
+        IO.Directory.CreateDirectory(shapes)
+        ApConfig.apProgMgr.pXMLMgr.GetNodeByName("FrameworkConfig/" & ApConfig.configNodeName & "/ProgParams/VectorLocation").text = shapes
+
+        ArcMapSession.Answering(Of ApFWNet.ApForm, dCollection)(
+            Sub(frm)
+                ArcMapSession.Control(Of TextBox)(frm, "txtApOutput1").Text = "Shed1"
+                ArcMapSession.Control(Of Button)(frm, "btnOK").PerformClick()
+            End Sub,
+            Function()
+                Dim layers As New ApLayers
+                layers.Add(layers.Create("Watershed", False, ApLayerType.apFeatureLayer, ApLayerCreation.apMustOverwrite, , esriGeometryType.esriGeometryPolygon), "Watershed")
+                Return ApConfig.apProgMgr.GetApLayersByCollection(layers, Params("Layers"))
+            End Function)
+
+        ' The output is made by the dialog in the folder named after the map, on disk.
+        Assert.True(IO.File.Exists(IO.Path.Combine(shapes, "Layers", "Shed1.shp")))
     End Sub
 
     <Fact>
