@@ -815,7 +815,7 @@ Partial Public Class ApConfigImpact
                 pProjectedLine.Project(pDestSpRef)
                 ' Keys start at 1 so the loop below can rebuild the line in trace order, whatever
                 ' order the cursor returned the features in.
-                HashtableAddValue(products, Int(sKey) + 1, pProjectedLine, True)
+                HashtableAddValue(products, CInt(sKey) + 1, pProjectedLine, True)
                 practMsgs.Append("|")
                 practMsgs.Append(pProjectedLine.Length)
                 FieldArray(Int(sKey) + 1) = practMsgs.ToString

@@ -316,9 +316,9 @@ Partial Public Class ApConfigImpact
                         ' search runs between exactly two flags.
                         pJFlag(0) = pJFlag2
                         NumofMoves = 0
-                        ' Among its exit conditions, the loop stops as soon as one path search
-                        ' returns at least one edge, so later end junctions are not tried.
-                        While Not (ApConfig.i = pEndJunctionEIDs.Count - 1 Or NumofMoves > 0)
+                        ' k counts the path searches: the loop stops after Count - 1 of them, or as
+                        ' soon as one returns at least one edge, so later end junctions are not tried.
+                        While Not (k = pEndJunctionEIDs.Count - 1 Or NumofMoves > 0)
                             pNetElements.QueryIDs(NextEID, esriElementType.esriETJunction, lUserClassID, iUserID, iUserSubID)
                             pJFlag2 = New JunctionFlag
                             With pJFlag2
@@ -343,6 +343,7 @@ Partial Public Class ApConfigImpact
                             bMissInitialEdge = True
                             NumofMoves = pEdgeEIDs.Count
                             NextEID = pEndJunctionEIDs.Next
+                            k = k + 1
                         End While
                     End If
                 End If

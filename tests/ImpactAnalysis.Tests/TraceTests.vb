@@ -15,32 +15,34 @@ Public Class TraceTests
     End Sub
 
     ''' <summary>The impact points, the network's catalog unit polygon 0101 over them, and the
-    ''' network's flowline workspace nets/0101/0101.gdb with one line along y = 0.</summary>
+    ''' network's flowline workspace nets/0101/0101.gdb: Mill Creek from (0, 200) and Fox Run from
+    ''' (200, 200) meet at (100, 100), Mill Creek goes on down x = 100 through (100, 0) to (100, -100), each
+    ''' line digitized downstream.</summary>
     Private Shared Function Build(ByVal s As ArcMapSession) As IFeatureLayer
         Dim pts As IFeatureLayer = AddLayer(s, "ImpactPoint", esriGeometryType.esriGeometryPoint, "NAME", "HYDROID:int")
-        AddFeature(pts, Pt(5, 0.5), "NAME", "P1", "HYDROID", 7)
+        AddFeature(pts, Pt(5, 50), "NAME", "P1", "HYDROID", 7)
+        AddFeature(pts, Pt(5, 150), "NAME", "P2", "HYDROID", 8)
         Dim np As IFeatureLayer = AddLayer(s, "NetworkPoly", esriGeometryType.esriGeometryPolygon, "NAME")
-        AddFeature(np, Square(-50, -50, 100), "NAME", "0101")
+        AddFeature(np, Square(-500, -500, 1000), "NAME", "0101")
         Dim cu As IFeatureLayer = AddLayer(s, "CUPolygon", esriGeometryType.esriGeometryPolygon, "NAME")
-        AddFeature(cu, Square(-50, -50, 100), "NAME", "0101")
+        AddFeature(cu, Square(-500, -500, 1000), "NAME", "0101")
 
         Dim nets As String = Path.Combine(s.Folder, "nets")
         Dim data As String = Path.Combine(s.Folder, "cu")
         Directory.CreateDirectory(nets) : Directory.CreateDirectory(data)
         Dim ws As IFeatureWorkspace = CType(New FileGDBWorkspaceFactory().OpenFromFile(nets & "\0101\0101.gdb", 0), IFeatureWorkspace)
         Dim flds As IFieldsEdit = New Fields
-        For Each f As String In {"REACHCODE", "GNIS_NAME", "COMID"}
-            Dim fe As IFieldEdit = New Field
-            fe.Name_2 = f
-            flds.AddField(fe)
-        Next
         Dim g As IFieldEdit = New Field
         Dim gd As IGeometryDefEdit = New GeometryDef
         gd.GeometryType_2 = esriGeometryType.esriGeometryPolyline
         g.Name_2 = "SHAPE" : g.Type_2 = esriFieldType.esriFieldTypeGeometry : g.GeometryDef_2 = gd
         flds.AddField(g)
         Dim fc As IFeatureClass = ws.CreateFeatureClass("NHDFlowline", flds, Nothing, Nothing, esriFeatureType.esriFTSimple, "SHAPE", "")
-        Features.AddFeature(fc, LineThrough(0, 0, 20, 0), "REACHCODE", "01010001000001", "GNIS_NAME", "Mill Creek")
+        ArcMapSession.AddFields(fc, "REACHCODE", "GNIS_NAME", "COMID:int")
+        Features.AddFeature(fc, LineThrough(0, 300, 0, 200), "REACHCODE", "01010001000001", "GNIS_NAME", "", "COMID", 101)
+        Features.AddFeature(fc, LineThrough(0, 200, 0, 100), "REACHCODE", "01010001000002", "GNIS_NAME", "Mill Creek", "COMID", 102)
+        Features.AddFeature(fc, LineThrough(0, 100, 0, 0), "REACHCODE", "01010001000003", "GNIS_NAME", "Mill Creek", "COMID", 103)
+        Features.AddFeature(fc, LineThrough(0, 0, 0, -100), "REACHCODE", "01010001000004", "GNIS_NAME", "Mill Creek", "COMID", 104)
         CType(ws, MemWorkspace).CreateGeometricNetwork("HYDRO_NET", {fc})
 
         SetConfig(Dataset & "/ApFunction[@TagName='GlobalPointDelineation']/DataPath", data)
@@ -61,6 +63,25 @@ Public Class TraceTests
         Return Nothing
     End Function
 
+    ''' <summary>Each feature's vertices, "x,y x,y ...".</summary>
+    Private Shared Function Vertices(ByVal t As ITable) As List(Of String)
+        Dim l As New List(Of String)
+        Dim c As ICursor = t.Search(Nothing, False)
+        Dim r As IRow = c.NextRow
+        While r IsNot Nothing
+            Dim pc As IPointCollection = CType(CType(r, IFeature).Shape, IPointCollection)
+            l.Add(String.Join(" ", Enumerable.Range(0, pc.PointCount).Select(Function(k) pc.Point(k).X & "," & pc.Point(k).Y)))
+            r = c.NextRow
+        End While
+        Return l
+    End Function
+
+    ''' <summary>Each row's values of the fields, joined by "|".</summary>
+    Private Shared Function Rows(ByVal t As ITable, ParamArray fields As String()) As List(Of String)
+        Dim cols As List(Of Object)() = fields.Select(Function(f) Values(t, f)).ToArray()
+        Return Enumerable.Range(0, cols(0).Count).Select(Function(k) String.Join("|", cols.Select(Function(c) c(k).ToString()))).ToList()
+    End Function
+
     ''' <summary>Generate Impact Trace: the layer dialog (points, network and unit polygons), then
     ''' "process all?" and the trace's messages answered OK.</summary>
     Private Shared Function RunGenerate(ByVal s As ArcMapSession, Optional ByVal sOutput As String = "ImpactTrace") As DialogDriver
@@ -79,41 +100,46 @@ Public Class TraceTests
     End Function
 
     <Fact>
-    Public Sub GenerateImpactTrace_ReportsTheEmptyTraceOfEachPoint()
+    Public Sub GenerateImpactTrace_TracesEachPointUpTheNetwork()
         Dim s As New ArcMapSession
         Build(s)
 
         Dim driver As DialogDriver = RunGenerate(s)
 
-        ' The point lies on the network line; the network's trace finds nothing, which the job
-        ' reports, and the point's trace is written with its IMPACTID and no path rows.
-        Assert.Contains("Generate Impact Trace: Trace does not return any feature.", driver.Texts)
-        Assert.Contains("Generate Impact Trace: Generate Impact Trace successfully completed", driver.Texts)
-        Assert.Equal({7}, Values(Layer(s, "ImpactTrace"), "IMPACTID").Select(Function(v) CInt(v)))
-        Assert.Empty(Values(Table(s, "TracePath"), "FEATUREID"))
-        Assert.Empty(Values(Table(s, "TracePathDetails"), "FEATUREID"))
+        ' Each point's trace starts on its flowline and goes up the network (the code asks the
+        ' solver for upstream), against the digitized direction: the first line from the point
+        ' to its end, then each line above it; the line below is not reached. The second point
+        ' is traced as the first was.
+        Assert.Equal(3, driver.Texts.Count)
+        Assert.Equal("Generate Impact Trace: Generate Impact Trace successfully completed", driver.Texts(2))
+        Assert.Equal({"0,50 0,0 0,200 0,100 0,300 0,200", "0,150 0,100 0,300 0,200"}, Vertices(Layer(s, "ImpactTrace")))
+        Assert.Equal({"7", "8"}, Rows(Layer(s, "ImpactTrace"), "IMPACTID"))
+        ' TracePath: the distance to the network, then one row per run of lines with one name.
+        Assert.Equal({"0|Mill Creek|0|0", "1|Mill Creek|150|150", "2|Unnamed stream|100|250",
+                      "0|Mill Creek|0|0", "1|Mill Creek|50|50", "2|Unnamed stream|100|150"},
+                     Rows(Table(s, "TracePath"), "SEQUENCEID", "GNIS_NAME", "DISTANCE", "CUMDIST"))
+        Assert.Equal({"0|", "1|103", "2|102", "3|101", "0|", "1|102", "2|101"}, Rows(Table(s, "TracePathDetails"), "SEQUENCEID", "COMID"))
     End Sub
 
     <Fact>
     Public Sub GenerateImpactTrace_AwayFromTheNetwork_EndsAtTheSpatialAnalystLicence()
         Dim s As New ArcMapSession
         Dim pts As IFeatureLayer = Build(s)
-        AddFeature(pts, Pt(5, 30), "NAME", "P2", "HYDROID", 8)
+        AddFeature(pts, Pt(300, 300), "NAME", "P3", "HYDROID", 9)
         Dim fdr As String = Path.Combine(s.Folder, "cu", "0101")
         Directory.CreateDirectory(fdr)
         File.WriteAllText(Path.Combine(fdr, "Fdr.asc"), "ncols 2" & vbLf & "nrows 2" & vbLf & "xllcorner 0" & vbLf & "yllcorner 0" & vbLf & "cellsize 10" & vbLf & "1 1" & vbLf & "1 1" & vbLf)
 
         Dim driver As DialogDriver = RunGenerate(s)
 
-        ' P1 lies on the network line: its trace finds nothing. No network line lies near P2: the
-        ' path to the network is sought down the flow directions of its unit, which needs the
-        ' Spatial Analyst licence; the job reports each point's own message.
-        Assert.Equal(5, driver.Texts.Count)
-        Assert.Equal("Generate Impact Trace: Trace does not return any feature.", driver.Texts(2))
-        Assert.StartsWith("Generate Impact Trace: System.Runtime.InteropServices.COMException", driver.Texts(3))
-        Assert.Contains("The Spatial Analyst licence is not available", driver.Texts(3))
-        Assert.Equal({7, 8}, Values(Layer(s, "ImpactTrace"), "IMPACTID").Select(Function(v) CInt(v)))
-        Assert.Contains("Generate Impact Trace: Generate Impact Trace successfully completed", driver.Texts)
+        ' P1 and P2 lie on the network: they are traced. No network line lies near P3: the path
+        ' to the network is sought down the flow directions of its unit, which needs the Spatial
+        ' Analyst licence; the job reports it and goes on.
+        Assert.Equal(4, driver.Texts.Count)
+        Assert.StartsWith("Generate Impact Trace: System.Runtime.InteropServices.COMException", driver.Texts(2))
+        Assert.Contains("The Spatial Analyst licence is not available", driver.Texts(2))
+        Assert.Equal({7, 8, 9}, Values(Layer(s, "ImpactTrace"), "IMPACTID").Select(Function(v) CInt(v)))
+        Assert.Equal("Generate Impact Trace: Generate Impact Trace successfully completed", driver.Texts(3))
     End Sub
 
     <Fact>
@@ -131,21 +157,21 @@ Public Class TraceTests
         driver.Run(Sub() tool.OnClick())
         Dim dt As ESRI.ArcGIS.Display.IDisplayTransformation = CType(s.Map, IActiveView).ScreenDisplay.DisplayTransformation
         Dim env As New Envelope
-        env.PutCoords(0, -10, 20, 10)
+        env.PutCoords(-200, -100, 200, 300)
         dt.VisibleBounds = env
-        dt.DeviceFrame = New ESRI.ArcGIS.esriSystem.tagRECT With {.left = 0, .top = 0, .right = 200, .bottom = 200}
+        dt.DeviceFrame = New ESRI.ArcGIS.esriSystem.tagRECT With {.left = 0, .top = 0, .right = 400, .bottom = 400}
         Dim x, y As Integer
-        dt.FromMapPoint(Pt(5, 0.5), x, y)
+        dt.FromMapPoint(Pt(5, 150), x, y)
         Dim driver2 As New DialogDriver(DialogDriver.Click("OK"), DialogDriver.Click("OK"))
         driver2.Run(Sub()
                         tool.OnMouseDown(1, 0, x, y)
                         tool.OnMouseUp(1, 0, x, y)
                     End Sub)
 
-        ' The clicked point lies on the network line: the trace finds nothing there, and an empty
-        ' trace is written.
-        Assert.Equal({"Impact Trace: Trace does not return any feature.", "Impact Trace: Impact Trace successfully completed"}, driver2.Texts)
-        Assert.Single(Values(Layer(s, "ImpactTrace"), "IMPACTID"))
-        Assert.Empty(Values(Table(s, "TracePath"), "FEATUREID"))
+        ' The click lies by the second line from the top: its trace goes from there up the network.
+        Assert.Equal({"Impact Trace: Impact Trace successfully completed"}, driver2.Texts)
+        Assert.Equal({"0,150 0,100 0,300 0,200"}, Vertices(Layer(s, "ImpactTrace")))
+        Assert.Equal({"0|Mill Creek|0|0", "1|Mill Creek|50|50", "2|Unnamed stream|100|150"},
+                     Rows(Table(s, "TracePath"), "SEQUENCEID", "GNIS_NAME", "DISTANCE", "CUMDIST"))
     End Sub
 End Class
