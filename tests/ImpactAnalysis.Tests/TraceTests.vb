@@ -134,7 +134,7 @@ Public Class TraceTests
         Dim driver As DialogDriver = RunGenerate(s)
 
         Assert.Contains("Generate Impact Trace: Generate Impact Trace successfully completed", driver.Texts)
-        Assert.Equal({7}, Values(Layer(s, "ImpactTrace"), "IMPACTID").Select(Function(v) CInt(v)))
+        Assert.Equal({7, 8}, Values(Layer(s, "ImpactTrace"), "IMPACTID").Select(Function(v) CInt(v)))
     End Sub
 
     <Fact>
