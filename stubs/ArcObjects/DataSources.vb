@@ -81,7 +81,7 @@ Namespace ESRI.ArcGIS.DataSourcesGDB
     End Class
 
     Public Class AccessWorkspaceFactory
-        Inherits MemWorkspaceFactory
+        Inherits GeodatabaseFolderFactory
         Public Overrides ReadOnly Property WorkspaceType As esriWorkspaceType
             Get
                 Return esriWorkspaceType.esriLocalDatabaseWorkspace
@@ -92,7 +92,7 @@ Namespace ESRI.ArcGIS.DataSourcesGDB
     End Class
 
     Public Class FileGDBWorkspaceFactory
-        Inherits MemWorkspaceFactory
+        Inherits GeodatabaseFolderFactory
         Public Overrides ReadOnly Property WorkspaceType As esriWorkspaceType
             Get
                 Return esriWorkspaceType.esriLocalDatabaseWorkspace

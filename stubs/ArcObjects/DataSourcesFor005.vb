@@ -305,17 +305,9 @@ Namespace ESRI.ArcGIS.Geodatabase
 End Namespace
 
 Namespace ESRI.ArcGIS.DataSourcesGDB
-    Partial Public Class AccessWorkspaceFactory
-        ''' <summary>The personal geodatabase at the path: a folder on disk of DataSet XML files (MemWorkspace.OpenDatabase).</summary>
-        Public Overrides Function OpenFromFile(ByVal fileName As String, ByVal hWnd As Integer) As IWorkspace
-            Return MemWorkspace.OpenDatabase(fileName, WorkspaceType, Me)
-        End Function
-        Public Overrides Function IsWorkspace(ByVal fileName As String) As Boolean
-            Return MyBase.IsWorkspace(fileName) OrElse IO.Directory.Exists(If(ShapefileFiles.RealPath(fileName), ""))
-        End Function
-    End Class
-    Partial Public Class FileGDBWorkspaceFactory
-        ''' <summary>The file geodatabase at the path: a folder on disk of DataSet XML files (MemWorkspace.OpenDatabase).</summary>
+    ''' <summary>A file or personal geodatabase: a folder on disk of DataSet XML files (MemWorkspace.OpenDatabase).</summary>
+    Public MustInherit Class GeodatabaseFolderFactory
+        Inherits MemWorkspaceFactory
         Public Overrides Function OpenFromFile(ByVal fileName As String, ByVal hWnd As Integer) As IWorkspace
             Return MemWorkspace.OpenDatabase(fileName, WorkspaceType, Me)
         End Function
