@@ -102,9 +102,10 @@ Namespace ESRI.ArcGIS.Carto
             End Set
         End Property
 
-        ''' <summary>Selects within the layer's definition expression, combined with the current selection.</summary>
+        ''' <summary>Selects within the layer's definition expression (and a spatial filter's geometry), combined with the current selection.</summary>
         Public Sub SelectFeatures(ByVal Filter As IQueryFilter, ByVal Method As esriSelectionResultEnum, ByVal justOne As Boolean) Implements IFeatureSelection.SelectFeatures
-            Dim q As New QueryFilter
+            Dim sf As ISpatialFilter = TryCast(Filter, ISpatialFilter)
+            Dim q As IQueryFilter = If(sf Is Nothing, New QueryFilter, New SpatialFilter With {.Geometry = sf.Geometry, .SpatialRel = sf.SpatialRel})
             Dim sWhere As String = If(Filter Is Nothing, "", Filter.WhereClause)
             If mDefinition <> "" Then sWhere = If(sWhere = "", mDefinition, "(" & mDefinition & ") AND (" & sWhere & ")")
             q.WhereClause = sWhere
