@@ -1,6 +1,7 @@
 ' The host's window: each registered toolbar with its items (menus as drop-downs), the commands
 ' registered only in MxCommands offered by category, a map panel that hands mouse clicks to the
-' application's current tool, and the status bar's message.
+' application's current tool (the host's own toolbar has ArcMap's Select Features), and the status
+' bar's message.
 Imports System.Drawing
 Imports System.Windows.Forms
 Imports ESRI.ArcGIS.Carto
@@ -38,6 +39,10 @@ Public Class MainForm
             End If
             Controls.Add(strip)
         Next
+        Dim own As New ToolStrip
+        own.Items.Add(New ToolStripLabel("ArcMap:"))
+        own.Items.Add(Button(host.App.Command(GetType(SelectFeaturesTool)), "esriArcMapUI.SelectFeaturesTool"))
+        Controls.Add(own)
         Dim menu As New MenuStrip
         Dim commands As New ToolStripMenuItem("Commands")
         For Each kv As KeyValuePair(Of String, List(Of ICommand)) In host.CommandsByCategory()
@@ -84,6 +89,10 @@ Public Class MainForm
         End If
         Dim cmd As ICommand = TryCast(o, ICommand)
         If cmd Is Nothing Then Return New ToolStripLabel("(" & sProgId & " not found)")
+        Return Button(cmd, sProgId)
+    End Function
+
+    Private Function Button(ByVal cmd As ICommand, ByVal sProgId As String) As ToolStripButton
         Dim b As New ToolStripButton(cmd.Caption)
         Dim bc As ESRI.ArcGIS.Utility.BaseClasses.BaseCommand = TryCast(cmd, ESRI.ArcGIS.Utility.BaseClasses.BaseCommand)
         If bc IsNot Nothing AndAlso bc.Image IsNot Nothing Then b.Image = bc.Image : b.DisplayStyle = ToolStripItemDisplayStyle.ImageAndText
@@ -167,7 +176,7 @@ Public Class MainForm
         t.VisibleBounds = FullExtent()
     End Sub
 
-    ''' <summary>Draws the feature layers' shapes (points as squares, lines, polygon outlines).</summary>
+    ''' <summary>Draws the feature layers' shapes (points as squares, lines, polygon outlines; the selected ones in cyan).</summary>
     Private Sub PaintMap(ByVal sender As Object, ByVal e As PaintEventArgs)
         SetDisplay()
         Dim t As ESRI.ArcGIS.Display.IDisplayTransformation = CType(mHost.Doc.FocusMap, IActiveView).ScreenDisplay.DisplayTransformation
@@ -175,16 +184,17 @@ Public Class MainForm
         For i As Integer = m.LayerCount - 1 To 0 Step -1
             Dim fl As IFeatureLayer = TryCast(m.Layer(i), IFeatureLayer)
             If fl Is Nothing OrElse fl.FeatureClass Is Nothing Then Continue For
+            Dim selected As List(Of Integer) = If(TryCast(fl, FeatureLayer)?.SelectedIDs, New List(Of Integer))
             Dim c As IFeatureCursor = fl.FeatureClass.Search(Nothing, False)
             Dim f As IFeature = c.NextFeature
             While f IsNot Nothing
-                If f.Shape IsNot Nothing Then DrawShape(e.Graphics, t, f.Shape)
+                If f.Shape IsNot Nothing Then DrawShape(e.Graphics, t, f.Shape, selected.Contains(f.OID))
                 f = c.NextFeature
             End While
         Next
     End Sub
 
-    Private Shared Sub DrawShape(ByVal g As Graphics, ByVal t As ESRI.ArcGIS.Display.IDisplayTransformation, ByVal shape As IGeometry)
+    Private Shared Sub DrawShape(ByVal g As Graphics, ByVal t As ESRI.ArcGIS.Display.IDisplayTransformation, ByVal shape As IGeometry, ByVal bSelected As Boolean)
         Dim pts As Func(Of IPointCollection, System.Drawing.Point()) =
             Function(pc) Enumerable.Range(0, pc.PointCount).Select(Function(k)
                                                                        Dim x, y As Integer
@@ -194,16 +204,16 @@ Public Class MainForm
         If TypeOf shape Is IPoint Then
             Dim x, y As Integer
             t.FromMapPoint(CType(shape, IPoint), x, y)
-            g.FillRectangle(Brushes.Red, x - 3, y - 3, 6, 6)
+            g.FillRectangle(If(bSelected, Brushes.Cyan, Brushes.Red), x - 3, y - 3, 6, 6)
         ElseIf TypeOf shape Is IGeometryCollection AndAlso TypeOf shape Is IPolycurve Then
             Dim parts As IGeometryCollection = CType(shape, IGeometryCollection)
             For k As Integer = 0 To parts.GeometryCount - 1
                 Dim p As System.Drawing.Point() = pts(CType(parts.Geometry(k), IPointCollection))
-                If p.Length > 1 Then g.DrawLines(If(TypeOf shape Is IPolygon, Pens.DarkGreen, Pens.Blue), p)
+                If p.Length > 1 Then g.DrawLines(If(bSelected, New Pen(Color.Cyan, 3), If(TypeOf shape Is IPolygon, Pens.DarkGreen, Pens.Blue)), p)
             Next
         ElseIf TypeOf shape Is IPointCollection Then
             For Each p As System.Drawing.Point In pts(CType(shape, IPointCollection))
-                g.FillRectangle(Brushes.Red, p.X - 3, p.Y - 3, 6, 6)
+                g.FillRectangle(If(bSelected, Brushes.Cyan, Brushes.Red), p.X - 3, p.Y - 3, 6, 6)
             Next
         End If
     End Sub

@@ -9,7 +9,7 @@ Imports ArcMapHost
 Imports TestSupport
 
 ''' <summary>The host's window hands the map's mouse events to the application's current tool and
-''' is usable again after each call into a tool.</summary>
+''' is usable again after each call into a tool; its Select Features tool selects by click and box.</summary>
 Public Class DispatchTests
     ''' <summary>The host's window over a 10 x 10 DEM of value 50, the junction J1 (HYDROID 7,
     ''' selected), the HEP points (subtypes 2 BRIDGE PIER, 3 BRIDGE DECK) and the BRIDGE table.</summary>
@@ -98,6 +98,42 @@ Public Class DispatchTests
             Assert.False(bHeld)
             Assert.Equal({"1/J1"}, Rows(bridges, "HYDROID", "HYDROCODE").ToArray())
             Assert.Equal({"3/1", "3/1"}, Rows(points, "SUBELEMENT_TYPE", "SUBELEMENTID").ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SelectFeatures_AClickSelectsTheFeatureUnderIt_ABoxThoseItTouches()
+        Dim s As New ArcMapSession
+        Dim areas As IFeatureLayer = s.AddFeatureLayer("Areas", esriGeometryType.esriGeometryPolygon, "NAME")
+        AddFeature(areas.FeatureClass, Square(0, 0, 10), "NAME", "A")
+        AddFeature(areas.FeatureClass, Square(20, 0, 10), "NAME", "B")
+        Dim points As IFeatureLayer = s.AddFeatureLayer("Points", esriGeometryType.esriGeometryPoint, "NAME")
+        AddFeature(points.FeatureClass, Pt(40, 5), "NAME", "P")
+        Dim host As New Host
+        host.Doc.FocusMap.AddLayer(areas)
+        host.Doc.FocusMap.AddLayer(points)
+        Using form As New MainForm(host, "")
+            form.Show()
+            DialogDriver.AllControls(form).OfType(Of ToolStrip)().SelectMany(Function(b) b.Items.Cast(Of ToolStripItem)()).Single(Function(i) i.Text = "Select Features").PerformClick()
+            Dim t As ESRI.ArcGIS.Display.IDisplayTransformation = CType(host.Doc.FocusMap, IActiveView).ScreenDisplay.DisplayTransformation
+            Dim drag As Action(Of Double, Double, Double, Double, Integer) =
+                Sub(x1, y1, x2, y2, dx)
+                    Dim px1, py1, px2, py2 As Integer
+                    t.FromMapPoint(Pt(x1, y1), px1, py1)
+                    t.FromMapPoint(Pt(x2, y2), px2, py2)
+                    For Each e As String In {"OnMouseDown", "OnMouseUp"}
+                        GetType(Control).GetMethod(e, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Map(form), {New MouseEventArgs(MouseButtons.Left, 1, If(e = "OnMouseUp", px2, px1) + dx, If(e = "OnMouseUp", py2, py1), 0)})
+                    Next
+                End Sub
+            Dim selected As Func(Of String) = Function() String.Join(",", {areas, points}.SelectMany(Function(l) CType(l, FeatureLayer).SelectedIDs.Select(Function(id) CStr(l.FeatureClass.GetFeature(id).Value(l.FeatureClass.FindField("NAME"))))))
+
+            drag(5, 5, 5, 5, 0)
+            Assert.Equal("A", selected())
+            ' Two pixels beside the point: within the tolerance; the new selection replaces the old.
+            drag(40, 5, 40, 5, 2)
+            Assert.Equal("P", selected())
+            drag(5, 2, 25, 8, 0)
+            Assert.Equal("A,B", selected())
         End Using
     End Sub
 End Class
