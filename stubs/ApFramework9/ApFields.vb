@@ -14,10 +14,11 @@ Namespace ApFramework9
 
         ''' <summary>
         ''' A new field description (not added: the callers Add it). Name defaults to TagName and
-        ''' Alias to Name; Nothing for a String argument counts as "".
+        ''' Alias to Name; Nothing for a String argument counts as "". A field made without MustExist
+        ''' is optional: Level DEM's FILLELEV, which its code reads only when the lake layer has it.
         ''' </summary>
         Public Function Create(ByVal TagName As String,
-                               Optional ByVal MustExist As ApFieldMustExist = ApFieldMustExist.apMustExist,
+                               Optional ByVal MustExist As ApFieldMustExist = ApFieldMustExist.Optional,
                                Optional ByVal Type As esriFieldType = esriFieldType.esriFieldTypeString,
                                Optional ByVal Name As String = "", Optional ByVal [Alias] As String = "",
                                Optional ByVal FieldWidth As Integer = 0, Optional ByVal Decimals As Integer = 0,
