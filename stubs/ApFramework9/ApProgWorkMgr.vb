@@ -359,9 +359,11 @@ Namespace ApFramework9
                 dParams.SetValue(sMap, GetResString(ApKeyConstants.apResMapName))
             End If
             For Each l As ApLayer In apLayers
-                ' The map view's layer of the same tag says what kind of layer it is, and of what shape.
+                ' The map view's layer of the same tag says what kind of layer it is, and of what shape
+                ' (and whether it is read or written, when it says so: Level DEM's LevelDEM).
                 Dim known As ApLayer = GetApLayerByTagName(l.TagName, GetResString(ApKeyConstants.apResTagName), MapViewLayersPath(sConfig, sMap))
                 If known IsNot Nothing Then l.LayerType = known.LayerType : l.ShapeType = known.ShapeType
+                If known IsNot Nothing AndAlso known.XMLNode.attributes.getNamedItem("ForInput") IsNot Nothing Then l.ForInput = known.ForInput
                 If l.ForInput Then l.CandidateLayers = Candidates(l)
             Next
 

@@ -84,15 +84,20 @@ Public Class TerrainCommandTests
     End Sub
 
     <Fact>
-    Public Sub SinkBurn_AsksTheFillField_AndEndsAtSpatialAnalyst()
-        Dim chosen As String = Nothing
-        Dim texts As String = Click(Of ArcHydroNet.SinkBurn)(NewSession(),
-            AddressOf ArcMapSession.AcceptLayers,
+    Public Sub SinkBurn_TakesALakeLayerWithoutFILLELEV_WritesLevelDEM_AsksTheFillField_AndEndsAtSpatialAnalyst()
+        Dim chosen As String = Nothing, layerRows As String = Nothing
+        Dim texts As String = Click(Of ArcHydroNet.SinkBurn)(NewSession({"LEVELELEV", "HYDROID"}),
+            Sub(frm)
+                ' RawDEM and Lake are read (combos), LevelDEM is written (a text box).
+                layerRows = String.Join(",", DialogDriver.AllControls(frm).Where(Function(c) TypeOf c Is ComboBox OrElse TypeOf c Is TextBox).Select(Function(c) c.GetType().Name & ":" & c.Text))
+                ArcMapSession.AcceptLayers(frm)
+            End Sub,
             Sub(frm)
                 Dim cbo As ComboBox = ArcMapSession.Control(Of ComboBox)(frm, "cboFillField")
                 chosen = String.Join(",", cbo.Items.Cast(Of String))
                 DialogDriver.Click("OK")(frm)
             End Sub)
+        Assert.Equal("ComboBox:Elevation,ComboBox:Lakes,TextBox:LevelDEM", layerRows)
         Assert.Equal("None", chosen.Split(","c).Last())
         Assert.Contains("Level DEM", texts)
         Assert.Contains(NoSpatialAnalyst, texts)
