@@ -166,6 +166,8 @@ Namespace ESRI.ArcGIS.Geodatabase
                         If c.ColumnName = sShape AndAlso Not IsDBNull(v) AndAlso CStr(v).Trim() <> "" Then v = Geometry.NtsConvert.FromNts(New NetTopologySuite.IO.WKTReader().Read(CStr(v)), iDim, Nothing)
                         r.Values(table.FindField(c.ColumnName)) = v
                     Next
+                    ' SHAPE_Length and SHAPE_Area follow the shape, as when a feature is stored.
+                    If sShape IsNot Nothing Then CType(r, MemFeature).Shape = TryCast(r.Values(table.FindField(sShape)), Geometry.IGeometry)
                     If sOID IsNot Nothing AndAlso Not IsDBNull(dr(sOID)) Then r.mOID = CInt(dr(sOID))
                     table.StoreRow(r)
                     table.mNextOID = Math.Max(table.mNextOID, r.mOID + 1)

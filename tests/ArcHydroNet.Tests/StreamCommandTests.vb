@@ -75,22 +75,38 @@ Public Class StreamCommandTests
         Assert.Contains("The Spatial Analyst licence is not available", Click(Of ArcHydroNet.StreamLinkHydroRiver)(Watershed()))
     End Sub
 
+    ''' <summary>A feature class in a geodatabase folder as a user writes it (README: Geodatabases): shapes as WKT, no SHAPE_Area.</summary>
+    Private Shared Sub WriteFeatureClass(ByVal sGdb As String, ByVal sName As String, ByVal sGeometry As String, ByVal fields As String(), ParamArray rows As Object()())
+        Dim dt As New System.Data.DataTable(sName)
+        dt.Columns.Add("SHAPE").ExtendedProperties("GeometryType") = sGeometry
+        For Each sField As String In fields
+            dt.Columns.Add(sField, GetType(Integer))
+        Next
+        For Each r As Object() In rows
+            dt.Rows.Add(r)
+        Next
+        Dim ds As New System.Data.DataSet
+        ds.Tables.Add(dt)
+        ds.WriteXml(IO.Path.Combine(sGdb, sName & ".xml"), System.Data.XmlWriteMode.WriteSchema)
+    End Sub
+
     <Fact>
     Public Sub PopulateDrainAreaforDL_AddsTheAdjointAreaAndCopiesItToTheLines()
         Dim s As New ArcMapSession
-        Dim catchments As IFeatureClass = s.AddFeatureLayer("Catchment", esriGeometryType.esriGeometryPolygon, "HYDROID:int", "GRIDID:int", "DRAINAREA:double").FeatureClass
-        Dim adjoint As IFeatureClass = s.AddFeatureLayer("AdjointCatchment", esriGeometryType.esriGeometryPolygon, "GRIDID:int").FeatureClass
-        Dim lines As IFeatureClass = s.AddFeatureLayer("DrainageLine", esriGeometryType.esriGeometryPolyline, "HYDROID:int", "DRAINID:int").FeatureClass
-        AddFeature(catchments, Square(0, 0, 10), "HYDROID", 1, "GRIDID", 11)
-        AddFeature(catchments, Square(10, 0, 20), "HYDROID", 2, "GRIDID", 12)
-        AddFeature(adjoint, Square(0, 20, 30), "GRIDID", 12)
-        For Each id As Integer In {1, 2, 3}
-            AddFeature(lines, LineThrough(id, 0, id, 5), "HYDROID", 20 + id, "DRAINID", id)
+        Dim sGdb As String = IO.Path.Combine(s.Folder, "own.gdb")
+        IO.Directory.CreateDirectory(sGdb)
+        WriteFeatureClass(sGdb, "Catchment", "esriGeometryPolygon", {"HYDROID", "GRIDID"}, {"POLYGON ((0 0, 0 10, 10 10, 10 0, 0 0))", 1, 11}, {"POLYGON ((10 0, 10 20, 30 20, 30 0, 10 0))", 2, 12})
+        WriteFeatureClass(sGdb, "AdjointCatchment", "esriGeometryPolygon", {"GRIDID"}, {"POLYGON ((0 20, 0 50, 30 50, 30 20, 0 20))", 12})
+        WriteFeatureClass(sGdb, "DrainageLine", "esriGeometryPolyline", {"HYDROID", "DRAINID"}, {"LINESTRING (1 0, 1 5)", 21, 1}, {"LINESTRING (2 0, 2 5)", 22, 2}, {"LINESTRING (3 0, 3 5)", 23, 3})
+        Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactory().OpenFromFile(sGdb, 0), IFeatureWorkspace)
+        For Each sName As String In {"Catchment", "AdjointCatchment", "DrainageLine"}
+            s.Map.AddLayer(New FeatureLayer With {.Name = sName, .FeatureClass = ws.OpenFeatureClass(sName)})
         Next
         Assert.Contains("Populate DrainArea for Drainage Line successfully completed.", Click(Of ArcHydroNet.PopulateDrainAreaforDL)(s))
-        Dim DrainArea As Func(Of IFeatureClass, Integer, Object) = Function(fc, oid) fc.GetFeature(oid).Value(fc.FindField("DRAINAREA"))
+        Dim disk As IFeatureWorkspace = ArcMapSession.ReadBack(sGdb, "disk.gdb")
+        Dim DrainArea As Func(Of String, Integer, Object) = Function(sClass, oid) disk.OpenFeatureClass(sClass).GetFeature(oid).Value(disk.OpenFeatureClass(sClass).FindField("DRAINAREA"))
         ' Its own area, plus the adjoint catchment's where one has its GRIDID; a line takes its catchment's.
-        Assert.Equal({100.0, 1300.0}, {DrainArea(catchments, 1), DrainArea(catchments, 2)})
-        Assert.Equal({100.0, 1300.0, DBNull.Value}, {DrainArea(lines, 1), DrainArea(lines, 2), DrainArea(lines, 3)})
+        Assert.Equal({100.0, 1300.0}, {DrainArea("Catchment", 1), DrainArea("Catchment", 2)})
+        Assert.Equal({100.0, 1300.0, DBNull.Value}, {DrainArea("DrainageLine", 1), DrainArea("DrainageLine", 2), DrainArea("DrainageLine", 3)})
     End Sub
 End Class
