@@ -281,11 +281,12 @@ Namespace ApFramework9
             Return s
         End Function
 
-        ''' <summary>Where new rasters go: the configured location, else the folder named after the map beside the document.</summary>
+        ''' <summary>Where new rasters go: the configured location, else the folder named after the map
+        ''' beside the document; with its closing separator, as callers append the dataset folder.</summary>
         Public Function GetRasterLocation(ByVal sConfig As String, ByVal sMap As String) As String
             Dim s As String = MapViewParam(sConfig, sMap, GetResString(ApKeyConstants.apResRasterLocation))
             If s = "" Then s = mUtils.GetMxdPath(mApp) & sMap
-            Return s
+            Return If(s.EndsWith("\") OrElse s.EndsWith("/"), s, s & IO.Path.DirectorySeparatorChar)
         End Function
 
         Public Function GetSchemaDatabaseLocation(ByVal sConfig As String) As String
@@ -410,7 +411,7 @@ Namespace ApFramework9
                 If l.ForInput Then
                     nIn += 1
                     lbl.Name = "lblApInput" & nIn
-                    ctl = New ComboBox With {.Name = "cboApInput" & nIn}
+                    ctl = New ComboBox With {.Name = "cboApInput" & nIn, .DropDownStyle = ComboBoxStyle.DropDownList}
                 Else
                     nOut += 1
                     lbl.Name = "lblApOutput" & nOut
@@ -429,8 +430,8 @@ Namespace ApFramework9
         End Sub
 
         ''' <summary>
-        ''' The map's layers that fit an input: feature layers of its shape type (any feature layer
-        ''' when none has it), raster layers, or standalone tables; plus the null choice when the
+        ''' The map's layers that fit an input: feature layers of its shape type (every feature layer
+        ''' for esriGeometryAny), raster layers, or standalone tables; plus the null choice when the
         ''' input may stay empty. A layer whose name, alias or tag is the input's is bound to it.
         ''' </summary>
         Private Function Candidates(ByVal l As ApLayer) As ApLayers
@@ -450,14 +451,9 @@ Namespace ApFramework9
                     End If
                 Case ApLayerType.ApTIN, ApLayerType.ApNetwork
                 Case Else
-                    Dim all As New List(Of IFeatureLayer)
                     For i As Integer = 0 To m.LayerCount - 1
                         Dim fl As IFeatureLayer = TryCast(m.Layer(i), IFeatureLayer)
-                        If fl IsNot Nothing AndAlso fl.FeatureClass IsNot Nothing Then all.Add(fl)
-                    Next
-                    Dim fit As List(Of IFeatureLayer) = all.Where(Function(fl) fl.FeatureClass.ShapeType = l.ShapeType).ToList()
-                    For Each fl As IFeatureLayer In If(fit.Count > 0, fit, all)
-                        found.Add(Candidate(l, fl, Nothing))
+                        If fl IsNot Nothing AndAlso fl.FeatureClass IsNot Nothing AndAlso (l.ShapeType = esriGeometryType.esriGeometryAny OrElse fl.FeatureClass.ShapeType = l.ShapeType) Then found.Add(Candidate(l, fl, Nothing))
                     Next
             End Select
             If l.AllowNull Then

@@ -79,6 +79,23 @@ Public Class LayerDialogTests
     End Sub
 
     <Fact>
+    Public Sub Dialog_InputCombo_TakesNoTypedName()
+        Dim s As New ArcMapSession
+        Dim catchment As IFeatureLayer = s.AddFeatureLayer("Catchment", esriGeometryType.esriGeometryPolygon)
+
+        Dim result As dCollection = ArcMapSession.Answering(Of ApFWNet.ApForm, dCollection)(
+            Sub(frm)
+                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput1").Text = "NoSuchLayer"
+                ArcMapSession.Control(Of TextBox)(frm, "txtApOutput1").Text = "Shed1"
+                ArcMapSession.Control(Of Button)(frm, "btnOK").PerformClick()
+            End Sub,
+            Function() ApConfig.apProgMgr.GetApLayersByCollection(CatchmentToWatershed(), Params()))
+
+        ' The combo keeps its listed layer.
+        Assert.Same(catchment, CType(result.GetValue(0), ApLayers).GetApLayerByTagName("Catchment").pLayer)
+    End Sub
+
+    <Fact>
     Public Sub Dialog_Cancel_GivesError20000()
         Dim s As New ArcMapSession
         s.AddFeatureLayer("Catchment", esriGeometryType.esriGeometryPolygon)

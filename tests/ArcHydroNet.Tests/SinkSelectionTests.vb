@@ -27,16 +27,13 @@ Public Class SinkSelectionTests
         Return result
     End Function
 
-    ''' <summary>The layer dialog (Sinks chosen), "process all features?" answered OK, then the sink
+    ''' <summary>The layer dialog as it comes (OK), "process all features?" answered OK, then the sink
     ''' thresholds: only a depth above depth is a sink.</summary>
     Private Shared Function Run(ByVal s As ArcMapSession, ByVal depth As String, ByVal overwrite As Boolean) As DialogDriver
         Dim cmd As New ArcHydroNet.SinkSelection
         cmd.OnCreate(s.App)
         Dim driver As New DialogDriver(
-            Sub(frm)
-                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput1").SelectedItem = "Sinks"
-                DialogDriver.Click("OK")(frm)
-            End Sub,
+            DialogDriver.Click("OK"),
             DialogDriver.Click("OK"),
             Sub(frm)
                 For Each chk As String In {"chkArea", "chkVolume", "chkDrainageArea"}
@@ -55,6 +52,8 @@ Public Class SinkSelectionTests
     Public Sub SinkSelection_MarksTheSinksDeeperThanTheThreshold()
         Dim s As New ArcMapSession
         Dim layer As IFeatureLayer = Sinks(s, 1, 5, 10)
+        ' A point layer too: the dialog offers DerangedPoly the polygons only.
+        s.AddFeatureLayer("Wells", esriGeometryType.esriGeometryPoint)
 
         Dim driver As DialogDriver = Run(s, "3", False)
 

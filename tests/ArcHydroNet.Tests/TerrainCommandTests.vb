@@ -86,7 +86,8 @@ Public Class TerrainCommandTests
     <Fact>
     Public Sub SinkBurn_TakesALakeLayerWithoutFILLELEV_WritesLevelDEM_AsksTheFillField_AndEndsAtSpatialAnalyst()
         Dim chosen As String = Nothing, layerRows As String = Nothing
-        Dim texts As String = Click(Of ArcHydroNet.SinkBurn)(NewSession({"LEVELELEV", "HYDROID"}),
+        Dim s As ArcMapSession = NewSession({"LEVELELEV", "HYDROID"})
+        Dim texts As String = Click(Of ArcHydroNet.SinkBurn)(s,
             Sub(frm)
                 ' RawDEM and Lake are read (combos), LevelDEM is written (a text box).
                 layerRows = String.Join(",", DialogDriver.AllControls(frm).Where(Function(c) TypeOf c Is ComboBox OrElse TypeOf c Is TextBox).Select(Function(c) c.GetType().Name & ":" & c.Text))
@@ -98,6 +99,8 @@ Public Class TerrainCommandTests
                 DialogDriver.Click("OK")(frm)
             End Sub)
         Assert.Equal("ComboBox:Elevation,ComboBox:Lakes,TextBox:LevelDEM", layerRows)
+        ' The raster output's folder: <map>/<map>/ beside the document.
+        Assert.True(IO.Directory.Exists(IO.Path.Combine(s.Folder, "Layers", "Layers")))
         Assert.Equal("None", chosen.Split(","c).Last())
         Assert.Contains("Level DEM", texts)
         Assert.Contains(NoSpatialAnalyst, texts)

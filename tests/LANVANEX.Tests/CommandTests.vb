@@ -20,8 +20,8 @@ Public Class CommandTests
                                       DialogDriver.Click("OK")(frm)
                                   End Sub)
         d.Run(Sub() cmd.OnClick())
-        ' One combo per control layer, each listing the map's layers of its shape (else all), the named one chosen.
-        Assert.Equal({"cboApInput1=HydroJunction[HydroJunction;<Null>]", "cboApInput2=<Null>[Edges;<Null>]", "cboApInput3=<Null>[Edges;HydroJunction;<Null>]",
+        ' One combo per control layer, each listing the map's layers of its shape (DrainageArea: none), the named one chosen.
+        Assert.Equal({"cboApInput1=HydroJunction[HydroJunction;<Null>]", "cboApInput2=<Null>[Edges;<Null>]", "cboApInput3=<Null>[<Null>]",
                       "cboApInput4=<Null>[Edges;<Null>]", "cboApInput5=<Null>[HydroJunction;<Null>]"}, shown.ToArray())
     End Sub
 

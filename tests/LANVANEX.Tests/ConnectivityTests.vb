@@ -42,6 +42,17 @@ Public Class ConnectivityTests
     End Sub
 
     <Fact>
+    Public Sub CatJunctionConnectivity_OnAMapOfPointsOnly_OffersNoDrainageArea()
+        Dim s As New ArcMapSession
+        AddFeature(Layer(s, "HydroJunction", esriGeometryType.esriGeometryPoint, "HYDROID:int"), Pt(5, 5), "HYDROID", 1)
+
+        Dim texts As String = Click(s, New LANVANEX.CatJunctionConnectivity, {"HydroJunction"})
+
+        Assert.Contains("InputLayer: DrainageArea is not set.", texts)
+        Assert.DoesNotContain("connectivity established", texts)
+    End Sub
+
+    <Fact>
     Public Sub EdgeJunctionConnectivity_WritesTheJunctionsAtEachEdgesEnds()
         Dim s As New ArcMapSession
         Dim hj As IFeatureClass = Layer(s, "HydroJunction", esriGeometryType.esriGeometryPoint, "HYDROID:int")
