@@ -286,7 +286,7 @@ Namespace ApFramework9
         Public Function GetRasterLocation(ByVal sConfig As String, ByVal sMap As String) As String
             Dim s As String = MapViewParam(sConfig, sMap, GetResString(ApKeyConstants.apResRasterLocation))
             If s = "" Then s = mUtils.GetMxdPath(mApp) & sMap
-            Return If(s.EndsWith("\") OrElse s.EndsWith("/"), s, s & IO.Path.DirectorySeparatorChar)
+            Return ApUtilsGen.JoinPath(s, "")
         End Function
 
         Public Function GetSchemaDatabaseLocation(ByVal sConfig As String) As String

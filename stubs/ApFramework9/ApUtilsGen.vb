@@ -841,7 +841,7 @@ Namespace ApFramework9
             Return String.Equals(a.Substring(a.LastIndexOf("."c) + 1), b.Substring(b.LastIndexOf("."c) + 1), StringComparison.OrdinalIgnoreCase)
         End Function
         ''' <summary>A folder and a name joined with the folder's own separator ("\" when it has none).</summary>
-        Private Shared Function JoinPath(ByVal sFolder As String, ByVal sName As String) As String
+        Friend Shared Function JoinPath(ByVal sFolder As String, ByVal sName As String) As String
             If String.IsNullOrEmpty(sFolder) Then Return sName
             If sFolder.EndsWith("\") OrElse sFolder.EndsWith("/") Then Return sFolder & sName
             Return sFolder & If(sFolder.Contains("/") AndAlso Not sFolder.Contains("\"), "/", "\") & sName
