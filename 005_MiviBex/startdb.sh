@@ -9,7 +9,12 @@ if [ -z "$(pg_lsclusters -h 2>/dev/null)" ]; then
   DEBIAN_FRONTEND=noninteractive apt-get install -y --no-install-recommends postgresql
 fi
 read -r ver name _ < <(pg_lsclusters -h | head -n 1)
-pg_ctlcluster "$ver" "$name" start 2>/dev/null || true
+if ! pg_ctlcluster "$ver" "$name" start 2>/dev/null && ! pg_ctlcluster "$ver" "$name" status >/dev/null 2>&1; then
+  # A server that was killed leaves its socket lock file; while its process id is still taken the new
+  # server refuses to start, so the lock goes and the start is tried again.
+  rm -f /var/run/postgresql/.s.PGSQL.*.lock
+  pg_ctlcluster "$ver" "$name" start
+fi
 for i in $(seq 30); do runuser -u postgres -- psql -qtAc "SELECT 1" >/dev/null 2>&1 && break; sleep 1; done
 runuser -u postgres -- psql -qtAc "SELECT 1 FROM pg_roles WHERE rolname='mivibex'" | grep -q 1 ||
   runuser -u postgres -- psql -qc "CREATE ROLE mivibex LOGIN PASSWORD 'mivibex'"
