@@ -71,6 +71,17 @@ Public Class HEPTests
         Return d
     End Function
 
+    ''' <summary>The tool that the HEP list makes current for this type, with the first junction selected, after
+    ''' its first left click at the map point (x, y): the layers accepted and the point's form answered OK.</summary>
+    Friend Shared Function FirstClick(ByVal s As ArcMapSession, ByVal sType As String, ByVal x As Double, ByVal y As Double) As ESRI.ArcGIS.SystemUI.ITool
+        SelectFirst(s, "HydroJunction")
+        PickHEP(s, sType)
+        Dim tool As ESRI.ArcGIS.SystemUI.ITool = CType(CType(s.App.CurrentTool, CommandItem).Command, ESRI.ArcGIS.SystemUI.ITool)
+        CType(tool, ESRI.ArcGIS.SystemUI.ICommand).OnClick()
+        ClickAt(tool, x, y, AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("OK"))
+        Return tool
+    End Function
+
     ''' <summary>A right click of the tool: the item of its pop-up menu with that text is clicked, then its dialogs are answered by the steps.</summary>
     Friend Shared Function RightClick(ByVal tool As ESRI.ArcGIS.SystemUI.ITool, ByVal sItem As String, ParamArray steps As Action(Of Form)()) As DialogDriver
         Dim d As New DialogDriver(steps)
@@ -104,12 +115,7 @@ Public Class HEPTests
     <Fact>
     Public Sub CreateHEP_EverySecondClickAddsALineAndASubelementRow()
         Dim s As ArcMapSession = HEPSession()
-        SelectFirst(s, "HydroJunction")
-        PickHEP(s, "PIPE")
-        Dim tool As New LANVANEX.CreateHEP
-        tool.OnCreate(s.App)
-        tool.OnClick()
-        ClickAt(tool, 2, 3, AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("OK"))
+        Dim tool As ESRI.ArcGIS.SystemUI.ITool = FirstClick(s, "PIPE", 2, 3)
         ClickAt(tool, 6, 3, DialogDriver.Click("OK"), DialogDriver.Click("OK"))
         Dim hep As IFeatureClass = FeatureClass(s, "HYDRAULIC_ELEMENT_POINT")
         Dim line As IFeatureClass = FeatureClass(s, "HEP_LINE")
@@ -127,12 +133,7 @@ Public Class HEPTests
     Public Sub CreateHEP_OnAGeodatabaseReadFromDisk_IsWrittenBackWithItsLongFieldNamesSubtypesAndShapes()
         Dim s As ArcMapSession = HEPSession()
         s.UseDataFromDisk()
-        SelectFirst(s, "HydroJunction")
-        PickHEP(s, "PIPE")
-        Dim tool As New LANVANEX.CreateHEP
-        tool.OnCreate(s.App)
-        tool.OnClick()
-        ClickAt(tool, 2, 3, AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("OK"))
+        Dim tool As ESRI.ArcGIS.SystemUI.ITool = FirstClick(s, "PIPE", 2, 3)
         ClickAt(tool, 6, 3, DialogDriver.Click("OK"), DialogDriver.Click("OK"))
 
         Dim ws As IFeatureWorkspace = ArcMapSession.ReadBack(IO.Path.Combine(s.Folder, "disk.gdb"), "after.gdb")
@@ -159,12 +160,7 @@ Public Class HEPTests
     <Fact>
     Public Sub CreateHEP_ACancelledSecondPointDeletesThePendingPoints()
         Dim s As ArcMapSession = HEPSession()
-        SelectFirst(s, "HydroJunction")
-        PickHEP(s, "PIPE")
-        Dim tool As New LANVANEX.CreateHEP
-        tool.OnCreate(s.App)
-        tool.OnClick()
-        ClickAt(tool, 2, 3, AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("OK"))
+        Dim tool As ESRI.ArcGIS.SystemUI.ITool = FirstClick(s, "PIPE", 2, 3)
         ' After the first click only its point is stored.
         Assert.Equal({"Upstream Invert of Culvert/"}, Rows(CType(FeatureClass(s, "HYDRAULIC_ELEMENT_POINT"), ITable), "POINT_TYPE_DESC", "SUBELEMENTID").ToArray())
         Assert.Empty(Rows(CType(FeatureClass(s, "HEP_LINE"), ITable), "SUBELEMENTID"))
@@ -237,11 +233,7 @@ Public Class BridgeTests
 
     ''' <summary>The Create HEP Bridge Type tool with BRIDGE DECK picked, after left clicks at the map points (x1, y1, x2, y2, ...).</summary>
     Private Shared Function DeckClicks(ByVal s As ArcMapSession, ParamArray xy As Double()) As ESRI.ArcGIS.SystemUI.ITool
-        HEPTests.SelectFirst(s, "HydroJunction")
-        HEPTests.PickHEP(s, "BRIDGE DECK")
-        Dim tool As ESRI.ArcGIS.SystemUI.ITool = CType(CType(s.App.CurrentTool, CommandItem).Command, ESRI.ArcGIS.SystemUI.ITool)
-        CType(tool, ESRI.ArcGIS.SystemUI.ICommand).OnClick()
-        HEPTests.ClickAt(tool, xy(0), xy(1), AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("OK"))
+        Dim tool As ESRI.ArcGIS.SystemUI.ITool = HEPTests.FirstClick(s, "BRIDGE DECK", xy(0), xy(1))
         For i As Integer = 2 To xy.Length - 1 Step 2
             HEPTests.ClickAt(tool, xy(i), xy(i + 1), DialogDriver.Click("OK"))
         Next
