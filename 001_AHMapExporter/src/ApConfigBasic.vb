@@ -6,6 +6,7 @@ Imports System.Reflection
 Public Class ApConfigBasic
     Declare Function ShellExecute Lib "shell32.dll" Alias "ShellExecuteA" (ByVal hwnd As Long, ByVal lpOperation As String, ByVal lpFile As String, ByVal lpParameters As String, ByVal lpDirectory As String, ByVal nShowCmd As Long) As Long
     Declare Function WinHelpSearch Lib "user32" Alias "WinHelpA" (ByVal hwnd As Long, ByVal lpHelpFile As String, ByVal wCommand As Long, ByVal dwData As String) As Long
+    Private Declare Function WinHelpSearchNative Lib "user32" Alias "WinHelpA" (ByVal hwnd As IntPtr, ByVal lpHelpFile As String, ByVal wCommand As Integer, ByVal dwData As String) As Integer
 
     Public Const HELP_PARTIALKEY As Long = &H105
     Public Const HELP_HELPONHELP As Integer = &H4
@@ -195,7 +196,7 @@ Public Class ApConfigBasic
                     rtn = HtmlHelp(0, sHelpFileName, 0, 0)
                 End If
             ElseIf InStr(UCase(sHelpFileName), ".HLP") > 0 Then
-                WinHelpSearch(hwnd, sHelpFileName, HELP_PARTIALKEY, sHelpTopic)
+                WinHelpSearchNative(New IntPtr(hwnd), sHelpFileName, CInt(HELP_PARTIALKEY), sHelpTopic)
             Else
                 rtn = HtmlHelp(0, sHelpFileName, 0, 0)
             End If
@@ -246,7 +247,7 @@ Public Class ApConfigBasic
                     Else
                         m_LogFileName = sPath & LogFileHD & sTime & ".log"
                     End If
-                    fLog = New IO.FileStream(m_LogFileName, IO.FileMode.OpenOrCreate)
+                    fLog = New IO.FileStream(m_LogFileName, IO.FileMode.Append)
                     wLog = New IO.StreamWriter(fLog)
 
                     wLog.WriteLine(sAppName & " started @" & DateTime.Now & " " & sPath)
@@ -267,7 +268,7 @@ Public Class ApConfigBasic
                     sPath = sPath & "LogFiles\"
                     makeSureDirExist(sPath, bExist)
                     m_LogFileName = sPath & LogFileHD & sTime & ".log"
-                    fLog = New IO.FileStream(m_LogFileName, IO.FileMode.OpenOrCreate)
+                    fLog = New IO.FileStream(m_LogFileName, IO.FileMode.Append)
                     wLog = New IO.StreamWriter(fLog)
                     wLog.WriteLine(sAppName & " started @" & DateTime.Now & ", " & sPath)
                     wLog.Flush()
@@ -538,6 +539,8 @@ Public Class ApConfigBasic
                 write2Log(System.Reflection.Assembly.GetExecutingAssembly.Location & " Application stopped ", True)
                 wLog.Flush()
                 wLog.Close()
+                wLog = Nothing
+                fLog = Nothing
             End If
         Catch ex As Exception
             bOK = False
@@ -810,6 +813,10 @@ Public Class ApConfigBasic
             RegValueSet = True
         Catch ex As Exception
             RegValueSet = False
+        Finally
+            If Not reg Is Nothing Then
+                reg.Close()
+            End If
         End Try
 
     End Function
@@ -848,6 +855,10 @@ Public Class ApConfigBasic
         Catch ex As Exception
 
             rtn = DefaultValue
+        Finally
+            If Not reg Is Nothing Then
+                reg.Close()
+            End If
         End Try
 
         Return rtn
@@ -1169,12 +1180,18 @@ Public Class ApConfigBasic
                                         oType.InvokeMember(pXMLAtrribute.Name, BindingFlags.SetProperty, Nothing, pObjectIn, oInputValue)
                                     Case "String"
                                         pInfo.SetValue(pObjectIn, pXMLAtrribute.Value, Nothing)
-                                    Case "Int32", "Int16", "Integer", "Int64"
+                                    Case "Int32", "Integer"
                                         pInfo.SetValue(pObjectIn, CInt(pXMLAtrribute.Value), Nothing)
+                                    Case "Int16"
+                                        pInfo.SetValue(pObjectIn, CShort(pXMLAtrribute.Value), Nothing)
+                                    Case "Int64"
+                                        pInfo.SetValue(pObjectIn, CLng(pXMLAtrribute.Value), Nothing)
                                     Case "Single"
                                         pInfo.SetValue(pObjectIn, CSng(pXMLAtrribute.Value), Nothing)
-                                    Case "Double", "Decimal"
+                                    Case "Double"
                                         pInfo.SetValue(pObjectIn, CDbl(pXMLAtrribute.Value), Nothing)
+                                    Case "Decimal"
+                                        pInfo.SetValue(pObjectIn, CDec(pXMLAtrribute.Value), Nothing)
                                     Case "String"
                                         pInfo.SetValue(pObjectIn, CStr(pXMLAtrribute.Value), Nothing)
                                     Case "DateTime"
@@ -1194,12 +1211,18 @@ Public Class ApConfigBasic
                                         oType.InvokeMember(pXMLAtrribute.Name, BindingFlags.SetField, Nothing, pObjectIn, oInputValue)
                                     Case "String"
                                         pInfoField.SetValue(pObjectIn, pXMLAtrribute.Value)
-                                    Case "Int32", "Int16", "Integer", "Int64"
+                                    Case "Int32", "Integer"
                                         pInfoField.SetValue(pObjectIn, CInt(pXMLAtrribute.Value))
+                                    Case "Int16"
+                                        pInfoField.SetValue(pObjectIn, CShort(pXMLAtrribute.Value))
+                                    Case "Int64"
+                                        pInfoField.SetValue(pObjectIn, CLng(pXMLAtrribute.Value))
                                     Case "Single"
                                         pInfoField.SetValue(pObjectIn, CSng(pXMLAtrribute.Value))
-                                    Case "Double", "Decimal"
+                                    Case "Double"
                                         pInfoField.SetValue(pObjectIn, CDbl(pXMLAtrribute.Value))
+                                    Case "Decimal"
+                                        pInfoField.SetValue(pObjectIn, CDec(pXMLAtrribute.Value))
                                     Case "String"
                                         pInfoField.SetValue(pObjectIn, CStr(pXMLAtrribute.Value))
                                     Case "DateTime"
@@ -1563,6 +1586,9 @@ Public Class ApConfigBasic
         Catch ex As Exception
             Return False
         Finally
+            If Not oCmd Is Nothing Then
+                oCmd.Dispose()
+            End If
             If Not oConn Is Nothing Then
                 If bClose Then
                     If oConn.State = ConnectionState.Open OrElse oConn.State = ConnectionState.Connecting OrElse oConn.State = ConnectionState.Executing OrElse oConn.State = ConnectionState.Fetching Then
@@ -1651,7 +1677,7 @@ Public Class ApConfigBasic
             Dim fLog As System.IO.FileStream
             Dim wLog As System.IO.TextWriter
             Dim sText As String
-            fLog = New IO.FileStream(FileName, IO.FileMode.OpenOrCreate)
+            fLog = New IO.FileStream(FileName, IO.FileMode.Create)
             wLog = New IO.StreamWriter(fLog)
             For Each sText In cList
                 wLog.WriteLine(sText)
@@ -1950,6 +1976,7 @@ Public Class ApConfigBasic
             pValueType = pMemberInfo.MemberType
             If (pMemberInfo.MemberType = MemberTypes.Property Or pMemberInfo.MemberType = MemberTypes.Field) Then
                 Try
+                    objValue = Nothing
                     If pMemberInfo.MemberType = MemberTypes.Property Then
                         Try
                             pInfo = InObject.GetType.GetProperty(sName)
