@@ -78,23 +78,22 @@ Public Class MapExporter
 
             Dim lstParams() As String
             Dim i As Integer
-            ' The whole layer list is uppercased, including paths, filters and where clauses, so
-            ' "Name = 'abc'" becomes "NAME = 'ABC'". Template names are matched case-insensitively
-            ' anyway.
-            lstParams = sMapLayers.ToUpper.Split(ItemSep.ToCharArray)
+            ' Only the layer names are uppercased. Paths, filters and where clauses keep their
+            ' case. Template names are matched case-insensitively anyway.
+            lstParams = sMapLayers.Split(ItemSep.ToCharArray)
             cMapLayers = New ApParams
             For i = 0 To lstParams.Length - 1
                 Dim sarrStuff() As String, sParamName As String
                 Dim sParamRuntimeValue As String, sParamAdditionalParams As String
                 Dim sShowSelected As String, cAp As ApParam
-                sParamName = lstParams(i).ToUpper
+                sParamName = lstParams(i)
 
                 sarrStuff = sParamName.Split(KVSep.ToCharArray)
                 ' Items with fewer than two parts are skipped, including the single empty item
                 ' from an empty list. The third part is the definition expression, and the fourth
                 ' is the selection clause only when there are exactly four parts.
                 If sarrStuff.Length >= 2 Then
-                    sParamName = sarrStuff(0)
+                    sParamName = sarrStuff(0).ToUpper
                     sParamRuntimeValue = sarrStuff(1)
                     cAp = New ApParam
                     cAp.Name = sParamName
@@ -392,10 +391,12 @@ LAYERS_LOOP_END:
 
             'parametrii pentru picture
             If cMapPictures IsNot Nothing AndAlso cMapPictures.Count > 0 Then
+                CType(pGraphicsContainer, IGraphicsContainerSelect).UnselectAllElements()
 
                 ' For each picture, the first layout element with the same name (trimmed,
                 ' case-insensitive) is removed, then the new picture is added under that name. An
-                ' empty image path only removes the template element.
+                ' empty image path, or an image that fails to load, only removes the template
+                ' element.
                 For Each sKey As String In cMapPictures.Keys
                     Dim sWheareClaus As String
                     Dim pElementProp As IElementProperties
@@ -417,7 +418,12 @@ LAYERS_LOOP_END:
                     If pParam IsNot Nothing Then
                         sWheareClaus = pParam.RuntimeValue
                         If sWheareClaus <> "" Then
-                            pElement = GetJpeg(sWheareClaus)
+                            Try
+                                pElement = GetJpeg(sWheareClaus)
+                            Catch ex As Exception
+                                _log.Error(Me.GetType.ToString, ex)
+                                pElement = Nothing
+                            End Try
                             If Not pElement Is Nothing Then
                                 pElementProp = CType(pElement, IElementProperties)
                                 pElementProp.Name = sKey
@@ -428,6 +434,7 @@ LAYERS_LOOP_END:
                                 pEnv.PutCoords(CDbl(pParam.XMin), CDbl(pParam.YMin), CDbl(pParam.XMax), CDbl(pParam.YMax))
                                 pElement.Geometry = pEnv
                                 pGraphicsContainer.AddElement(pElement, 0)
+                                CType(pGraphicsContainer, IGraphicsContainerSelect).SelectElement(pElement)
                             End If
 
                         End If
@@ -437,13 +444,13 @@ LAYERS_LOOP_END:
                 Next
 
 
-                ' Only the element left from the last pass is selected and sent behind the other
-                ' layout elements.
+                ' Every added picture is selected and sent behind the other layout elements.
                 Dim pGraphicsContainerSelect As IGraphicsContainerSelect
                 pGraphicsContainerSelect = CType(pGraphicsContainer, IGraphicsContainerSelect)
-                pGraphicsContainerSelect.SelectElement(pElement)
-                Dim pEnumElement As IEnumElement = pGraphicsContainerSelect.SelectedElements
-                pGraphicsContainer.SendToBack(pEnumElement)
+                If pGraphicsContainerSelect.ElementSelectionCount > 0 Then
+                    Dim pEnumElement As IEnumElement = pGraphicsContainerSelect.SelectedElements
+                    pGraphicsContainer.SendToBack(pEnumElement)
+                End If
             End If
 
             'parametrii pentru text

@@ -275,6 +275,7 @@ Namespace ESRI.ArcGIS.Carto
     Public Interface IGraphicsContainerSelect
         Sub SelectElement(ByVal Element As IElement)
         ReadOnly Property SelectedElements As IEnumElement
+        ReadOnly Property ElementSelectionCount As Integer
         Sub UnselectAllElements()
     End Interface
 
@@ -437,6 +438,11 @@ Namespace ESRI.ArcGIS.Carto
         Public ReadOnly Property SelectedElements As IEnumElement Implements IGraphicsContainerSelect.SelectedElements
             Get
                 Return New ElementEnum(mSelected)
+            End Get
+        End Property
+        Public ReadOnly Property ElementSelectionCount As Integer Implements IGraphicsContainerSelect.ElementSelectionCount
+            Get
+                Return mSelected.Count
             End Get
         End Property
         Public Sub UnselectAllElements() Implements IGraphicsContainerSelect.UnselectAllElements
