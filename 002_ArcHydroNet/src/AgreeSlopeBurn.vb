@@ -407,6 +407,7 @@ Public Class AgreeSlopeBurn : Inherits ESRI.ArcGIS.Utility.BaseClasses.BaseComma
             Do While pStreamFeature IsNot Nothing
                 ' Cancelling returns an empty string, which the wrapper does not display.
                 If Not m_trackcancel.Continue Then
+                    pGPUtilities2.CleanupEditSession(True)
                     AgreeWithSlopeWk = ""
                     Exit Function
                 End If
@@ -424,11 +425,13 @@ Public Class AgreeSlopeBurn : Inherits ESRI.ArcGIS.Utility.BaseClasses.BaseComma
                 ' than thrown, so the wrapper shows it as an information message.
                 If IsDBNull(pFromElevVal) Then
                     pMessage = "Null value found for From Elevation field. Run Assign Stream Slope first and try again! "
+                    pGPUtilities2.CleanupEditSession(True)
                     AgreeWithSlopeWk = pMessage
                     Exit Function
                 End If
                 If IsDBNull(pToElevVal) Then
                     pMessage = "Null value found for To Elevation field. Run Assign Stream Slope first and try again! "
+                    pGPUtilities2.CleanupEditSession(True)
                     AgreeWithSlopeWk = pMessage
                     Exit Function
                 End If
@@ -437,16 +440,17 @@ Public Class AgreeSlopeBurn : Inherits ESRI.ArcGIS.Utility.BaseClasses.BaseComma
                 pPointKey = Format(pFromPoint.X, "0.00") & Format(pFromPoint.Y, "0.00")
                 If Not SNOKedeductDictionary.ContainsKey(pPointKey) Then
                     ' Only numeric map tips are stored as ELEVOLD.
+                    ptempFromPoint = New Point
+                    ptempFromPoint.PutCoords(pFromPoint.X, pFromPoint.Y)
+                    pFeatureRowBuffer.Shape = ptempFromPoint
+                    pFeatureRowBuffer.Value(pElevOldIndex) = DBNull.Value
+                    pFeatureRowBuffer.Value(pFeatureId) = CInt(pHydroIdVal)
                     pIdentifyObjs = m_rasterIdentify.Identify(pFromPoint)
                     If pIdentifyObjs IsNot Nothing Then
                         pIdentifyobj = CType(pIdentifyObjs.Element(0), IRasterIdentifyObj)
                         pTempVal = pIdentifyobj.MapTip
                         If IsNumeric(pTempVal) Then
-                            ptempFromPoint = New Point
-                            ptempFromPoint.PutCoords(pFromPoint.X, pFromPoint.Y)
-                            pFeatureRowBuffer.Shape = ptempFromPoint
                             pFeatureRowBuffer.Value(pElevOldIndex) = CDbl(pTempVal)
-                            pFeatureRowBuffer.Value(pFeatureId) = CInt(pHydroIdVal)
                         End If
                     End If
                     ' The cell key is the i and j outputs joined with "_", computed from the DEM's
@@ -519,6 +523,7 @@ Public Class AgreeSlopeBurn : Inherits ESRI.ArcGIS.Utility.BaseClasses.BaseComma
                         pPointKey = Format(pOutPoint.X, "0.00") & Format(pOutPoint.Y, "0.00")
                         If Not SNOKedeductDictionary.ContainsKey(pPointKey) Then
                             pFeatureRowBuffer.Shape = pOutPoint
+                            pFeatureRowBuffer.Value(pElevOldIndex) = DBNull.Value
                             pIdentifyObjs = m_rasterIdentify.Identify(pSubcurve.ToPoint)
                             If pIdentifyObjs IsNot Nothing Then
                                 pIdentifyobj = CType(pIdentifyObjs.Element(0), IRasterIdentifyObj)
