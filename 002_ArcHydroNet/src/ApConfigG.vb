@@ -88,7 +88,7 @@ Public Class ApConfigG
                     cboBox.Items.Add(sText)
                     Return -1
                 Else
-                    Exit Try
+                    Return -2
                 End If
             End If
             For ctr = 0 To nCount - 1
@@ -177,10 +177,11 @@ Public Class ApConfigG
         Catch ex As Exception
             Return False
         Finally
+            If fs IsNot Nothing Then fs.Close()
         End Try
     End Function
     Public Shared Function loadFromSoap(ByVal sPath As String) As Object
-        Dim fs As FileStream
+        Dim fs As FileStream = Nothing
         Try
             fs = New FileStream(sPath, System.IO.FileMode.Open)
             Dim sc As New System.Runtime.Serialization.StreamingContext(Runtime.Serialization.StreamingContextStates.File)
@@ -192,6 +193,8 @@ Public Class ApConfigG
 
         Catch ex As Exception
             Return Nothing
+        Finally
+            If fs IsNot Nothing Then fs.Close()
         End Try
     End Function
 
