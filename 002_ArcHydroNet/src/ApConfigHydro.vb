@@ -371,9 +371,11 @@ Public Class ApConfigHydro
     ''' True) visits every feature once, which is all DataStatistics needs.
     ''' </summary>
     Public Sub GetNumericFieldMinMax(ByVal featureClass As IFeatureClass, ByVal fieldName As String, ByRef fieldMin As Double, ByRef fieldMax As Double)
+        Dim pStatsCursor As ICursor = Nothing
         Try
             Dim dataStats As IDataStatistics = New DataStatistics()
-            dataStats.Cursor = featureClass.Search(Nothing, True)
+            pStatsCursor = featureClass.Search(Nothing, True)
+            dataStats.Cursor = pStatsCursor
             dataStats.Field = fieldName
             dataStats.SimpleStats = True
             Dim statsResult As IStatisticsResults = dataStats.Statistics
@@ -381,6 +383,10 @@ Public Class ApConfigHydro
             fieldMin = statsResult.Minimum
             fieldMax = statsResult.Maximum
         Catch exp As Exception
+        Finally
+            If pStatsCursor IsNot Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pStatsCursor)
+            End If
         End Try
     End Sub
 
@@ -424,7 +430,7 @@ Public Class ApConfigHydro
     ''' Any runtime error jumps to L0 and returns Nothing, and a validation error also returns
     ''' Nothing.
     ''' </summary>
-    Public Function DissolveFeaturesGP(ByVal pApp As IApplication, ByVal sInputName As String, ByVal sdissolveName As String, ByVal pWSTemp As IWorkspace, ByVal dissolveField As String, ByVal sMsg As String) As IFeatureLayer
+    Public Function DissolveFeaturesGP(ByVal pApp As IApplication, ByVal sInputName As String, ByVal sdissolveName As String, ByVal pWSTemp As IWorkspace, ByVal dissolveField As String, ByRef sMsg As String) As IFeatureLayer
         On Error GoTo L0
 
         Dim lCnt As Long = 0
@@ -653,7 +659,7 @@ L0:
     ''' boundary. The output is written to pWSTemp and reopened from there under sOutputRasterName;
     ''' any failure returns Nothing.
     ''' </summary>
-    Public Function ZonalFillGP(ByVal papp As IApplication, ByVal sZoneRasterName As String, ByVal sValueRasterName As String, ByVal sOutputRasterName As String, ByVal pWSTemp As IWorkspace, ByVal sMsg As String) As IGeoDataset   ' to get Min element for depression
+    Public Function ZonalFillGP(ByVal papp As IApplication, ByVal sZoneRasterName As String, ByVal sValueRasterName As String, ByVal sOutputRasterName As String, ByVal pWSTemp As IWorkspace, ByRef sMsg As String) As IGeoDataset   ' to get Min element for depression
 
         Try
 
@@ -825,7 +831,7 @@ L0:
     ''' NO_TEST lets the append run without source and target schemas matching. Source fields with
     ''' no same-named target field are not carried over.
     ''' </summary>
-    Public Function AppendFeaturesGP(ByVal papp As IApplication, ByVal sSourceFCName As String, ByVal sTargetFCName As String, ByVal sTargetBaseName As String, ByVal pWS As IWorkspace, ByVal sMsg As String) As IFeatureLayer
+    Public Function AppendFeaturesGP(ByVal papp As IApplication, ByVal sSourceFCName As String, ByVal sTargetFCName As String, ByVal sTargetBaseName As String, ByVal pWS As IWorkspace, ByRef sMsg As String) As IFeatureLayer
 
         Try
 
@@ -1223,8 +1229,8 @@ L0:
                     pGeoPoint = pMPGeoDem.Point(i)
                     sqrDis = (curvePoint.X - pGeoPoint.X) * (curvePoint.X - pGeoPoint.X) + (curvePoint.Y - pGeoPoint.Y) * (curvePoint.Y - pGeoPoint.Y)
 
-                    ' MinsqrDis starts at 0.0, and that value is taken as "no minimum yet".
-                    If MinsqrDis = 0.0 Then
+                    ' The first candidate sets the starting minimum.
+                    If i = 0 Then
                         MinsqrDis = sqrDis
                         snapPoint = pGeoPoint
                     Else
