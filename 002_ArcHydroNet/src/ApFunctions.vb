@@ -245,10 +245,10 @@ Public Class ApFunctions
                     pPointCol.RemovePoints(pPointCol.PointCount - 1, 1)
                     pToPoint = pPointCol.Point(pPointCol.PointCount - 1)
                     pSnapPoint = pTopoOp.Intersect(pToPoint, esriGeometryDimension.esriGeometry0Dimension)
-                    ' Going past nMaxPoints only writes a log line on each further pass; it does
-                    ' not end the loop.
+                    ' Going past nMaxPoints writes a log line and returns the input unchanged.
                     If nPoint > nMaxPoints Then
                         write2Log("removePoints: limitation of " & nMaxPoints & " point reached.", True, lTick)
+                        Return pPoly
                     End If
                 End While
             End If
@@ -1971,6 +1971,14 @@ Public Class ApFunctions
             ComputeHydroRiver = ex.ToString
 
         Finally
+            If Not pNextDownCursor Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pNextDownCursor)
+                pNextDownCursor = Nothing
+                If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+                    ApConfig.Editor.StopOperation("")
+                    ApConfig.Editor.StopEditing(False)
+                End If
+            End If
             If Not pFCursor Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
                 pFCursor = Nothing
