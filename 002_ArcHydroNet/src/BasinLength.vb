@@ -242,6 +242,7 @@ Public Class BasinLength
         Dim apoutFeatureCursor As ESRI.ArcGIS.Geodatabase.IFeatureCursor
         Dim env As ESRI.ArcGIS.GeoAnalyst.IRasterAnalysisEnvironment
         Dim shrinkZoneValues(0) As Integer
+        Dim editStarted As Boolean = False
 
         Try
             'get the input layers
@@ -374,6 +375,7 @@ Public Class BasinLength
             ApConfig.Editor.StartEditing(ws)
 
             ApConfig.Editor.StartOperation()
+            editStarted = True
 
             'get the first record
             Dim pFCount As Long
@@ -698,6 +700,12 @@ Public Class BasinLength
             'reset the progressor
             If Not (progressor Is Nothing) Then
                 progressor.Hide()
+            End If
+
+            ' An early exit leaves the session open; its unsaved edits are discarded here.
+            If editStarted AndAlso (ApConfig.Editor.EditState = esriEditState.esriStateEditing) Then
+                ApConfig.Editor.StopOperation("")
+                ApConfig.Editor.StopEditing(False)
             End If
 
             ' Runs on success, failure and early exit alike.
