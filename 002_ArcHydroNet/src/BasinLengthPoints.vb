@@ -281,6 +281,7 @@ Public Class BasinLengthPoints
         Dim numSelected As Long
         Dim mySelectionSet As ISelectionSet = Nothing
         Dim transactionCount As Long = 0
+        Dim editStarted As Boolean = False
 
         Try
             Dim basinLengthGridLayer As ApFramework9.ApLayer = apLayers.GetApLayerByTagName("BasinLengthGrid")
@@ -379,6 +380,7 @@ Public Class BasinLengthPoints
             m_utilsGen.Try2RegisterAsVersioned(dataset, True)
             ApConfig.Editor.StartEditing(workspace)
             ApConfig.Editor.StartOperation()
+            editStarted = True
 
             i = 0
 
@@ -615,6 +617,10 @@ Public Class BasinLengthPoints
         Finally
             ' Runs on every exit path, including the early Exit Function returns. It hides the
             ' progress bar and releases any cursor still held.
+            If editStarted AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+                ApConfig.Editor.StopOperation("")
+                ApConfig.Editor.StopEditing(False)
+            End If
             If Not (stepPro Is Nothing) Then
                 stepPro.Hide()
             End If
