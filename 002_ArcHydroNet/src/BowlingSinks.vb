@@ -430,6 +430,10 @@ Public Class BowlingSinks
                         MsgBox("There are no features in the selection set for " & pApDerangedPoly.Name & " having IsSink=1." & vbCrLf & _
                         "Do you want to ignore IsSink and proceed?", vbYesNo, m_caption)
                     If pStatus = MsgBoxResult.No Then
+                        If Not sinkFcurso Is Nothing Then
+                            System.Runtime.InteropServices.Marshal.ReleaseComObject(sinkFcurso)
+                            sinkFcurso = Nothing
+                        End If
                         Return ""
                     Else
                         pQryFltr = Nothing
