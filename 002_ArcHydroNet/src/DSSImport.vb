@@ -426,6 +426,7 @@ Imports ApFramework9
                 retCode = ExtractPathPart(pPath, "B", aParm)
                 If retCode <> 0 Then
                     DSSImportPreparationWk = "Could not extract DSS B Part"
+                    pGPUtilities.CleanupEditSession(True)
                     Exit Function
                 End If
 
@@ -442,10 +443,15 @@ Imports ApFramework9
                     featureCounter += 1
                     featureID = pFeature.Value(idIdx)
                     ' Buffered insert cursor for this feature's rows.
+                    If Not pCursor Is Nothing Then
+                        System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                        pCursor = Nothing
+                    End If
                     pCursor = tsTable.Insert(True)
                     retCode = ExtractPathPart(pPath, "C", cparm)
                     If retCode <> 0 Then
                         DSSImportPreparationWk = "Could not extract DSS C Part"
+                        pGPUtilities.CleanupEditSession(True)
                         Exit Function
                     End If
                     cparm = Trim(cparm)
@@ -458,6 +464,7 @@ Imports ApFramework9
                         retCode = ExtractPathPart(pPath, "D", dparm)
                         If retCode <> 0 Then
                             DSSImportPreparationWk = "Could not extract DSS D Part"
+                            pGPUtilities.CleanupEditSession(True)
                             Exit Function
                         End If
                         dparm = Trim(dparm)
@@ -465,6 +472,7 @@ Imports ApFramework9
                         retCode = ExtractPathPart(pPath, "E", eparm)
                         If retCode <> 0 Then
                             DSSImportPreparationWk = "Could not extract DSS E Part"
+                            pGPUtilities.CleanupEditSession(True)
                             Exit Function
                         End If
                         eparm = Trim(eparm)
@@ -550,12 +558,14 @@ Imports ApFramework9
                                 ' span are kept.
                                 psquery.WhereClause = pFeatureIdfield.Name & " = " & featureID & " AND " & _
                                 pTsTypeidfield.Name & " = " & tsType & " AND " & _
-                                pDateTimeDbfield.Name & " >= " & firstJulian & " AND " & _
-                                 pDateTimeDbfield.Name & " <= " & lastJulian
+                                pDateTimeDbfield.Name & " >= " & firstJulian.ToString(System.Globalization.CultureInfo.InvariantCulture) & " AND " & _
+                                 pDateTimeDbfield.Name & " <= " & lastJulian.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
                                 ' Deleting before inserting lets the same file be imported again
                                 ' without duplicate rows in the overlap.
-                                tsTable.DeleteSearchedRows(psquery)
+                                If dateTimeCounter > 0 Then
+                                    tsTable.DeleteSearchedRows(psquery)
+                                End If
                                 For ndate As Long = 0 To dateTimeCollection.Count - 1
                                     currentJulian = dateTimeCollection.Item(ndate)
                                     currentValue = dataCollection.Item(ndate)
