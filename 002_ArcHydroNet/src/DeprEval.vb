@@ -313,6 +313,7 @@ Public Class DeprEval
         Dim pDAreaFLayer As IFeatureLayer
         Dim pRasterLayer As IRasterLayer
         Dim pRasGeoDS As IGeoDataset
+        Dim pCursor As ICursor
 
         Try
             ' check the result parameter
@@ -651,7 +652,7 @@ Public Class DeprEval
             pGridFtrCursor = pDissoloveGridFeatureClass.Search(Nothing, False)
             pVEFtr = pGridFtrCursor.NextFeature
 
-            m_utilsGen.Try2RegisterAsVersioned(pDataset, True)
+            m_utilsGen.Try2RegisterAsVersioned(DirectCast(pFeatureClass, IDataset), True)
             ApConfig.Editor.StartEditing(pEditWorkspace)
             ApConfig.Editor.StartOperation()
             Call m_mousecursor.SetCursor(2)
@@ -810,7 +811,6 @@ Public Class DeprEval
 
             Dim pDisplayTable As IDisplayTable
             Dim pTable As ITable
-            Dim pCursor As ICursor
             Dim pRow As IRow
             Dim VEdrainAVGelev As Double
             Dim VEdrainMINelev As Double
@@ -927,6 +927,10 @@ Public Class DeprEval
             If Not pStreamsFtrCursor Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pStreamsFtrCursor)
                 pStreamsFtrCursor = Nothing
+            End If
+            If Not pCursor Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                pCursor = Nothing
             End If
             If Not pDeprDataset Is Nothing Then
                 If pDeprDataset.CanDelete Then pDeprDataset.Delete()
