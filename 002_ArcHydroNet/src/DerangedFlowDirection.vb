@@ -685,9 +685,11 @@ Public Class DerangedFlowDirection
             dEnv = RasterHelper.SetNewDefaultEnvironment(pHydroRaster, errorMessage)
             dEnv.Mask = pHydroRaster
             dEnv.SetAsNewDefaultEnvironment()
-            ' pFlowDirSet still holds the sink cells from the last pass of the loop. Those cells
-            ' keep the DEM flow direction, and all other cells take the merged grid. If there were
-            ' no watersheds, both pFlowDirSet and pFlowDirRasterFull are Nothing here.
+            ' pFlowDirSet marks the cells outside every sink over the full DEM. Those cells
+            ' keep the DEM flow direction, and the sink cells take the merged grid. If there were
+            ' no watersheds, the DEM flow direction is used for all cells.
+            pFlowDirSet = pLogicalOp.IsNull(pSinkRaster)
+            If pFlowDirRasterFull Is Nothing Then pFlowDirRasterFull = pFlowDirRaster
             pFlowDir = pConditionalOp.Con(pFlowDirSet, pFlowDirRaster, pFlowDirRasterFull)
             '
             m_utilsGen.AddRasterLayer(m_app, pFlowDir, "fillFlowDirFinal", True, True)
@@ -738,6 +740,11 @@ Public Class DerangedFlowDirection
             If Not pFCursor Is Nothing Then
                 Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
                 pFCursor = Nothing
+            End If
+
+            If Not pFtCursor Is Nothing Then
+                Runtime.InteropServices.Marshal.ReleaseComObject(pFtCursor)
+                pFtCursor = Nothing
             End If
 
             ' Only SinkTemp and SinkDissolve are removed here. SinkWshTemp and SinkWshDissolve
