@@ -92,7 +92,7 @@ Public Class FlowDirWithStreams
                 m_helpID = 230
 
                 m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), _
-                              "BowlSinks", ApConfig.apProgMgr.GetResString(ApKeyConstants.idTransliteratedFunctionName), "")
+                              "FlowDirWithStreams", ApConfig.apProgMgr.GetResString(ApKeyConstants.idTransliteratedFunctionName), "")
                 ' If there is no configured topic, the caption is used. For example, "Flow
                 ' Direction with Streams" becomes "::/ARCHYDRO_rtf/Flow_Direction_with_Streams".
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
