@@ -181,6 +181,8 @@ Imports ApFramework9
 	''' </summary>
 	Public Function GenerateCombinedLinkGridWk(ByVal apLayers As ApFramework9.ApLayers, ByVal title As String) As String
 		Dim resultMsg As String
+		Dim bAddOutput2Map As Boolean
+		Dim pGpRestore As GeoProcessor = Nothing
 		Try
 
 			Dim pGpUtil As IGPUtilities2
@@ -209,7 +211,6 @@ Imports ApFramework9
 			Dim MaxValue As Double
 			Dim PlusR As IGeoDataset
 			Dim pGeoProcessor As GeoProcessor
-			Dim bAddOutput2Map As Boolean
 			Dim pIsNullCon As IRasterDataset
 			Dim pTempVarArray As IVariantArray
 			Dim strTemp1 As String
@@ -265,6 +266,7 @@ Imports ApFramework9
 			' The temporary rasters must not be added to the table of contents. The caller's
 			' setting is saved so it can be put back afterwards.
 			pGeoProcessor.AddOutputsToMap = False 'from now on the input and output are only temporary data, not toc layers, dont't want to open dialog
+			pGpRestore = pGeoProcessor
 			pIsNullLD = pLogicalNG.IsNull(pStrmLinkGeoDS)
 
 			strTemp1 = strTemp
@@ -338,6 +340,9 @@ Imports ApFramework9
 		Catch ex As System.Exception
 			resultMsg = ex.ToString
 		Finally
+			If Not pGpRestore Is Nothing Then
+				pGpRestore.AddOutputsToMap = bAddOutput2Map
+			End If
 			'refresh map document
 			m_activeview.Refresh()
 			'clean up of the temp files
