@@ -292,7 +292,7 @@ Imports ApFramework9
         Dim ilngCount As Long
         Dim pDataset As IDataset
         Dim pWorkspace As IWorkspace
-        Dim pCursor As ICursor
+        Dim pCursor As ICursor = Nothing
         Dim pFeature As IFeature
         Dim i, iIndex2, iFromNode, iToNode As Long
         Dim pTable As ITable
@@ -499,6 +499,9 @@ Imports ApFramework9
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If
+
+            If pCursor IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+            pCursor = Nothing
 
             If oCursor IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(oCursor)
             oCursor = Nothing
