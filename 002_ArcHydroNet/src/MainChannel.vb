@@ -81,7 +81,7 @@ Public Class MainChannel
                 ' The help topic comes from the configuration, or from the caption when none is
                 ' set. Spaces become underscores, so "Main Flow Path" gives
                 ' "::/ARCHYDRO_rtf/Main_Flow_Path".
-                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "BasinLength", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ApKeyConstants_HelpContextStr))
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "MainFlowPath", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ApKeyConstants_HelpContextStr))
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
                 m_helpTopic = "::/ARCHYDRO_rtf/" & Replace(Trim(m_helpTopic), " ", "_")
             End If
@@ -793,8 +793,8 @@ Public Class MainChannel
 
 
     ''' <summary>
-    ''' Traces the main flow path of one watershed on the grids. The result is Nothing when any step
-    ''' fails. It changes the default raster environment, so the caller must restore it afterwards.
+    ''' Traces the main flow path of one watershed on the grids. An error in any step is passed on
+    ''' to the caller. It changes the default raster environment, so the caller must restore it afterwards.
     ''' </summary>
     Private Function ComputeLFPUSGSMethod(ByVal pGeoBigWatersheds As IGeoDataset, ByVal pPolygon As IPolygon, ByVal BoundaryLineFC As IFeatureClass, ByVal pGeoRawDEM As IGeoDataset, ByVal pGeoFlowDir As IGeoDataset, ByVal pGeoFlowAcc As IGeoDataset, ByVal lSmallThreshold As Long, ByVal pws As IWorkspace, Optional ByVal bHasBigNode As Boolean = False) As IGeometry
         Dim pLineDescriptor As IFeatureClassDescriptor
@@ -989,8 +989,8 @@ Public Class MainChannel
 
                 pCurvatureDS = pRasterSurfaceOp.Curvature(pGeoNewDEM, False, False)
                 If ApConfig.apProgMgr.iProgDebug > 0 Then Call ApConfig.apProgMgr.pUtils.AddRasterLayer(m_app, pCurvatureDS, "Curvature")
-                ' The circle radius of 2 is in map units, not cells.
-                pRasterNeighborhood.SetCircle(2, esriGeoAnalysisUnitsEnum.esriUnitsMap)
+                ' The circle radius of 2 is in cells, not map units.
+                pRasterNeighborhood.SetCircle(2, esriGeoAnalysisUnitsEnum.esriUnitsCells)
                 pFocalMeanDS = pRasterNeighborhoodOp.FocalStatistics(pCurvatureDS, esriGeoAnalysisStatisticsEnum.esriGeoAnalysisStatsMean, pRasterNeighborhood, True)
                 If ApConfig.apProgMgr.iProgDebug > 0 Then Call ApConfig.apProgMgr.pUtils.AddRasterLayer(m_app, pFocalMeanDS, "FocalMean")
                 pRasterBandCol = pFocalMeanDS
@@ -1141,7 +1141,7 @@ Public Class MainChannel
             If pDataset.CanDelete Then pDataset.Delete()
 
         Catch ex As Exception
-
+            Throw
 
         Finally
             If Not pLineDescriptor Is Nothing Then
@@ -1175,9 +1175,9 @@ Public Class MainChannel
             Dim iCount As Integer
             Dim pCurve As ICurve
             Dim pTemp As IGeometry
-            ' Lengths are held as Long, so they are compared after rounding to whole map units.
-            ' With 120.4 and 120.2, both become 120 and the earlier geometry is kept.
-            Dim lMaxLen As Long
+            ' Lengths are held as Double, so they are compared without rounding.
+            ' With 120.4 and 120.2, the earlier, longer geometry is kept.
+            Dim lMaxLen As Double
             Dim pGeom As IGeometry
             Dim pPntColl As IPointCollection
 
