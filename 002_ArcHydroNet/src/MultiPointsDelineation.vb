@@ -517,14 +517,14 @@ Public Class MultiPointsDelineation
 
             m_app.StatusBar.Message(0) = "Delineating from multiple inlets and outlets..."
             Dim dataset As IDataset
-            dataset = pointFeatureClass
+            dataset = wsPtFeatureClass
             workspace = dataset.Workspace
 
             ' The point dataset is registered as versioned before the edit session starts on its
             ' workspace.
             m_utilsGen.Try2RegisterAsVersioned(dataset, True)
 
-            ' The edit session is opened on the workspace of the input point class. The new points
+            ' The edit session is opened on the workspace of the output point class. The new points
             ' and the polygon are created inside this one operation.
             ApConfig.Editor.StartEditing(workspace)
             ApConfig.Editor.StartOperation()
