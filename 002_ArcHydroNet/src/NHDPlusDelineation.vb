@@ -202,7 +202,7 @@ Public Class NHDPlusDelineation
             NHDPlusDelineationWp(0)
 
         Catch ex As Exception
-
+            ApConfigBasic.ShowMsg("ApCommand delineation failure: " + ex.Message, MsgBoxStyle.Exclamation, "Warning", False, -1)
         End Try
 
     End Sub
@@ -328,9 +328,9 @@ Public Class NHDPlusDelineation
                     Throw exError
 
                 Else
-                    Dim strMsg As String
-                    strMsg = NHDPlusDelineationWk(pApLayers, m_caption, strMsg)
-                    If strMsg <> 20000 Then
+                    Dim strMsg As String = ""
+                    Dim iRet As Long = NHDPlusDelineationWk(pApLayers, m_caption, strMsg)
+                    If iRet <> 20000 Then
                         If silent = 0 AndAlso strMsg <> "" Then
                             MsgBox(strMsg, MsgBoxStyle.Information, m_caption)
                         End If
@@ -384,7 +384,7 @@ Public Class NHDPlusDelineation
             Dim watershedFeatLayer As ESRI.ArcGIS.Carto.IFeatureLayer = watershedLayer.pLayer
             Dim watershedFeatureClass As IFeatureClass = watershedFeatLayer.FeatureClass
 
-            m_mousecursor.SetCursor(2)
+            If m_mousecursor IsNot Nothing Then m_mousecursor.SetCursor(2)
 
             Dim statBar As IStatusBar = m_app.StatusBar
 
@@ -392,6 +392,7 @@ Public Class NHDPlusDelineation
             Dim fFlowlineCursor As IFeatureCursor = m_apConfigHydro.SpatialQuery(flowLineFeatureClass, m_clickPoint, esriSpatialRelEnum.esriSpatialRelIntersects, lCount)
 
             Dim flowlineFeature As IFeature = fFlowlineCursor.NextFeature()
+            Marshal.ReleaseComObject(fFlowlineCursor)
 
             Dim rasHelper As New RasterHelper
             'Buffer point by one cell and only consider watershed boundaries in that area
@@ -406,6 +407,8 @@ Public Class NHDPlusDelineation
             ' next to the click can be found even when the click misses it.
             Dim bndryFeatureCursor As IFeatureCursor = m_apConfigHydro.SpatialQuery(flowLineFeatureClass, pGeom, esriSpatialRelEnum.esriSpatialRelIntersects, lCount)
             Dim bndryFeature As IFeature = bndryFeatureCursor.NextFeature()
+            Marshal.ReleaseComObject(bndryFeatureCursor)
+            If flowlineFeature Is Nothing Then flowlineFeature = bndryFeature
 
 
             Dim pArcHydroOp As New ArcHydroOp
@@ -449,7 +452,10 @@ Public Class NHDPlusDelineation
                 'Delineate Watershed based on the nearest bndry point
                 pGeomPly = ArcHydroOp.WshDelineateFromSourceGeo(pOutWorkspace, flowGeo, pInRaster, strMsg)
 
-                pGeomPly = GetUpStreamWatershedUsingNHD(bndryFeature, flowlineFeature, flowLineNHDTable, catchGridGeo)
+                Dim catFeatureCursor As IFeatureCursor = m_apConfigHydro.SpatialQuery(catPolyFeatureClass, pNAPoint, esriSpatialRelEnum.esriSpatialRelIntersects, lCount)
+                Dim catFeature As IFeature = catFeatureCursor.NextFeature()
+                Marshal.ReleaseComObject(catFeatureCursor)
+                pGeomPly = GetUpStreamWatershedUsingNHD(bndryFeature, catFeature, flowLineNHDTable, catchGridGeo)
 
             End If
 
@@ -506,7 +512,7 @@ Public Class NHDPlusDelineation
             ProcessedIDArray.Add(comID)
             Dim i As Long
 
-            For i = 0 To ProcessedIDArray.Count - 1 Step 1
+            Do While ProcessedIDArray.Count > 0
                 comID = ProcessedIDArray.Item(i)
                 ' UpStreamIDArray records COMIDs already searched, so each one is queried once
                 ' even when several paths join.
@@ -523,22 +529,23 @@ Public Class NHDPlusDelineation
                     Dim upstrID As Object
                     While Not flowFromFeature Is Nothing
                         upstrID = flowFromFeature.Value(flowFromCOMIDIndex)
-                        If ProcessedIDArray.Contains(upstrID) Then
+                        If Not ProcessedIDArray.Contains(upstrID) Then
                             ProcessedIDArray.Add(upstrID)
                         End If
                         flowFromFeature = flowFromCursor.NextRow
                     End While
+                    Marshal.ReleaseComObject(flowFromCursor)
                     UpStreamIDArray.Add(comID)
                 End If
                 ProcessedIDArray.RemoveAt(i)
                 i = 0
                 If ProcessedIDArray.Count = 0 Then
-                    Exit For
+                    Exit Do
                 End If
 
-            Next
+            Loop
         Catch ex As Exception
-
+            Throw
         End Try
 
 
