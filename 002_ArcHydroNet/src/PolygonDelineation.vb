@@ -421,6 +421,10 @@ Public Class PolygonDelineation
             If Not apProgressor Is Nothing Then
                 apProgressor.Hide()
             End If
+            If Not pFeatureCursor Is Nothing Then
+                Marshal.ReleaseComObject(pFeatureCursor)
+                pFeatureCursor = Nothing
+            End If
             ' The refresh runs on every path, including after an error, so the map reflects
             ' whichever state the edit session ended in.
             m_activeview.Refresh()
