@@ -230,6 +230,7 @@ Public Class PopulateDrainAreaforDL
         ' Returns no value; the outcome, an error text or an empty string on cancel, comes back in
         ' msgReturn.
         Dim gp As IGeoProcessor = New GeoProcessorClass()
+        Dim tempLayer As String = ""
 
         Try
             Dim trackCancel As ITrackCancel
@@ -358,6 +359,7 @@ Public Class PopulateDrainAreaforDL
             ' Joins attach to a layer, not to the feature class, so a temporary "_ML1" layer is
             ' made first.
             gp.Execute("MakeFeatureLayer_management", responseArray, trackCancel)
+            tempLayer = cLayer.Name & "_ML1"
 
             responseArray = New VarArray()
             responseArray.Add(cLayer.Name & "_ML1")
@@ -405,6 +407,7 @@ Public Class PopulateDrainAreaforDL
             ' Deleting the temporary layer also drops its join; the catchment data keep the new
             ' values.
             gpResult = gp.Execute("Delete_management", responseArray, trackCancel)
+            tempLayer = ""
 
 
             responseArray = New VarArray()
@@ -412,6 +415,7 @@ Public Class PopulateDrainAreaforDL
             responseArray.Add(dLayer.Name & "_ML1")
             responseArray.Add("")
             gp.Execute("MakeFeatureLayer_management", responseArray, trackCancel)
+            tempLayer = dLayer.Name & "_ML1"
 
             responseArray = New VarArray()
             responseArray.Add(dLayer.Name & "_ML1")
@@ -440,6 +444,7 @@ Public Class PopulateDrainAreaforDL
             responseArray = New VarArray()
             responseArray.Add(dLayer.Name & "_ML1")
             gpResult = gp.Execute("Delete_management", responseArray, trackCancel)
+            tempLayer = ""
 
 
             msgReturn = "Populate DrainArea for Drainage Line successfully completed."
@@ -448,6 +453,14 @@ Public Class PopulateDrainAreaforDL
         Finally
             ' Runs on success, failure and every early exit, since Exit Function still passes
             ' through Finally.
+            If tempLayer <> "" Then
+                Try
+                    Dim delArray As IVariantArray = New VarArray()
+                    delArray.Add(tempLayer)
+                    gp.Execute("Delete_management", delArray, Nothing)
+                Catch ex As Exception
+                End Try
+            End If
             m_activeview.Refresh()
         End Try
     End Function
