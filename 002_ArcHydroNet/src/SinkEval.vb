@@ -230,6 +230,8 @@ Public Class SinkEval
         Dim sinkDrainageTemp As IDataset = Nothing
         Dim fdissolveCursor As IFeatureCursor = Nothing
         Dim fsinkPolyCursor As IFeatureCursor = Nothing
+        Dim tbnlCur As ICursor = Nothing
+        Dim joinedLayer As IFeatureLayer = Nothing
         Dim tempWorkspace As IWorkspace = Nothing
         Dim tempDB As String
 
@@ -475,7 +477,7 @@ Public Class SinkEval
             fdissolveCursor = dissolveFeatureClass.Search(Nothing, False)
             Dim dissolveFeat As IFeature = fdissolveCursor.NextFeature
 
-            m_utilsGen.Try2RegisterAsVersioned(sinkFilDataset, True)
+            m_utilsGen.Try2RegisterAsVersioned(CType(sinkFC, IDataset), True)
             apConfig.Editor.StartEditing(sinkWorkspace)
             apConfig.Editor.StartOperation()
 
@@ -614,6 +616,7 @@ Public Class SinkEval
             Dim sinkZonalDataset As IDataset = sinkElev
             Dim sinkPolyDataset As IDataset = sinkDrainFC
             Dim sinkRepFeatureLayer As IGeoFeatureLayer = sinkFLayer
+            joinedLayer = sinkFLayer
 
             ' Each join key relies on the same id running through the chain. Sink polygons
             ' carry GRIDCODE from the sink raster, watershed zones take their values from the
@@ -634,7 +637,6 @@ Public Class SinkEval
             apConfig.Editor.StartEditing(sinkWorkspace)
             apConfig.Editor.StartOperation()
 
-            Dim tbnlCur As ICursor
             tbnlCur = sinkAttributeTable.Search(Nothing, False)
             Dim tbnlRow As IRow
             tbnlRow = tbnlCur.NextRow
@@ -726,6 +728,11 @@ Public Class SinkEval
                 apConfig.Editor.StopOperation("")
                 apConfig.Editor.StopEditing(False)
             End If
+            If Not tbnlCur Is Nothing Then
+                Marshal.ReleaseComObject(tbnlCur)
+                tbnlCur = Nothing
+            End If
+            If Not joinedLayer Is Nothing Then m_apConfigHydro.RemoveAllJoinsLayer(joinedLayer)
             SinkEvaluationWk = ex.ToString
             GoTo WrapUp
         Finally
@@ -739,6 +746,10 @@ Public Class SinkEval
             If Not fsinkPolyCursor Is Nothing Then
                 Marshal.ReleaseComObject(fsinkPolyCursor)
                 fsinkPolyCursor = Nothing
+            End If
+            If Not tbnlCur Is Nothing Then
+                Marshal.ReleaseComObject(tbnlCur)
+                tbnlCur = Nothing
             End If
             If Not sinkTemp Is Nothing Then
                 If sinkTemp.CanDelete Then sinkTemp.Delete()
