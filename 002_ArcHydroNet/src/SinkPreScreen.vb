@@ -212,6 +212,7 @@ Public Class SinkPreScreen
         Dim strMsg As String
         Dim strVatMsg As String
         Dim PreScreenStatus As String
+        Dim frmSinkPreScreen As frmSinkPreScreen
         Try
 
             Dim bIsNullGeo As IGeoDataset, bNotISNullGeo As IGeoDataset, demMaskGeo As IGeoDataset, demMaskRaster As IRasterDataset
@@ -234,7 +235,7 @@ Public Class SinkPreScreen
             Dim bVATBuilt As Boolean
             Dim pRasStats As ESRI.ArcGIS.DataSourcesRaster.IRasterStatistics
 
-            Dim frmSinkPreScreen As New frmSinkPreScreen
+            frmSinkPreScreen = New frmSinkPreScreen
             ApConfigHydro.FRM_PRESCREEN = frmSinkPreScreen
             ApConfigHydro.FRM_PRESCREEN.ShowDialog()
             ' Returning Nothing here shows no message, because the wrapper treats Nothing like an
@@ -501,6 +502,9 @@ Public Class SinkPreScreen
             ' Runs on every return path. Clearing the mask keeps later Spatial Analyst operations
             ' in the session from being restricted to this DEM.
             m_activeview.Refresh()
+            If frmSinkPreScreen IsNot Nothing Then
+                frmSinkPreScreen.Dispose()
+            End If
             If Not pRasterAnalysisEnv Is Nothing Then
                 pRasterAnalysisEnv.Mask = Nothing
                 pRasterAnalysisEnv.SetAsNewDefaultEnvironment()
