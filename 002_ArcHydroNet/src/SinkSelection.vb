@@ -326,6 +326,10 @@ Public Class SinkSelection
                     bIsSel = True
                 End If
                 If bIsSel Then
+                    bDepthOverride = Not bIsDepth
+                    bAreaOverride = Not bIsArea
+                    bVolumeOverride = Not bIsVolume
+                    bDrainageAreaOverride = Not bIsDrainageArea
                     If bIsDepth Then
                         sDepth = pFeature.Value(pFillDepthFieldIndex)
                         If IsDBNull(sDepth) = False Then
@@ -403,6 +407,9 @@ Public Class SinkSelection
             End If
             sMessage = ex.ToString
         Finally
+            If Not pFrmSinkSelection Is Nothing Then
+                pFrmSinkSelection.Dispose()
+            End If
             m_activeview.Refresh()
             If Not pFeatureCursor Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)
