@@ -58,6 +58,9 @@ Partial Public Class frmMainFlowPath
         If IsNumeric(txtSmallThreshold.Text) = False Then
             MsgBox("Enter a numeric value for stream threshold in number of cells")
             Exit Sub
+        ElseIf CDbl(txtSmallThreshold.Text) <= 0 Then
+            MsgBox("Enter a numeric value greater than zero for the threshold!", , "Stream Threshold")
+            Exit Sub
         End If
         ' The form is hidden rather than closed, so the caller can still read bCancel and the text
         ' boxes.
@@ -95,7 +98,7 @@ Partial Public Class frmMainFlowPath
             End If
             bIsChanged = False
         Catch ex As System.Exception
-
+            bIsChanged = False
         End Try
     End Sub
 
