@@ -86,7 +86,7 @@ Module modDSS
         Dim DTypeText As String
         ' Any type code not listed leaves this default.
         DTypeText = "Undefined"
-        If IsNothing(lDType) Then
+        If lDType = 0 Then
             Select Case CDTYPE
                 Case "UND"
                     DTypeText = "Undefined"
@@ -176,6 +176,7 @@ ErrorHandler:
             Err.Description = "File Not Found"
         ElseIf CurState = "File" Then
             Err.Description = "Bad Catalog File"
+            FileClose(FSO)
         End If
         Err.Raise(Err.Number, , Err.Description)
     End Sub
@@ -467,7 +468,7 @@ ErrorHandler:
                 '  can become 29, 30, or 31 in months that do not
                 '  have at least 31 days.
                 nAddYears = CShort(Fix(lNumIntervals / 12))
-                nDay = CShort(Day(DSSTime) + 1)
+                nDay = CShort(Day(DSSTime))
                 nYear = CShort(Year(DSSTime))
                 nMonth = CShort(Month(DSSTime))
                 ' Months carry into years. Example: November (11) plus 14 intervals gives
@@ -729,9 +730,10 @@ ErrorHandler:
         Dim I As Short
 
         For I = Len(sFileName) To 1 Step -1
-            If InStr(".", Mid(sFileName, I, 1)) Then Exit For
+            If InStr(".\", Mid(sFileName, I, 1)) Then Exit For
         Next I
 
+        If I = 0 OrElse Mid(sFileName, I, 1) = "\" Then I = Len(sFileName)
         GetFileExt = Right(sFileName, Len(sFileName) - I)
 
     End Function
@@ -760,6 +762,7 @@ KeyNotInCollection:
         Optional ByRef sTrackTime As String = "")
 
         Dim sHour As String, sMinute As String, sSecond As String
+        Dim dtTrack As Date = CDate(sDateTime)
         Dim sDay As String, sMonth As String, sYear As String
 
         sHour = CStr(Hour(CDate(sDateTime)))
@@ -775,19 +778,20 @@ KeyNotInCollection:
             sSecond = "0" & sSecond
         End If
         sTrackTime = sHour & ":" & sMinute & ":" & sSecond
-        ' Midnight is written as 24:00:00 while the date stays the day that was parsed.
+        ' Midnight is written as 24:00:00 of the day before the one that was parsed.
         If sTrackTime = "00:00:00" Then
             'If you want to change a time from 00:00 to 24:00, do it here
             sTrackTime = "24:00:00"
+            dtTrack = dtTrack.AddDays(-1)
         End If
 
-        sDay = CStr(Day(CDate(sDateTime)))
+        sDay = CStr(Day(dtTrack))
         If Len(sDay) < 2 Then
             sDay = "0" & sDay
         End If
         'Full month name
-        sMonth = UCase(Format(CDate(sDateTime), "MMMM"))
-        sYear = CStr(Year(CDate(sDateTime)))
+        sMonth = UCase(Format(dtTrack, "MMMM"))
+        sYear = CStr(Year(dtTrack))
         sTrackDate = sDay & " " & sMonth & " " & sYear
 
     End Sub
