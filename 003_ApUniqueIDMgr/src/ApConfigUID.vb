@@ -156,7 +156,7 @@ Public Class ApConfigUID
       sAppPath = CStr(IIf(sAppPath.EndsWith(IO.Path.DirectorySeparatorChar), sAppPath, sAppPath & IO.Path.DirectorySeparatorChar))
       Dim xDoc As New XmlDocument()
       xDoc.Load(sAppPath & ConfigFileName)
-      Dim xRoot As XmlNode = xDoc.ChildNodes(0)
+      Dim xRoot As XmlNode = xDoc.DocumentElement
       ConfigNodeName = xRoot.Name
       For Each xNode In xRoot.ChildNodes
         If xNode.Name = K_ProgParams Then
@@ -239,7 +239,7 @@ Public Class ApConfigUID
     pNewDataset = Nothing
     sName = sName.ToLower.Trim
     Dim pEnumDataset As ESRI.ArcGIS.Geodatabase.IEnumDataset = _
-            pWorkspace.Datasets(ESRI.ArcGIS.Geodatabase.esriDatasetType.esriDTTable)
+            pWorkspace.Datasets(DataType)
     pDataset = pEnumDataset.Next
     Do Until pDataset Is Nothing
       Dim sDSName As String = pDataset.Name
@@ -252,7 +252,7 @@ Public Class ApConfigUID
       End If
       pDataset = pEnumDataset.Next
     Loop
-    ' Holds the matched dataset after Exit Do, or Nothing once every table has been enumerated.
+    ' Holds the matched dataset after Exit Do, or Nothing once every dataset has been enumerated.
     Return pDataset
   End Function
 
