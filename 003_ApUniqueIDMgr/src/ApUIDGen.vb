@@ -76,23 +76,31 @@ Public Class ApUIDGen
                 pDBCmd.CommandType = CommandType.Text
                 pDBCmd.Connection = pDBConn
                 ' The count runs first because ExecuteScalar on a missing row returns Nothing, and
-                ' CType converts that to 0. Without the count, an unknown IDName would return
-                ' Increment and its UPDATE would change no rows. With it, the function returns -1
-                ' and writes nothing.
+                ' CType converts that to 0. Without the count, an unknown IDName would return 0
+                ' after an UPDATE that changes no rows. With it, the function returns -1 and
+                ' writes nothing.
                 pDBCmd.CommandText = "SELECT Count(" & ApConfigUID.FD_LASTID & ") FROM " & _
                     ApConfigUID.TB_UNIQUEID & " WHERE " & _
                     ApConfigUID.FD_IDNAME & "='" & Replace(IDName, "'", "''") & "'"
                 t1 = CInt(Convert.ToInt64(pDBCmd.ExecuteScalar()))
                 If t1 > 0 Then
+                    pDBCmd.Transaction = pDBConn.BeginTransaction()
+                    pDBCmd.CommandText = "UPDATE " & ApConfigUID.TB_UNIQUEID & " SET " & ApConfigUID.FD_LASTID & "=" & _
+                        ApConfigUID.FD_LASTID & "+@Increment WHERE " & ApConfigUID.FD_IDNAME & "=@IDName"
+                    Dim pDBParam As System.Data.Common.DbParameter = pDBCmd.CreateParameter()
+                    pDBParam.ParameterName = "Increment" : pDBParam.Value = Increment
+                    pDBCmd.Parameters.Add(pDBParam)
+                    pDBParam = pDBCmd.CreateParameter()
+                    pDBParam.ParameterName = "IDName" : pDBParam.Value = IDName
+                    pDBCmd.Parameters.Add(pDBParam)
+                    i = pDBCmd.ExecuteNonQuery
+                    pDBCmd.Parameters.Clear()
                     pDBCmd.CommandText = "SELECT " & ApConfigUID.FD_LASTID & " FROM " & _
                         ApConfigUID.TB_UNIQUEID & " WHERE " & _
                         ApConfigUID.FD_IDNAME & "='" & Replace(IDName, "'", "''") & "'"
                     t1 = CType(pDBCmd.ExecuteScalar(), Integer)
-                    GetNextID = t1 + Increment
-                    pDBCmd.CommandText = "UPDATE " & ApConfigUID.TB_UNIQUEID & " SET " & ApConfigUID.FD_LASTID & "=" & _
-                        Convert.ToString(t1 + Increment) & " WHERE " & _
-                        ApConfigUID.FD_IDNAME & "='" & Replace(IDName, "'", "''") & "'"
-                    i = pDBCmd.ExecuteNonQuery
+                    pDBCmd.Transaction.Commit()
+                    GetNextID = t1
                     Try
                         ' Only an array the caller passed in is filled. The overloads pass
                         ' Nothing, so for them no array is built.
@@ -661,6 +669,7 @@ Public Class ApUIDGen
                 pDBCmd.CommandText = strSQL
                 GetIDName = CStr(pDBCmd.ExecuteScalar())
             Catch ex As Exception
+                If pDBCmd IsNot Nothing Then pDBCmd.Dispose()
                 pDBCmd = DBConn.CreateCommand()
                 pDBCmd.CommandType = CommandType.Text
                 strSQL = "SELECT " & FD_LayerKey & " FROM " & TB_LayerKey & _
@@ -811,6 +820,7 @@ Public Class ApUIDGen
 
             If LKTableExist Then ' define the fields for checking the IDFLDName field
                 Try
+                    pDBCmd.Dispose()
                     pDBCmd = DBConn.CreateCommand()
                     pDBCmd.CommandText = 1 'If the field does not exist, an exception is thrown.
                     ' WHERE 1=2 returns no rows, so the query only tests whether the column
@@ -825,6 +835,7 @@ Public Class ApUIDGen
         Catch ex As Exception
             Return False
         Finally
+            If pDBCmd IsNot Nothing Then pDBCmd.Dispose()
 
             If DBConn IsNot Nothing Then
                 If bOpenedConn Then
