@@ -76,7 +76,7 @@ Public Class UniqueID
         End Set
     End Property
     ''' <summary>
-    ''' The value returned is mIDName, so an unset IDName reads as empty here rather than falling
+    ''' An unset Name takes mIDName, so an unset IDName reads as empty here rather than falling
     ''' back to FieldName.
     ''' </summary>
     Public Property Name() As String
@@ -84,7 +84,7 @@ Public Class UniqueID
             If mName = "" Then
                 mName = mIDName
             End If
-            Return mIDName
+            Return mName
         End Get
         Set(ByVal Value As String)
             mName = Value
@@ -263,11 +263,15 @@ Public Class UniqueID
                     Try
                         ' Type.GetType returns Nothing for an unknown name, and
                         ' CreateLoadableInstance then throws, which is what triggers the prefixed
-                        ' retry. If the retry also fails, the exception leaves the loop, so any
-                        ' child node that names no type, such as a comment node, stops the load.
+                        ' retry. If the retry also fails, the child is skipped, so any child node
+                        ' that names no type, such as a comment node, does not stop the load.
                         pObj = CreateLoadableInstance(System.Type.GetType(pnodeChld.Name))
                     Catch ex As System.Exception
-                        pObj = CreateLoadableInstance(System.Type.GetType(ApConfigBasic.getAppNameBase & "." & pnodeChld.Name))
+                        Try
+                            pObj = CreateLoadableInstance(System.Type.GetType(ApConfigBasic.getAppNameBase & "." & pnodeChld.Name))
+                        Catch
+                            pObj = Nothing
+                        End Try
                     End Try
 
                     If Not pObj Is Nothing Then
