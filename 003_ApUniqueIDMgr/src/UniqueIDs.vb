@@ -141,8 +141,8 @@ Public Class UniqueIDs
 
     ''' <summary>
     ''' First sets writable properties, or public fields, from the attributes. Then it creates,
-    ''' loads and adds one object per child element. It returns True even when every step fails, and
-    ''' a Nothing node ends in the outer catch.
+    ''' loads and adds one object per child element. It returns True even when every attribute and
+    ''' child fails, and False when a Nothing node or other error ends in the outer catch.
     ''' </summary>
     Public Function LoadXMLNode(ByVal pNode As XmlNode) As Boolean
         Dim bRet As Boolean = True
@@ -235,10 +235,14 @@ Public Class UniqueIDs
                     ' A bare element name usually does not resolve, and CreateInstance then
                     ' throws. The retry prefixes the assembly base name: for an assembly file
                     ' X.Y.dll and element UniqueID it looks up "X.UniqueID". If the retry also
-                    ' fails, the outer catch ends loading of all later children.
+                    ' fails, that child is skipped.
                     pObj = Activator.CreateInstance(System.Type.GetType(pCNode.Name))
                 Catch ex As Exception
-                    pObj = Activator.CreateInstance(System.Type.GetType(Me.getAppNameBase & "." & pCNode.Name))
+                    Try
+                        pObj = Activator.CreateInstance(System.Type.GetType(Me.getAppNameBase & "." & pCNode.Name))
+                    Catch ex2 As Exception
+                        pObj = Nothing
+                    End Try
                 End Try
                 Try
                     If Not pObj Is Nothing Then
@@ -260,7 +264,7 @@ Public Class UniqueIDs
                 End Try
             Next pCNode
         Catch ex As Exception
-
+            bRet = False
         End Try
         Return bRet
     End Function
