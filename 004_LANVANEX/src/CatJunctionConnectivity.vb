@@ -185,6 +185,7 @@ Public Class CatJunctionConnectivity : Inherits ESRI.ArcGIS.Utility.BaseClasses.
                     Dim errorString As String = "Problem with input layers,Operation cancelled!"
 
                     ApConfigG.ShowMessage(errorString, "")
+                    Exit Sub
                 End If
                 Dim ResultString As String
                 ResultString = CatJunctionConnectivityWk(newApLayers, m_caption)
@@ -223,6 +224,7 @@ Public Class CatJunctionConnectivity : Inherits ESRI.ArcGIS.Utility.BaseClasses.
         Dim spatialCount As Long
         Dim countSpatialFeatures As Long
         Dim numberOfRecords As Long
+        Dim startedEditing As Boolean = False
 
         Try
 
@@ -258,6 +260,7 @@ Public Class CatJunctionConnectivity : Inherits ESRI.ArcGIS.Utility.BaseClasses.
             ' The session is opened on the connectivity table's workspace because that table is
             ' the only one written.
             ApConfig.Editor.StartEditing(aplayetWs)
+            startedEditing = True
             ApConfig.Editor.StartOperation()
             While Not hydroJunctionFeature Is Nothing
                 ' For the current drainage area, query the junction class for points its shape
@@ -274,6 +277,7 @@ Public Class CatJunctionConnectivity : Inherits ESRI.ArcGIS.Utility.BaseClasses.
                     row.Store()
                     ' Counts stored rows. This is the number reported in the success message.
                     spatialCount = spatialCount + 1
+                    numberOfRecords = numberOfRecords + 1
                     spatialFeature = spatialJnCursor.NextFeature()
                 End While
                 ' Release each inner cursor before the next area is queried rather than waiting
@@ -286,7 +290,7 @@ Public Class CatJunctionConnectivity : Inherits ESRI.ArcGIS.Utility.BaseClasses.
 
                 ' When numberOfRecords reaches 5000, save the edits so far, reopen the session and
                 ' operation, and reset the counter, so work is committed in batches.
-                If numberOfRecords = 5000 Then
+                If numberOfRecords >= 5000 Then
                     ApConfig.Editor.StopOperation("")
                     ApConfig.Editor.StopEditing(True)
                     ApConfig.Editor.StartEditing(aplayetWs)
@@ -322,7 +326,7 @@ Public Class CatJunctionConnectivity : Inherits ESRI.ArcGIS.Utility.BaseClasses.
             End If
             ' The success path has already stopped editing, so this is reached only when an
             ' exception left the session open. It discards the unsaved edits of the failed run.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If
