@@ -232,6 +232,7 @@ Public Class ConnectHydroJunctions
                 If _apLayers.Count = 0 Then
                     strProcess = "Problem with input layers,Operation cancelled!"
                     ApConfigG.ShowMessage(strProcess, "", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.None, System.Windows.Forms.MessageBoxDefaultButton.Button1, 0, False, -1)
+                    Exit Sub
                 End If
                 strProcess = ConnectHydroJunctionsWk(_apLayers, m_caption)
                 ' A message is only shown when not silent and the work returned text.
@@ -456,6 +457,10 @@ out:
                                         ' HYDROID values are numeric, so they are concatenated
                                         ' into the where clause without quotes.
                                         myQueryFilter.WhereClause = drainConn_JunctionIDApField.Name & " = " & drainID
+                                        If Not crs Is Nothing Then
+                                            System.Runtime.InteropServices.Marshal.ReleaseComObject(crs)
+                                            crs = Nothing
+                                        End If
                                         crs = drainConnTable.Search(myQueryFilter, False)
                                         ' Only the first DrainConn row for this boundary is read.
                                         ' Its FEATUREID1 and FEATUREID2 are copied onto a new row
@@ -485,6 +490,7 @@ out:
                                                 System.Runtime.InteropServices.Marshal.ReleaseComObject(crs)
                                                 crs = Nothing
                                             End If
+                                            If (IsDBNull(rst1) = False And IsDBNull(rst2) = False) Then
                                             myQueryFilter = New ESRI.ArcGIS.Geodatabase.QueryFilter
                                             ' FEATUREID1 names the drainage area on the first side
                                             ' of the structure. The whole edge-building step below
@@ -661,6 +667,7 @@ out:
                                             If Not dissolveFC Is Nothing Then
                                                 System.Runtime.InteropServices.Marshal.ReleaseComObject(dissolveFC)
                                                 dissolveFC = Nothing
+                                            End If
                                             End If
                                             ' The junction is marked done whenever a DrainConn row
                                             ' matched its boundary, even if FEATUREID1 or
