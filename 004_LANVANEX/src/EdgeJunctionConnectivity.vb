@@ -360,6 +360,7 @@ Public Class EdgeJunctionConnectivity
                     Marshal.ReleaseComObject(intersectingFeatCur)
                     intersectingFeatCur = Nothing
                 End If
+                modValue = modValue + 1
                 If modValue = 5000 Then
                     ApConfig.Editor.StopOperation("")
                     ApConfig.Editor.StopEditing(True)
