@@ -266,6 +266,7 @@ Public Class HydraulicElementID
                     If apHydroJunctionLayers.Count = 0 Then
                         msg = "Problem with input layers,Operation cancelled!"
                         ApConfigG.ShowMessage(msg, m_caption, MessageBoxButtons.OK, MessageBoxIcon.None, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions), False, -1)
+                        Exit Sub
                     End If
 
                     'Z Call Class SubFunction
@@ -455,6 +456,7 @@ Public Class HydraulicElementID
                             Dim hydroEdgeID2 As Object = row.Value(apFieldHydroEdgeID2.index)
                             relatedHydroJunctionID = Nothing
                             relatedHydroEdgeID = Nothing
+                            pQueryFilter = Nothing
 
                             ' A missing HYDROID gets a new one from the unique ID manager and is
                             ' stored at once. It is then re-read so hydroID2 holds the stored
@@ -656,16 +658,16 @@ Public Class HydraulicElementID
             GC.Collect()
             GC.WaitForPendingFinalizers()
 
-            ' Only when a mismatch or null was recorded is the log flushed, closed and opened in
-            ' Notepad.
+            ' The log is always flushed and closed. Only when a mismatch or null was recorded is
+            ' it opened in Notepad.
+            If sw IsNot Nothing Then
+                sw.Flush()
+                sw.Close()
+            End If
+            If fs IsNot Nothing Then
+                fs.Close()
+            End If
             If mismatchFound Then
-                If sw IsNot Nothing Then
-                    sw.Flush()
-                    sw.Close()
-                End If
-                If fs IsNot Nothing Then
-                    fs.Close()
-                End If
                 Shell("notepad " + tmpFile, AppWinStyle.NormalFocus)
             End If
 
@@ -692,7 +694,7 @@ Public Class HydraulicElementID
                 featureFromRel = resultSet.Next
                 If Not featureFromRel Is Nothing Then
                     featIndex = featureFromRel.Class.FindField(fieldName)
-                    If featIndex <> -1 Then
+                    If featIndex <> -1 AndAlso Not IsDBNull(featureFromRel.Value(CInt(featIndex))) Then
                         retValue = featureFromRel.Value(CInt(featIndex))
                     End If
                 End If
