@@ -52,7 +52,7 @@ Public Class LANVANEXTools
     Public ReadOnly Property ItemCount() As Integer Implements _
                             ESRI.ArcGIS.SystemUI.IToolBarDef.ItemCount
         Get
-            ItemCount = 3
+            ItemCount = 1
         End Get
     End Property
 
