@@ -35,7 +35,8 @@ Public Class MenuSurfaceConnectivity
         ' and only the command bar category is registered.
         rk = Registry.CurrentUser.OpenSubKey(sRegSubKey, True)
         If Not rk Is Nothing Then
-            rk.CreateSubKey(sApMgrName)
+            Using sk As RegistryKey = rk.CreateSubKey(sApMgrName)
+            End Using
             rk.Close()
         End If
     End Sub
@@ -53,7 +54,7 @@ Public Class MenuSurfaceConnectivity
         rk = Registry.CurrentUser.OpenSubKey(sRegSubKey, True)
         If Not rk Is Nothing Then
             ' Removes the subkey that Reg created under the same CLSID name.
-            rk.DeleteSubKey(sApMgrName)
+            rk.DeleteSubKey(sApMgrName, False)
             rk.Close()
         End If
     End Sub
