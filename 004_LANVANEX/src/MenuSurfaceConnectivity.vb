@@ -38,7 +38,7 @@ Public Class MenuSurfaceConnectivity
         Dim pPremierKey As String = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim pKey As Microsoft.Win32.RegistryKey = Registry.CurrentUser.OpenSubKey(pPremierKey, True)
         If Not pKey Is Nothing Then
-            pKey.DeleteSubKey(pInstalledName)
+            pKey.DeleteSubKey(pInstalledName, False)
             pKey.Close()
         End If
     End Sub
