@@ -319,13 +319,17 @@ Public Class SnapJunctions
             'Loop through HydroJunctions
             apFieldHydraulicType = apLayerHj.Fields.GetApFieldByTagName("HYDRAULIC_TYPE_DESC")
             apFieldIncludeConnect = apLayerHj.Fields.GetApFieldByTagName("INCLUDECONNECT_DESC")
+            Dim hasIncludeConnect As Boolean
+            hasIncludeConnect = Not apFieldIncludeConnect Is Nothing AndAlso fHj.FindField(apFieldIncludeConnect.Name) > -1
 
             'Query the features to include and the features that do not have an INCLUDECONNECT_DESC value yet
             Dim qfSnap As IQueryFilter
             qfSnap = New QueryFilter
             ' Null rows are included here and then set to 1 in the loop, so the next run treats
             ' them as included.
-            qfSnap.WhereClause = apFieldIncludeConnect.Name & " = 1 or " & apFieldIncludeConnect.Name & " Is Null"
+            If hasIncludeConnect Then
+                qfSnap.WhereClause = apFieldIncludeConnect.Name & " = 1 or " & apFieldIncludeConnect.Name & " Is Null"
+            End If
 
             ' A non-recycling cursor gives each row its own feature object, which Store then
             ' writes back.
@@ -372,7 +376,7 @@ Public Class SnapJunctions
             Do Until fHjJunction Is Nothing
                 ' This Store runs for every filtered row, whether or not it is later snapped. It
                 ' does not count toward the 5000 batch.
-                If IsDBNull(fHjJunction.Value(apFieldIncludeConnect.index)) Then
+                If hasIncludeConnect AndAlso IsDBNull(fHjJunction.Value(apFieldIncludeConnect.index)) Then
                     fHjJunction.Value(apFieldIncludeConnect.index) = 1
                     fHjJunction.Store()
                 End If
