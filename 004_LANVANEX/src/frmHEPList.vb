@@ -55,11 +55,12 @@ Public Class frmHEPList
 
     ''' <summary>
     ''' Fills cboHEP with the Name attribute of each child of the HEPDataEntry/HEPTypes parameter
-    ''' node in ArcHydroTools.xml. Any error is swallowed, which leaves the list partly filled or
-    ''' empty.
+    ''' node in ArcHydroTools.xml. Returns True on success; on any error the message is shown,
+    ''' the list may be partly filled or empty, and False is returned.
     ''' </summary>
     Public Function init(ByVal ApConfigLANVANEXIn As Object) As Boolean
 
+        Dim apProgMgru As ApFramework9.ApProgWorkMgr = Nothing
         Try
 
             iStart = 0
@@ -71,7 +72,6 @@ Public Class frmHEPList
             RerouteEvents()
             cboHEP.Items.Clear()
 
-            Dim apProgMgru As ApFramework9.ApProgWorkMgr
             apProgMgru = New ApFramework9.ApProgWorkMgrClass
 
             ' appPath is joined by plain concatenation, so it must already end with a path
@@ -97,11 +97,17 @@ Public Class frmHEPList
 
             ReleaseComObject(apProgMgru)
             apProgMgru = Nothing
+            init = True
 
         Catch ex As Exception
-
+            init = False
+            MsgBox(Me.GetType.ToString & ", " & ex.ToString)
 
         Finally
+            If Not apProgMgru Is Nothing Then
+                ReleaseComObject(apProgMgru)
+                apProgMgru = Nothing
+            End If
             ' Reset in Finally so a failed load does not leave the form stuck in loading state.
             bIsLoading = False
         End Try
