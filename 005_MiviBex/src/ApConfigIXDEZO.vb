@@ -405,7 +405,7 @@ Public Class ApConfigIXDEZO
                         pRendererDest.DisplayField = pRendererSource.DisplayField
                         pRendererDest.DisplayAnnotation = pRendererSource.DisplayAnnotation
                     Else
-                        pRendererSource.Renderer = pRendererSource.Renderer
+                        Exit Try
                     End If
                 Catch ex As Exception
                     ApConfigG.write2Log("ApConfig.setLayerRenderer: " + ex.ToString, False, -1, True)
@@ -606,7 +606,7 @@ Public Class ApConfigIXDEZO
                 Dim pClassBreaksRenderer As IClassBreaksRenderer = New ClassBreaksRenderer
                 SetClassBreaksRendererWithClassification(pClassBreaksRenderer, DispFieldName, nBreaksCount, maxVal, _
                     minVal, classmethod, classBreaksArray, CType(pMultiPartColorRamp, IColorRamp), "-", "0.00", _
-                    0, Nothing, iShapeType, iSize, 0.1)
+                    0, Nothing, iShapeType, , 0.1)
 
 
                 pGeoFeatureLayer.Renderer = pClassBreaksRenderer
