@@ -38,8 +38,8 @@ Public Class MenuDeposition
         Dim subKeyName = "Software\ESRI\ArcCatalog\Settings\PremierToolbars\"
         Dim subKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(subKeyName, True)
         If (subKey IsNot Nothing) Then
-            ' Assumes Reg created this subkey. DeleteSubKey raises an error when it is missing.
-            subKey.DeleteSubKey(keyName)
+            ' Reg may not have created this subkey. A missing subkey is ignored.
+            subKey.DeleteSubKey(keyName, False)
             subKey.Close()
         End If
 
