@@ -65,6 +65,7 @@ Public Class frmTeeChartVB6
             End Try
 
         Catch ex As Exception
+            Throw
 
         Finally
 
@@ -101,6 +102,7 @@ Public Class frmTeeChartVB6
                     Case 2
                         tChartDeposition.Export.asJPEG.SaveToFile(.FileName)
                     Case 3
+                        tChartDeposition.Export.asMetafile.Enhanced = False
                         tChartDeposition.Export.asMetafile.SaveToFile(.FileName)
                     Case 4
                         ' Enhanced is set before saving so this entry writes an enhanced metafile
@@ -127,6 +129,7 @@ Public Class frmTeeChartVB6
             End With
 
         Catch ex As Exception
+            MessageBox.Show(ex.Message)
 
         Finally
 
