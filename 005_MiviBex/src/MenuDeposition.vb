@@ -34,9 +34,9 @@ Public Class MenuDeposition
         Dim subKeyName As String = regKey.Substring(regKey.LastIndexOf("\") + 1)
         Dim registryKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(PREMIER_TOOLBAR_PATH, True)
         If Not registryKey Is Nothing Then
-            ' DeleteSubKey throws if the subkey is absent, so unregistering a second time fails
+            ' An absent subkey is ignored, so unregistering a second time still completes
             ' here.
-            registryKey.DeleteSubKey(subKeyName)
+            registryKey.DeleteSubKey(subKeyName, False)
             registryKey.Close()
         End If
 
