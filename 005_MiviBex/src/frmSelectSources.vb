@@ -546,7 +546,7 @@ Public Class frmSelectSources
                         End If
                     Next
                 End If
-            Else
+            ElseIf m_bGroupDomainClicked = False Then
                 m_htselectedDomainContributors = New Hashtable
             End If
         Catch ex As Exception
