@@ -9,8 +9,8 @@ Public Class frmTeeChartPro3
             Try
                 ' Clear first so repeated calls replace the slices instead of adding to them.
                 TChartDeposition.Series(0).Clear()
-                ' With an empty list, n is -1, so SortByValue fails on srtIndex(0) and the inner
-                ' Catch leaves the chart cleared and not refreshed.
+                ' With an empty list, n is -1: nothing is sorted or added, and the chart is shown
+                ' empty with its titles.
                 n = arrayValues.Count - 1
                 ReDim sortedIdx(0 To n)
                 ReDim arr(0 To n)
@@ -18,7 +18,7 @@ Public Class frmTeeChartPro3
                     arr(j) = CDbl(arrayValues(j))
                 Next j
 
-                Call SortByValue(arr, sortedIdx, n + 1, -1)
+                If n >= 0 Then Call SortByValue(arr, sortedIdx, n + 1, -1)
                 indexLocal = ""
                 For i = 0 To arrayValues.Count - 1
                     ' arrayText must match arrayValues position for position and be at least as
@@ -67,7 +67,7 @@ Public Class frmTeeChartPro3
             Catch get_e_pr As System.Exception
                 Dim e As System.Exception
                 e = get_e_pr
-
+                Throw
             End Try
         Finally
 
