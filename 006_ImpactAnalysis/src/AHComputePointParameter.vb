@@ -291,11 +291,13 @@ Partial Public Class AHComputePointParameter
                 If pApField.Required Then
                     pWshParam = New WshParam
                     Dim pfieldofscfresult As dCollection = pApField.GetAdditionalParams("", ";", "=", False)
+                    sOperation = ""
+                    sOpName = ""
                     If Not pfieldofscfresult Is Nothing Then
                         sOperation = pfieldofscfresult.GetValueString("COMPMETHOD")
+                        sOpName = pfieldofscfresult.GetValueString("CUSTOPNAME")
                     End If
                     pWshParam.init(pApField.Name, sOperation)
-                    sOpName = pfieldofscfresult.GetValueString("CUSTOPNAME")
                     If Trim(sOpName) = "" Then
                         pApField.Required = False
                         MsgBox("Custom operation CUSTOPNAME not defined in the XML for the parameter " & pApField.TagName & ". This parameter will not be computed.")
@@ -380,11 +382,13 @@ SkipDefOp:
                         ' For example, root "D:\Data\" and index "0101" give
                         ' "D:\Data\0101\0101.gdb". A missing file only produces a message, and
                         ' processing continues.
-                        sFeatureClassName = sdDeltFileName & "\" & sIndexValue & ".gdb"
-                        If Not IO.File.Exists(sFeatureClassName) Then
-                            sFeatureClassName = sdDeltFileName & "\" & sIndexValue & ".mdb"
+                        If sIndexValue <> "" Then
+                            sFeatureClassName = sdDeltFileName & "\" & sIndexValue & ".gdb"
+                            If Not IO.Directory.Exists(sFeatureClassName) Then
+                                sFeatureClassName = sdDeltFileName & "\" & sIndexValue & ".mdb"
+                            End If
                         End If
-                        If Not IO.File.Exists(sFeatureClassName) Then
+                        If Not IO.File.Exists(sFeatureClassName) AndAlso Not IO.Directory.Exists(sFeatureClassName) Then
                             MsgBox("sDataPathLocalV = " & sFeatureClassName & " does not exist.")
                         End If
                         ' The indexed layers are pointed at the data for this point's unit.
@@ -413,6 +417,9 @@ SkipDefOp:
 
                 ' The computed results come back in each field's Value, not in the return value.
                 sExtResult = ExtParametersByPoint(ApConfig.apProgMgr, cApFields, strMsg, pDeltFileNames, pWshParamsCol)
+                If Not CBool(sExtResult) Then
+                    Throw New Exception("Could not compute the parameters for feature " & pFeature.OID & ".")
+                End If
                 For Each pField4Value In cApFields
                     If pField4Value.Required Then
                         ' The position is looked up once and cached on the field. Later features
