@@ -324,6 +324,7 @@ Public Class AHExportData
         Dim pdbSpace As ESRI.ArcGIS.Geodatabase.IWorkspace
         Dim pFeatCursor1 As IFeatureCursor
         Dim pTableCursor1 As ESRI.ArcGIS.Geodatabase.ICursor
+        Dim pFeatCursor2 As IFeatureCursor
 
         Try
             Dim layer1 As ApLayer
@@ -609,7 +610,6 @@ Public Class AHExportData
                                                         ' rows: pTargetClass2 for features, pTargetClassTbl
                                                         ' for table rows.
                                                         If Not pFeatLayer2 Is Nothing Then
-                                                            Dim pFeatCursor2 As IFeatureCursor
                                                             Dim pFeature2 As IFeature
                                                             pFeatCursor2 = pFeatClass2.Search(pQFilter, False)
                                                             pFeature2 = pFeatCursor2.NextFeature
@@ -706,6 +706,10 @@ Public Class AHExportData
             If Not pTableCursor1 Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pTableCursor1)
                 pTableCursor1 = Nothing
+            End If
+            If Not pFeatCursor2 Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCursor2)
+                pFeatCursor2 = Nothing
             End If
             If Not pFeatClass Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatClass)
