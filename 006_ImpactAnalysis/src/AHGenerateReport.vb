@@ -118,11 +118,13 @@ Partial Public Class AHGenerateReport
             report.ShowDialog()
             If report Is Nothing Then Exit Sub
             If report.bCancel Then
+                report.Dispose()
                 report = Nothing
                 Exit Sub
             End If
             ' The chosen report name selects the ApReport node by TagName in the XPath below.
             m_activereportnode = report.cboReportType.SelectedItem
+            report.Dispose()
             m_ReportNodePath = "FrameworkConfig/" & ApConfig.configNodeName("") & "/ApFunctions/ApFunction[@TagName='GenerateReport']/ApReports/ApReport[@TagName='" & m_activereportnode & "']"
 
             pnode = ApConfig.apProgMgr.GetFunctionParamNode(ApConfig.configNodeName(""), "GenerateReport", "ApReports/ApReport[@TagName='" & m_activereportnode & "']/ApFields[@TagName='Bookmarks']")
@@ -213,7 +215,11 @@ Partial Public Class AHGenerateReport
             Dim bcreatereport As Boolean
 
             bcreatereport = CreateReport(pFeature1, apLayers)
-            GenerateReportWk = "Generate Report successfully completed!"
+            If bcreatereport Then
+                GenerateReportWk = "Generate Report successfully completed!"
+            Else
+                GenerateReportWk = "Generate Report failed."
+            End If
 
         Catch ex As Exception
             GenerateReportWk = ex.ToString
@@ -243,6 +249,7 @@ Partial Public Class AHGenerateReport
             Dim apppath As String = ApConfigBasic.getAppPath()
             Dim pagetitle As String = "Impact Analysis Report"
             Dim bResult As Boolean = WriteReportWithWord(pfeature, apLayers, pagetitle, m_ReportNodePath)
+            Return bResult
         Catch ex As Exception
             ApConfigBasic.ShowMsg(ImpactUtilities.ErrorMessage(ex), MsgBoxStyle.Exclamation, "Warning")
         End Try
