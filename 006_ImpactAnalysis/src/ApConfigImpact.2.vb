@@ -320,6 +320,7 @@ Partial Public Class ApConfigImpact
                         Exit Function
                     End If
                 Catch ex As Exception
+                    write2Log("doRaindropTrace: " & ex.ToString, False, -1, True)
                 End Try
             Else
                 '--use the current map for refline layer
@@ -449,9 +450,9 @@ Partial Public Class ApConfigImpact
                 pBufferGeom = pTopoOp.Buffer(dCatchmentTolerance)
                 pSFilter = New SpatialFilter
                 pSFilter.GeometryField = pRefLineClass.ShapeFieldName
-                ' Crosses only returns lines that run both inside and outside the buffer. A line
-                ' lying wholly inside the circle is not a candidate.
-                pSFilter.SpatialRel = esriSpatialRelEnum.esriSpatialRelCrosses
+                ' Intersects returns every line that touches the buffer, including a line
+                ' lying wholly inside the circle.
+                pSFilter.SpatialRel = esriSpatialRelEnum.esriSpatialRelIntersects
                 pSFilter.Geometry = pBufferGeom
                 lFEcount = pRefLineClass.FeatureCount(pSFilter)
                 ' MaxValue makes the first candidate line always the nearest so far.
@@ -471,10 +472,11 @@ Partial Public Class ApConfigImpact
                             If dDistance < dMinDistance Then
                                 dMinDistance = dDistance
                                 pNearestPoint = New Point
-                                ' X and Y are copied so intersectPoint does not share pNearPoint,
+                                ' X, Y and M are copied so intersectPoint does not share pNearPoint,
                                 ' which is replaced on every pass.
                                 pNearestPoint.X = pNearPoint.X
                                 pNearestPoint.Y = pNearPoint.Y
+                                pNearestPoint.M = pNearPoint.M
                                 intersectPoint = pNearestPoint
                                 lNearestSWID = pFeat.OID
                                 If bHasReachcodeField Then
