@@ -179,14 +179,14 @@ Partial Public Class ApConfigImpact : Inherits ApConfig
 
                                 pPolyline.QueryPointAndDistance(esriSegmentExtension.esriNoExtension, pPoint, True, pPointIntersect3, dFeatFromM, dFeatToM, isSmaller)
                                 pPointsIntersect = pCrossingPoints
+                                ' This runs only for the candidate with the nearest crossing so
+                                ' far. A negative field index leaves sReachCode untouched.
+                                If iReachCodeFld >= 0 Then
+                                    sReachCode = "" & pFeature.Value(iReachCodeFld)
+                                End If
                             End If
 
                         Next
-                    End If
-                    ' This runs for every candidate, not only the one with the nearest crossing. A
-                    ' negative field index leaves sReachCode untouched.
-                    If iReachCodeFld >= 0 Then
-                        sReachCode = "" & pFeature.Value(iReachCodeFld)
                     End If
 
 
@@ -453,6 +453,7 @@ Partial Public Class ApConfigImpact : Inherits ApConfig
                     pPolyline.QueryFromPoint(pPointProTmp)
                     dFromM = 0
                 ElseIf nStep = Int((cPoints - 1) / i2) * i2 Then
+                    nStep = cPoints - 1
                     pPolyline.QueryToPoint(pPointProTmp)
                     dFromM = pPolyline.Length
                 Else
@@ -580,6 +581,7 @@ Partial Public Class ApConfigImpact : Inherits ApConfig
                             pPolyline.QueryFromPoint(pPointProTmp)
                             dFromM = 0
                         ElseIf nStep = Int((cPoints - 1) / i2) * i2 Then
+                            nStep = cPoints - 1
                             pPolyline.QueryToPoint(pPointProTmp)
                             dFromM = pPolyline.Length
                         Else
