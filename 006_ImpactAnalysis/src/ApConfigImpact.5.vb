@@ -333,6 +333,8 @@ Partial Public Class ApConfigImpact
                 Next
             Else
                 HashtableAddValue(htParams, "TargetLayersNotDefined", "TargetLayers XML Node is not defined", False)
+                HashtableAddValue(htParams, "RETURNMSG", "TargetLayers XML Node is not defined", False)
+                Return htParams
             End If
             Dim pApLayerGlobWatershed As ApLayer
             ' Lookup is by tag name first, with the layer name as a fallback. The same order is
@@ -396,7 +398,7 @@ Partial Public Class ApConfigImpact
                 End If
             Else
                 If pFeatureClass_GlobalWShed Is Nothing Then
-                    HashtableAddValue(htParams, "RETURNMSG", pApLayerGlobWatershed.Name & " layer not found.", False)
+                    HashtableAddValue(htParams, "RETURNMSG", If(pApLayerGlobWatershed Is Nothing, LN_GLOBALWATERSHED, pApLayerGlobWatershed.Name) & " layer not found.", False)
                 End If
             End If
 
@@ -430,8 +432,8 @@ Partial Public Class ApConfigImpact
             Try
 
                 ' The edit session is closed here on every path, including after an exception.
-                ' bSuccess is set again from the outcome of StopEditOperation, so whether edits
-                ' are saved depends on that call rather than on the result of the main body.
+                ' bSuccess is cleared if StopEditOperation fails, so edits are saved only when
+                ' both the main body and that call succeed.
                 If Not WorkspaceEdit Is Nothing Then
                     Try
                         ' bStartedEditing is never assigned in this method, so it is always False:
@@ -440,7 +442,6 @@ Partial Public Class ApConfigImpact
                         If Not bStartedEditing Then
                             WorkspaceEdit.StopEditOperation()
                         End If
-                        bSuccess = True
                     Catch ex As Exception
                         bSuccess = False
                         write2Log("err_SavingEdit:" & ex.Message & ", " & ex.StackTrace, True, lStartTime, True)
