@@ -950,7 +950,7 @@ Partial Public Class ApConfigImpact
                     pNetwork = pDataset
                     pTopo = pPourPoint
                     Try
-                        dSearchToleranceNumCells = HashtableGetDouble(htParams, K_SEARCHTOLERANCENUMCELLS, 0)
+                        dSearchToleranceNumCells = HashtableGetDouble(htParams, K_SEARCHTOLERANCENUMCELLS, K_DEFAULTSEARCHTOLERANCENUMCELLS)
                     Catch ex As Exception
                         dSearchToleranceNumCells = K_DEFAULTSEARCHTOLERANCENUMCELLS
                     End Try
