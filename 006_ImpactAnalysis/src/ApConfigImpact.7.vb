@@ -22,7 +22,7 @@ Partial Public Class ApConfigImpact
     ''' nearest to pInputPoint within dSnapDistance, or pInputPoint itself when none is found.
     ''' </summary>
     Public Shared Function SnapToGrid(ByVal pProgmgr As ApFramework9.ApProgWorkMgr, ByVal pInputPoint As IPoint, ByVal pGridGeo As IGeoDataset, ByVal dSnapDistance As Double, _
-                                      ByVal pWorkspace As IWorkspace, ByVal iOnRiver As Integer) As IPoint
+                                      ByVal pWorkspace As IWorkspace, ByRef iOnRiver As Integer) As IPoint
         Dim pBuffergeo As IGeometry = Nothing
         Dim pRasterAnalysisEnv As IRasterAnalysisEnvironment
         Dim pFeature1 As IFeature = Nothing
@@ -117,7 +117,7 @@ Partial Public Class ApConfigImpact
 
 
             Catch ex As Exception
-
+                write2Log("SnapToGrid " & ex.ToString, True, -1, True)
             End Try
             If pOutPoint Is Nothing Then
                 pOutPoint = pInputPoint
@@ -385,7 +385,7 @@ Partial Public Class ApConfigImpact
                 End If
                 ' Any zone with code 1 turns delineation off, even when other containing zones
                 ' carry other codes.
-                If pFeature.Value(ExcludeCodeFieldIndex) = 1 Then
+                If Not IsDBNull(pFeature.Value(ExcludeCodeFieldIndex)) AndAlso pFeature.Value(ExcludeCodeFieldIndex) = 1 Then
                     bDelineate = False
                 End If
                 pFeature = pFeatureCursor.NextFeature
@@ -396,8 +396,10 @@ Partial Public Class ApConfigImpact
                 iExcludeCode = sCode
             End If
         Catch ex As Exception
-            exludeReason = ""
+            write2Log("CheckExcludeZone: " & ex.ToString, True, -1, True)
+            exludeReason = "The exclusion zones could not be checked: " & ex.Message
             iExcludeCode = 0
+            bDelineate = False
         Finally
             If Not pFeature Is Nothing Then
                 Runtime.InteropServices.Marshal.ReleaseComObject(pFeature)
