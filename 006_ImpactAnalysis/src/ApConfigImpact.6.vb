@@ -721,9 +721,9 @@ Partial Public Class ApConfigImpact
                                                      pRasterDatasetStrm, pOutlet, Nothing, pCatchFeatClass, fcWshdEdge, _
                                                      "GRIDID", "GRIDID", 0, lKeepOutletRasterCell, sExcludeReasonOut, lCleanupThresholdAreaSqMeter)
 
-            ' A missing result collection or a missing pour point aborts the run before any
+            ' A missing result collection, watershed or pour point aborts the run before any
             ' feature is created.
-            If todWshd Is Nothing Then
+            If todWshd Is Nothing OrElse todWshd.GetValue(K_POURWSh) Is Nothing Then
                 pError = New System.ApplicationException("The delineation did not return any shape.")
                 Throw pError
             End If

@@ -246,7 +246,9 @@ ByVal iOnRiver As Integer, ByRef strMsg As String, ByVal dAreaCleanupThreshold A
                     pGeom = MergePolyShape(pWshFC, pAggWshFC, pFeatWsh, pFeature, sWshIDFld, sAggWshIDFld, strMsg)
 
                     'check if pgeom equals the pfeatwshGeom
-                    If pRelat.Equals(pGeom) = False Then
+                    If pGeom Is Nothing Then
+                        pTopoOperator = Nothing
+                    ElseIf pRelat.Equals(pGeom) = False Then
                         Dim pPolygonSpatRef As ISpatialReference = pGeom.SpatialReference
                         Dim falseX As Double
                         Dim falseY As Double
@@ -281,7 +283,7 @@ ByVal iOnRiver As Integer, ByRef strMsg As String, ByVal dAreaCleanupThreshold A
                 pArea = pTopoOperator
                 Dim pPolygon As IPolygon = pTopoOperator
                 'do polygon cleanup
-                If bCleanupPolygon Then
+                If bCleanupPolygon AndAlso Not pGeom Is Nothing Then
                     pPolygon = polygonCleanUpWithThreshold(pPolygon, dAreaCleanupThreshold)
                 End If
 
