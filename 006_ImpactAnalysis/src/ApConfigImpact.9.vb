@@ -167,7 +167,7 @@ Partial Public Class ApConfigImpact
     End Function
 
     Public Shared Shadows Function CopyFeatureClass2ShapeFile( _
-        ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByVal bExist As Boolean, _
+        ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByRef bExist As Boolean, _
         ByRef htFieldNames As Hashtable, _
         ByVal dParams As dCollection, ByVal cExcludedFields As ApFields, _
         Optional ByVal ShapeFieldName As String = "Shape", _
@@ -236,7 +236,7 @@ Partial Public Class ApConfigImpact
 
                     For Each pTrnField In pTrnFields
                         iField = pFieldsClone.FindField(pTrnField.FromField)
-                        If iField > 0 Then
+                        If iField >= 0 Then
                             pField = pFieldsClone.Field(iField)
                             If Not pTrnField.FromField = pTrnField.ToField Then
                                 pFieldEdit = pField
@@ -461,6 +461,7 @@ Partial Public Class ApConfigImpact
 
                         s = pField.Name
                         sName = UCase(pField.Name)
+                        bValid = False
 
                         ' The area and length fields of the target feature class are skipped,
                         ' because they are derived from the shape.
@@ -501,7 +502,7 @@ Partial Public Class ApConfigImpact
             If Not pFeatureOut Is Nothing Then
                 Dim pGeoDatasetIn As IGeoDataset
                 Dim pGeoDatasetOut As IGeoDataset
-                pGeoDatasetIn = pFeatureClass
+                pGeoDatasetIn = pFeatureIn.Class
                 pGeoDatasetOut = pFeatureOut.Class
 
                 Dim ppoly As IGeometry
