@@ -90,8 +90,9 @@ Partial Public Class ApConfigImpact
             ipProjGeom.Project(ipToSpRef)
 
         Catch ex As Exception
-            ' Failures are logged and not rethrown. A failure before the clone returns Nothing,
-            ' but a failure inside Project returns the clone as it stands.
+            ' Failures are logged and not rethrown. Any failure, before the clone or inside
+            ' Project, returns Nothing.
+            ipProjGeom = Nothing
             write2Log("doProjection:" & ex.ToString, True, -1, True)
         End Try
         Return ipProjGeom
@@ -138,8 +139,8 @@ Partial Public Class ApConfigImpact
 
             ' A negative start, or one past iEnd, restarts from the first point.
             If iStart < 0 Or iStart > iEnd Then iStart = 0
-            If iEnd < 0 Or iEnd > lPoints.Count Then iEnd = lPoints.Count - 1
-            For i As Integer = iStart To lPoints.Count - 1
+            If iEnd < 0 Or iEnd >= lPoints.Count Then iEnd = lPoints.Count - 1
+            For i As Integer = iStart To iEnd
                 ' An error on one point is swallowed so the remaining points are still processed,
                 ' and it does not change the return value.
                 Try
