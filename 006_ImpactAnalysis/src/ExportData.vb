@@ -386,6 +386,7 @@ Public Class ExportData
 
                 If pMyForm Is Nothing Then Exit Function
                 If pMyForm.bCancel Then
+                    pMyForm.Dispose()
                     Exit Function
                 End If
 
@@ -396,6 +397,7 @@ Public Class ExportData
 
                 Dim pOutSpatialRef As ISpatialReference = pMyForm.m_SpatialRef()
                 currCode = pMyForm.cboExportType.SelectedIndex
+                pMyForm.Dispose()
                 If Not pOutputTypeNode Is Nothing Then pOutputTypeNode.text = currCode
 
 
@@ -496,6 +498,7 @@ Public Class ExportData
                             pToFeatureLayer = apLayers.GetApLayerByTagName(pConfigFieldLayer.TagName).pLayer
                             If Not pToFeatureLayer Is Nothing Then
                                 pToFeatureClass = pToFeatureLayer.FeatureClass
+                                apLayers.GetApLayerByTagName(pConfigFieldLayer.TagName).Fields.UpdateFieldsIndex(pToFeatureClass)
                                 If (currCode = 0) Then
                                     pExportToFeatureClass = ApConfigImpact.CopyFeatureClass2ShapeFile(pToFeatureClass, outWorkspaceName, bIsMDBWorkspace, _
                                                                                                       oldsource, Nothing, _
