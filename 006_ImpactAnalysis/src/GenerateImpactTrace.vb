@@ -710,16 +710,6 @@ Public Class GenerateImpactTrace
                 If Not IsDBNull(pFeature.Value(pPointHydroIDF.index)) Then
                     UID = pFeature.Value(pPointHydroIDF.index)
                 End If
-                If IsNumeric(UID) Then
-                    ImpactPointTable = DirectCast(rFC, ITable)
-                    MyQF = New ESRI.ArcGIS.Geodatabase.QueryFilter
-                    ' Earlier traces for the same impact point are deleted so a rerun replaces
-                    ' them instead of adding duplicates. CInt throws an OverflowException for a
-                    ' HYDROID outside the Integer range, which stops the whole run.
-                    MyQF.WhereClause = ImpactID.Name & "=" & CInt(UID)
-                    ImpactPointTable.DeleteSearchedRows(MyQF)
-                End If
-
                 ' The hashtable passes inputs to doRaindropTrace and is replaced by its return
                 ' value. The outputs read below are RETURNMSG, TRACEPATH, FIELDLIST,
                 ' DISTTONETWORK, CUTRACEPATHCURSOR and INTERSECTPOINT; the previous point's
@@ -743,6 +733,28 @@ Public Class GenerateImpactTrace
                 ' earlier points stay saved.
                 ApConfig.Editor.StartEditing(pWS)
                 ApConfig.Editor.StartOperation()
+                If IsNumeric(UID) Then
+                    ImpactPointTable = DirectCast(rFC, ITable)
+                    MyQF = New ESRI.ArcGIS.Geodatabase.QueryFilter
+                    ' Earlier traces for the same impact point are deleted so a rerun replaces
+                    ' them instead of adding duplicates. CInt throws an OverflowException for a
+                    ' HYDROID outside the Integer range, which stops the whole run.
+                    MyQF.WhereClause = ImpactID.Name & "=" & CInt(UID)
+                    Dim pOldCursor As IFeatureCursor = rFC.Search(MyQF, False)
+                    Dim pOldF As IFeature = pOldCursor.NextFeature
+                    Do Until pOldF Is Nothing
+                        If Not IsDBNull(pOldF.Value(HydroID.index)) Then
+                            Dim pOldQF As IQueryFilter = New ESRI.ArcGIS.Geodatabase.QueryFilter
+                            pOldQF.WhereClause = TraceLayerF.Name & "=" & CStr(pOldF.Value(HydroID.index))
+                            DetailTable.DeleteSearchedRows(pOldQF)
+                            pOldQF.WhereClause = traceOutputF.Name & "=" & CStr(pOldF.Value(HydroID.index))
+                            TraceOutputTable.DeleteSearchedRows(pOldQF)
+                        End If
+                        pOldF = pOldCursor.NextFeature
+                    Loop
+                    Runtime.InteropServices.Marshal.ReleaseComObject(pOldCursor)
+                    ImpactPointTable.DeleteSearchedRows(MyQF)
+                End If
                 pTrace = ApConfigBasic.HashtableGetValue(IDHashtable, "TRACEPATH", Nothing, True)
 
                 pTraceF = rFC.CreateFeature
