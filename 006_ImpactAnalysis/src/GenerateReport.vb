@@ -252,7 +252,11 @@ Partial Public Class GenerateReport : Inherits BaseCommand 'AH Command
             End If
 
             Dim ret As Boolean = Me.CreateReport(pGenerateFeature, apLayers)
-            GenerateReportWk = "Generate Report successfully completed!"
+            If ret Then
+                GenerateReportWk = "Generate Report successfully completed!"
+            Else
+                GenerateReportWk = "Generate Report failed."
+            End If
 
         Catch ex As Exception
             GenerateReportWk = ex.ToString()
@@ -288,6 +292,7 @@ Partial Public Class GenerateReport : Inherits BaseCommand 'AH Command
 
             'Generate Report
             Dim ret As Boolean = WriteReportWithWord(pfeature, apLayers, pagetitle, m_ReportNodePath)
+            CreateReport = ret
 
         Catch ex As Exception
             ApConfigBasic.ShowMsg(ImpactUtilities.ErrorMessage(ex), vbExclamation, "Warning", False, -1)
