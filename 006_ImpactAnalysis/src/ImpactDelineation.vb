@@ -150,6 +150,9 @@ Public Class ImpactDelineation
     ''' a generic message.
     ''' </summary>
     Public Overrides Sub OnMouseUp(ByVal Button As Integer, ByVal Shift As Integer, ByVal X As Integer, ByVal Y As Integer)
+        If Button <> 1 Then
+            Return
+        End If
         Dim [error] As Long
         [error] = ImpactDelineationWk(Me.m_apLayers, Me.m_title)
         If [error] <> 20000 AndAlso [error] <> 0 Then
@@ -300,6 +303,7 @@ Public Class ImpactDelineation
     ''' exits (no data path, dialog cancelled) return 0, the Long default.
     ''' </summary>
     Public Function ImpactDelineationWk(ByVal apLayers As ApLayers, ByVal title As String) As Long
+        Dim bStartedEditing As Boolean = False
         Try
             Dim fBrowseDialog As FolderBrowserDialog
             Dim configfilekey As String
@@ -357,7 +361,7 @@ Public Class ImpactDelineation
             frmImpDelin.txtPM.Text = projectMgr
             frmImpDelin.ShowDialog()
             If frmImpDelin Is Nothing Then Exit Function
-            If frmImpDelin.bCancel = True Then Exit Function
+            If frmImpDelin.bCancel = True Then frmImpDelin.Dispose() : Exit Function
 
             'Get the values of the attributes-name,Description, ProjectMgr from the dialogue window
             Dim strname As String
@@ -365,6 +369,7 @@ Public Class ImpactDelineation
             strname = frmImpDelin.txtName.Text
             strDescription = frmImpDelin.txtDescription.Text
             projectMgr = frmImpDelin.txtPM.Text
+            frmImpDelin.Dispose()
             If Not pXmlNodepm Is Nothing Then
                 pXmlNodepm.text = projectMgr
             End If
@@ -428,6 +433,7 @@ Public Class ImpactDelineation
                 ' are stored inside this one operation. The watershed class is therefore expected
                 ' to live in the same workspace.
                 ApConfig.Editor.StartEditing(workspace)
+                bStartedEditing = True
                 ApConfig.Editor.StartOperation()
 
 
@@ -519,7 +525,7 @@ Public Class ImpactDelineation
         Catch ex As Exception
             ' On failure the open edit operation is closed and editing stopped without saving, so
             ' neither the point nor the watershed attributes are kept.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If bStartedEditing AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If
