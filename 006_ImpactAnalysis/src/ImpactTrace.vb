@@ -136,9 +136,14 @@ Public Class ImpactTrace
     Public Overrides Sub OnMouseUp(ByVal Button As Integer, ByVal Shift As Integer, ByVal X As Integer, ByVal Y As Integer)
         Dim rt As Long
 
+        If Button <> 1 Or m_point Is Nothing Then Exit Sub
         ' Traces from the point stored by the last left-button OnMouseDown, using the layers
         ' resolved in OnClick.
-        rt = ImpactTraceWk(m_apLayers, m_title)
+        Try
+            rt = ImpactTraceWk(m_apLayers, m_title)
+        Catch ex As Exception
+            rt = 20003
+        End Try
         ' 20000 means cancelled and 0 means success; only other codes report an error.
         If rt <> 20000 Then
             If rt <> 0 Then MsgBox("Error occurred while tracing!", vbInformation, m_title)
@@ -707,23 +712,23 @@ Public Class ImpactTrace
             If Not pTable Is Nothing Then
                 impactAreaLayer.Fields.UpdateFieldsIndex2(pTable)
                 ''update the distance value
-                dFidFld = tracePathFLayer.Fields.GetApFieldByTagName("FEATUREID")
-                dSqncFld = tracePathFLayer.Fields.GetApFieldByTagName("SEQUENCEID")
-                dRchCdFld = tracePathFLayer.Fields.GetApFieldByTagName("GNIS_NAME")
-                dDistFld = tracePathFLayer.Fields.GetApFieldByTagName("DISTANCE")
-                dCumDstFld = tracePathFLayer.Fields.GetApFieldByTagName("CUMDIST")
+                dFidFld = impactAreaLayer.Fields.GetApFieldByTagName("FEATUREID")
+                dSqncFld = impactAreaLayer.Fields.GetApFieldByTagName("SEQUENCEID")
+                dRchCdFld = impactAreaLayer.Fields.GetApFieldByTagName("GNIS_NAME")
+                dDistFld = impactAreaLayer.Fields.GetApFieldByTagName("DISTANCE")
+                dCumDstFld = impactAreaLayer.Fields.GetApFieldByTagName("CUMDIST")
             End If
 
             ''add trace to next (upstream) cu
 
-            If Not pCursor Is Nothing Then
+            If Not pCursor Is Nothing AndAlso Not pTable Is Nothing Then
                 traceRow = pCursor.NextRow
                 While Not traceRow Is Nothing
                     pRowBuffer = tracePathTable.CreateRow
                     pRowBuffer.Value(tracePathFIDFld.index) = tmpTracePtHydroID
                     pRowBuffer.Value(tracePathSegFld.index) = currSeg
-                    ' The field indexes come from TracePath fields but are applied to rows of the
-                    ' returned cursor, so the two tables must share the field order.
+                    ' The field indexes come from the CUTracePath fields, which the rows of the
+                    ' returned cursor belong to.
                     pRowBuffer.Value(tracePathHydroIDFld.index) = traceRow.Value(dRchCdFld.index)
                     pRowBuffer.Value(tracePathImpactIDFld.index) = traceRow.Value(dDistFld.index)
                     pRowBuffer.Value(tracePathDetailImpactIDFld.index) = totalDist + traceRow.Value(dCumDstFld.index)
@@ -773,6 +778,10 @@ Public Class ImpactTrace
             ' Runs on success, failure and early exit, so the map always redraws and the workspace
             ' reference is always released.
             m_activeview.Refresh()
+            If Not pCursor Is Nothing Then
+                Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                pCursor = Nothing
+            End If
             If Not docWSpace Is Nothing Then
                 Runtime.InteropServices.Marshal.ReleaseComObject(docWSpace)
                 docWSpace = Nothing
