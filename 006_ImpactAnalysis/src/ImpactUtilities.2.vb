@@ -23,7 +23,7 @@ Partial Public Class ImpactUtilities
             Dim pFClass As IFeatureClass
             Dim pFLayer As IFeatureLayer
             Dim pTable As ITable
-            pLayerDS = pGPUtil.OpenFeatureClassFromString(LayerPath)
+            pLayerDS = pGPUtil.OpenDatasetFromLocation(LayerPath)
 
             ' The dataset type decides which Add routine runs. Types other than feature class,
             ' raster, TIN and table are ignored.
@@ -121,6 +121,7 @@ Partial Public Class ImpactUtilities
             For Each node In pTreeNodes
                 Call ParseNode(node)
             Next node
+            Treeview2XML = True
 
         Catch ex As Exception
             ApConfigBasic.ShowMsg(ErrorMessage(ex), MsgBoxStyle.Exclamation, "Warning", False, -1)
@@ -424,8 +425,11 @@ Partial Public Class ImpactUtilities
 
         Try
 
-            ' An omitted StartingNodeName is Nothing, so .Length throws and the catch returns
-            ' True. If no node matches StartingNodeName, the function returns False.
+            ' An omitted or empty StartingNodeName searches the whole tree. If no node matches
+            ' StartingNodeName, the function returns False.
+            If String.IsNullOrEmpty(StartingNodeName) Then
+                Return FindNodeByVal(ProjTreeView.Nodes, SearchName) Is Nothing
+            End If
             If StartingNodeName.Length > 0 Then
                 ProjTreeNode = FindNodeByVal(ProjTreeView.Nodes, StartingNodeName)
             End If
@@ -500,7 +504,7 @@ Partial Public Class ImpactUtilities
             While Not pRow Is Nothing
                 pNewRow = pTargetTable.CreateRow()
                 For ii = 0 To pTargetTable.Fields.FieldCount - 1
-                    pTargetField = pRow.Fields.Field(ii)
+                    pTargetField = pTargetTable.Fields.Field(ii)
 
 
                     If pTargetField.Type <> esriFieldType.esriFieldTypeGeometry And pTargetField.Type <> esriFieldType.esriFieldTypeOID Then
@@ -737,13 +741,15 @@ Partial Public Class ImpactUtilities
     ''' </summary>
     Public Shared Function ProjectFeatureLayer(ByVal pInputFLayer As IFeatureLayer, ByVal OutGDBName As String, ByVal OutWorkspacePath As String, ByVal OutDatasetName As String, ByVal OutFlayerName As String, ByVal pOutSpatRef As ISpatialReference)
 
+        Dim pFCursor As IFeatureCursor = Nothing
+        Dim pOutFeatCur As IFeatureCursor = Nothing
         Try
             Dim pFields As IFields
-            Dim pFCursor As IFeatureCursor = GetInFCur(pInputFLayer)
+            pFCursor = GetInFCur(pInputFLayer)
             pFields = GetOutFlds(pInputFLayer.FeatureClass, pOutSpatRef)
             Dim pOutFC As IFeatureClass = GetOutFC(OutGDBName, OutWorkspacePath, OutDatasetName, OutFlayerName, pFields, pInputFLayer.FeatureClass.ShapeType)
             Dim pOutFeat As IFeature
-            Dim pOutFeatCur As IFeatureCursor = pOutFC.Insert(False)
+            pOutFeatCur = pOutFC.Insert(False)
             Dim pInputFeature As IFeature
             Dim pFeatBuf As IFeatureBuffer
             Dim pOutGeo As IGeometry
@@ -764,6 +770,9 @@ Partial Public Class ImpactUtilities
             pOutFeatCur.Flush()
         Catch ex As Exception
             ApConfigBasic.ShowMsg(ErrorMessage(ex), MsgBoxStyle.Exclamation, "Warning", False, -1)
+        Finally
+            If Not pOutFeatCur Is Nothing Then Marshal.ReleaseComObject(pOutFeatCur)
+            If Not pFCursor Is Nothing Then Marshal.ReleaseComObject(pFCursor)
         End Try
     End Function
 

@@ -476,6 +476,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
     Partial Public Interface IGPUtilities
         Function MakeDataElementFromNameObject(ByVal Name As IName) As IDataElement
         Function OpenTableFromString(ByVal catalogPath As String) As ITable
+        Function OpenDatasetFromLocation(ByVal catalogPath As String) As IDataset
     End Interface
     Partial Public Class GPUtilities
         Public Function MakeDataElementFromNameObject(ByVal Name As IName) As IDataElement Implements IGPUtilities.MakeDataElementFromNameObject
@@ -485,6 +486,9 @@ Namespace ESRI.ArcGIS.Geoprocessing
             Dim ds As IDataset = DataSource.Open(catalogPath, True)
             If Not TypeOf ds Is ITable Then Throw New COMException("Not a table: " & catalogPath)
             Return CType(ds, ITable)
+        End Function
+        Public Function OpenDatasetFromLocation(ByVal catalogPath As String) As IDataset Implements IGPUtilities.OpenDatasetFromLocation
+            Return DataSource.Open(catalogPath, True)
         End Function
     End Class
 End Namespace
