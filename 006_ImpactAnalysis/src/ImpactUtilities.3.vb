@@ -119,10 +119,9 @@ Partial Public Class ImpactUtilities
             If Not pDataset Is Nothing Then
                 pDataset.Delete()
                 pDataset = Nothing
-            Else
-                ' The new class uses OBJECTID and Shape as its key and geometry field names.
-                GetOutFC = ApConfig.apProgMgr.pUtils.CreateDatasetFeatureClass(pFDB, strOutName, esriFeatureType.esriFTSimple, pShapeType, pFlds, Nothing, Nothing, "", "OBJECTID", "Shape", Nothing, False, False, 0)
             End If
+            ' The new class uses OBJECTID and Shape as its key and geometry field names.
+            GetOutFC = ApConfig.apProgMgr.pUtils.CreateDatasetFeatureClass(pFDB, strOutName, esriFeatureType.esriFTSimple, pShapeType, pFlds, Nothing, Nothing, "", "OBJECTID", "Shape", Nothing, False, False, 0)
 
         Catch ex As Exception
             ApConfigBasic.ShowMsg(ErrorMessage(ex), MsgBoxStyle.Exclamation, "Warning", False, -1)
@@ -555,7 +554,7 @@ Partial Public Class ImpactUtilities
 
             If Not SourceTable Is Nothing Then
                 Dim iFld As Integer = SourceTable.FindField(SourceField)
-                If iFld > 0 Then
+                If iFld > -1 Then
                     Dim sVal As String
                     pCursor = SourceTable.Search(Nothing, False)
                     Dim pRow As IRow = pCursor.NextRow()
@@ -611,7 +610,7 @@ Partial Public Class ImpactUtilities
 
             If Not SourceTable Is Nothing Then
                 Dim iFld As Integer = SourceTable.FindField(SourceField)
-                If iFld > 0 Then
+                If iFld > -1 Then
                     Dim sVal As String
                     pCursor = SourceTable.Search(QF, False)
                     Dim pRow As IRow = pCursor.NextRow()
