@@ -73,10 +73,8 @@ Partial Public Class ImpactUtilities
             End Try
             If jj = 0 Then
               sRecord = sTestValue 'Start the string
-            ElseIf (jj > 0) And (jj < numFields - 2) Then
+            ElseIf (jj > 0) Then
               sRecord = sRecord & Chr(9) & sTestValue
-            ElseIf (jj = numFields - 2) Then
-              sRecord = sRecord & Chr(9) & sTestValue & Chr(13) 'Add a line feed at the end of this record
             End If
           End If
         Next
@@ -117,7 +115,7 @@ Partial Public Class ImpactUtilities
           ' Columns come out in the order the names appear in sSubField, not in the cursor's field
           ' order.
           iField = pCur.FindField(aSubField(i)) 'get next field in subfield array
-          pField = pCur.Fields.Field(iField) 'get actual field object
+          If iField >= 0 Then pField = pCur.Fields.Field(iField) Else pField = Nothing 'get actual field object
           If Not pField Is Nothing Then
             If Not pField.Type = esriFieldType.esriFieldTypeBlob And Not pField.Type = esriFieldType.esriFieldTypeGeometry And Not pField.Type = esriFieldType.esriFieldTypeRaster And Not pField.Type = esriFieldType.esriFieldTypeXML And Not pField.Type = esriFieldType.esriFieldTypeGUID And Not pField.Type = esriFieldType.esriFieldTypeGlobalID Then
               jj += 1
@@ -186,7 +184,7 @@ Partial Public Class ImpactUtilities
               sValue = sPrefix & sValue & sSuffix
               If jj = 0 Then
                 sRecord = sValue 'Start the string
-              ElseIf (jj > 0) And (jj < numFields - 1) Then
+              ElseIf (jj > 0) Then
                 sRecord = sRecord & Chr(9) & sValue
               End If
             End If
@@ -239,7 +237,7 @@ Partial Public Class ImpactUtilities
               End Try
               If jj = 0 Then
                 sRecord = sTestValue 'Start the string
-              ElseIf (jj > 0) And (jj < numFields - 1) Then
+              ElseIf (jj > 0) Then
                 sRecord = sRecord & Chr(9) & sTestValue
               End If
             End If
@@ -449,6 +447,11 @@ Partial Public Class ImpactUtilities
       ' If any row fails to convert, the whole call returns 0, not a partial sum.
       Return rowTotal
     Catch ex As Exception
+    Finally
+      If Not pCur Is Nothing Then
+        System.Runtime.InteropServices.Marshal.ReleaseComObject(pCur)
+        pCur = Nothing
+      End If
     End Try
   End Function
   'This function converts a table object into an arraylist object
@@ -551,18 +554,19 @@ skipthisvalue:
     Dim digit7String As String
     Dim enteredValueString As String
     Try
-      ' The time code is milliseconds since midnight, built only from hour, minute and
-      ' millisecond, so the second is never included.
+      ' The time code is milliseconds since midnight, built from hour, minute, second and
+      ' millisecond, padded to eight digits.
       digit8 = (DateTime.Now.Hour * 60 * 60)
       digit8 = digit8 + (DateTime.Now.Minute * 60)
+      digit8 = digit8 + DateTime.Now.Second
       digit8 = digit8 * 1000
       digit8 = digit8 + DateTime.Now.Millisecond
-      digit6String = CStr(digit8)
+      digit6String = CStr(digit8).PadLeft(8, "0"c)
       digit6String = digit6String.Substring(0, 6)
       digit6 = CInt(digit6String)
 
       CurrentDayOfYear = DateTime.Now.DayOfYear
-      digit7String = CStr(CurrentDayOfYear) & CStr(digit6)
+      digit7String = CStr(CurrentDayOfYear) & digit6String
 
       enteredValueString = digit7String
       ' The ID is the day of the year followed by the first six digits of the time code. At
