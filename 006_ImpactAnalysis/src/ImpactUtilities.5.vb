@@ -157,9 +157,9 @@ Partial Public Class ImpactUtilities
                     If CStr(Value).Length > FieldLength Then
                         ErrMsg = "Field length of " & FieldLength & " characters can not fit text that is " & CStr(CStr(Value).Length) & " long. Assigned partially the value " & CStr(Value) & " to field " & FieldName & " in table " & TabName
                         If WriteLog = True Then ApConfigBasic.ShowMsg(ErrMsg, MsgBoxStyle.OkOnly, "", False, -1L)
-                        ' This keeps FieldLength - 1 characters: a 15-character text in a field of
-                        ' length 10 is stored as its first 9 characters.
-                        Dim pval As String = CStr(Value).Substring(0, FieldLength - 1)
+                        ' This keeps FieldLength characters: a 15-character text in a field of
+                        ' length 10 is stored as its first 10 characters.
+                        Dim pval As String = CStr(Value).Substring(0, FieldLength)
                         Row.Value(FieldIndex) = pval
                     Else
                         Row.Value(FieldIndex) = CStr(Value)
@@ -434,9 +434,9 @@ Partial Public Class ImpactUtilities
 
                 Case "Oracle"
                     If IncludeTime = False Then
-                        sFieldExpr = "TO_DATE('" & MyYear & "-" & MyMonth & "-" & MDay & " 00:00:00','YYYY-MM-DD HH24:MI:SS'"
+                        sFieldExpr = "TO_DATE('" & MyYear & "-" & MyMonth & "-" & MDay & " 00:00:00','YYYY-MM-DD HH24:MI:SS')"
                     Else
-                        sFieldExpr = "TO_DATE('" & MyYear & "-" & MyMonth & "-" & MDay & " " & myTimeComponent & "','YYYY-MM-DD HH24:MI:SS'"
+                        sFieldExpr = "TO_DATE('" & MyYear & "-" & MyMonth & "-" & MDay & " " & myTimeComponent & "','YYYY-MM-DD HH24:MI:SS')"
                     End If
 
                 Case "SQLServer"
