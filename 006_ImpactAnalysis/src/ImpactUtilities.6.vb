@@ -211,13 +211,13 @@ Partial Public Class ImpactUtilities
             sLatLongDegMin = Degree & " Deg " & Minutes & " Min " & Seconds & " Sec"
 
             If IsLatitude = True Then
-                If Degree < 0 Then
+                If DegreeVal < 0 Then
                     sLatLongDegMin = sLatLongDegMin & " S"
                 Else
                     sLatLongDegMin = sLatLongDegMin & " N"
                 End If
             Else
-                If Degree < 0 Then
+                If DegreeVal < 0 Then
                     sLatLongDegMin = sLatLongDegMin & " W"
                 Else
                     sLatLongDegMin = sLatLongDegMin & " E"
