@@ -369,7 +369,10 @@ Partial Public Class ImpactUtilities
     Public Shared Function MakeBackgroundTransparent(ByVal sExportFileName As String) As Boolean
         Try
             Dim clBackColor As System.Drawing.Color
-            Dim ourGreenBitMap As New System.Drawing.Bitmap(sExportFileName)
+            Dim ourGreenBitMap As System.Drawing.Bitmap
+            Using srcBitMap As New System.Drawing.Bitmap(sExportFileName)
+                ourGreenBitMap = New System.Drawing.Bitmap(srcBitMap)
+            End Using
             ' The pixel one in from the top-left corner is taken as the background; every pixel of
             ' that exact colour turns transparent, including any inside the map.
             clBackColor = ourGreenBitMap.GetPixel(1, 1)
@@ -378,6 +381,7 @@ Partial Public Class ImpactUtilities
 
             If File.Exists(sExportFileName) Then File.Delete(sExportFileName)
             ourGreenBitMap.Save(sExportFileName)
+            Return True
         Catch ex As Exception
 
         End Try
@@ -426,10 +430,10 @@ Partial Public Class ImpactUtilities
     End Function
     Public Shared Function ResizeImage(ByVal inputBitmapPath As String, ByVal dpiX As Integer, ByVal dpiY As Integer, ByVal newHeight As Single) As String
 
+        Dim inputRaster As System.Drawing.Bitmap = Nothing
+        Dim outputBitMap As System.Drawing.Bitmap = Nothing
+        Dim drawing As System.Drawing.Graphics = Nothing
         Try
-
-            Dim inputRaster As System.Drawing.Bitmap
-            Dim outputBitMap As System.Drawing.Bitmap
 
             inputRaster = New System.Drawing.Bitmap(inputBitmapPath)
 
@@ -444,7 +448,7 @@ Partial Public Class ImpactUtilities
 
             outputBitMap = New System.Drawing.Bitmap(CInt(inputRaster.Width * resizeRatio), CInt(inputRaster.Height * resizeRatio))
 
-            Dim drawing As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(outputBitMap)
+            drawing = System.Drawing.Graphics.FromImage(outputBitMap)
             ' Drawing one pixel past each edge fills the last row and column, which scaled drawing
             ' can otherwise leave partly blank.
             drawing.DrawImage(inputRaster, 0, 0, outputBitMap.Width + 1, outputBitMap.Height + 1)
@@ -458,6 +462,10 @@ Partial Public Class ImpactUtilities
             Return fileImageFullname
         Catch ex As Exception
             Return ""
+        Finally
+            If drawing IsNot Nothing Then drawing.Dispose()
+            If outputBitMap IsNot Nothing Then outputBitMap.Dispose()
+            If inputRaster IsNot Nothing Then inputRaster.Dispose()
         End Try
     End Function
 
@@ -497,7 +505,8 @@ Partial Public Class ImpactUtilities
             sImageFile = GetUniqueTempFileName(ccImageFormat)
             bRet = ExportActiveView(m_MxDoc, sImageFile, iOutputResolution, pVisibleBounds)
 
-            Dim pNewFileName As String = ResizeImage(sImageFile, iOutputResolution, iOutputResolution, oututImageSize)
+            ' ExportActiveView writes the image at 96 dpi whatever resolution is passed to it.
+            Dim pNewFileName As String = ResizeImage(sImageFile, 96, 96, oututImageSize)
 
             ' AddNewMap left the temporary map active, so the caller's map is made active again
             ' before the temporary map is removed.
@@ -604,7 +613,7 @@ Partial Public Class ImpactUtilities
             Dim pFeature As IFeature
             Dim pQuReachFilter As IQueryFilter
             pQuReachFilter = New QueryFilter
-            pQuReachFilter.WhereClause = fieldName & " = " & fieldValue
+            pQuReachFilter.WhereClause = fieldName & " = " & fieldValue.ToString(System.Globalization.CultureInfo.InvariantCulture)
             featCursor = featLayer.Search(pQuReachFilter, False)
 
             pFeature = featCursor.NextFeature
