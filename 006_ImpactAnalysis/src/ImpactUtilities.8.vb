@@ -91,8 +91,8 @@ Partial Public Class ImpactUtilities
             Dim pRow As IRow = pCursor.NextRow
             Return pRow
         Catch ex As Exception
-            ' Here errors return Nothing with no message, so a caller cannot tell an error apart
-            ' from no match.
+            ' Errors are shown in a message box and Nothing is returned.
+            MsgBox("SelectRowFromTable: " & ex.ToString)
             Return Nothing
         Finally
             If Not pCursor Is Nothing Then
