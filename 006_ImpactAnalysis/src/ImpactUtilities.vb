@@ -476,9 +476,9 @@ Partial Public Class ImpactUtilities
                 ' The table is returned even when it is already in the table of contents; only the
                 ' standalone table entry is skipped.
                 AddTable2Map = pItable
-                ' IsTableInTOC compares sTableName, ignoring case, with the dataset name of each
-                ' standalone table.
-                If IsTableInTOC(pMap, sTableName) = False Then
+                ' IsTableInTOC compares the opened table's dataset name, ignoring case, with the
+                ' dataset name of each standalone table.
+                If IsTableInTOC(pMap, CType(pItable, IDataset).Name) = False Then
                     Dim pStandaloneTable As IStandaloneTable
 
                     pStandaloneTable = New StandaloneTable
@@ -695,7 +695,7 @@ Partial Public Class ImpactUtilities
             If pChildNode Is Nothing Then
                 ' Each segment becomes an element name, so the path may hold only plain names. A
                 ' leading slash, "//" or a predicate gives an empty or invalid name, CreateElement
-                ' throws, and the rest of the path is dropped silently.
+                ' throws, the rest of the path is dropped, and the function returns False.
                 XPathArray = XPath.Split("/"c)
                 LastNode = XPathArray.Length - 1
 
@@ -728,8 +728,10 @@ Partial Public Class ImpactUtilities
                     End If
                 Next
             End If
+            CreateNodeByXPath = True
 
         Catch ex As Exception
+            CreateNodeByXPath = False
 
 
         End Try
