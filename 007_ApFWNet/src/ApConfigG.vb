@@ -39,7 +39,7 @@ Public Class ApConfigG
             Else
                 'add module info
                 sTitle = Reflection.Assembly.GetExecutingAssembly.Location + ", " + Reflection.Assembly.GetExecutingAssembly.GetName.Version.ToString()
-                MyMsgResults = System.Windows.Forms.MessageBox.Show(sMsg, sTitle)
+                MyMsgResults = System.Windows.Forms.MessageBox.Show(sMsg, sTitle, buttons, icon, defaultButton, options)
             End If
 
         Catch ex
@@ -82,6 +82,8 @@ Public Class ApConfigG
                 If bAdd = True Then
                     cboBox.Items.Add(sText)
                     cboSetText = -1
+                Else
+                    cboSetText = -2
                 End If
                 Exit Function
             End If
