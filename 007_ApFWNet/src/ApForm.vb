@@ -16,9 +16,9 @@ Partial Public Class ApForm
 
     Declare Function WinHelp Lib "user32" Alias "WinHelpA" (ByVal hwnd As Integer, ByVal lpHelpFile As String, ByVal wCommand As Integer, ByVal dwData As Long) As Long  'version 2 for local SEARCH
     Declare Function WinHelpSearch Lib "user32" Alias "WinHelpA" (ByVal hwnd As Integer, ByVal lpHelpFile As String, ByVal wCommand As Integer, ByVal dwData As String) As Long  'version 2 for local SEARCH
-    Declare Function ShellExecute Lib "shell32.dll" Alias "ShellExecuteA" (ByVal hwnd As Long, ByVal lpOperation As String, _
+    Declare Function ShellExecute Lib "shell32.dll" Alias "ShellExecuteA" (ByVal hwnd As Integer, ByVal lpOperation As String, _
                       ByVal lpFile As String, ByVal lpParameters As String, _
-                      ByVal lpDirectory As String, ByVal nShowCmd As Long) As Long
+                      ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Long
 
     'Default properties & storage
     'dFormParams conatains all formal params sent to form as name/value 
@@ -29,10 +29,11 @@ Partial Public Class ApForm
     Dim m_cboInputs As ArrayList = New ArrayList
 
     Private Sub ApForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        pToolTip = New ToolTip()
+        If pToolTip Is Nothing Then pToolTip = New ToolTip()
 
     End Sub
     Private Sub ApForm_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Closed
+        If pToolTip IsNot Nothing Then pToolTip.Dispose()
         pToolTip = Nothing
     End Sub
     '---------------------- Form Parent Interface (to ApFramework) -------------------------------
@@ -136,10 +137,10 @@ Partial Public Class ApForm
             If InStr(UCase(sHelpFileNameIn), ".HLP") > 0 Then
                 WinHelpSearch(Handle.ToInt32, sHelpFileNameIn, 261, sHelpTopicIn)
             Else
-                lRetval = ShellExecute(Handle.ToInt32, "open", sHelpFileNameIn, 1, 1, 1)
+                lRetval = ShellExecute(Handle.ToInt32, "open", sHelpFileNameIn, vbNullString, vbNullString, 1)
             End If
         Else
-            MsgBox(sHelpTopic)
+            MsgBox(sHelpTopicIn)
         End If
 
     End Sub
