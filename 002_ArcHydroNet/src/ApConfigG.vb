@@ -40,7 +40,7 @@ Public Class ApConfigG
                     sTitle = System.Reflection.Assembly.GetExecutingAssembly().Location & ", " _
                              & System.Reflection.Assembly.GetExecutingAssembly().GetName.Version.ToString
 
-                    Return MessageBox.Show(sMsg, sTitle)
+                    Return MessageBox.Show(sMsg, sTitle, buttons, icon, defaultButton, options)
                 End If
             Else
                 write2Log(sMsg, True)
