@@ -2853,7 +2853,7 @@ Partial Public Class ApConfig
 
     ''' <summary>
     ''' Matches the full name or its last part after a dot, ignoring case: "catchment" matches
-    ''' "OWNER.Catchment". The enumeration always covers all dataset types.
+    ''' "OWNER.Catchment". Only datasets of DataType are enumerated.
     ''' </summary>
     Public Shared Function OpenDatasetByName(ByVal pWorkspace As IWorkspace, ByVal sName As String, Optional ByVal DataType As esriDatasetType = esriDatasetType.esriDTAny) As IDataset
         Dim dataset As IDataset
@@ -2861,7 +2861,7 @@ Partial Public Class ApConfig
         Dim pDataset As IDataset = Nothing
 
         sName = sName.ToLower.Trim
-        enum_dataset = pWorkspace.Datasets(esriDatasetType.esriDTAny)
+        enum_dataset = pWorkspace.Datasets(DataType)
         dataset = enum_dataset.Next
         While Not dataset Is Nothing
             s = dataset.Name
