@@ -121,6 +121,37 @@ Public Class ExportMapTests
         Assert.Contains("Cannot open feature class from string", Assert.Single(dialogs.Texts))
     End Sub
 
+    <Fact>
+    Public Sub ExportMap_KeepsTheCaseOfTheDefinitionExpression()
+        Dim oldClass As IFeatureClass = Nothing
+        Dim doc As MxDocument = NewDocument(oldClass)
+        NewFeatureClass(Path.Combine(mDir, "new.gdb"), "Streets", "a", "A")
+
+        Call New MapExporter().ExportMap("", Path.Combine(mDir, "map.png"),
+            "Roads;" & Path.Combine(mDir, "new.gdb", "Streets") & ";NAME = 'a'", "", "", "", pMxDoc:=doc)
+
+        Assert.Equal("NAME = 'a'", CType(doc.FocusMap.Layer(0), IFeatureLayerDefinition).DefinitionExpression)
+    End Sub
+
+    <Fact>
+    Public Sub ExportMap_LastPictureOnlyRemovesItsElement_ExportsWithTheNewPictureAtTheBack()
+        Dim oldClass As IFeatureClass = Nothing
+        Dim doc As MxDocument = NewDocument(oldClass)
+        CType(doc.PageLayout, IGraphicsContainer).AddElement(New TextElement With {.Name = "OLDLOGO", .Text = "old"}, 0)
+        Dim sImage As String = Path.Combine(mDir, "logo.png")
+        Using bmp As New System.Drawing.Bitmap(4, 4)
+            bmp.Save(sImage, System.Drawing.Imaging.ImageFormat.Png)
+        End Using
+        Dim sOut As String = Path.Combine(mDir, "map.png")
+
+        Call New MapExporter().ExportMap("", sOut, "", "", "LOGO;" & sImage & ";0;0;10;10|OLDLOGO;;0;0;1;1", "", pMxDoc:=doc)
+
+        Assert.True(File.Exists(sOut))
+        Dim names As List(Of String) = CType(doc.PageLayout, PageLayout).Elements.Select(Function(e) CType(e, IElementProperties).Name).ToList()
+        Assert.Equal("LOGO", names(0))
+        Assert.DoesNotContain("OLDLOGO", names)
+    End Sub
+
     Public Sub New()
         Directory.CreateDirectory(mDir)
     End Sub
