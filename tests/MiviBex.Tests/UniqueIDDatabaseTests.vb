@@ -17,4 +17,21 @@ Public Class UniqueIDDatabaseTests
         Assert.Equal(5.0, last2)
         Assert.Equal({"HYDROID|5", "OTHERS|0"}, Rows("SELECT IDNAME, LASTID FROM APUNIQUEID ORDER BY 1"))
     End Sub
+
+    <Fact>
+    Public Sub GetNextID_TwoClientsAtOnce_GetDistinctIDs()
+        ResetDatabase()
+        Dim ids As New Concurrent.ConcurrentBag(Of Integer)
+        Dim client As Action = Sub()
+                                   Dim gen As IApUIDGen = New ApUIDGen
+                                   For n As Integer = 1 To 50
+                                       ids.Add(gen.GetNextID("HYDROID", 1, ConnectionString, "Npgsql"))
+                                   Next
+                               End Sub
+
+        Threading.Tasks.Task.WaitAll(Threading.Tasks.Task.Run(client), Threading.Tasks.Task.Run(client))
+
+        Assert.Equal(Enumerable.Range(1, 100), ids.OrderBy(Function(i) i))
+        Assert.Equal({"HYDROID|100", "OTHERS|0"}, Rows("SELECT IDNAME, LASTID FROM APUNIQUEID ORDER BY 1"))
+    End Sub
 End Class
