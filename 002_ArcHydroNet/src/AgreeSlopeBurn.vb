@@ -667,8 +667,11 @@ Public Class AgreeSlopeBurn : Inherits ESRI.ArcGIS.Utility.BaseClasses.BaseComma
             ' Keep the conversion output off the map, then put back the caller's setting.
             pAdd = pEditGeoProcessor.AddOutputsToMap
             pEditGeoProcessor.AddOutputsToMap = False
-            pEditGeoProcessor.Execute("PointToRaster_conversion", pArrayEditPt, m_trackcancel)
-            pEditGeoProcessor.AddOutputsToMap = pAdd
+            Try
+                pEditGeoProcessor.Execute("PointToRaster_conversion", pArrayEditPt, m_trackcancel)
+            Finally
+                pEditGeoProcessor.AddOutputsToMap = pAdd
+            End Try
             System.Windows.Forms.Application.DoEvents()
             System.GC.Collect()
             System.GC.WaitForPendingFinalizers()
