@@ -178,6 +178,29 @@ Public Class TerrainCommandTests
     End Sub
 
     <Fact>
+    Public Sub AgreeSlopeBurn_LineStartingOnNoData_GetsItsOwnStartPoint()
+        Dim s As New ArcMapSession
+        s.AddRasterLayer("Elevation", 10, 10, Function(r, c) If(r = 0 AndAlso c = 9, Double.NaN, 100 - r - c))
+        Dim streams As IFeatureLayer = s.AddFeatureLayer("Streams", esriGeometryType.esriGeometryPolyline, "HYDROID", "FROMELEV", "TOELEV")
+        AddFeature(streams.FeatureClass, LineThrough(5, 95, 95, 5), "FROMELEV", "95", "TOELEV", "5", "HYDROID", "7")
+        AddFeature(streams.FeatureClass, LineThrough(95, 95, 95, 25), "FROMELEV", "90", "TOELEV", "20", "HYDROID", "8")
+        Assert.Contains(NoSpatialAnalyst, Click(Of ArcHydroNet.AgreeSlopeBurn)(s))
+        Dim points As IFeatureClass = OutputClass(s, "EditPoints")
+        ' The second line starts on the DEM's NoData cell: its start point is still written, there.
+        Dim starts As New List(Of IFeature)
+        Dim cur As IFeatureCursor = points.Search(Nothing, False)
+        Dim f As IFeature = cur.NextFeature()
+        While f IsNot Nothing
+            Dim p As IPoint = CType(f.Shape, IPoint)
+            If p.X = 95 AndAlso p.Y = 95 Then starts.Add(f)
+            f = cur.NextFeature()
+        End While
+        Assert.Equal(1, starts.Count)
+        Assert.Equal(8, CInt(starts(0).Value(points.FindField("FEATUREID"))))
+        Assert.True(IsDBNull(starts(0).Value(points.FindField("ELEVOLD"))))
+    End Sub
+
+    <Fact>
     Public Sub AgreeSlopeBurn_StreamWithoutElevations_IsRefused()
         Dim s As ArcMapSession = NewSession()
         Dim streams As IFeatureClass = CType(s.Map.Layer(0), IFeatureLayer).FeatureClass
