@@ -1325,7 +1325,7 @@ L0:
                         pGeoPoint = pMPGeoDem.Point(i)
                         sqrDis = (curvePoint.X - pGeoPoint.X) * (curvePoint.X - pGeoPoint.X) + (curvePoint.Y - pGeoPoint.Y) * (curvePoint.Y - pGeoPoint.Y)
 
-                        If MinsqrDis = 0.0 Then
+                        If i = 0 Then
                             MinsqrDis = sqrDis
                             snapPoint = pGeoPoint
                         Else
@@ -1500,7 +1500,7 @@ L0:
                         pGeoPoint = pMPGeoDem.Point(i)
                         sqrDis = (curvePoint.X - pGeoPoint.X) * (curvePoint.X - pGeoPoint.X) + (curvePoint.Y - pGeoPoint.Y) * (curvePoint.Y - pGeoPoint.Y)
 
-                        If MinsqrDis = 0.0 Then
+                        If i = 0 Then
                             MinsqrDis = sqrDis
                             snapPoint = pGeoPoint
                         Else
