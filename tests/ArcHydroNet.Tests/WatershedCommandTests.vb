@@ -63,6 +63,17 @@ Public Class WatershedCommandTests
     End Sub
 
     <Fact>
+    Public Sub BasinLength_BasinWithoutHydroID_StopsAndLeavesNoEditSessionOpen()
+        Dim polys As IFeatureClass = Nothing, pts As IFeatureClass = Nothing
+        Dim s As ArcMapSession = Basins(polys, pts)
+        AddFeature(polys, Square(10, 10, 60))
+        ' The second run must not meet the first run's edit session still open.
+        For run As Integer = 1 To 2
+            Assert.Contains("HydroID is not assigned to the drainage feature!", Click(New ArcHydroNet.BasinLength, s))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub BasinLengthPoints_EndsAtSpatialAnalyst()
         Dim polys As IFeatureClass = Nothing, pts As IFeatureClass = Nothing
         Dim s As ArcMapSession = Basins(polys, pts)
