@@ -83,6 +83,17 @@ Public Class WatershedCommandTests
     End Sub
 
     <Fact>
+    Public Sub BasinLengthPoints_BasinWithoutFlowPath_StopsAndLeavesNoEditSessionOpen()
+        Dim polys As IFeatureClass = Nothing, pts As IFeatureClass = Nothing
+        Dim s As ArcMapSession = Basins(polys, pts)
+        AddFeature(polys, Square(10, 10, 60), "HYDROID", 7)
+        ' The second run must not meet the first run's edit session still open.
+        For run As Integer = 1 To 2
+            Assert.Contains("There is no longest flow path feature with DRAINID = 7.", Click(New ArcHydroNet.BasinLengthPoints, s))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub MainChannel_EndsAtSpatialAnalyst()
         Dim polys As IFeatureClass = Nothing, pts As IFeatureClass = Nothing
         Dim s As ArcMapSession = Basins(polys, pts)
