@@ -73,7 +73,7 @@ Public Class PopulateDrainAreaforDL
                 m_helpFile = ApConfig.helpFileName
                 m_helpID = 209
 
-                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "BasinLength", ApConfig.apProgMgr.GetResString(ApKeyConstants.ReservedWorkspaceHelpTopic), "")
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "PopulateDrainAreaforDL", ApConfig.apProgMgr.GetResString(ApKeyConstants.ReservedWorkspaceHelpTopic), "")
                 ' The help topic falls back to the caption, and spaces become underscores, e.g.
                 ' "Populate DrainArea for Drainage Line" gives
                 ' "::/ARCHYDRO_rtf/Populate_DrainArea_for_Drainage_Line".
