@@ -753,6 +753,9 @@ Public Class MainChannel
             End If
 
             m_activeview.Refresh()
+            If Not pFrm Is Nothing Then
+                pFrm.Dispose()
+            End If
 
             If Not (pMFPCursor Is Nothing) Then
                 Marshal.ReleaseComObject(pMFPCursor)

@@ -228,6 +228,7 @@ Public Class SinkBurn
 
         Dim lakeCursor As IFeatureCursor
         Dim springCursor As IFeatureCursor
+        Dim frmSink As frmSinkBurn = Nothing
         Try
             'First the raw DEM
             Dim pRasterLayer As IRasterLayer
@@ -280,7 +281,7 @@ Public Class SinkBurn
             ' "None" is always the last choice, and it selects the computed spill level below.
             showFields.Add("None")
 
-            Dim frmSink As New frmSinkBurn(showFields)
+            frmSink = New frmSinkBurn(showFields)
             frmSink.txtDepression.Text = apLayerLake.Name
             ApConfigHydro.FRM_SINKBURN = frmSink
             ApConfigHydro.FRM_SINKBURN.ShowDialog()
@@ -556,6 +557,9 @@ Public Class SinkBurn
             ' This also runs on every early Exit Function, so the cursors are released on all
             ' paths.
             m_activeview.Refresh()
+            If Not frmSink Is Nothing Then
+                frmSink.Dispose()
+            End If
             If Not lakeCursor Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(lakeCursor)
                 lakeCursor = Nothing
