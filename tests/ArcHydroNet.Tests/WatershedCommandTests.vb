@@ -103,6 +103,15 @@ Public Class WatershedCommandTests
     End Sub
 
     <Fact>
+    Public Sub MainChannel_LongestGeometryIsTheLongerOfTwoNearlyEqualPaths()
+        Dim paths As New GeometryBag
+        CType(paths, IGeometryCollection).AddGeometry(LineThrough(0, 0, 120.4, 0))
+        CType(paths, IGeometryCollection).AddGeometry(LineThrough(0, 10, 120.2, 10))
+        Dim longest As IPolyline = CType(New ArcHydroNet.MainChannel().GetLongestGeometry(CType(paths, IGeometryCollection)), IPolyline)
+        Assert.Equal(120.4, longest.Length, 6)
+    End Sub
+
+    <Fact>
     Public Sub MultiPointsDelineation_EndsAtTheDelineationAndClosesItsEdits()
         Dim polys As IFeatureClass = Nothing, pts As IFeatureClass = Nothing
         Dim s As ArcMapSession = Basins(polys, pts)
@@ -110,6 +119,17 @@ Public Class WatershedCommandTests
         AddFeature(pts, Pt(15, 65), "NAME", "In", "DESCRIPTION", "inlet", "SRCTYPE", 1, "SNAPON", 0)
         Assert.Contains("Watershed could not be delineated from the outlet points!", Click(New ArcHydroNet.MultiPointsDelineation, s))
         Assert.Equal(ESRI.ArcGIS.Editor.esriEditState.esriStateNotEditing, ArcHydroNet.ApConfig.Editor.EditState)
+    End Sub
+
+    <Fact>
+    Public Sub MultiPointsDelineation_KeepsNoOutputPointsOfAFailedRun()
+        Dim polys As IFeatureClass = Nothing, pts As IFeatureClass = Nothing
+        Dim s As ArcMapSession = Basins(polys, pts)
+        AddFeature(pts, Pt(65, 15), "NAME", "Out", "DESCRIPTION", "outlet", "SRCTYPE", 0, "SNAPON", 0)
+        Click(New ArcHydroNet.MultiPointsDelineation, s)
+        ' The outputs are made in Layers.gdb beside the document, the input points are in data.gdb.
+        Dim ws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactory().OpenFromFile(IO.Path.Combine(s.Folder, "Layers.gdb"), 0), IFeatureWorkspace)
+        Assert.Equal(0, ws.OpenFeatureClass("WatershedPoint").FeatureCount(Nothing))
     End Sub
 
     <Fact>
@@ -142,5 +162,22 @@ Public Class WatershedCommandTests
         Dim gc As IGraphicsContainer = CType(s.Map, IGraphicsContainer)
         gc.Reset()
         Assert.NotNull(gc.Next())
+    End Sub
+
+    <Fact>
+    Public Sub NHDPlusDelineation_ClickBesideAFlowlineEndsAtSpatialAnalyst()
+        Dim polys As IFeatureClass = Nothing, pts As IFeatureClass = Nothing
+        Dim s As ArcMapSession = Basins(polys, pts)
+        AddFeature(polys, Square(10, 10, 60), "COMID", 5, "GRID_CODE", 1)
+        s.AddTable("NHDFlow", "FROMCOMID:int", "TOCOMID:int")
+        ' A flowline 4 map units (less than the 10 m cell) beside the map point under pixel (40, 40).
+        Dim mp As IPoint = CType(s.App, ESRI.ArcGIS.ArcMapUI.IMxApplication).Display.FocusScreen.DisplayTransformation.ToMapPoint(40, 40)
+        AddFeature(Lines(s), LineThrough(mp.X - 30, mp.Y + 4, mp.X + 30, mp.Y + 4), "COMID", 5)
+        Dim tool As New ArcHydroNet.NHDPlusDelineation
+        tool.OnCreate(s.App)
+        tool.OnClick()
+        Dim d As New DialogDriver(AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("OK"), DialogDriver.Click("OK"))
+        d.Run(Sub() tool.OnMouseDown(1, 0, 40, 40))
+        Assert.Contains("The Spatial Analyst licence is not available", String.Join(vbLf, d.Texts))
     End Sub
 End Class
