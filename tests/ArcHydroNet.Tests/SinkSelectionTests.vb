@@ -62,6 +62,16 @@ Public Class SinkSelectionTests
     End Sub
 
     <Fact>
+    Public Sub SinkSelection_ASinkWithoutDepthAfterADeepOneIsNoSink()
+        Dim s As New ArcMapSession
+        Dim layer As IFeatureLayer = Sinks(s, 5)
+        AddFeature(layer.FeatureClass, Square(1, 0, 1), "FILLAREA", 100, "FILLVOLUME", 100, "DRAINAREA", 100)
+
+        Run(s, "3", False)
+        Assert.Equal({1S, 0S}, IsSink(layer).Select(Function(v) CShort(v)).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub SinkSelection_KeepsMarkedSinks_UnlessOverwriting()
         Dim s As New ArcMapSession
         Dim layer As IFeatureLayer = Sinks(s, 1, 5, 10)
