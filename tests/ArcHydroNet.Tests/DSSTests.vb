@@ -105,4 +105,9 @@ Public Class DSSTests
         Assert.Equal("18NOV1970 0800", AddDSSTime("15NOV1970", "0800", 3, "1DAY"))
         Assert.Equal(" ", AddDSSTime("15NOV1970", "0800", 1, "7HOUR"))
     End Sub
+
+    <Fact>
+    Public Sub AddDSSTime_StepsByMonthsKeepingTheDay()
+        Assert.Equal("15JAN1972 0800", AddDSSTime("15NOV1970", "0800", 14, "1MONTH"))
+    End Sub
 End Class
