@@ -268,6 +268,7 @@ out:
         Dim apFC As IFeatureCursor
         Dim dissolveFC As IFeatureCursor
         Dim parentJunctionCursor As IFeatureCursor
+        Dim startedEditing As Boolean = False
         Try
             Dim apDataset As IDataset
             Dim workspace As IWorkspace
@@ -369,6 +370,7 @@ out:
             ' Editing starts before the selection prompt. If the user cancels there, the Finally
             ' block closes the session without saving.
             ApConfig.Editor.StartEditing(workspace)
+            startedEditing = True
             ApConfig.Editor.StartOperation()
             ' A non-empty return means the selection could not be read. noDissolve is True when
             ' nothing is selected.
@@ -744,7 +746,7 @@ out:
             End If
             ' An edit session still open at this point means an error or an early exit. The
             ' unsaved edits are discarded, but batches already saved every 5000 rows stay saved.
-            If (ApConfig.Editor.EditState = esriEditState.esriStateEditing) Then
+            If startedEditing AndAlso (ApConfig.Editor.EditState = esriEditState.esriStateEditing) Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If

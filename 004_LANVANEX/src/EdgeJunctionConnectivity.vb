@@ -246,6 +246,7 @@ Public Class EdgeJunctionConnectivity
         Dim intersectingFeatCur As IFeatureCursor = Nothing
         Dim edgeCur As IFeatureCursor = Nothing
         Dim isRptFlg As Boolean = False
+        Dim startedEditing As Boolean = False
 
         Try
             'process apLayer to get relevant layers and fields
@@ -276,6 +277,7 @@ Public Class EdgeJunctionConnectivity
             ' Rows are written inside an edit operation on the table's workspace, so a failure can
             ' roll back the whole run.
             ApConfig.Editor.StartEditing(wKSP)
+            startedEditing = True
             ApConfig.Editor.StartOperation()
             'get all fields required for processing the junction table
 
@@ -397,7 +399,7 @@ Public Class EdgeJunctionConnectivity
             End If
             ' Still editing here means the loop did not reach its own StopEditing(True), so the
             ' partial edits are discarded. The normal path has already saved and left the session.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If

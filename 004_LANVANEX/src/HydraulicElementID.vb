@@ -327,6 +327,7 @@ Public Class HydraulicElementID
         Dim relatedHydroJunctionID As Object = Nothing
         Dim relatedHydroEdgeID As Object = Nothing
         Dim mismatchFound As Boolean = False
+        Dim startedEditing As Boolean = False
 
         Try
             ' Only table layers are counted. A table layer named NULL (trimmed, any case) does not
@@ -380,6 +381,7 @@ Public Class HydraulicElementID
                 ' All feature and row stores below happen inside this single edit operation on the
                 ' point class's workspace.
                 ApConfig.Editor.StartEditing(pWorkspace)
+                startedEditing = True
                 ApConfig.Editor.StartOperation()
 
                 apField2 = apHydroElementPointLayer.Fields.GetApFieldByTagName("HYDROCODE")
@@ -648,7 +650,7 @@ Public Class HydraulicElementID
             ' Reaching here still in an edit session means the normal stop was skipped by an
             ' exception. The edits are then stopped without saving, so a failed run leaves no
             ' partial changes.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If

@@ -225,6 +225,7 @@ Public Class SnapJunctions
         Dim hydraulicTypeString As String
         Dim hydraulicTypeCodes() As String
         Dim hydraulicTypeList As ArrayList
+        Dim startedEditing As Boolean = False
 
         Try
 
@@ -292,6 +293,7 @@ Public Class SnapJunctions
             ' The edit session covers the junction workspace only. The boundary class is just
             ' read.
             ApConfig.Editor.StartEditing(ws)
+            startedEditing = True
             ApConfig.Editor.StartOperation()
 
             Dim selectionErrDescript As String
@@ -455,7 +457,7 @@ Public Class SnapJunctions
             ' This is reached while still editing only after an exception, or after the early
             ' exits that follow StartEditing. Those pending edits are discarded. The normal path
             ' has already saved and stopped.
-            If ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If
