@@ -287,6 +287,7 @@ exitSub:
     '===============================================================
     Public Function DSSExportPreparationWk(ByVal apLayers As ApFramework9.ApLayers, ByVal title As String) As Long
         Dim pStepProg As ESRI.ArcGIS.esriSystem.IStepProgressor = Nothing
+        Dim startedEditing As Boolean = False
         Try
             Dim pFeatCur As ESRI.ArcGIS.Geodatabase.IFeatureCursor = Nothing
             Dim pfeat As ESRI.ArcGIS.Geodatabase.IFeature
@@ -515,6 +516,7 @@ exitSub:
             m_utilsGen.Try2RegisterAsVersioned(pDS1, True)
 
             ApConfig.Editor.StartEditing(ptWksp)
+            startedEditing = True
 
 
             ' All catalog rows go into one edit operation. StopEditing(True) below saves them
@@ -646,7 +648,7 @@ exitSub:
             If Not ApConfig.Editor Is Nothing Then
                 ' The edit state is checked because failures before StartEditing also land here.
                 ' In that case there is no session to stop.
-                If ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
+                If startedEditing AndAlso ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
                     ApConfig.Editor.StopOperation("")
                     ApConfig.Editor.StopEditing(False)
                 End If

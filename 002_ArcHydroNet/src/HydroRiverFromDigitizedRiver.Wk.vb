@@ -21,9 +21,11 @@ Partial Public Class HydroRiverFromDigitizedRiver
         Dim pLineClass As IFeatureClass
         Dim sMsg As String
         Dim lCount As Long
+        Dim startedEditing As Boolean = False
         Try
             pLineClass = CType(oDrainLine.pLayer, IFeatureLayer).FeatureClass
             ApConfig.Editor.StartEditing(CType(pLineClass, ESRI.ArcGIS.Geodatabase.IDataset).Workspace)
+            startedEditing = True
             ApConfig.Editor.StartOperation()
             pInCursor = CType(oStream.pLayer, IFeatureLayer).FeatureClass.Search(Nothing, False)
             pOutCursor = pLineClass.Insert(True)
@@ -44,7 +46,7 @@ Partial Public Class HydroRiverFromDigitizedRiver
             If sMsg <> "" Then Return sMsg
             Return title & ": " & lCount & " drainage line(s) created in " & oDrainLine.Name & "."
         Catch ex As Exception
-            If ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If

@@ -229,6 +229,7 @@ Public Class SinkBurn
         Dim lakeCursor As IFeatureCursor
         Dim springCursor As IFeatureCursor
         Dim frmSink As frmSinkBurn = Nothing
+        Dim startedEditing As Boolean = False
         Try
             'First the raw DEM
             Dim pRasterLayer As IRasterLayer
@@ -427,6 +428,7 @@ Public Class SinkBurn
                     End If
                 End If
                 ApConfig.Editor.StartEditing(pWorkspace)
+                startedEditing = True
                 ApConfig.Editor.StartOperation()
 
                 Dim lakeFeature As IFeature
@@ -548,7 +550,7 @@ Public Class SinkBurn
         Catch ex As Exception
             ' Unsaved edits of the current batch are abandoned. Any batch already stopped at the
             ' 2500-feature mark remains saved.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If

@@ -221,6 +221,7 @@ Public Class StreamLinkHydroRiver
     End Sub
 
     Function StreamlinkHydroRiverWk(ByVal apLayers As ApFramework9.ApLayers, ByVal title As String) As String
+        Dim startedEditing As Boolean = False
 
         'Get input workspaces
         Dim lRasterLayer As ApFramework9.ApLayer
@@ -418,6 +419,7 @@ Public Class StreamLinkHydroRiver
             'Store HydroPoints into point feature class
             m_utilsGen.Try2RegisterAsVersioned(pDrainageLineDataset, True)
             ApConfig.Editor.StartEditing(pWorkspace)
+            startedEditing = True
             ApConfig.Editor.StartOperation()
             i = 0
             m_app.StatusBar.Message(0) = "Storing HydroRiver Points..."
@@ -499,7 +501,7 @@ Public Class StreamLinkHydroRiver
 
             ' On failure the open operation is ended and the session closed without saving, so
             ' only the batch in progress is lost.
-            If ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If

@@ -1384,11 +1384,6 @@ Public Class GenerateDepositionChart
                 Marshal.ReleaseComObject(cellCursor)
                 cellCursor = Nothing
             End If
-            ' Any open edit session is ended here without saving its edits.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
-                ApConfig.Editor.StopOperation("")
-                ApConfig.Editor.StopEditing(False)
-            End If
             If Not cmd Is Nothing Then
                 cmd = Nothing
             End If

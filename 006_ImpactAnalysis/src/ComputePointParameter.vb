@@ -163,6 +163,7 @@ Partial Public Class ComputePointParameter
 
         Dim resMessage As String
         Dim doTransform As Boolean
+        Dim startedEditing As Boolean = False
 
         Dim pFClass As IFeatureClass
         Dim pHucClass As IFeatureClass
@@ -378,6 +379,7 @@ ExitNextField:
 
             ' start editing
             ApConfig.Editor.StartEditing(pWorkspace)
+            startedEditing = True
 
             ApConfig.Editor.StartOperation()
             Dim lCounter As Long
@@ -546,7 +548,7 @@ ExitNextField:
 
             ' On failure only the edits since the last 1000-feature save are discarded, because
             ' StopEditing(False) cannot undo earlier saved batches.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If
