@@ -23,7 +23,8 @@ Public Class MenuSurfaceConnectivity
         ' If this ArcCatalog settings key does not exist for the current user, nothing is written.
         Dim pKey As Microsoft.Win32.RegistryKey = Registry.CurrentUser.OpenSubKey(pPremierKey, True)
         If Not pKey Is Nothing Then
-            pKey.CreateSubKey(pInstalledName)
+            Using sk As RegistryKey = pKey.CreateSubKey(pInstalledName)
+            End Using
             pKey.Close()
         End If
     End Sub

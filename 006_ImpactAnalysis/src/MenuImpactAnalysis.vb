@@ -71,12 +71,11 @@ Public Class MenuImpactAnalysis
 
         If Not topkey Is Nothing Then
             Dim keyName As String
-            ' This must give the same name Reg created. DeleteSubKey throws if that subkey is
-            ' absent.
+            ' This must give the same name Reg created. An absent subkey is ignored.
             keyName = regKey.Substring(regKey.LastIndexOf("\") + 1)
 
             'Remove the key with the toolbar name
-            topkey.DeleteSubKey(keyName)
+            topkey.DeleteSubKey(keyName, False)
             topkey.Close()
         End If
     End Sub
