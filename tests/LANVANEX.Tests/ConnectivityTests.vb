@@ -100,6 +100,31 @@ Public Class ConnectivityTests
     End Sub
 
     <Fact>
+    Public Sub ConnectHydroJunctions_ADrainConnRowWithoutItsFirstAreaMarksTheJunctionDone()
+        Dim s As New ArcMapSession
+        s.AddRasterLayer("FlowDirGrid", 10, 1, Function(r, c) 1)
+        Dim da As IFeatureClass = Layer(s, "DrainageArea", esriGeometryType.esriGeometryPolygon, "HYDROID:int", "JUNCTIONID:int")
+        AddFeature(da, Square(0, 0, 5), "HYDROID", 100, "JUNCTIONID", 2)
+        AddFeature(da, Square(5, 0, 5), "HYDROID", 200, "JUNCTIONID", 3)
+        Dim db As IFeatureClass = Layer(s, "DrainageBoundary", esriGeometryType.esriGeometryPolyline, "HYDROID:int")
+        AddFeature(db, LineThrough(5, 0, 5, 5), "HYDROID", 7)
+        Dim hj As IFeatureClass = Layer(s, "HydroJunction", esriGeometryType.esriGeometryPoint, "HYDROID:int", "HYDRAULIC_TYPE_DESC", "JUNCTION_PLACEMENT_DESC", "CONNECTDONE:int")
+        AddFeature(hj, Pt(5, 2), "HYDROID", 1, "HYDRAULIC_TYPE_DESC", "Inlet", "JUNCTION_PLACEMENT_DESC", "MAN")
+        Dim he As IFeatureClass = Layer(s, "HydroEdge", esriGeometryType.esriGeometryPolyline, "HYDROID:int", "DRAINID:int", "FLOWDIR:int", "EDGETYPE:int", "FTYPE", "ENABLED", "ISPREFERRED:int")
+        Layer(s, "BoundaryDrainageLine", esriGeometryType.esriGeometryPolyline, "DRAINID:int", "LINKID:int", "FTYPE")
+        Dim dc As ITable = s.AddTable("DrainConn", "FEATUREID:int", "FEATUREID1:int", "FEATUREID2:int", "CONNECTTYPE")
+        ArcMapSession.AddRow(dc, "FEATUREID", 7, "FEATUREID2", 200)
+
+        Dim texts As String = Click(s, New LANVANEX.ConnectHydroJunctions, {"FlowDirGrid", "DrainageArea", "DrainageBoundary", "HydroJunction", "HydroEdge", "BoundaryDrainageLine", "DrainConn"})
+
+        ' Nothing can be connected, but the run ends and the junction is done.
+        Assert.Contains("0 Bridge type HydroJunction(s)", texts)
+        Assert.Empty(Rows(CType(he, ITable), "HYDROID"))
+        Assert.Equal({"1"}, Rows(CType(hj, ITable), "CONNECTDONE").ToArray())
+        Assert.Equal({"7//200/"}, Rows(dc, "FEATUREID", "FEATUREID1", "FEATUREID2", "CONNECTTYPE").ToArray())
+    End Sub
+
+    <Fact>
     Public Sub EdgeJunctionConnectivity_LogsASecondJunctionAtAnEnd()
         Dim s As New ArcMapSession
         Dim hj As IFeatureClass = Layer(s, "HydroJunction", esriGeometryType.esriGeometryPoint, "HYDROID:int")

@@ -198,6 +198,27 @@ Public Class HydraulicElementIDTests
     End Sub
 
     <Fact>
+    Public Sub HydraulicElementID_AJunctionWithoutHydroIDLinksNothingAndTheRunGoesOn()
+        Dim s As ArcMapSession = HEPTests.HEPSession()
+        AddFeature(HEPTests.FeatureClass(s, "HydroJunction"), Pt(8, 8), "HYDROCODE", "J2")
+        Dim hep As IFeatureClass = HEPTests.FeatureClass(s, "HYDRAULIC_ELEMENT_POINT")
+        AddFeature(hep, Pt(1, 1), "HYDROCODE", "J1", "SUBELEMENT_INDEX_CNT", 1)
+        AddFeature(hep, Pt(8, 8), "HYDROCODE", "J2", "SUBELEMENT_INDEX_CNT", 1)
+        Dim pb As ITable = MapTable(s, "PIPE_BARREL")
+        pb.AddField(New Field With {.Name_2 = "JUNCTIONID", .Type_2 = esriFieldType.esriFieldTypeInteger})
+        pb.AddField(New Field With {.Name_2 = "HYDROEDGEID", .Type_2 = esriFieldType.esriFieldTypeInteger})
+        ArcMapSession.AddRow(pb, "HYDROID", 500, "HYDROCODE", "J1", "SUBELEMENT_INDEX_CNT", 1)
+        ArcMapSession.AddRow(pb, "HYDROID", 501, "HYDROCODE", "J2", "SUBELEMENT_INDEX_CNT", 1)
+
+        Dim texts As String = ConnectivityTests.Click(s, New LANVANEX.HydraulicElementID, {"HYDRAULIC_ELEMENT_POINT", "HydroJunction", "HydroEdge", "PIPE_BARREL"}, DialogDriver.Click("OK"))
+
+        ' The junction J2 has no HydroID: its subelement gets no junction, its point still its subelement ID.
+        Assert.Contains("SubElement IDs assigned to 2 Hydraulic Element Point(s)!", texts)
+        Assert.Equal({"500/J1/7/", "501/J2//"}, Rows(pb, "HYDROID", "HYDROCODE", "JUNCTIONID", "HYDROEDGEID").ToArray())
+        Assert.Equal({"500/7/", "501//"}, Rows(CType(hep, ITable), "SUBELEMENTID", "JUNCTIONID", "HYDROEDGEID").ToArray())
+    End Sub
+
+    <Fact>
     Public Sub HydraulicElementID_CancelledTableChoiceChangesNothing()
         Dim s As ArcMapSession = HEPTests.HEPSession()
         Dim hep As IFeatureClass = HEPTests.FeatureClass(s, "HYDRAULIC_ELEMENT_POINT")
