@@ -114,6 +114,35 @@ Public Class DisplayTests
     End Sub
 
     <Fact>
+    Public Sub DisplayDeposition_ChartsAnAreaWithoutDepositionAsAnEmptyPieWithItsTotals()
+        Dim area As IFeatureLayer = Nothing
+        Dim s As ArcMapSession = Session(area)
+        ' Area 2 holds a quarter of cell 4 (36 km2), where no source deposits.
+        Execute("DELETE FROM ModelResult WHERE CELL_ID = 4")
+        SelectFeatures(area, 2)
+        Dim cmd As New MiviBex.GenerateDepositionChart
+        cmd.OnCreate(s.App)
+        Dim driver As New DialogDriver(ChooseLayers(),
+            Sub(frm)
+                ArcMapSession.Control(Of RadioButton)(frm, "radContributors").Checked = True
+                Dim lb As ListBox = ArcMapSession.Control(Of ListBox)(frm, "lbContributors")
+                For i As Integer = 0 To lb.Items.Count - 1
+                    lb.SetSelected(i, True)
+                Next
+                ArcMapSession.Control(Of ComboBox)(frm, "cboBndSource").SelectedItem = "None"
+                ArcMapSession.Control(Of CheckBox)(frm, "chkChart").Checked = True
+                DialogDriver.Click("OK")(frm)
+            End Sub)
+        driver.Run(Sub() cmd.OnClick())
+
+        Dim chart As MiviBex.frmTeeChartPro3 = Application.OpenForms.OfType(Of MiviBex.frmTeeChartPro3)().Last()
+        Dim tChart As Steema.TeeChart.TChart = DialogDriver.AllControls(chart).OfType(Of Steema.TeeChart.TChart)().First()
+        chart.Close()
+        Assert.Empty(tChart.Series(0).LegendItems)
+        Assert.Equal("Total mercury = 0.0 g. Total Area  = 36.00 Sq km.", tChart.SubHeader.Text)
+    End Sub
+
+    <Fact>
     Public Sub DisplayDeposition_AsksForIntersectStudyAreaFirst_AndForASelection()
         ResetDatabase()
         Dim s As New ArcMapSession
