@@ -17,8 +17,8 @@ Public Class TraceTests
     ''' <summary>The impact points, the network's catalog unit polygon 0101 over them, and the
     ''' network's flowline workspace nets/0101/0101.gdb: Mill Creek from (0, 200) and Fox Run from
     ''' (200, 200) meet at (100, 100), Mill Creek goes on down x = 100 through (100, 0) to (100, -100), each
-    ''' line digitized downstream.</summary>
-    Private Shared Function Build(ByVal s As ArcMapSession) As IFeatureLayer
+    ''' line digitized downstream; with bShortOutlet, a line of length 10 goes on below the last one.</summary>
+    Private Shared Function Build(ByVal s As ArcMapSession, Optional ByVal bShortOutlet As Boolean = False) As IFeatureLayer
         Dim pts As IFeatureLayer = AddLayer(s, "ImpactPoint", esriGeometryType.esriGeometryPoint, "NAME", "HYDROID:int")
         AddFeature(pts, Pt(5, 50), "NAME", "P1", "HYDROID", 7)
         AddFeature(pts, Pt(5, 150), "NAME", "P2", "HYDROID", 8)
@@ -43,6 +43,7 @@ Public Class TraceTests
         Features.AddFeature(fc, LineThrough(0, 200, 0, 100), "REACHCODE", "01010001000002", "GNIS_NAME", "Mill Creek", "COMID", 102)
         Features.AddFeature(fc, LineThrough(0, 100, 0, 0), "REACHCODE", "01010001000003", "GNIS_NAME", "Mill Creek", "COMID", 103)
         Features.AddFeature(fc, LineThrough(0, 0, 0, -100), "REACHCODE", "01010001000004", "GNIS_NAME", "Mill Creek", "COMID", 104)
+        If bShortOutlet Then Features.AddFeature(fc, LineThrough(0, -100, 0, -110), "REACHCODE", "01010001000005", "GNIS_NAME", "Mill Creek", "COMID", 105)
         CType(ws, MemWorkspace).CreateGeometricNetwork("HYDRO_NET", {fc})
 
         SetConfig(Dataset & "/ApFunction[@TagName='GlobalPointDelineation']/DataPath", data)
@@ -156,6 +157,21 @@ Public Class TraceTests
         Assert.Contains("The Spatial Analyst licence is not available", driver.Texts(2))
         Assert.Equal({7, 8, 9}, Values(Layer(s, "ImpactTrace"), "IMPACTID").Select(Function(v) CInt(v)))
         Assert.Equal("Generate Impact Trace: Generate Impact Trace successfully completed", driver.Texts(3))
+    End Sub
+
+    <Fact>
+    Public Sub GenerateImpactTrace_BesideAShortLineInsideTheSearchCircle_StartsOnThatLine()
+        Dim s As New ArcMapSession
+        Dim pts As IFeatureLayer = Build(s, True)
+        AddFeature(pts, Pt(3, -105), "NAME", "P4", "HYDROID", 10)
+        SelectWhere(pts, "NAME = 'P4'")
+
+        Dim driver As DialogDriver = RunGenerate(s)
+
+        ' The point lies 3 from the last line, which lies wholly inside the search circle, and
+        ' about 6 from the line above it: its trace starts on the last line.
+        Assert.Contains("Generate Impact Trace: Generate Impact Trace successfully completed", driver.Texts)
+        Assert.Equal({"0|", "1|105", "2|104", "3|103", "4|102", "5|101"}, Rows(Table(s, "TracePathDetails"), "SEQUENCEID", "COMID"))
     End Sub
 
     <Fact>
