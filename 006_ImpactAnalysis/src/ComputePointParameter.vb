@@ -429,8 +429,10 @@ ExitNextField:
                         ' A file geodatabase folder <id>\<id>.gdb is preferred, with <id>\<id>.mdb
                         ' as the fallback. For example, a data path "D:\cu\" and id "X" give
                         ' "D:\cu\X\X.gdb".
-                        sDataPath = sHucPath & "\" & sHucID & ".gdb"
-                        If Not IO.Directory.Exists(sDataPath) Then sDataPath = sHucPath & "\" & sHucID & ".mdb"
+                        If sHucID <> "" Then
+                            sDataPath = sHucPath & "\" & sHucID & ".gdb"
+                            If Not IO.Directory.Exists(sDataPath) Then sDataPath = sHucPath & "\" & sHucID & ".mdb"
+                        End If
                         ' A missing dataset only raises a warning, and processing of the feature
                         ' continues.
                         If Not IO.File.Exists(sDataPath) And Not IO.Directory.Exists(sDataPath) Then MsgBox("sDataPathLocalV = " & sDataPath & " does not exist.")
@@ -462,6 +464,9 @@ ExitNextField:
                 ' Results come back through the Value of each field in cApFields, which is read in
                 ' the loop below.
                 sValue = ExtParametersByPoint(ApConfig.apProgMgr, cApFields, sMessage, pWshParamsOut, pSupportingData)
+                If Not CBool(sValue) Then
+                    Throw New Exception("Could not compute the parameters for feature " & pFeature.OID & ".")
+                End If
 
                 For Each pApField In cApFields
                     ' The field index is looked up by name once and then reused for every later
