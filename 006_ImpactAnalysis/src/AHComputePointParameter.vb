@@ -127,12 +127,14 @@ Partial Public Class AHComputePointParameter
             frmParams.ShowDialog()
             If frmParams Is Nothing Then Exit Sub
             If frmParams.bCancel Then
+                frmParams.Dispose()
                 frmParams = Nothing
                 Exit Sub
             End If
             ' The fields returned by the form replace the configured ones. Their Required flags
             ' decide which parameters are computed.
             m_paramApFields = frmParams.cApFields
+            frmParams.Dispose()
             ComputePointParamsWp(0)
         Catch ex As Exception
             If StrComp(ex.Message, 20000, CompareMethod.Text) <> 0 Then MsgBox(ex.Message, MsgBoxStyle.Information, m_caption)

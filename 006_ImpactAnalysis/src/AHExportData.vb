@@ -136,6 +136,7 @@ Public Class AHExportData
                 If frmExportData Is Nothing Then Exit Sub
 
                 If frmExportData.bCancel Then
+                    frmExportData.Dispose()
                     frmExportData = Nothing
                     Exit Sub
                 End If
@@ -143,6 +144,7 @@ Public Class AHExportData
                 ' The selected tag is placed inside a single-quoted XPath predicate, so export
                 ' TagNames must not contain an apostrophe.
                 m_activeexportnode = frmExportData.cboExportType.SelectedItem
+                frmExportData.Dispose()
                 Dim layersNode As IXMLDOMNode
                 layersNode = ApConfig.apProgMgr.GetFunctionParamNode( _
                    ApConfig.configNodeName, "ExportData", "ApExports/ApExport[@TagName='" & m_activeexportnode & "']/ApLayers", "")
@@ -407,7 +409,7 @@ Public Class AHExportData
 
             If frmExportData Is Nothing Then Exit Function
 
-            If frmExportData.bCancel Then Exit Function
+            If frmExportData.bCancel Then frmExportData.Dispose() : Exit Function
 
             dirExportData = frmExportData.txtOutputPath.Text
             ' The folder is saved before the export runs, so it is remembered even when the export
@@ -420,6 +422,7 @@ Public Class AHExportData
 
             Dim intExportType As Integer
             intExportType = frmExportData.cboExportType.SelectedIndex
+            frmExportData.Dispose()
             ApConfig.apProgMgr.SetFunctionParam(ApConfig.configNodeName, "ExportData", "OutputType", CStr(intExportType), "")
 
             pDataset = pFeatClass
