@@ -1984,7 +1984,7 @@ Partial Public Class ApConfig
     ''' target, it is returned untouched. dParams keys: TRNFIELDS (renames), SPATIALREF, TONAME,
     ''' FDNAME, CONFIGKEYWORD. Returns Nothing on any error.
     ''' </summary>
-    Public Shared Function CopyFeatureClass(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByVal bExist As Boolean, _
+    Public Shared Function CopyFeatureClass(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByRef bExist As Boolean, _
                         ByVal dParams As dCollection, ByVal cExcludedFields As ApFields, Optional ByVal pSpRefIn As ISpatialReference = Nothing) As IFeatureClass
 
         Try
@@ -2086,7 +2086,7 @@ Partial Public Class ApConfig
         End Try
     End Function 'CopyFeatureClass
 
-    Public Shared Function CopyFeatureClassRoot(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByVal bExist As Boolean, _
+    Public Shared Function CopyFeatureClassRoot(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByRef bExist As Boolean, _
                         ByVal dParams As dCollection, ByVal cExcludedFields As ApFields, Optional ByVal pSpRefIn As ISpatialReference = Nothing) As IFeatureClass
         '---------------------------------------------------------------------------
         'Inputs: 

@@ -14,7 +14,7 @@ Partial Public Class ApConfigImpact
     ''' TRNFIELDS, excluded fields are dropped, and names are cut to 10 characters. Every
     ''' exception is swallowed, so the caller receives Nothing or whatever table was opened.
     ''' </summary>
-    Public Shared Function CopyTable2ShapeFileWks(ByVal pTable As ITable, ByVal pWorkspace As IWorkspace, ByVal bExist As Boolean, ByRef htFieldNames As Hashtable, ByVal dParams As dCollection, ByVal cExcludedFields As ApFields, Optional ByVal tablename As String = "", Optional ByVal nameprefix As String = "", Optional ByVal namesuffix As String = "") As ITable
+    Public Shared Function CopyTable2ShapeFileWks(ByVal pTable As ITable, ByVal pWorkspace As IWorkspace, ByRef bExist As Boolean, ByRef htFieldNames As Hashtable, ByVal dParams As dCollection, ByVal cExcludedFields As ApFields, Optional ByVal tablename As String = "", Optional ByVal nameprefix As String = "", Optional ByVal namesuffix As String = "") As ITable
 
         Dim pTo As ITable
         Try
@@ -68,7 +68,7 @@ Partial Public Class ApConfigImpact
                         lIndex = pFieldsClone.FindField(oTrn.FromField)
                         ' FindField returns -1 for a name that is not there, so such mappings
                         ' are skipped.
-                        If lIndex > 0 Then
+                        If lIndex >= 0 Then
                             eField = pFieldsClone.Field(lIndex)
                             If Not oTrn.FromField = oTrn.ToField Then
                                 eFieldEdit = CType(eField, IFieldEdit)
@@ -144,7 +144,7 @@ Partial Public Class ApConfigImpact
     ''' with excluded fields dropped, or returns the table that already has the target name.
     ''' Errors are shown in a message box and Nothing is returned if creation fails.
     ''' </summary>
-    Public Shared Function CopyTableRoot(ByVal pTable As ITable, ByVal pWorkspace As IWorkspace, ByVal bExist As Boolean, ByVal dParams As dCollection, ByVal cExcludedFields As ApFields, Optional ByVal tablename As String = "") As ITable
+    Public Shared Function CopyTableRoot(ByVal pTable As ITable, ByVal pWorkspace As IWorkspace, ByRef bExist As Boolean, ByVal dParams As dCollection, ByVal cExcludedFields As ApFields, Optional ByVal tablename As String = "") As ITable
 
         Dim pTo As ITable
         Try
@@ -183,7 +183,7 @@ Partial Public Class ApConfigImpact
                 If Not cTrnFields Is Nothing Then
                     For Each oTrn As ApFramework9.TrnField In cTrnFields
                         lIndex = pFieldsClone.FindField(oTrn.FromField)
-                        If lIndex > 0 Then
+                        If lIndex >= 0 Then
                             eField = pFieldsClone.Field(lIndex)
                             If Not oTrn.FromField = oTrn.ToField Then
                                 eFieldEdit = CType(eField, IFieldEdit)
@@ -233,7 +233,7 @@ Partial Public Class ApConfigImpact
     ''' fields dropped, and optionally sets a new spatial reference. If a feature class with the
     ''' target name exists, it is returned instead. Errors are shown in a message box.
     ''' </summary>
-    Public Overloads Shared Function CopyFeatureClassRoot(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByVal bExist As Boolean, ByVal dParams As dCollection, ByVal cExcludedFields As ApFields, Optional ByVal pSpRefIn As ISpatialReference = Nothing, Optional ByVal OutputSpatialRef As ISpatialReference = Nothing) As IFeatureClass
+    Public Overloads Shared Function CopyFeatureClassRoot(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByRef bExist As Boolean, ByVal dParams As dCollection, ByVal cExcludedFields As ApFields, Optional ByVal pSpRefIn As ISpatialReference = Nothing, Optional ByVal OutputSpatialRef As ISpatialReference = Nothing) As IFeatureClass
 
         Dim pTo As IFeatureClass
         Try
@@ -277,7 +277,7 @@ Partial Public Class ApConfigImpact
                         lIndex = pFieldsClone.FindField(oTrn.FromField)
                         ' A TRNFIELDS entry could rename the shape field. That name is
                         ' restored below only when OutputSpatialRef is given.
-                        If lIndex > 0 Then
+                        If lIndex >= 0 Then
                             eField = pFieldsClone.Field(lIndex)
                             If Not oTrn.FromField = oTrn.ToField Then
                                 eFieldEdit = CType(eField, IFieldEdit)
