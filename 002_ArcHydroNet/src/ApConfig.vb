@@ -2021,7 +2021,7 @@ Partial Public Class ApConfig
                 If pTrnFields IsNot Nothing Then
                     For Each trnF In pTrnFields
                         nIndex = pFields.FindField(trnF.FromField)
-                        If nIndex > 0 Then
+                        If nIndex >= 0 Then
                             pField = pFields.Field(nIndex)
                             If trnF.FromField <> trnF.ToField Then
                                 pFieldEdit = pField
@@ -2130,7 +2130,7 @@ Partial Public Class ApConfig
                 If pTrnFields IsNot Nothing Then
                     For Each trnF In pTrnFields
                         nIndex = pFields.FindField(trnF.FromField)
-                        If nIndex > 0 Then
+                        If nIndex >= 0 Then
                             pField = pFields.Field(nIndex)
                             If trnF.FromField <> trnF.ToField Then
                                 pFieldEdit = pField
