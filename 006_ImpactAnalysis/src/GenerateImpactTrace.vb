@@ -503,6 +503,7 @@ Public Class GenerateImpactTrace
         Dim SelectFalg As Boolean
         Dim pPointSet As ISelectionSet
         Dim CUDist As Double
+        Dim bStartedEditing As Boolean = False
 
         Try
 
@@ -732,6 +733,7 @@ Public Class GenerateImpactTrace
                 ' the loop body. If an error occurs, only the current point's edits are discarded;
                 ' earlier points stay saved.
                 ApConfig.Editor.StartEditing(pWS)
+                bStartedEditing = True
                 ApConfig.Editor.StartOperation()
                 If IsNumeric(UID) Then
                     ImpactPointTable = DirectCast(rFC, ITable)
@@ -1000,7 +1002,7 @@ Public Class GenerateImpactTrace
         Catch ex As Exception
             ' The open edit is abandoned without saving. The exception is rethrown, so the caller
             ' receives it and never sees the 20003 return value.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If bStartedEditing AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If

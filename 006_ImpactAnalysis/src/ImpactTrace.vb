@@ -385,7 +385,7 @@ Public Class ImpactTrace
 
         Dim tracePathDetailTable As ITable
         Dim tracePathTable As ITable
-
+        Dim bStartedEditing As Boolean = False
 
 
         Try
@@ -477,6 +477,7 @@ Public Class ImpactTrace
             ' Every insert below runs in one edit operation on the ImpactTrace workspace. It is
             ' saved only at the end and discarded in the Catch.
             ApConfig.Editor.StartEditing(docWSpace)
+            bStartedEditing = True
             ApConfig.Editor.StartOperation()
 
             '' create impact trace lines.
@@ -762,9 +763,9 @@ Public Class ImpactTrace
             Exit Function
 
         Catch ex As Exception
-            ' The edit is rolled back only when a session is open, because a failure before
-            ' StartEditing has nothing to stop.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            ' The edit is rolled back only when this function opened the session: a failure
+            ' before StartEditing, or a session the user already had open, is left alone.
+            If bStartedEditing AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If
