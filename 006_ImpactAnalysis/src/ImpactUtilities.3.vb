@@ -504,9 +504,8 @@ Partial Public Class ImpactUtilities
 
             Dim iFld1 As Integer = SourceTable.FindField(SourceField1)
             Dim iFld2 As Integer = SourceTable.FindField(SourceField2)
-            ' FindField returns -1 for a missing field, and requiring > 0 also treats a field at
-            ' position 0 as unusable.
-            If Not (iFld1 > 0 And iFld2 > 0) Then Exit Sub
+            ' FindField returns -1 for a missing field.
+            If Not (iFld1 > -1 And iFld2 > -1) Then Exit Sub
 
             Dim sVal As String
             pCursor = SourceTable.Search(Nothing, False)
