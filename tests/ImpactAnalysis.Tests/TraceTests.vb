@@ -17,8 +17,9 @@ Public Class TraceTests
     ''' <summary>The impact points, the network's catalog unit polygon 0101 over them, and the
     ''' network's flowline workspace nets/0101/0101.gdb: Mill Creek from (0, 200) and Fox Run from
     ''' (200, 200) meet at (100, 100), Mill Creek goes on down x = 100 through (100, 0) to (100, -100), each
-    ''' line digitized downstream; with bShortOutlet, a line of length 10 goes on below the last one.</summary>
-    Private Shared Function Build(ByVal s As ArcMapSession, Optional ByVal bShortOutlet As Boolean = False) As IFeatureLayer
+    ''' line digitized downstream; with bShortOutlet, a line of length 10 goes on below the last one;
+    ''' with bTributary, Fox Run from (100, 200) joins it at (0, 100).</summary>
+    Private Shared Function Build(ByVal s As ArcMapSession, Optional ByVal bShortOutlet As Boolean = False, Optional ByVal bTributary As Boolean = False) As IFeatureLayer
         Dim pts As IFeatureLayer = AddLayer(s, "ImpactPoint", esriGeometryType.esriGeometryPoint, "NAME", "HYDROID:int")
         AddFeature(pts, Pt(5, 50), "NAME", "P1", "HYDROID", 7)
         AddFeature(pts, Pt(5, 150), "NAME", "P2", "HYDROID", 8)
@@ -44,6 +45,7 @@ Public Class TraceTests
         Features.AddFeature(fc, LineThrough(0, 100, 0, 0), "REACHCODE", "01010001000003", "GNIS_NAME", "Mill Creek", "COMID", 103)
         Features.AddFeature(fc, LineThrough(0, 0, 0, -100), "REACHCODE", "01010001000004", "GNIS_NAME", "Mill Creek", "COMID", 104)
         If bShortOutlet Then Features.AddFeature(fc, LineThrough(0, -100, 0, -110), "REACHCODE", "01010001000005", "GNIS_NAME", "Mill Creek", "COMID", 105)
+        If bTributary Then Features.AddFeature(fc, LineThrough(100, 200, 0, 100), "REACHCODE", "01010001000005", "GNIS_NAME", "Fox Run", "COMID", 105)
         CType(ws, MemWorkspace).CreateGeometricNetwork("HYDRO_NET", {fc})
 
         SetConfig(Dataset & "/ApFunction[@TagName='GlobalPointDelineation']/DataPath", data)
@@ -139,6 +141,45 @@ Public Class TraceTests
     End Sub
 
     <Fact>
+    Public Sub GenerateImpactTrace_Again_DeletesThePathRowsOfTheOldTrace()
+        Dim s As New ArcMapSession
+        Build(s)
+        SetConfig("FrameworkConfig/ArcHydroTools/ProgParams/VectorLocation", Path.Combine(s.Folder, "out.gdb") & Path.DirectorySeparatorChar)
+        RunGenerate(s)
+        ' An earlier trace of P1 with its HydroID 50, and its path rows (FEATUREID 50).
+        Features.AddFeature(CType(Layer(s, "ImpactTrace"), IFeatureClass), LineThrough(0, 50, 0, 0), "HYDROID", 50, "IMPACTID", 7)
+        ArcMapSession.AddRow(Table(s, "TracePath"), "FEATUREID", 50, "SEQUENCEID", 0, "GNIS_NAME", "Mill Creek")
+        ArcMapSession.AddRow(Table(s, "TracePathDetails"), "FEATUREID", 50, "SEQUENCEID", 0, "COMID", 103)
+
+        RunGenerate(s)
+
+        ' The rerun replaces P1's traces, and the path rows of the old trace go with it.
+        Assert.Equal({7, 8}, Values(Layer(s, "ImpactTrace"), "IMPACTID").Select(Function(v) CInt(v)))
+        Assert.DoesNotContain(50, Values(Table(s, "TracePath"), "FEATUREID").Where(Function(v) Not IsDBNull(v)).Select(Function(v) CInt(v)))
+        Assert.DoesNotContain(50, Values(Table(s, "TracePathDetails"), "FEATUREID").Where(Function(v) Not IsDBNull(v)).Select(Function(v) CInt(v)))
+    End Sub
+
+    <Fact>
+    Public Sub GenerateImpactTrace_AgainFailingBelowAConfluence_KeepsTheOldTrace()
+        Dim s As New ArcMapSession
+        ' Fox Run joins Mill Creek at (0, 100), above P1's line.
+        Dim pts As IFeatureLayer = Build(s, bTributary:=True)
+        SetConfig("FrameworkConfig/ArcHydroTools/ProgParams/VectorLocation", Path.Combine(s.Folder, "out.gdb") & Path.DirectorySeparatorChar)
+        SelectWhere(pts, "HYDROID = 8")
+        RunGenerate(s)
+        ' P1's earlier trace.
+        Features.AddFeature(CType(Layer(s, "ImpactTrace"), IFeatureClass), LineThrough(0, 50, 0, 0), "IMPACTID", 7)
+
+        SelectWhere(pts, "HYDROID = 7")
+        Dim driver As DialogDriver = RunGenerate(s)
+
+        ' Below the confluence the new trace fails; its edits are abandoned, and P1 keeps its
+        ' earlier trace.
+        Assert.Contains(driver.Texts, Function(t) t.Contains("System.IndexOutOfRangeException"))
+        Assert.Equal({7, 8}, Values(Layer(s, "ImpactTrace"), "IMPACTID").Select(Function(v) CInt(v)).OrderBy(Function(v) v))
+    End Sub
+
+    <Fact>
     Public Sub GenerateImpactTrace_AwayFromTheNetwork_EndsAtTheSpatialAnalystLicence()
         Dim s As New ArcMapSession
         Dim pts As IFeatureLayer = Build(s)
@@ -162,7 +203,7 @@ Public Class TraceTests
     <Fact>
     Public Sub GenerateImpactTrace_BesideAShortLineInsideTheSearchCircle_StartsOnThatLine()
         Dim s As New ArcMapSession
-        Dim pts As IFeatureLayer = Build(s, True)
+        Dim pts As IFeatureLayer = Build(s, bShortOutlet:=True)
         AddFeature(pts, Pt(3, -105), "NAME", "P4", "HYDROID", 10)
         SelectWhere(pts, "NAME = 'P4'")
 
