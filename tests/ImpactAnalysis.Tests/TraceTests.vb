@@ -247,4 +247,44 @@ Public Class TraceTests
         Assert.Equal({"0|Mill Creek|0|0", "1|Mill Creek|50|50", "2|Unnamed stream|100|150"},
                      Rows(Table(s, "TracePath"), "SEQUENCEID", "GNIS_NAME", "DISTANCE", "CUMDIST"))
     End Sub
+
+    <Fact>
+    Public Sub ImpactTrace_AppendsThePathOfTheNextCatalogUnit()
+        Dim s As New ArcMapSession
+        Build(s)
+        ' The unit's trace layer holds the traced lines (HydroID 900), and CUTracePath that
+        ' trace's path row; its fields lie in another order than TracePath's.
+        Dim cut As IFeatureLayer = AddLayer(s, "CUImpactTrace", esriGeometryType.esriGeometryPolyline, "HYDROID:int", "COMID:int")
+        For comid As Integer = 101 To 104
+            AddFeature(cut, LineThrough(0, 0, 0, 1), "HYDROID", 900, "COMID", comid)
+        Next
+        ArcMapSession.AddRow(s.AddTable("CUTracePath", "GNIS_NAME", "DISTANCE:double", "CUMDIST:double", "FEATUREID:int", "SEQUENCEID:int"),
+                             "GNIS_NAME", "Big River", "DISTANCE", 1000.0, "CUMDIST", 1000.0, "FEATUREID", 900, "SEQUENCEID", 1)
+        Dim tool As New ImpactAnalysis.ImpactTrace
+        tool.OnCreate(s.App)
+        Dim driver As New DialogDriver(
+            Sub(frm)
+                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput1").SelectedItem = "NetworkPoly"
+                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput2").SelectedItem = "CUPolygon"
+                DialogDriver.Click("OK")(frm)
+            End Sub)
+        driver.Run(Sub() tool.OnClick())
+        Dim dt As ESRI.ArcGIS.Display.IDisplayTransformation = CType(s.Map, IActiveView).ScreenDisplay.DisplayTransformation
+        Dim env As New Envelope
+        env.PutCoords(-200, -100, 200, 300)
+        dt.VisibleBounds = env
+        dt.DeviceFrame = New ESRI.ArcGIS.esriSystem.tagRECT With {.left = 0, .top = 0, .right = 400, .bottom = 400}
+        Dim x, y As Integer
+        dt.FromMapPoint(Pt(5, 150), x, y)
+        Dim driver2 As New DialogDriver(DialogDriver.Click("OK"), DialogDriver.Click("OK"))
+        driver2.Run(Sub()
+                        tool.OnMouseDown(1, 0, x, y)
+                        tool.OnMouseUp(1, 0, x, y)
+                    End Sub)
+
+        ' The unit's path row follows the point's own rows, its CUMDIST added to theirs.
+        Assert.Equal({"Impact Trace: Impact Trace successfully completed"}, driver2.Texts)
+        Assert.Equal({"0|Mill Creek|0|0", "1|Mill Creek|50|50", "2|Unnamed stream|100|150", "3|Big River|1000|1150"},
+                     Rows(Table(s, "TracePath"), "SEQUENCEID", "GNIS_NAME", "DISTANCE", "CUMDIST"))
+    End Sub
 End Class
