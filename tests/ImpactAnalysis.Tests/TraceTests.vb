@@ -102,6 +102,34 @@ Public Class TraceTests
         Return driver
     End Function
 
+    ''' <summary>Impact Trace: the layer dialog (network and unit polygons), then a left click at the
+    ''' point, its messages answered OK; beforeClick runs between the two.</summary>
+    Private Shared Function RunImpactTrace(ByVal s As ArcMapSession, ByVal pt As IPoint, Optional ByVal beforeClick As Action = Nothing) As DialogDriver
+        Dim tool As New ImpactAnalysis.ImpactTrace
+        tool.OnCreate(s.App)
+        Dim driver As New DialogDriver(
+            Sub(frm)
+                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput1").SelectedItem = "NetworkPoly"
+                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput2").SelectedItem = "CUPolygon"
+                DialogDriver.Click("OK")(frm)
+            End Sub)
+        driver.Run(Sub() tool.OnClick())
+        If beforeClick IsNot Nothing Then beforeClick()
+        Dim dt As ESRI.ArcGIS.Display.IDisplayTransformation = CType(s.Map, IActiveView).ScreenDisplay.DisplayTransformation
+        Dim env As New Envelope
+        env.PutCoords(-200, -100, 200, 300)
+        dt.VisibleBounds = env
+        dt.DeviceFrame = New ESRI.ArcGIS.esriSystem.tagRECT With {.left = 0, .top = 0, .right = 400, .bottom = 400}
+        Dim x, y As Integer
+        dt.FromMapPoint(pt, x, y)
+        Dim driver2 As New DialogDriver(DialogDriver.Click("OK"), DialogDriver.Click("OK"))
+        driver2.Run(Sub()
+                        tool.OnMouseDown(1, 0, x, y)
+                        tool.OnMouseUp(1, 0, x, y)
+                    End Sub)
+        Return driver2
+    End Function
+
     <Fact>
     Public Sub GenerateImpactTrace_TracesEachPointUpTheNetwork()
         Dim s As New ArcMapSession
@@ -260,31 +288,35 @@ Public Class TraceTests
         Next
         ArcMapSession.AddRow(s.AddTable("CUTracePath", "GNIS_NAME", "DISTANCE:double", "CUMDIST:double", "FEATUREID:int", "SEQUENCEID:int"),
                              "GNIS_NAME", "Big River", "DISTANCE", 1000.0, "CUMDIST", 1000.0, "FEATUREID", 900, "SEQUENCEID", 1)
-        Dim tool As New ImpactAnalysis.ImpactTrace
-        tool.OnCreate(s.App)
-        Dim driver As New DialogDriver(
-            Sub(frm)
-                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput1").SelectedItem = "NetworkPoly"
-                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput2").SelectedItem = "CUPolygon"
-                DialogDriver.Click("OK")(frm)
-            End Sub)
-        driver.Run(Sub() tool.OnClick())
-        Dim dt As ESRI.ArcGIS.Display.IDisplayTransformation = CType(s.Map, IActiveView).ScreenDisplay.DisplayTransformation
-        Dim env As New Envelope
-        env.PutCoords(-200, -100, 200, 300)
-        dt.VisibleBounds = env
-        dt.DeviceFrame = New ESRI.ArcGIS.esriSystem.tagRECT With {.left = 0, .top = 0, .right = 400, .bottom = 400}
-        Dim x, y As Integer
-        dt.FromMapPoint(Pt(5, 150), x, y)
-        Dim driver2 As New DialogDriver(DialogDriver.Click("OK"), DialogDriver.Click("OK"))
-        driver2.Run(Sub()
-                        tool.OnMouseDown(1, 0, x, y)
-                        tool.OnMouseUp(1, 0, x, y)
-                    End Sub)
+        Dim driver As DialogDriver = RunImpactTrace(s, Pt(5, 150))
 
         ' The unit's path row follows the point's own rows, its CUMDIST added to theirs.
-        Assert.Equal({"Impact Trace: Impact Trace successfully completed"}, driver2.Texts)
+        Assert.Equal({"Impact Trace: Impact Trace successfully completed"}, driver.Texts)
         Assert.Equal({"0|Mill Creek|0|0", "1|Mill Creek|50|50", "2|Unnamed stream|100|150", "3|Big River|1000|1150"},
                      Rows(Table(s, "TracePath"), "SEQUENCEID", "GNIS_NAME", "DISTANCE", "CUMDIST"))
+    End Sub
+
+    <Fact>
+    Public Sub ImpactTrace_WhileTheUserEdits_LeavesTheUsersEditSession()
+        Dim s As New ArcMapSession
+        Dim pts As IFeatureLayer = Build(s)
+        Dim ed As ESRI.ArcGIS.Editor.IEditor = ArcHydroNet.ApConfig.Editor
+        Dim iName As Integer = pts.FeatureClass.FindField("NAME")
+
+        ' With the tool active, the user starts editing the points and changes a name.
+        Dim driver As DialogDriver = RunImpactTrace(s, Pt(5, 150),
+            Sub()
+                ed.StartEditing(CType(s.Workspace, IWorkspace))
+                ed.StartOperation()
+                Dim p As IFeature = pts.FeatureClass.GetFeature(1)
+                p.Value(iName) = "P1 moved"
+                p.Store()
+            End Sub)
+
+        ' The trace can't start its own session and reports the error; the user's session and
+        ' unsaved edit stay.
+        Assert.Contains(driver.Texts, Function(t) t.Contains("An edit session is already open."))
+        Assert.Equal(ESRI.ArcGIS.Editor.esriEditState.esriStateEditing, ed.EditState)
+        Assert.Equal("P1 moved", pts.FeatureClass.GetFeature(1).Value(iName))
     End Sub
 End Class
