@@ -838,7 +838,7 @@ Public Class ApFunctions
     ''' point in range, the input point itself is returned. Errors show a message box and return
     ''' Nothing.
     ''' </summary>
-    Public Shared Function SnapToGrid(ByVal pInputPoint As IPoint, ByVal pGridGeo As IGeoDataset, ByVal dSnapDistance As Double, ByVal iOnRiver As Integer) As IPoint
+    Public Shared Function SnapToGrid(ByVal pInputPoint As IPoint, ByVal pGridGeo As IGeoDataset, ByVal dSnapDistance As Double, ByRef iOnRiver As Integer) As IPoint
         Dim pConvOp As IConversionOp
         Dim pStrTable As IFeatureClass
         Dim pDs As IDataset
