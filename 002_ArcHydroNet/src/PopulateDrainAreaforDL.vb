@@ -231,6 +231,7 @@ Public Class PopulateDrainAreaforDL
         ' msgReturn.
         Dim gp As IGeoProcessor = New GeoProcessorClass()
         Dim tempLayer As String = ""
+        Dim bAddOutputsToMap As Boolean = gp.AddOutputsToMap
 
         Try
             Dim trackCancel As ITrackCancel
@@ -461,6 +462,7 @@ Public Class PopulateDrainAreaforDL
                 Catch ex As Exception
                 End Try
             End If
+            gp.AddOutputsToMap = bAddOutputsToMap
             m_activeview.Refresh()
         End Try
     End Function
