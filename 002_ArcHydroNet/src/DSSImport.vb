@@ -663,6 +663,9 @@ Imports ApFramework9
             If Not pStepProgressor Is Nothing Then
                 pStepProgressor.Hide()
             End If
+            If Not pFrmDSSImport Is Nothing Then
+                pFrmDSSImport.Dispose()
+            End If
 
             If Not m_activeview Is Nothing Then
                 m_activeview.Refresh()
