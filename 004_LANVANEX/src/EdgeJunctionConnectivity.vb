@@ -294,7 +294,7 @@ Public Class EdgeJunctionConnectivity
             ratingsPathName = Path.GetTempPath
             dtString = ApConfigG.getDateTimeAsString(Date.Now, True, 0, 0, 0, 0, 0, 0, 0)
             logFileName = ratingsPathName + "EdgeJnConnectivity" + dtString + ".log"
-            logFileStream = New FileStream(logFileName, FileMode.OpenOrCreate, FileAccess.Write)
+            logFileStream = New FileStream(logFileName, FileMode.Create, FileAccess.Write)
             streamWriter = New StreamWriter(logFileStream)
             streamWriter.WriteLine("Edge Junction Connectivity")
             streamWriter.WriteLine("File Creation Date: " & Date.Now.Date())

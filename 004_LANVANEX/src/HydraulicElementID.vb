@@ -405,7 +405,7 @@ Public Class HydraulicElementID
                 ' The time string in the name gives each run its own log file in the user's temp
                 ' folder.
                 tmpFile = tmpFile + "HydraulicElementID" + userID + ".log"
-                fs = New FileStream(tmpFile, FileMode.OpenOrCreate, FileAccess.Write)
+                fs = New FileStream(tmpFile, FileMode.Create, FileAccess.Write)
                 sw = New StreamWriter(fs)
                 sw.WriteLine("Hydraulic Element IDs")
                 sw.WriteLine("File Creation Date: " & Date.Now.Date)
