@@ -25,7 +25,7 @@ Public Class MenuDeposition
         If (subKey IsNot Nothing) Then
             ' If the subkey already exists, CreateSubKey just opens it, so registering again is
             ' harmless.
-            subKey.CreateSubKey(keyName)
+            subKey.CreateSubKey(keyName).Close()
             subKey.Close()
         End If
 

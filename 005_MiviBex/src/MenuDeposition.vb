@@ -19,7 +19,7 @@ Public Class MenuDeposition
         Dim registryKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(PREMIER_TOOLBAR_PATH, True)
         ' If the settings key does not exist, nothing is written and registration still completes.
         If Not registryKey Is Nothing Then
-            registryKey.CreateSubKey(subKeyName)
+            registryKey.CreateSubKey(subKeyName).Close()
             registryKey.Close()
         End If
     End Sub
