@@ -938,6 +938,7 @@ Public Class ApFunctions
 
 
         Dim bStartEditing As Boolean
+        Dim startedEditing As Boolean = False
         Dim sMsg As String
         Dim pConfig As New ApConfigHydro(Nothing, False, "ApN")
 
@@ -988,6 +989,7 @@ Public Class ApFunctions
 
                 ApConfig.apUtilsGen.Try2RegisterAsVersioned(pDataset, True)
                 ApConfig.Editor.StartEditing(pWspace)
+                startedEditing = True
                 ApConfig.Editor.StartOperation()
                 pFCursor = pFClass.Search(Nothing, False)
                 pFeature = pFCursor.NextFeature
@@ -1167,7 +1169,7 @@ Public Class ApFunctions
         Finally
             ' After a failure or an early exit, the session stops without saving the edits made
             ' since the last batch save.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(bStartEditing)
             End If
@@ -1303,6 +1305,7 @@ Public Class ApFunctions
         Dim lDrainID As Long
         Dim pNewCurve As ICurve
         Dim pConfig As New ApConfigHydro(Nothing, False, "ApN")
+        Dim startedEditing As Boolean = False
 
         Dim pFTableName As ITable
         Dim pFIDName As ApField
@@ -1477,6 +1480,7 @@ Public Class ApFunctions
             ApConfig.apProgMgr.pUtils.CopyFeatureClassWithData(ApConfig.pApp, pStrTable, flowlengthApLayer.TargetDatasets, flowlengthApLayer.Name, pWS, 2, Nothing)
 
             ApConfig.Editor.StartEditing(pWS)
+            startedEditing = True
             ApConfig.Editor.StartOperation()
             pNextDownCursor = pFTableName.Search(Nothing, False)
             lFlowSplitCount = pFTableName.RowCount(Nothing)
@@ -1960,7 +1964,7 @@ Public Class ApFunctions
 
         Catch ex As Exception
             If Not ApConfig.Editor Is Nothing Then
-                If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+                If startedEditing AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                     ApConfig.Editor.StopOperation("")
                     ' On an exception the session stops without saving, which discards only the
                     ' edits since the last batch save.
@@ -2010,6 +2014,7 @@ Public Class ApFunctions
         Dim utils As New ApUtilsGen
         Dim pStatusBar As IStatusBar
         Dim pStepProg As IStepProgressor
+        Dim startedEditing As Boolean = False
         Try
             llayer = CType(apLayer.pLayer, IFeatureLayer)
             pClass0 = llayer.FeatureClass
@@ -2055,6 +2060,7 @@ Public Class ApFunctions
             ' start editing
             utils.Try2RegisterAsVersioned(pDclass, True)
             ApConfig.Editor.StartEditing(pWorkspace)
+            startedEditing = True
             ApConfig.Editor.StartOperation()
             pFeatureCursor = pClass0.Search(Nothing, False)
 
@@ -2097,7 +2103,7 @@ Public Class ApFunctions
             End If
             ' Editing is still active here only after a failure, since success has already stopped
             ' with saving; in that case the edits are discarded.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If

@@ -330,6 +330,7 @@ Public Class BowlingSinks
         Dim extWallCursor As ESRI.ArcGIS.Geodatabase.IFeatureCursor
         Dim extWallSelCount As Long
         Dim extWallSelSet As ESRI.ArcGIS.Geodatabase.ISelectionSet
+        Dim startedEditing As Boolean = False
 
         BowlingSinksWk = ""
 
@@ -463,6 +464,7 @@ Public Class BowlingSinks
             pSelSet.Search(pQryFltr, False, sinkPointFeatureCursor)
             featureDerangedpPoly = sinkPointFeatureCursor.NextFeature()
             ApConfig.Editor.StartEditing(pWorkspace)
+            startedEditing = True
             ApConfig.Editor.StartOperation()
             'get centroid location to cell size:
             dDemo = cellSize * 0.1
@@ -671,7 +673,7 @@ Public Class BowlingSinks
         Catch ex As Exception
             ' Edits are stopped only when a session is open, and with False, so edits not yet
             ' saved are discarded. Batches saved earlier stay.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If

@@ -314,6 +314,7 @@ Public Class DeprEval
         Dim pRasterLayer As IRasterLayer
         Dim pRasGeoDS As IGeoDataset
         Dim pCursor As ICursor
+        Dim startedEditing As Boolean = False
 
         Try
             ' check the result parameter
@@ -654,6 +655,7 @@ Public Class DeprEval
 
             m_utilsGen.Try2RegisterAsVersioned(DirectCast(pFeatureClass, IDataset), True)
             ApConfig.Editor.StartEditing(pEditWorkspace)
+            startedEditing = True
             ApConfig.Editor.StartOperation()
             Call m_mousecursor.SetCursor(2)
             m_app.StatusBar.Message(0) = "Copying depr drainage area polygons to target location"
@@ -909,7 +911,7 @@ Public Class DeprEval
         Catch ex As Exception
             ' Only the current batch is discarded here. Batches already committed with
             ' StopEditing(True) stay in the target class.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If

@@ -382,6 +382,7 @@ Public Class DerangedFlowDirection
         Dim pZonalStat As IZonalOp
         Dim fGeometry As IGeoDataset
         Dim pTimesOp As IMathOp
+        Dim startedEditing As Boolean = False
         Try
 
             '
@@ -525,6 +526,7 @@ Public Class DerangedFlowDirection
             '
             'Copy features in SinkDissolve to polygons in the target layer
             ApConfig.Editor.StartEditing(pWorkspace)
+            startedEditing = True
             ApConfig.Editor.StartOperation()
 
             While Not pFtCheck Is Nothing
@@ -727,7 +729,7 @@ Public Class DerangedFlowDirection
         Catch ex As Exception
             ' A failure during the copy loop can leave an edit session open. It is closed here
             ' without saving.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If

@@ -234,6 +234,7 @@ Public Class SinkEval
         Dim joinedLayer As IFeatureLayer = Nothing
         Dim tempWorkspace As IWorkspace = Nothing
         Dim tempDB As String
+        Dim startedEditing As Boolean = False
 
         Try
 
@@ -479,6 +480,7 @@ Public Class SinkEval
 
             m_utilsGen.Try2RegisterAsVersioned(CType(sinkFC, IDataset), True)
             apConfig.Editor.StartEditing(sinkWorkspace)
+            startedEditing = True
             apConfig.Editor.StartOperation()
 
             m_mousecursor.SetCursor(2)
@@ -724,7 +726,7 @@ Public Class SinkEval
         Catch ex As Exception
             ' On any error the open operation is abandoned without saving. Batches committed
             ' earlier stay in the target layers.
-            If apConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If startedEditing AndAlso apConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 apConfig.Editor.StopOperation("")
                 apConfig.Editor.StopEditing(False)
             End If

@@ -214,6 +214,7 @@ Public Class SinkSelection
         Dim bDepth, bArea, bVolume, bDrainageArea As Double
         Dim dMin, dMax As Double
         Dim pFeatureCursor As IFeatureCursor
+        Dim startedEditing As Boolean = False
         Dim pFeature As IFeature
         Dim nEditOper As Long
         Dim sDepth, sArea, sVolume, sDrainageArea As Object
@@ -282,6 +283,7 @@ Public Class SinkSelection
             pDataset = CType(pFeatureClass, IDataset)
             pWs = pDataset.Workspace
             ApConfig.Editor.StartEditing(pWs)
+            startedEditing = True
             ApConfig.Editor.StartOperation()
             bOverwrite = ApConfigHydro.FRM_SINKLSELECTION.chkOverwrite.Checked
             bIsDepth = ApConfigHydro.FRM_SINKLSELECTION.chkDepth.Checked
@@ -401,7 +403,7 @@ Public Class SinkSelection
             sMessage = "Sink Selection operation successfully completed!"
             Exit Try
         Catch ex As Exception
-            If ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If

@@ -82,4 +82,25 @@ Public Class SinkSelectionTests
         Run(s, "7", True)
         Assert.Equal({0S, 0S, 1S}, IsSink(layer).Select(Function(v) CShort(v)).ToArray())
     End Sub
+
+    <Fact>
+    Public Sub SinkSelection_KeepsTheUsersOpenEditSessionAndItsEdits()
+        Dim s As New ArcMapSession
+        Dim layer As IFeatureLayer = Sinks(s, 1, 5, 10)
+        Dim fc As IFeatureClass = layer.FeatureClass
+        ' The user is editing the sinks: the first one's depth becomes 20, not saved yet.
+        Dim editor As ESRI.ArcGIS.Editor.IEditor = ArcHydroNet.ApConfig.Editor
+        editor.StartEditing(CType(fc, IDataset).Workspace)
+        Dim f As IFeature = fc.GetFeature(1)
+        f.Value(fc.FindField("FILLDEPTH")) = 20
+        f.Store()
+
+        Dim driver As DialogDriver = Run(s, "3", False)
+
+        ' The command can't open its own session; the user's session and edit stay.
+        Assert.Contains(driver.Texts, Function(t) t.Contains("An edit session is already open."))
+        Assert.Equal(ESRI.ArcGIS.Editor.esriEditState.esriStateEditing, editor.EditState)
+        Assert.Equal(20.0, CDbl(fc.GetFeature(1).Value(fc.FindField("FILLDEPTH"))))
+        editor.StopEditing(False)
+    End Sub
 End Class

@@ -34,6 +34,28 @@ Public Class StreamCommandTests
         ' Each line drops by the drop elevation from its upstream end; the junction node 3 gets one elevation.
         Assert.Equal({"10000/9990", "9990/9980", "10000/9990"}, vals.ToArray())
     End Sub
+
+    <Fact>
+    Public Sub DrainageLineSloping3D_KeepsTheUsersOpenEditSessionAndItsEdits()
+        Dim s As New ArcMapSession
+        Dim fc As IFeatureClass = Streams(s).FeatureClass
+        ' The user is editing the streams: the first line gets HydroID 11, not saved yet.
+        Dim editor As ESRI.ArcGIS.Editor.IEditor = ArcHydroNet.ApConfig.Editor
+        editor.StartEditing(CType(fc, IDataset).Workspace)
+        Dim f As IFeature = fc.GetFeature(1)
+        f.Value(fc.FindField("HYDROID")) = 11
+        f.Store()
+        Dim cmd As New ArcHydroNet.DrainageLineSloping3D
+        cmd.OnCreate(s.App)
+        Dim d As New DialogDriver(AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("OK"), DialogDriver.Click("OK"), DialogDriver.Click("OK"))
+        d.Run(Sub() cmd.OnClick())
+
+        ' Assign Stream Slope can't open its own session; the user's session and edit stay.
+        Assert.Contains("An edit session is already open.", String.Join(vbLf, d.Texts))
+        Assert.Equal(ESRI.ArcGIS.Editor.esriEditState.esriStateEditing, editor.EditState)
+        Assert.Equal(11, CInt(fc.GetFeature(1).Value(fc.FindField("HYDROID"))))
+        editor.StopEditing(False)
+    End Sub
     <Fact>
     Public Sub HydroRiverFromDigitizedRiver_MakesDrainageLinesWithHydroIDsAndNodes()
         Dim s As New ArcMapSession
