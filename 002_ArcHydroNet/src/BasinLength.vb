@@ -687,7 +687,7 @@ Public Class BasinLength
             progressor.Hide()
 
         Catch ex As Exception
-            If (ApConfig.Editor.EditState = esriEditState.esriStateEditing) Then
+            If editStarted AndAlso (ApConfig.Editor.EditState = esriEditState.esriStateEditing) Then
                 ApConfig.Editor.StopOperation("")
                 ' Discards only the edits made since the last save. Earlier 5000-basin batches
                 ' remain in the output.

@@ -607,7 +607,7 @@ Public Class BasinLengthPoints
         Catch ex As Exception
             ' Discards the unsaved edits, then returns the full exception text for the caller to
             ' display.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If editStarted AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If

@@ -267,6 +267,7 @@ Public Class MainChannel
         Dim dDistanceAlong As Double
         Dim dDistFromPoint As Double
         Dim bCommitEdits As Boolean
+        Dim startedEditing As Boolean = False
         Dim bLStatus As Boolean
         Dim bReturnSS As Boolean
         Dim rasterHelperClass As New RasterHelper
@@ -427,6 +428,7 @@ Public Class MainChannel
             ' Check to see if dataset is versioned
             m_utilsGen.Try2RegisterAsVersioned(pDataset, True)
             ApConfig.Editor.StartEditing(pWorkspace)
+            startedEditing = True
             ApConfig.Editor.StartOperation()
 
             Dim ifeatCount As Long
@@ -741,7 +743,7 @@ Public Class MainChannel
             ' Edits are saved here only if the loop completed. Paths already saved by the
             ' per-watershed restart stay saved, so a failure or cancel discards only the watershed
             ' in progress.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(bCommitEdits)
             End If

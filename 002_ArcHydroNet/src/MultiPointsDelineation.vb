@@ -331,6 +331,7 @@ Public Class MultiPointsDelineation
         MultiPointsDelineationWk = ApFramework9.ApErrorConstants.ApNoError
         Dim inFeatureCursor As IFeatureCursor
         Dim count1 As Long
+        Dim startedEditing As Boolean = False
 
         Try
             Dim Watershed As ApLayer
@@ -527,6 +528,7 @@ Public Class MultiPointsDelineation
             ' The edit session is opened on the workspace of the output point class. The new points
             ' and the polygon are created inside this one operation.
             ApConfig.Editor.StartEditing(workspace)
+            startedEditing = True
             ApConfig.Editor.StartOperation()
 
             'Snap points to stream, then delineate;
@@ -690,7 +692,7 @@ Public Class MultiPointsDelineation
 
             ' The session is stopped without saving, so none of this run's points or polygon
             ' remain.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If

@@ -354,6 +354,7 @@ Public Class NHDPlusDelineation
     Public Function NHDPlusDelineationWk(ByVal apLayers As ApLayers, ByVal title As String, ByRef msgReturn As String) As Long
 
         Dim iReturn As Long
+        Dim startedEditing As Boolean = False
 
         Try
 
@@ -466,6 +467,7 @@ Public Class NHDPlusDelineation
             m_utilsGen.Try2RegisterAsVersioned(pWsDataSet, True)   '25.July.2011. To the previous use of TryToRegisterAsVersioned, a qualifier is added to ascertain the data set is versioned
 
             ApConfig.Editor.StartEditing(pOutWs)
+            startedEditing = True
             ApConfig.Editor.StartOperation()
 
             ApConfig.Editor.StopOperation("")
@@ -475,7 +477,7 @@ Public Class NHDPlusDelineation
 
         Catch ex As Exception
             'Stop edit operation
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If

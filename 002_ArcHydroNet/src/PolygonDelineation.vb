@@ -261,6 +261,7 @@ Public Class PolygonDelineation
         Dim newBatchPolygon As IFeature
         Dim p_Geometry As IGeometry
         Dim delineateMsg As String
+        Dim startedEditing As Boolean = False
 
         Try
             pApLayer = apLayers.GetApLayerByTagName("FlowDirGrid")
@@ -320,6 +321,7 @@ Public Class PolygonDelineation
             ' One edit operation wraps the entire batch, and nothing is saved until
             ' StopEditing(True) after the loop.
             Editor.StartEditing(pWorkspace)
+            startedEditing = True
             Editor.StartOperation()
             i = 0
             iFeature = pFeatureCursor.NextFeature
@@ -411,7 +413,7 @@ Public Class PolygonDelineation
             ' Any failure discards the whole edit session before rethrowing. The batch is
             ' therefore all-or-nothing on disk, even though per-row errors are caught inside the
             ' loop.
-            If Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
+            If startedEditing AndAlso Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
                 Editor.StopOperation("")
                 Editor.StopEditing(False)
             End If

@@ -200,6 +200,7 @@ Partial Public Class AHComputePointParameter
 
         Dim bHasSelection As Boolean
         Dim bHasValues As Boolean
+        Dim startedEditing As Boolean = False
         Dim lCount As Long
 
         Dim pFCursor As IFeatureCursor
@@ -346,6 +347,7 @@ SkipDefOp:
             pDs = pFeatureClass
             pWorkspace = pDs.Workspace
             ApConfig.Editor.StartEditing(pWorkspace)
+            startedEditing = True
             ApConfig.Editor.StartOperation()
             ' lCount held the feature count from the selection call. From here on it counts stored
             ' features in the current batch.
@@ -496,7 +498,7 @@ SkipDefOp:
         Catch ex As Exception
             ' On failure the open operation is stopped and editing ends without saving. Batches
             ' already committed at the 1000-feature mark stay in the data.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If
