@@ -760,11 +760,6 @@ Public Class AgreeSlopeBurn : Inherits ESRI.ArcGIS.Utility.BaseClasses.BaseComma
 
         Catch ex As Exception
 
-            ' On failure, an open edit session is stopped without saving.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
-                ApConfig.Editor.StopOperation("")
-                ApConfig.Editor.StopEditing(False)
-            End If
             AgreeWithSlopeWk = ex.ToString
 
         Finally

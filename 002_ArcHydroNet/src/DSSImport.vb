@@ -631,17 +631,7 @@ Imports ApFramework9
 
 
         Catch ex As Exception
-            ' On failure any editor session is stopped without saving, and the edit session is
-            ' cleaned up with True, unlike the success path.
-            If Not ApConfig.Editor Is Nothing Then
-                If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
-                    ApConfig.Editor.StopOperation("")
-
-                    ApConfig.Editor.StopEditing(False)
-                End If
-            End If
-
-
+            ' On failure the edit session is cleaned up with True, unlike the success path.
             pGPUtilities.CleanupEditSession(True)
 
             ' The full exception text becomes the return value, which the caller shows in a

@@ -487,15 +487,6 @@ Public Class SinkPreScreen
             PreScreenStatus = prefillTab & " out of " & sinkTabFCOrg & " sinks prefilled!"
         Catch ex As Exception
 
-            ' An exception inside an edit session stops the session without saving edits.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
-
-                ApConfig.Editor.StopOperation("")
-
-                ApConfig.Editor.StopEditing(False)
-
-            End If
-
             PreScreenStatus = ex.ToString
 
         Finally

@@ -677,12 +677,6 @@ Public Class AHExportData
             Exit Function
 
         Catch ex As Exception
-            ' On failure an open edit session is closed without saving. Passing False to
-            ' StopEditing discards the pending edits.
-            If ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
-                ApConfig.Editor.StopOperation("")
-                ApConfig.Editor.StopEditing(False)
-            End If
             ' The full exception text is returned, and ExportDataWp shows it because it is not
             ' empty.
             ExportDataWk = ex.ToString

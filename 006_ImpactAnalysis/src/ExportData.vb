@@ -711,13 +711,6 @@ Public Class ExportData
 
         Catch ex As System.Exception
 
-            ' On failure, an edit session left open is closed and its edits are discarded, because
-            ' StopEditing(False) does not save.
-            If ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
-                'End edit session and operation
-                ApConfig.Editor.StopOperation("")
-                ApConfig.Editor.StopEditing(False)
-            End If
             ' The full exception text is returned, and ExportDataWp shows it in its message box.
             ExportDataWk = ex.ToString
         Finally

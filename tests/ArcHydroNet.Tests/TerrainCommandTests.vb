@@ -55,6 +55,26 @@ Public Class TerrainCommandTests
     End Sub
 
     <Fact>
+    Public Sub SinkPreScreen_EndingAtSpatialAnalyst_KeepsTheUsersOpenEditSessionAndItsEdits()
+        Dim s As ArcMapSession = NewSession()
+        ' The user is editing the lakes: the lake gets HydroID 5, not saved yet.
+        Dim lakes As IFeatureClass = s.Workspace.OpenFeatureClass("Lakes")
+        Dim editor As ESRI.ArcGIS.Editor.IEditor = ArcHydroNet.ApConfig.Editor
+        editor.StartEditing(CType(lakes, IDataset).Workspace)
+        Dim f As IFeature = lakes.GetFeature(1)
+        f.Value(lakes.FindField("HYDROID")) = "5"
+        f.Store()
+
+        Dim texts As String = Click(Of ArcHydroNet.SinkPreScreen)(s)
+
+        ' The command starts no session of its own; its failure leaves the user's session and edit.
+        Assert.Contains(NoSpatialAnalyst, texts)
+        Assert.Equal(ESRI.ArcGIS.Editor.esriEditState.esriStateEditing, editor.EditState)
+        Assert.Equal("5", CStr(lakes.GetFeature(1).Value(lakes.FindField("HYDROID"))))
+        editor.StopEditing(False)
+    End Sub
+
+    <Fact>
     Public Sub SinkEval_AsksForTheLinearUnit_CreatesItsOutputsWithTheirFields_AndEndsAtSpatialAnalyst()
         Dim s As ArcMapSession = NewSession()
         Dim texts As String = Click(Of ArcHydroNet.SinkEval)(s, AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("Yes"))
