@@ -1984,7 +1984,7 @@ Partial Public Class ApConfig
     ''' target, it is returned untouched. dParams keys: TRNFIELDS (renames), SPATIALREF, TONAME,
     ''' FDNAME, CONFIGKEYWORD. Returns Nothing on any error.
     ''' </summary>
-    Public Shared Function CopyFeatureClass(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByVal bExist As Boolean, _
+    Public Shared Function CopyFeatureClass(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByRef bExist As Boolean, _
                         ByVal dParams As dCollection, ByVal cExcludedFields As ApFields, Optional ByVal pSpRefIn As ISpatialReference = Nothing) As IFeatureClass
 
         Try
@@ -2021,7 +2021,7 @@ Partial Public Class ApConfig
                 If pTrnFields IsNot Nothing Then
                     For Each trnF In pTrnFields
                         nIndex = pFields.FindField(trnF.FromField)
-                        If nIndex > 0 Then
+                        If nIndex >= 0 Then
                             pField = pFields.Field(nIndex)
                             If trnF.FromField <> trnF.ToField Then
                                 pFieldEdit = pField
@@ -2086,7 +2086,7 @@ Partial Public Class ApConfig
         End Try
     End Function 'CopyFeatureClass
 
-    Public Shared Function CopyFeatureClassRoot(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByVal bExist As Boolean, _
+    Public Shared Function CopyFeatureClassRoot(ByVal pFeatureClass As IFeatureClass, ByVal pWorkspace As IWorkspace, ByRef bExist As Boolean, _
                         ByVal dParams As dCollection, ByVal cExcludedFields As ApFields, Optional ByVal pSpRefIn As ISpatialReference = Nothing) As IFeatureClass
         '---------------------------------------------------------------------------
         'Inputs: 
@@ -2130,7 +2130,7 @@ Partial Public Class ApConfig
                 If pTrnFields IsNot Nothing Then
                     For Each trnF In pTrnFields
                         nIndex = pFields.FindField(trnF.FromField)
-                        If nIndex > 0 Then
+                        If nIndex >= 0 Then
                             pField = pFields.Field(nIndex)
                             If trnF.FromField <> trnF.ToField Then
                                 pFieldEdit = pField
@@ -2853,7 +2853,7 @@ Partial Public Class ApConfig
 
     ''' <summary>
     ''' Matches the full name or its last part after a dot, ignoring case: "catchment" matches
-    ''' "OWNER.Catchment". The enumeration always covers all dataset types.
+    ''' "OWNER.Catchment". Only datasets of DataType are enumerated.
     ''' </summary>
     Public Shared Function OpenDatasetByName(ByVal pWorkspace As IWorkspace, ByVal sName As String, Optional ByVal DataType As esriDatasetType = esriDatasetType.esriDTAny) As IDataset
         Dim dataset As IDataset
@@ -2861,7 +2861,7 @@ Partial Public Class ApConfig
         Dim pDataset As IDataset = Nothing
 
         sName = sName.ToLower.Trim
-        enum_dataset = pWorkspace.Datasets(esriDatasetType.esriDTAny)
+        enum_dataset = pWorkspace.Datasets(DataType)
         dataset = enum_dataset.Next
         While Not dataset Is Nothing
             s = dataset.Name

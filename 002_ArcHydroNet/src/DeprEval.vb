@@ -313,6 +313,8 @@ Public Class DeprEval
         Dim pDAreaFLayer As IFeatureLayer
         Dim pRasterLayer As IRasterLayer
         Dim pRasGeoDS As IGeoDataset
+        Dim pCursor As ICursor
+        Dim startedEditing As Boolean = False
 
         Try
             ' check the result parameter
@@ -651,8 +653,9 @@ Public Class DeprEval
             pGridFtrCursor = pDissoloveGridFeatureClass.Search(Nothing, False)
             pVEFtr = pGridFtrCursor.NextFeature
 
-            m_utilsGen.Try2RegisterAsVersioned(pDataset, True)
+            m_utilsGen.Try2RegisterAsVersioned(DirectCast(pFeatureClass, IDataset), True)
             ApConfig.Editor.StartEditing(pEditWorkspace)
+            startedEditing = True
             ApConfig.Editor.StartOperation()
             Call m_mousecursor.SetCursor(2)
             m_app.StatusBar.Message(0) = "Copying depr drainage area polygons to target location"
@@ -810,7 +813,6 @@ Public Class DeprEval
 
             Dim pDisplayTable As IDisplayTable
             Dim pTable As ITable
-            Dim pCursor As ICursor
             Dim pRow As IRow
             Dim VEdrainAVGelev As Double
             Dim VEdrainMINelev As Double
@@ -909,7 +911,7 @@ Public Class DeprEval
         Catch ex As Exception
             ' Only the current batch is discarded here. Batches already committed with
             ' StopEditing(True) stay in the target class.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If
@@ -927,6 +929,10 @@ Public Class DeprEval
             If Not pStreamsFtrCursor Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pStreamsFtrCursor)
                 pStreamsFtrCursor = Nothing
+            End If
+            If Not pCursor Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                pCursor = Nothing
             End If
             If Not pDeprDataset Is Nothing Then
                 If pDeprDataset.CanDelete Then pDeprDataset.Delete()

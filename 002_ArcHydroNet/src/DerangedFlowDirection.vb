@@ -382,6 +382,7 @@ Public Class DerangedFlowDirection
         Dim pZonalStat As IZonalOp
         Dim fGeometry As IGeoDataset
         Dim pTimesOp As IMathOp
+        Dim startedEditing As Boolean = False
         Try
 
             '
@@ -525,6 +526,7 @@ Public Class DerangedFlowDirection
             '
             'Copy features in SinkDissolve to polygons in the target layer
             ApConfig.Editor.StartEditing(pWorkspace)
+            startedEditing = True
             ApConfig.Editor.StartOperation()
 
             While Not pFtCheck Is Nothing
@@ -685,9 +687,11 @@ Public Class DerangedFlowDirection
             dEnv = RasterHelper.SetNewDefaultEnvironment(pHydroRaster, errorMessage)
             dEnv.Mask = pHydroRaster
             dEnv.SetAsNewDefaultEnvironment()
-            ' pFlowDirSet still holds the sink cells from the last pass of the loop. Those cells
-            ' keep the DEM flow direction, and all other cells take the merged grid. If there were
-            ' no watersheds, both pFlowDirSet and pFlowDirRasterFull are Nothing here.
+            ' pFlowDirSet marks the cells outside every sink over the full DEM. Those cells
+            ' keep the DEM flow direction, and the sink cells take the merged grid. If there were
+            ' no watersheds, the DEM flow direction is used for all cells.
+            pFlowDirSet = pLogicalOp.IsNull(pSinkRaster)
+            If pFlowDirRasterFull Is Nothing Then pFlowDirRasterFull = pFlowDirRaster
             pFlowDir = pConditionalOp.Con(pFlowDirSet, pFlowDirRaster, pFlowDirRasterFull)
             '
             m_utilsGen.AddRasterLayer(m_app, pFlowDir, "fillFlowDirFinal", True, True)
@@ -725,7 +729,7 @@ Public Class DerangedFlowDirection
         Catch ex As Exception
             ' A failure during the copy loop can leave an edit session open. It is closed here
             ' without saving.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If
@@ -738,6 +742,11 @@ Public Class DerangedFlowDirection
             If Not pFCursor Is Nothing Then
                 Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
                 pFCursor = Nothing
+            End If
+
+            If Not pFtCursor Is Nothing Then
+                Runtime.InteropServices.Marshal.ReleaseComObject(pFtCursor)
+                pFtCursor = Nothing
             End If
 
             ' Only SinkTemp and SinkDissolve are removed here. SinkWshTemp and SinkWshDissolve

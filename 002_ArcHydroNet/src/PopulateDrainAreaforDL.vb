@@ -73,7 +73,7 @@ Public Class PopulateDrainAreaforDL
                 m_helpFile = ApConfig.helpFileName
                 m_helpID = 209
 
-                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "BasinLength", ApConfig.apProgMgr.GetResString(ApKeyConstants.ReservedWorkspaceHelpTopic), "")
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "PopulateDrainAreaforDL", ApConfig.apProgMgr.GetResString(ApKeyConstants.ReservedWorkspaceHelpTopic), "")
                 ' The help topic falls back to the caption, and spaces become underscores, e.g.
                 ' "Populate DrainArea for Drainage Line" gives
                 ' "::/ARCHYDRO_rtf/Populate_DrainArea_for_Drainage_Line".
@@ -230,6 +230,8 @@ Public Class PopulateDrainAreaforDL
         ' Returns no value; the outcome, an error text or an empty string on cancel, comes back in
         ' msgReturn.
         Dim gp As IGeoProcessor = New GeoProcessorClass()
+        Dim tempLayer As String = ""
+        Dim bAddOutputsToMap As Boolean = gp.AddOutputsToMap
 
         Try
             Dim trackCancel As ITrackCancel
@@ -358,6 +360,7 @@ Public Class PopulateDrainAreaforDL
             ' Joins attach to a layer, not to the feature class, so a temporary "_ML1" layer is
             ' made first.
             gp.Execute("MakeFeatureLayer_management", responseArray, trackCancel)
+            tempLayer = cLayer.Name & "_ML1"
 
             responseArray = New VarArray()
             responseArray.Add(cLayer.Name & "_ML1")
@@ -405,6 +408,7 @@ Public Class PopulateDrainAreaforDL
             ' Deleting the temporary layer also drops its join; the catchment data keep the new
             ' values.
             gpResult = gp.Execute("Delete_management", responseArray, trackCancel)
+            tempLayer = ""
 
 
             responseArray = New VarArray()
@@ -412,6 +416,7 @@ Public Class PopulateDrainAreaforDL
             responseArray.Add(dLayer.Name & "_ML1")
             responseArray.Add("")
             gp.Execute("MakeFeatureLayer_management", responseArray, trackCancel)
+            tempLayer = dLayer.Name & "_ML1"
 
             responseArray = New VarArray()
             responseArray.Add(dLayer.Name & "_ML1")
@@ -440,6 +445,7 @@ Public Class PopulateDrainAreaforDL
             responseArray = New VarArray()
             responseArray.Add(dLayer.Name & "_ML1")
             gpResult = gp.Execute("Delete_management", responseArray, trackCancel)
+            tempLayer = ""
 
 
             msgReturn = "Populate DrainArea for Drainage Line successfully completed."
@@ -448,6 +454,15 @@ Public Class PopulateDrainAreaforDL
         Finally
             ' Runs on success, failure and every early exit, since Exit Function still passes
             ' through Finally.
+            If tempLayer <> "" Then
+                Try
+                    Dim delArray As IVariantArray = New VarArray()
+                    delArray.Add(tempLayer)
+                    gp.Execute("Delete_management", delArray, Nothing)
+                Catch ex As Exception
+                End Try
+            End If
+            gp.AddOutputsToMap = bAddOutputsToMap
             m_activeview.Refresh()
         End Try
     End Function

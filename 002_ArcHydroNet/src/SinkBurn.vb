@@ -228,6 +228,8 @@ Public Class SinkBurn
 
         Dim lakeCursor As IFeatureCursor
         Dim springCursor As IFeatureCursor
+        Dim frmSink As frmSinkBurn = Nothing
+        Dim startedEditing As Boolean = False
         Try
             'First the raw DEM
             Dim pRasterLayer As IRasterLayer
@@ -280,7 +282,7 @@ Public Class SinkBurn
             ' "None" is always the last choice, and it selects the computed spill level below.
             showFields.Add("None")
 
-            Dim frmSink As New frmSinkBurn(showFields)
+            frmSink = New frmSinkBurn(showFields)
             frmSink.txtDepression.Text = apLayerLake.Name
             ApConfigHydro.FRM_SINKBURN = frmSink
             ApConfigHydro.FRM_SINKBURN.ShowDialog()
@@ -426,6 +428,7 @@ Public Class SinkBurn
                     End If
                 End If
                 ApConfig.Editor.StartEditing(pWorkspace)
+                startedEditing = True
                 ApConfig.Editor.StartOperation()
 
                 Dim lakeFeature As IFeature
@@ -547,7 +550,7 @@ Public Class SinkBurn
         Catch ex As Exception
             ' Unsaved edits of the current batch are abandoned. Any batch already stopped at the
             ' 2500-feature mark remains saved.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If
@@ -556,6 +559,9 @@ Public Class SinkBurn
             ' This also runs on every early Exit Function, so the cursors are released on all
             ' paths.
             m_activeview.Refresh()
+            If Not frmSink Is Nothing Then
+                frmSink.Dispose()
+            End If
             If Not lakeCursor Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(lakeCursor)
                 lakeCursor = Nothing

@@ -214,6 +214,7 @@ Public Class SinkSelection
         Dim bDepth, bArea, bVolume, bDrainageArea As Double
         Dim dMin, dMax As Double
         Dim pFeatureCursor As IFeatureCursor
+        Dim startedEditing As Boolean = False
         Dim pFeature As IFeature
         Dim nEditOper As Long
         Dim sDepth, sArea, sVolume, sDrainageArea As Object
@@ -282,6 +283,7 @@ Public Class SinkSelection
             pDataset = CType(pFeatureClass, IDataset)
             pWs = pDataset.Workspace
             ApConfig.Editor.StartEditing(pWs)
+            startedEditing = True
             ApConfig.Editor.StartOperation()
             bOverwrite = ApConfigHydro.FRM_SINKLSELECTION.chkOverwrite.Checked
             bIsDepth = ApConfigHydro.FRM_SINKLSELECTION.chkDepth.Checked
@@ -326,6 +328,10 @@ Public Class SinkSelection
                     bIsSel = True
                 End If
                 If bIsSel Then
+                    bDepthOverride = Not bIsDepth
+                    bAreaOverride = Not bIsArea
+                    bVolumeOverride = Not bIsVolume
+                    bDrainageAreaOverride = Not bIsDrainageArea
                     If bIsDepth Then
                         sDepth = pFeature.Value(pFillDepthFieldIndex)
                         If IsDBNull(sDepth) = False Then
@@ -397,12 +403,15 @@ Public Class SinkSelection
             sMessage = "Sink Selection operation successfully completed!"
             Exit Try
         Catch ex As Exception
-            If ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If
             sMessage = ex.ToString
         Finally
+            If Not pFrmSinkSelection Is Nothing Then
+                pFrmSinkSelection.Dispose()
+            End If
             m_activeview.Refresh()
             If Not pFeatureCursor Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatureCursor)

@@ -232,6 +232,7 @@ Public Class ConnectHydroJunctions
                 If _apLayers.Count = 0 Then
                     strProcess = "Problem with input layers,Operation cancelled!"
                     ApConfigG.ShowMessage(strProcess, "", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.None, System.Windows.Forms.MessageBoxDefaultButton.Button1, 0, False, -1)
+                    Exit Sub
                 End If
                 strProcess = ConnectHydroJunctionsWk(_apLayers, m_caption)
                 ' A message is only shown when not silent and the work returned text.
@@ -267,6 +268,7 @@ out:
         Dim apFC As IFeatureCursor
         Dim dissolveFC As IFeatureCursor
         Dim parentJunctionCursor As IFeatureCursor
+        Dim startedEditing As Boolean = False
         Try
             Dim apDataset As IDataset
             Dim workspace As IWorkspace
@@ -368,6 +370,7 @@ out:
             ' Editing starts before the selection prompt. If the user cancels there, the Finally
             ' block closes the session without saving.
             ApConfig.Editor.StartEditing(workspace)
+            startedEditing = True
             ApConfig.Editor.StartOperation()
             ' A non-empty return means the selection could not be read. noDissolve is True when
             ' nothing is selected.
@@ -456,6 +459,10 @@ out:
                                         ' HYDROID values are numeric, so they are concatenated
                                         ' into the where clause without quotes.
                                         myQueryFilter.WhereClause = drainConn_JunctionIDApField.Name & " = " & drainID
+                                        If Not crs Is Nothing Then
+                                            System.Runtime.InteropServices.Marshal.ReleaseComObject(crs)
+                                            crs = Nothing
+                                        End If
                                         crs = drainConnTable.Search(myQueryFilter, False)
                                         ' Only the first DrainConn row for this boundary is read.
                                         ' Its FEATUREID1 and FEATUREID2 are copied onto a new row
@@ -485,6 +492,7 @@ out:
                                                 System.Runtime.InteropServices.Marshal.ReleaseComObject(crs)
                                                 crs = Nothing
                                             End If
+                                            If (IsDBNull(rst1) = False And IsDBNull(rst2) = False) Then
                                             myQueryFilter = New ESRI.ArcGIS.Geodatabase.QueryFilter
                                             ' FEATUREID1 names the drainage area on the first side
                                             ' of the structure. The whole edge-building step below
@@ -662,6 +670,7 @@ out:
                                                 System.Runtime.InteropServices.Marshal.ReleaseComObject(dissolveFC)
                                                 dissolveFC = Nothing
                                             End If
+                                            End If
                                             ' The junction is marked done whenever a DrainConn row
                                             ' matched its boundary, even if FEATUREID1 or
                                             ' FEATUREID2 was null and nothing was written. A
@@ -737,7 +746,7 @@ out:
             End If
             ' An edit session still open at this point means an error or an early exit. The
             ' unsaved edits are discarded, but batches already saved every 5000 rows stay saved.
-            If (ApConfig.Editor.EditState = esriEditState.esriStateEditing) Then
+            If startedEditing AndAlso (ApConfig.Editor.EditState = esriEditState.esriStateEditing) Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If

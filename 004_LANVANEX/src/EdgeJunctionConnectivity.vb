@@ -246,6 +246,7 @@ Public Class EdgeJunctionConnectivity
         Dim intersectingFeatCur As IFeatureCursor = Nothing
         Dim edgeCur As IFeatureCursor = Nothing
         Dim isRptFlg As Boolean = False
+        Dim startedEditing As Boolean = False
 
         Try
             'process apLayer to get relevant layers and fields
@@ -276,6 +277,7 @@ Public Class EdgeJunctionConnectivity
             ' Rows are written inside an edit operation on the table's workspace, so a failure can
             ' roll back the whole run.
             ApConfig.Editor.StartEditing(wKSP)
+            startedEditing = True
             ApConfig.Editor.StartOperation()
             'get all fields required for processing the junction table
 
@@ -292,7 +294,7 @@ Public Class EdgeJunctionConnectivity
             ratingsPathName = Path.GetTempPath
             dtString = ApConfigG.getDateTimeAsString(Date.Now, True, 0, 0, 0, 0, 0, 0, 0)
             logFileName = ratingsPathName + "EdgeJnConnectivity" + dtString + ".log"
-            logFileStream = New FileStream(logFileName, FileMode.OpenOrCreate, FileAccess.Write)
+            logFileStream = New FileStream(logFileName, FileMode.Create, FileAccess.Write)
             streamWriter = New StreamWriter(logFileStream)
             streamWriter.WriteLine("Edge Junction Connectivity")
             streamWriter.WriteLine("File Creation Date: " & Date.Now.Date())
@@ -360,6 +362,7 @@ Public Class EdgeJunctionConnectivity
                     Marshal.ReleaseComObject(intersectingFeatCur)
                     intersectingFeatCur = Nothing
                 End If
+                modValue = modValue + 1
                 If modValue = 5000 Then
                     ApConfig.Editor.StopOperation("")
                     ApConfig.Editor.StopEditing(True)
@@ -396,7 +399,7 @@ Public Class EdgeJunctionConnectivity
             End If
             ' Still editing here means the loop did not reach its own StopEditing(True), so the
             ' partial edits are discarded. The normal path has already saved and left the session.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If

@@ -266,6 +266,7 @@ Public Class HydraulicElementID
                     If apHydroJunctionLayers.Count = 0 Then
                         msg = "Problem with input layers,Operation cancelled!"
                         ApConfigG.ShowMessage(msg, m_caption, MessageBoxButtons.OK, MessageBoxIcon.None, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions), False, -1)
+                        Exit Sub
                     End If
 
                     'Z Call Class SubFunction
@@ -326,6 +327,7 @@ Public Class HydraulicElementID
         Dim relatedHydroJunctionID As Object = Nothing
         Dim relatedHydroEdgeID As Object = Nothing
         Dim mismatchFound As Boolean = False
+        Dim startedEditing As Boolean = False
 
         Try
             ' Only table layers are counted. A table layer named NULL (trimmed, any case) does not
@@ -379,6 +381,7 @@ Public Class HydraulicElementID
                 ' All feature and row stores below happen inside this single edit operation on the
                 ' point class's workspace.
                 ApConfig.Editor.StartEditing(pWorkspace)
+                startedEditing = True
                 ApConfig.Editor.StartOperation()
 
                 apField2 = apHydroElementPointLayer.Fields.GetApFieldByTagName("HYDROCODE")
@@ -402,7 +405,7 @@ Public Class HydraulicElementID
                 ' The time string in the name gives each run its own log file in the user's temp
                 ' folder.
                 tmpFile = tmpFile + "HydraulicElementID" + userID + ".log"
-                fs = New FileStream(tmpFile, FileMode.OpenOrCreate, FileAccess.Write)
+                fs = New FileStream(tmpFile, FileMode.Create, FileAccess.Write)
                 sw = New StreamWriter(fs)
                 sw.WriteLine("Hydraulic Element IDs")
                 sw.WriteLine("File Creation Date: " & Date.Now.Date)
@@ -455,6 +458,7 @@ Public Class HydraulicElementID
                             Dim hydroEdgeID2 As Object = row.Value(apFieldHydroEdgeID2.index)
                             relatedHydroJunctionID = Nothing
                             relatedHydroEdgeID = Nothing
+                            pQueryFilter = Nothing
 
                             ' A missing HYDROID gets a new one from the unique ID manager and is
                             ' stored at once. It is then re-read so hydroID2 holds the stored
@@ -646,7 +650,7 @@ Public Class HydraulicElementID
             ' Reaching here still in an edit session means the normal stop was skipped by an
             ' exception. The edits are then stopped without saving, so a failed run leaves no
             ' partial changes.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If
@@ -656,16 +660,16 @@ Public Class HydraulicElementID
             GC.Collect()
             GC.WaitForPendingFinalizers()
 
-            ' Only when a mismatch or null was recorded is the log flushed, closed and opened in
-            ' Notepad.
+            ' The log is always flushed and closed. Only when a mismatch or null was recorded is
+            ' it opened in Notepad.
+            If sw IsNot Nothing Then
+                sw.Flush()
+                sw.Close()
+            End If
+            If fs IsNot Nothing Then
+                fs.Close()
+            End If
             If mismatchFound Then
-                If sw IsNot Nothing Then
-                    sw.Flush()
-                    sw.Close()
-                End If
-                If fs IsNot Nothing Then
-                    fs.Close()
-                End If
                 Shell("notepad " + tmpFile, AppWinStyle.NormalFocus)
             End If
 
@@ -692,7 +696,7 @@ Public Class HydraulicElementID
                 featureFromRel = resultSet.Next
                 If Not featureFromRel Is Nothing Then
                     featIndex = featureFromRel.Class.FindField(fieldName)
-                    If featIndex <> -1 Then
+                    If featIndex <> -1 AndAlso Not IsDBNull(featureFromRel.Value(CInt(featIndex))) Then
                         retValue = featureFromRel.Value(CInt(featIndex))
                     End If
                 End If

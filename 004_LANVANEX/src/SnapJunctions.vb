@@ -225,6 +225,7 @@ Public Class SnapJunctions
         Dim hydraulicTypeString As String
         Dim hydraulicTypeCodes() As String
         Dim hydraulicTypeList As ArrayList
+        Dim startedEditing As Boolean = False
 
         Try
 
@@ -292,6 +293,7 @@ Public Class SnapJunctions
             ' The edit session covers the junction workspace only. The boundary class is just
             ' read.
             ApConfig.Editor.StartEditing(ws)
+            startedEditing = True
             ApConfig.Editor.StartOperation()
 
             Dim selectionErrDescript As String
@@ -319,13 +321,17 @@ Public Class SnapJunctions
             'Loop through HydroJunctions
             apFieldHydraulicType = apLayerHj.Fields.GetApFieldByTagName("HYDRAULIC_TYPE_DESC")
             apFieldIncludeConnect = apLayerHj.Fields.GetApFieldByTagName("INCLUDECONNECT_DESC")
+            Dim hasIncludeConnect As Boolean
+            hasIncludeConnect = Not apFieldIncludeConnect Is Nothing AndAlso fHj.FindField(apFieldIncludeConnect.Name) > -1
 
             'Query the features to include and the features that do not have an INCLUDECONNECT_DESC value yet
             Dim qfSnap As IQueryFilter
             qfSnap = New QueryFilter
             ' Null rows are included here and then set to 1 in the loop, so the next run treats
             ' them as included.
-            qfSnap.WhereClause = apFieldIncludeConnect.Name & " = 1 or " & apFieldIncludeConnect.Name & " Is Null"
+            If hasIncludeConnect Then
+                qfSnap.WhereClause = apFieldIncludeConnect.Name & " = 1 or " & apFieldIncludeConnect.Name & " Is Null"
+            End If
 
             ' A non-recycling cursor gives each row its own feature object, which Store then
             ' writes back.
@@ -372,7 +378,7 @@ Public Class SnapJunctions
             Do Until fHjJunction Is Nothing
                 ' This Store runs for every filtered row, whether or not it is later snapped. It
                 ' does not count toward the 5000 batch.
-                If IsDBNull(fHjJunction.Value(apFieldIncludeConnect.index)) Then
+                If hasIncludeConnect AndAlso IsDBNull(fHjJunction.Value(apFieldIncludeConnect.index)) Then
                     fHjJunction.Value(apFieldIncludeConnect.index) = 1
                     fHjJunction.Store()
                 End If
@@ -451,7 +457,7 @@ Public Class SnapJunctions
             ' This is reached while still editing only after an exception, or after the early
             ' exits that follow StartEditing. Those pending edits are discarded. The normal path
             ' has already saved and stopped.
-            If ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If

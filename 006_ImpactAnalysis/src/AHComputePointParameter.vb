@@ -127,12 +127,14 @@ Partial Public Class AHComputePointParameter
             frmParams.ShowDialog()
             If frmParams Is Nothing Then Exit Sub
             If frmParams.bCancel Then
+                frmParams.Dispose()
                 frmParams = Nothing
                 Exit Sub
             End If
             ' The fields returned by the form replace the configured ones. Their Required flags
             ' decide which parameters are computed.
             m_paramApFields = frmParams.cApFields
+            frmParams.Dispose()
             ComputePointParamsWp(0)
         Catch ex As Exception
             If StrComp(ex.Message, 20000, CompareMethod.Text) <> 0 Then MsgBox(ex.Message, MsgBoxStyle.Information, m_caption)
@@ -198,6 +200,7 @@ Partial Public Class AHComputePointParameter
 
         Dim bHasSelection As Boolean
         Dim bHasValues As Boolean
+        Dim startedEditing As Boolean = False
         Dim lCount As Long
 
         Dim pFCursor As IFeatureCursor
@@ -291,11 +294,13 @@ Partial Public Class AHComputePointParameter
                 If pApField.Required Then
                     pWshParam = New WshParam
                     Dim pfieldofscfresult As dCollection = pApField.GetAdditionalParams("", ";", "=", False)
+                    sOperation = ""
+                    sOpName = ""
                     If Not pfieldofscfresult Is Nothing Then
                         sOperation = pfieldofscfresult.GetValueString("COMPMETHOD")
+                        sOpName = pfieldofscfresult.GetValueString("CUSTOPNAME")
                     End If
                     pWshParam.init(pApField.Name, sOperation)
-                    sOpName = pfieldofscfresult.GetValueString("CUSTOPNAME")
                     If Trim(sOpName) = "" Then
                         pApField.Required = False
                         MsgBox("Custom operation CUSTOPNAME not defined in the XML for the parameter " & pApField.TagName & ". This parameter will not be computed.")
@@ -342,6 +347,7 @@ SkipDefOp:
             pDs = pFeatureClass
             pWorkspace = pDs.Workspace
             ApConfig.Editor.StartEditing(pWorkspace)
+            startedEditing = True
             ApConfig.Editor.StartOperation()
             ' lCount held the feature count from the selection call. From here on it counts stored
             ' features in the current batch.
@@ -380,11 +386,13 @@ SkipDefOp:
                         ' For example, root "D:\Data\" and index "0101" give
                         ' "D:\Data\0101\0101.gdb". A missing file only produces a message, and
                         ' processing continues.
-                        sFeatureClassName = sdDeltFileName & "\" & sIndexValue & ".gdb"
-                        If Not IO.File.Exists(sFeatureClassName) Then
-                            sFeatureClassName = sdDeltFileName & "\" & sIndexValue & ".mdb"
+                        If sIndexValue <> "" Then
+                            sFeatureClassName = sdDeltFileName & "\" & sIndexValue & ".gdb"
+                            If Not IO.Directory.Exists(sFeatureClassName) Then
+                                sFeatureClassName = sdDeltFileName & "\" & sIndexValue & ".mdb"
+                            End If
                         End If
-                        If Not IO.File.Exists(sFeatureClassName) Then
+                        If Not IO.File.Exists(sFeatureClassName) AndAlso Not IO.Directory.Exists(sFeatureClassName) Then
                             MsgBox("sDataPathLocalV = " & sFeatureClassName & " does not exist.")
                         End If
                         ' The indexed layers are pointed at the data for this point's unit.
@@ -413,6 +421,9 @@ SkipDefOp:
 
                 ' The computed results come back in each field's Value, not in the return value.
                 sExtResult = ExtParametersByPoint(ApConfig.apProgMgr, cApFields, strMsg, pDeltFileNames, pWshParamsCol)
+                If Not CBool(sExtResult) Then
+                    Throw New Exception("Could not compute the parameters for feature " & pFeature.OID & ".")
+                End If
                 For Each pField4Value In cApFields
                     If pField4Value.Required Then
                         ' The position is looked up once and cached on the field. Later features
@@ -487,7 +498,7 @@ SkipDefOp:
         Catch ex As Exception
             ' On failure the open operation is stopped and editing ends without saving. Batches
             ' already committed at the 1000-feature mark stay in the data.
-            If ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
+            If startedEditing AndAlso ApConfig.Editor.EditState = esriEditState.esriStateEditing Then
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If

@@ -136,6 +136,7 @@ Public Class AHExportData
                 If frmExportData Is Nothing Then Exit Sub
 
                 If frmExportData.bCancel Then
+                    frmExportData.Dispose()
                     frmExportData = Nothing
                     Exit Sub
                 End If
@@ -143,6 +144,7 @@ Public Class AHExportData
                 ' The selected tag is placed inside a single-quoted XPath predicate, so export
                 ' TagNames must not contain an apostrophe.
                 m_activeexportnode = frmExportData.cboExportType.SelectedItem
+                frmExportData.Dispose()
                 Dim layersNode As IXMLDOMNode
                 layersNode = ApConfig.apProgMgr.GetFunctionParamNode( _
                    ApConfig.configNodeName, "ExportData", "ApExports/ApExport[@TagName='" & m_activeexportnode & "']/ApLayers", "")
@@ -324,6 +326,7 @@ Public Class AHExportData
         Dim pdbSpace As ESRI.ArcGIS.Geodatabase.IWorkspace
         Dim pFeatCursor1 As IFeatureCursor
         Dim pTableCursor1 As ESRI.ArcGIS.Geodatabase.ICursor
+        Dim pFeatCursor2 As IFeatureCursor
 
         Try
             Dim layer1 As ApLayer
@@ -406,7 +409,7 @@ Public Class AHExportData
 
             If frmExportData Is Nothing Then Exit Function
 
-            If frmExportData.bCancel Then Exit Function
+            If frmExportData.bCancel Then frmExportData.Dispose() : Exit Function
 
             dirExportData = frmExportData.txtOutputPath.Text
             ' The folder is saved before the export runs, so it is remembered even when the export
@@ -419,6 +422,7 @@ Public Class AHExportData
 
             Dim intExportType As Integer
             intExportType = frmExportData.cboExportType.SelectedIndex
+            frmExportData.Dispose()
             ApConfig.apProgMgr.SetFunctionParam(ApConfig.configNodeName, "ExportData", "OutputType", CStr(intExportType), "")
 
             pDataset = pFeatClass
@@ -609,7 +613,6 @@ Public Class AHExportData
                                                         ' rows: pTargetClass2 for features, pTargetClassTbl
                                                         ' for table rows.
                                                         If Not pFeatLayer2 Is Nothing Then
-                                                            Dim pFeatCursor2 As IFeatureCursor
                                                             Dim pFeature2 As IFeature
                                                             pFeatCursor2 = pFeatClass2.Search(pQFilter, False)
                                                             pFeature2 = pFeatCursor2.NextFeature
@@ -674,12 +677,6 @@ Public Class AHExportData
             Exit Function
 
         Catch ex As Exception
-            ' On failure an open edit session is closed without saving. Passing False to
-            ' StopEditing discards the pending edits.
-            If ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
-                ApConfig.Editor.StopOperation("")
-                ApConfig.Editor.StopEditing(False)
-            End If
             ' The full exception text is returned, and ExportDataWp shows it because it is not
             ' empty.
             ExportDataWk = ex.ToString
@@ -706,6 +703,10 @@ Public Class AHExportData
             If Not pTableCursor1 Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pTableCursor1)
                 pTableCursor1 = Nothing
+            End If
+            If Not pFeatCursor2 Is Nothing Then
+                System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatCursor2)
+                pFeatCursor2 = Nothing
             End If
             If Not pFeatClass Is Nothing Then
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(pFeatClass)

@@ -386,6 +386,7 @@ Public Class ExportData
 
                 If pMyForm Is Nothing Then Exit Function
                 If pMyForm.bCancel Then
+                    pMyForm.Dispose()
                     Exit Function
                 End If
 
@@ -396,6 +397,7 @@ Public Class ExportData
 
                 Dim pOutSpatialRef As ISpatialReference = pMyForm.m_SpatialRef()
                 currCode = pMyForm.cboExportType.SelectedIndex
+                pMyForm.Dispose()
                 If Not pOutputTypeNode Is Nothing Then pOutputTypeNode.text = currCode
 
 
@@ -496,6 +498,7 @@ Public Class ExportData
                             pToFeatureLayer = apLayers.GetApLayerByTagName(pConfigFieldLayer.TagName).pLayer
                             If Not pToFeatureLayer Is Nothing Then
                                 pToFeatureClass = pToFeatureLayer.FeatureClass
+                                apLayers.GetApLayerByTagName(pConfigFieldLayer.TagName).Fields.UpdateFieldsIndex(pToFeatureClass)
                                 If (currCode = 0) Then
                                     pExportToFeatureClass = ApConfigImpact.CopyFeatureClass2ShapeFile(pToFeatureClass, outWorkspaceName, bIsMDBWorkspace, _
                                                                                                       oldsource, Nothing, _
@@ -708,13 +711,6 @@ Public Class ExportData
 
         Catch ex As System.Exception
 
-            ' On failure, an edit session left open is closed and its edits are discarded, because
-            ' StopEditing(False) does not save.
-            If ApConfig.Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing Then
-                'End edit session and operation
-                ApConfig.Editor.StopOperation("")
-                ApConfig.Editor.StopEditing(False)
-            End If
             ' The full exception text is returned, and ExportDataWp shows it in its message box.
             ExportDataWk = ex.ToString
         Finally

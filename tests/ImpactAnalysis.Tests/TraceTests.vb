@@ -17,8 +17,9 @@ Public Class TraceTests
     ''' <summary>The impact points, the network's catalog unit polygon 0101 over them, and the
     ''' network's flowline workspace nets/0101/0101.gdb: Mill Creek from (0, 200) and Fox Run from
     ''' (200, 200) meet at (100, 100), Mill Creek goes on down x = 100 through (100, 0) to (100, -100), each
-    ''' line digitized downstream.</summary>
-    Private Shared Function Build(ByVal s As ArcMapSession) As IFeatureLayer
+    ''' line digitized downstream; with bShortOutlet, a line of length 10 goes on below the last one;
+    ''' with bTributary, Fox Run from (100, 200) joins it at (0, 100).</summary>
+    Private Shared Function Build(ByVal s As ArcMapSession, Optional ByVal bShortOutlet As Boolean = False, Optional ByVal bTributary As Boolean = False) As IFeatureLayer
         Dim pts As IFeatureLayer = AddLayer(s, "ImpactPoint", esriGeometryType.esriGeometryPoint, "NAME", "HYDROID:int")
         AddFeature(pts, Pt(5, 50), "NAME", "P1", "HYDROID", 7)
         AddFeature(pts, Pt(5, 150), "NAME", "P2", "HYDROID", 8)
@@ -43,6 +44,8 @@ Public Class TraceTests
         Features.AddFeature(fc, LineThrough(0, 200, 0, 100), "REACHCODE", "01010001000002", "GNIS_NAME", "Mill Creek", "COMID", 102)
         Features.AddFeature(fc, LineThrough(0, 100, 0, 0), "REACHCODE", "01010001000003", "GNIS_NAME", "Mill Creek", "COMID", 103)
         Features.AddFeature(fc, LineThrough(0, 0, 0, -100), "REACHCODE", "01010001000004", "GNIS_NAME", "Mill Creek", "COMID", 104)
+        If bShortOutlet Then Features.AddFeature(fc, LineThrough(0, -100, 0, -110), "REACHCODE", "01010001000005", "GNIS_NAME", "Mill Creek", "COMID", 105)
+        If bTributary Then Features.AddFeature(fc, LineThrough(100, 200, 0, 100), "REACHCODE", "01010001000005", "GNIS_NAME", "Fox Run", "COMID", 105)
         CType(ws, MemWorkspace).CreateGeometricNetwork("HYDRO_NET", {fc})
 
         SetConfig(Dataset & "/ApFunction[@TagName='GlobalPointDelineation']/DataPath", data)
@@ -99,6 +102,34 @@ Public Class TraceTests
         Return driver
     End Function
 
+    ''' <summary>Impact Trace: the layer dialog (network and unit polygons), then a left click at the
+    ''' point, its messages answered OK; beforeClick runs between the two.</summary>
+    Private Shared Function RunImpactTrace(ByVal s As ArcMapSession, ByVal pt As IPoint, Optional ByVal beforeClick As Action = Nothing) As DialogDriver
+        Dim tool As New ImpactAnalysis.ImpactTrace
+        tool.OnCreate(s.App)
+        Dim driver As New DialogDriver(
+            Sub(frm)
+                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput1").SelectedItem = "NetworkPoly"
+                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput2").SelectedItem = "CUPolygon"
+                DialogDriver.Click("OK")(frm)
+            End Sub)
+        driver.Run(Sub() tool.OnClick())
+        If beforeClick IsNot Nothing Then beforeClick()
+        Dim dt As ESRI.ArcGIS.Display.IDisplayTransformation = CType(s.Map, IActiveView).ScreenDisplay.DisplayTransformation
+        Dim env As New Envelope
+        env.PutCoords(-200, -100, 200, 300)
+        dt.VisibleBounds = env
+        dt.DeviceFrame = New ESRI.ArcGIS.esriSystem.tagRECT With {.left = 0, .top = 0, .right = 400, .bottom = 400}
+        Dim x, y As Integer
+        dt.FromMapPoint(pt, x, y)
+        Dim driver2 As New DialogDriver(DialogDriver.Click("OK"), DialogDriver.Click("OK"))
+        driver2.Run(Sub()
+                        tool.OnMouseDown(1, 0, x, y)
+                        tool.OnMouseUp(1, 0, x, y)
+                    End Sub)
+        Return driver2
+    End Function
+
     <Fact>
     Public Sub GenerateImpactTrace_TracesEachPointUpTheNetwork()
         Dim s As New ArcMapSession
@@ -138,6 +169,45 @@ Public Class TraceTests
     End Sub
 
     <Fact>
+    Public Sub GenerateImpactTrace_Again_DeletesThePathRowsOfTheOldTrace()
+        Dim s As New ArcMapSession
+        Build(s)
+        SetConfig("FrameworkConfig/ArcHydroTools/ProgParams/VectorLocation", Path.Combine(s.Folder, "out.gdb") & Path.DirectorySeparatorChar)
+        RunGenerate(s)
+        ' An earlier trace of P1 with its HydroID 50, and its path rows (FEATUREID 50).
+        Features.AddFeature(CType(Layer(s, "ImpactTrace"), IFeatureClass), LineThrough(0, 50, 0, 0), "HYDROID", 50, "IMPACTID", 7)
+        ArcMapSession.AddRow(Table(s, "TracePath"), "FEATUREID", 50, "SEQUENCEID", 0, "GNIS_NAME", "Mill Creek")
+        ArcMapSession.AddRow(Table(s, "TracePathDetails"), "FEATUREID", 50, "SEQUENCEID", 0, "COMID", 103)
+
+        RunGenerate(s)
+
+        ' The rerun replaces P1's traces, and the path rows of the old trace go with it.
+        Assert.Equal({7, 8}, Values(Layer(s, "ImpactTrace"), "IMPACTID").Select(Function(v) CInt(v)))
+        Assert.DoesNotContain(50, Values(Table(s, "TracePath"), "FEATUREID").Where(Function(v) Not IsDBNull(v)).Select(Function(v) CInt(v)))
+        Assert.DoesNotContain(50, Values(Table(s, "TracePathDetails"), "FEATUREID").Where(Function(v) Not IsDBNull(v)).Select(Function(v) CInt(v)))
+    End Sub
+
+    <Fact>
+    Public Sub GenerateImpactTrace_AgainFailingBelowAConfluence_KeepsTheOldTrace()
+        Dim s As New ArcMapSession
+        ' Fox Run joins Mill Creek at (0, 100), above P1's line.
+        Dim pts As IFeatureLayer = Build(s, bTributary:=True)
+        SetConfig("FrameworkConfig/ArcHydroTools/ProgParams/VectorLocation", Path.Combine(s.Folder, "out.gdb") & Path.DirectorySeparatorChar)
+        SelectWhere(pts, "HYDROID = 8")
+        RunGenerate(s)
+        ' P1's earlier trace.
+        Features.AddFeature(CType(Layer(s, "ImpactTrace"), IFeatureClass), LineThrough(0, 50, 0, 0), "IMPACTID", 7)
+
+        SelectWhere(pts, "HYDROID = 7")
+        Dim driver As DialogDriver = RunGenerate(s)
+
+        ' Below the confluence the new trace fails; its edits are abandoned, and P1 keeps its
+        ' earlier trace.
+        Assert.Contains(driver.Texts, Function(t) t.Contains("System.IndexOutOfRangeException"))
+        Assert.Equal({7, 8}, Values(Layer(s, "ImpactTrace"), "IMPACTID").Select(Function(v) CInt(v)).OrderBy(Function(v) v))
+    End Sub
+
+    <Fact>
     Public Sub GenerateImpactTrace_AwayFromTheNetwork_EndsAtTheSpatialAnalystLicence()
         Dim s As New ArcMapSession
         Dim pts As IFeatureLayer = Build(s)
@@ -156,6 +226,21 @@ Public Class TraceTests
         Assert.Contains("The Spatial Analyst licence is not available", driver.Texts(2))
         Assert.Equal({7, 8, 9}, Values(Layer(s, "ImpactTrace"), "IMPACTID").Select(Function(v) CInt(v)))
         Assert.Equal("Generate Impact Trace: Generate Impact Trace successfully completed", driver.Texts(3))
+    End Sub
+
+    <Fact>
+    Public Sub GenerateImpactTrace_BesideAShortLineInsideTheSearchCircle_StartsOnThatLine()
+        Dim s As New ArcMapSession
+        Dim pts As IFeatureLayer = Build(s, bShortOutlet:=True)
+        AddFeature(pts, Pt(3, -105), "NAME", "P4", "HYDROID", 10)
+        SelectWhere(pts, "NAME = 'P4'")
+
+        Dim driver As DialogDriver = RunGenerate(s)
+
+        ' The point lies 3 from the last line, which lies wholly inside the search circle, and
+        ' about 6 from the line above it: its trace starts on the last line.
+        Assert.Contains("Generate Impact Trace: Generate Impact Trace successfully completed", driver.Texts)
+        Assert.Equal({"0|", "1|105", "2|104", "3|103", "4|102", "5|101"}, Rows(Table(s, "TracePathDetails"), "SEQUENCEID", "COMID"))
     End Sub
 
     <Fact>
@@ -189,5 +274,49 @@ Public Class TraceTests
         Assert.Equal({"0,150 0,100 0,300 0,200"}, Vertices(Layer(s, "ImpactTrace")))
         Assert.Equal({"0|Mill Creek|0|0", "1|Mill Creek|50|50", "2|Unnamed stream|100|150"},
                      Rows(Table(s, "TracePath"), "SEQUENCEID", "GNIS_NAME", "DISTANCE", "CUMDIST"))
+    End Sub
+
+    <Fact>
+    Public Sub ImpactTrace_AppendsThePathOfTheNextCatalogUnit()
+        Dim s As New ArcMapSession
+        Build(s)
+        ' The unit's trace layer holds the traced lines (HydroID 900), and CUTracePath that
+        ' trace's path row; its fields lie in another order than TracePath's.
+        Dim cut As IFeatureLayer = AddLayer(s, "CUImpactTrace", esriGeometryType.esriGeometryPolyline, "HYDROID:int", "COMID:int")
+        For comid As Integer = 101 To 104
+            AddFeature(cut, LineThrough(0, 0, 0, 1), "HYDROID", 900, "COMID", comid)
+        Next
+        ArcMapSession.AddRow(s.AddTable("CUTracePath", "GNIS_NAME", "DISTANCE:double", "CUMDIST:double", "FEATUREID:int", "SEQUENCEID:int"),
+                             "GNIS_NAME", "Big River", "DISTANCE", 1000.0, "CUMDIST", 1000.0, "FEATUREID", 900, "SEQUENCEID", 1)
+        Dim driver As DialogDriver = RunImpactTrace(s, Pt(5, 150))
+
+        ' The unit's path row follows the point's own rows, its CUMDIST added to theirs.
+        Assert.Equal({"Impact Trace: Impact Trace successfully completed"}, driver.Texts)
+        Assert.Equal({"0|Mill Creek|0|0", "1|Mill Creek|50|50", "2|Unnamed stream|100|150", "3|Big River|1000|1150"},
+                     Rows(Table(s, "TracePath"), "SEQUENCEID", "GNIS_NAME", "DISTANCE", "CUMDIST"))
+    End Sub
+
+    <Fact>
+    Public Sub ImpactTrace_WhileTheUserEdits_LeavesTheUsersEditSession()
+        Dim s As New ArcMapSession
+        Dim pts As IFeatureLayer = Build(s)
+        Dim ed As ESRI.ArcGIS.Editor.IEditor = ArcHydroNet.ApConfig.Editor
+        Dim iName As Integer = pts.FeatureClass.FindField("NAME")
+
+        ' With the tool active, the user starts editing the points and changes a name.
+        Dim driver As DialogDriver = RunImpactTrace(s, Pt(5, 150),
+            Sub()
+                ed.StartEditing(CType(s.Workspace, IWorkspace))
+                ed.StartOperation()
+                Dim p As IFeature = pts.FeatureClass.GetFeature(1)
+                p.Value(iName) = "P1 moved"
+                p.Store()
+            End Sub)
+
+        ' The trace can't start its own session and reports the error; the user's session and
+        ' unsaved edit stay.
+        Assert.Contains(driver.Texts, Function(t) t.Contains("An edit session is already open."))
+        Assert.Equal(ESRI.ArcGIS.Editor.esriEditState.esriStateEditing, ed.EditState)
+        Assert.Equal("P1 moved", pts.FeatureClass.GetFeature(1).Value(iName))
     End Sub
 End Class
