@@ -83,7 +83,7 @@ Public Class AgreeSlopeBurn : Inherits ESRI.ArcGIS.Utility.BaseClasses.BaseComma
                 m_apConfigHydro = New ApConfigHydro(m_app, False, "ApN")
                 m_helpFile = ApConfig.helpFileName
                 m_helpID = 182
-                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "BurnStreamSlope", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apKeyHelpTopic), "")
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "BurnStreamSlope", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic), "")
                 ' The help topic falls back to the caption and spaces become underscores, so "Burn
                 ' Stream Slope" becomes "::/ARCHYDRO_rtf/Burn_Stream_Slope".
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
@@ -203,12 +203,12 @@ Public Class AgreeSlopeBurn : Inherits ESRI.ArcGIS.Utility.BaseClasses.BaseComma
 
             Dim pTitle As String = m_caption 'Get from Config
             pDictionary = New ApFramework9.dCollectionClass
-            pDictionary.Add(pTitle, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apKeyPromptTitle))
-            pDictionary.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apKeyHelpFile))
-            pDictionary.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apKeyHelpTopic))
-            pDictionary.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apKeyListIndex))
-            pDictionary.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apKeyMapName))
-            pDictionary.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apKeyConfigNodeName))
+            pDictionary.Add(pTitle, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResTitle))
+            pDictionary.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpFileName))
+            pDictionary.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic))
+            pDictionary.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResVerify))
+            pDictionary.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResMapName))
+            pDictionary.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResConfigNodeName))
 
             pDictionary = ApConfig.apProgMgr.GetApLayersByCollection(pLayers, pDictionary)
             If pDictionary Is Nothing Then

@@ -92,7 +92,7 @@ Public Class BasinLength
                 Me.m_helpID = 178
 
                 Me.m_helpFile = ApConfig.helpFileName
-                Me.m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), Me.GetType.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.mHelpTopicFunctionParam))
+                Me.m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), Me.GetType.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
                 ' An empty help-topic setting falls back to the caption, and spaces become
                 ' underscores. For example, "Basin Length" gives
                 ' "::/ARCHYDRO_rtf/Basin_Length".
@@ -178,12 +178,12 @@ Public Class BasinLength
 
             'pick the input layers
             Dim pValueCollection As New dCollection
-            pValueCollection.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.mTitleParam))
-            pValueCollection.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.mHelpFile))
-            pValueCollection.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.mHelpTopicFunctionParam))
-            pValueCollection.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.mNumRequiredInputLayers))
-            pValueCollection.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.mInputDocNameParam))
-            pValueCollection.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.mConfigFile))
+            pValueCollection.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResTitle))
+            pValueCollection.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpFileName))
+            pValueCollection.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
+            pValueCollection.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResVerify))
+            pValueCollection.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResMapName))
+            pValueCollection.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.apResConfigNodeName))
 
             pValueCollection = ApConfig.apProgMgr.GetApLayersByCollection(apLayers, pValueCollection)
 

@@ -119,7 +119,7 @@ Public Class BasinLengthPoints
                 'Oddly, IsDefaultTopic()=True required for topic to work
                 'MS addressing this issue in SP1 (6/2004)
                 'default settings in ApConfig.xml and defaultProj.apu in effects
-                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "BasinLengthPoints", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.fsHelpTopic), "")
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "BasinLengthPoints", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic), "")
                 'next line shd use GetMapCommandDefault but no override based on function name
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
                 'set new help topic, localized for these topics
@@ -209,16 +209,16 @@ Public Class BasinLengthPoints
             '
             'set property for Progress Bar
             '
-            dCol.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.fsCaption)) 'property
+            dCol.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResTitle)) 'property
             ' The help file path is built from the application folder plus the configured file
             ' name.
-            dCol.Add(ApConfigBasic.getAppPath + ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.fsHelpFile))
-            dCol.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.fsHelpTopic))
+            dCol.Add(ApConfigBasic.getAppPath + ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpFileName))
+            dCol.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic))
 
             'return found apLayer with just one element, name not changed
-            dCol.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.fsRetOnlyOneLayer))
-            dCol.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.fsLayersDisplayed))
-            dCol.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.fsConfigFile))
+            dCol.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResVerify))
+            dCol.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResMapName))
+            dCol.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResConfigNodeName))
             ' A Nothing result means the layer lookup failed outright. Otherwise item 0 holds the
             ' layers and item 1 any ApError.
             dCol = ApConfig.apProgMgr.GetApLayersByCollection(apLayers, dCol)

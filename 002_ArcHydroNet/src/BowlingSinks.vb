@@ -116,7 +116,7 @@ Public Class BowlingSinks
 
 
                 Me.m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), _
-                                                                   "BowlSinks", ApConfig.apProgMgr.GetResString(ApKeyConstants.apHelpTopic), "")
+                                                                   "BowlSinks", ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic), "")
                 ' An empty configured topic falls back to the caption. For example, "Flow
                 ' Direction with Sinks" becomes "::/ARCHYDRO_rtf/Flow_Direction_with_Sinks".
                 Me.m_helpTopic = IIf(Me.m_helpTopic = "", Me.m_caption, Me.m_helpTopic)
@@ -221,12 +221,12 @@ Public Class BowlingSinks
             pApLayers.Add(pApLayer, pApLayer.TagName)
 
             pMyDic = New dCollection
-            pMyDic.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apOutputPath))
-            pMyDic.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apHelpFile))
-            pMyDic.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apHelpTopic))
-            pMyDic.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.apMinNumOfLayers))
-            pMyDic.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apLayer))
-            pMyDic.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.apConfigXMLFile))
+            pMyDic.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResTitle))
+            pMyDic.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpFileName))
+            pMyDic.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
+            pMyDic.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResVerify))
+            pMyDic.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResMapName))
+            pMyDic.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.apResConfigNodeName))
 
             'use APFramework to pick which theme and field
             pMyDic = ApConfig.apProgMgr.GetApLayersByCollection(pApLayers, pMyDic)

@@ -97,7 +97,7 @@ Public Class BowlingSinksWithLine
                 m_name = "Adjust Flow Direction in Lakes"
                 m_helpFile = ApConfig.helpFileName
                 m_helpID = 201
-                m_helpTopic = apProgMgr.GetFunctionParam(configNodeName(""), "BowlLakes", apProgMgr.GetResString(102))
+                m_helpTopic = apProgMgr.GetFunctionParam(configNodeName(""), "BowlLakes", apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
                 ' If the configuration gives no topic, the caption is used instead.
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
                 ' Spaces become underscores. For example, "Adjust Flow Direction in Lakes" becomes
@@ -169,19 +169,19 @@ Public Class BowlingSinksWithLine
             Dim frmp As dCollection
             frmp = New dCollection
 
-            frmp.Add(m_caption, apProgMgr.GetResString(101))
+            frmp.Add(m_caption, apProgMgr.GetResString(ApKeyConstants.apResTitle))
             'locate help file
-            frmp.Add(getAppPath() & helpFileName, apProgMgr.GetResString(136))
-            frmp.Add(m_helpTopic, apProgMgr.GetResString(102))
+            frmp.Add(getAppPath() & helpFileName, apProgMgr.GetResString(ApKeyConstants.apResHelpFileName))
+            frmp.Add(m_helpTopic, apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
 
-            frmp.Add(1, apProgMgr.GetResString(105)) ' set use selected maximumpages
+            frmp.Add(1, apProgMgr.GetResString(ApKeyConstants.apResVerify)) ' set use selected maximumpages
 
             ' Use Current map as default dataFrame
             With m_map
-                frmp.Add(.Name, apProgMgr.GetResString(103))
+                frmp.Add(.Name, apProgMgr.GetResString(ApKeyConstants.apResMapName))
             End With
 
-            frmp.Add(configNodeName("ArcHydroTools.xml"), apProgMgr.GetResString(132)) ' set param value and key
+            frmp.Add(configNodeName("ArcHydroTools.xml"), apProgMgr.GetResString(ApKeyConstants.apResConfigNodeName)) ' set param value and key
 
             frmp = apProgMgr.GetApLayersByCollection(apLayers, frmp)
 

@@ -81,7 +81,7 @@ Public Class DSSExport
         Me.m_helpID = 166
 
         'init the help topic for this command 
-        Me.m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "DSSExport", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ResNameHelpTopic), "")
+        Me.m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "DSSExport", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic), "")
         Me.m_helpTopic = IIf(Me.m_helpTopic = "", Me.m_caption, Me.m_helpTopic)
         ' Spaces in the topic become underscores under the help file's folder. For example,
         ' "Export to DSS" becomes "::/ARCHYDRO_rtf/Export_to_DSS".
@@ -221,12 +221,12 @@ Public Class DSSExport
             apFields.Add(apField)
 
             apDCollection = New ApFramework9.dCollection
-            apDCollection.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ResNameTitle))
-            apDCollection.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ResNameHelpFile))
-            apDCollection.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ResNameHelpTopic))
-            apDCollection.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ResNameMulti))
-            apDCollection.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ResNameInputTheme))
-            apDCollection.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ResNameHelpContextID))
+            apDCollection.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResTitle))
+            apDCollection.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpFileName))
+            apDCollection.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic))
+            apDCollection.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResVerify))
+            apDCollection.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResMapName))
+            apDCollection.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResConfigNodeName))
 
             'Get the input AL layers
             apDCollection = ApConfig.apProgMgr.GetApLayersByCollection(apLayers, apDCollection)

@@ -75,7 +75,7 @@ Imports ApFramework9
         m_toolTip = m_caption
         m_helpFile = ApConfig.helpFileName
         m_helpID = 229
-        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, Me.GetType.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.pKPFunctionParamKey))
+        m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, Me.GetType.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
         ' With no configured topic the caption is used, so "Import from DSS" gives
         ' "::/ARCHYDRO_rtf/Import_from_DSS".
         m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
@@ -157,13 +157,13 @@ Imports ApFramework9
             '
             Dim pLayers As ApFramework9.dCollection
             pLayers = New ApFramework9.dCollection
-            pLayers.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.pKPToolCaptionAlias))
-            pLayers.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.pKPToolHelpFileAlias))
-            pLayers.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.pKPFunctionParamKey))
-            pLayers.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.pKPSelectInMap))
-            pLayers.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.pKPMapLayerName))
+            pLayers.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResTitle))
+            pLayers.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpFileName))
+            pLayers.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
+            pLayers.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResVerify))
+            pLayers.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResMapName))
 
-            pLayers.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.pKPConfigXMLFileKey))
+            pLayers.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.apResConfigNodeName))
 
             'user to set min and max values
             'should be same as the layer number in the toolbar design form

@@ -88,7 +88,7 @@ Public Class DeprEval
                 m_helpFile = ApConfig.helpFileName
                 m_helpID = 198
                 m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "DepressionEvaluation", _
-                       DirectCast(ApConfig.apProgMgr, _ApProgWorkMgr).GetResString(ApKeyConstants.gRes_TABLESTR_HELPTOPIC))
+                       DirectCast(ApConfig.apProgMgr, _ApProgWorkMgr).GetResString(ApKeyConstants.apResHelpTopic))
                 ' An empty help topic falls back to the caption. Spaces become underscores, so
                 ' "Depression Evaluation" gives "::/ARCHYDRO_rtf/Depression_Evaluation".
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
@@ -192,14 +192,14 @@ Public Class DeprEval
 
             pCollSelLayer = New dCollection
             With pCollSelLayer
-                .Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.gRes_STR_TITLE))
+                .Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResTitle))
                 .Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, _
-                        ApConfig.apProgMgr.GetResString(ApKeyConstants.gRes_TABLESTR_HELPFILE))
+                        ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpFileName))
 
-                .Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.gRes_TABLESTR_HELPTOPIC))
-                .Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.gRes_SEL_MAXNUMBERLAYERS))
-                .Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.gRes_SEL_NAMEMAPDATAFRAME))
-                .Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.gRes_TABLESTR_FILENAME))
+                .Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
+                .Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResVerify))
+                .Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResMapName))
+                .Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.apResConfigNodeName))
             End With
             pCollSelLayer = ApConfig.apProgMgr.GetApLayersByCollection(pApLayers, pCollSelLayer)
             If pCollSelLayer Is Nothing Then

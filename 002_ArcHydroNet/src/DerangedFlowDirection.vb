@@ -98,7 +98,7 @@ Public Class DerangedFlowDirection
                 m_name = "Deranged Flow Direction"
                 m_helpFile = ApConfig.helpFileName
 
-                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "DerangedFlowDirection", ApConfig.apProgMgr.GetResString(ApKeyConstants.HelpTopicName), "")
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "DerangedFlowDirection", ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic), "")
                 ' If the config has no topic, the caption is used. For example, "Deranged Flow
                 ' Direction" becomes "::/ARCHYDRO_rtf/Deranged_Flow_Direction".
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic) 'Set HelpTopic to caption if none is found in the config file.
@@ -213,15 +213,15 @@ Public Class DerangedFlowDirection
             'Setup collection
             '
             pDCollection = New dCollection
-            pDCollection.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.Caption))
+            pDCollection.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResTitle))
 
-            pDCollection.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.HelpDoc))
+            pDCollection.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpFileName))
 
             'hlp
-            pDCollection.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.HelpTopicName))
-            pDCollection.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.iReqSpatialAnalystLicense))
-            pDCollection.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.DataframeName))
-            pDCollection.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.configNodeName))
+            pDCollection.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
+            pDCollection.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResVerify))
+            pDCollection.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResMapName))
+            pDCollection.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.apResConfigNodeName))
             '
             'Set up appropriate layers and pass to dCollection
             '

@@ -111,7 +111,7 @@ Public Class DrainageLineSloping3D
                 m_name = "Assign Stream Slope"
                 m_helpFile = ApConfig.helpFileName
                 m_helpID = 184
-                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "AssignStreamSlope", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ApKeyConstantsHelpTopic), "")
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "AssignStreamSlope", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic), "")
                 ' An empty configured topic falls back to the caption, e.g. "Assign Stream Slope"
                 ' becomes "::/ARCHYDRO_rtf/Assign_Stream_Slope".
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
@@ -186,12 +186,12 @@ Public Class DrainageLineSloping3D
             Dim dlg As dCollection
 
             dlg = New dCollection
-            dlg.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ApKeyConstantsHydrographyDialog))
-            dlg.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ApKeyConstantsHelpFile))
-            dlg.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ApKeyConstantsHelpTopic))
-            dlg.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ApKeyConstantsMultiLayer))
-            dlg.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ApKeyConstantsCurrentLayers))
-            dlg.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ApKeyConstantsInputData))
+            dlg.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResTitle))
+            dlg.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpFileName))
+            dlg.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic))
+            dlg.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResVerify))
+            dlg.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResMapName))
+            dlg.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResConfigNodeName))
 
             ' The returned collection holds the chosen layers at index 0 and, when they are
             ' Nothing, an ApError at index 1.

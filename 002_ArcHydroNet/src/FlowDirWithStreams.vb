@@ -92,7 +92,7 @@ Public Class FlowDirWithStreams
                 m_helpID = 230
 
                 m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), _
-                              "FlowDirWithStreams", ApConfig.apProgMgr.GetResString(ApKeyConstants.idTransliteratedFunctionName), "")
+                              "FlowDirWithStreams", ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic), "")
                 ' If there is no configured topic, the caption is used. For example, "Flow
                 ' Direction with Streams" becomes "::/ARCHYDRO_rtf/Flow_Direction_with_Streams".
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
@@ -206,12 +206,12 @@ Public Class FlowDirWithStreams
             apFields.Add(apField, apField.TagName)
 
             dCollection = New dCollection
-            dCollection.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.idCaption))
-            dCollection.Add(ApConfigBasic.getAppPath + ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.idTopicHelpFile))
-            dCollection.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.idTransliteratedFunctionName))
-            dCollection.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.idAliasCollection))
-            dCollection.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.idAdditionalDocNames))
-            dCollection.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.idRegistryKey))
+            dCollection.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResTitle))
+            dCollection.Add(ApConfigBasic.getAppPath + ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpFileName))
+            dCollection.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
+            dCollection.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResVerify))
+            dCollection.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResMapName))
+            dCollection.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.apResConfigNodeName))
             ' dCollection is replaced by the result, and Nothing means the layer selection
             ' produced no result.
             dCollection = ApConfig.apProgMgr.GetApLayersByCollection(apLayers, dCollection)

@@ -71,7 +71,7 @@ Imports ApFramework9
 				m_name = "Combine Stream Link and Sink Link"
 				m_helpFile = ApConfig.helpFileName
 				m_helpID = 221
-				m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "BowlSinks", ApConfig.apProgMgr.GetResString(102))
+				m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "BowlSinks", ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
 				' An empty configured topic falls back to the caption. Spaces then become
 				' underscores, so "Combine Stream Link" becomes
 				' "::/ARCHYDRO_rtf/Combine_Stream_Link".
@@ -133,12 +133,12 @@ Imports ApFramework9
 			newLayer = apLayerList.Create("LinkGrid", False, ApFramework9.ApLayerType.NetworkLayer, ApFramework9.ApLayerCreation.NewLayerObject, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.HasNone)
 			apLayerList.Add(newLayer, newLayer.TagName)
 			argDic = New dCollection
-			argDic.Add(m_caption, ApConfig.apProgMgr.GetResString(101))
-			argDic.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(136))
-			argDic.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(102))
-			argDic.Add(1, ApConfig.apProgMgr.GetResString(105))
-			argDic.Add(m_map.Name, ApConfig.apProgMgr.GetResString(103))
-			argDic.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(132))
+			argDic.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResTitle))
+			argDic.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpFileName))
+			argDic.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
+			argDic.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResVerify))
+			argDic.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResMapName))
+			argDic.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.apResConfigNodeName))
 			argDic = ApConfig.apProgMgr.GetApLayersByCollection(apLayerList, argDic)
 			If argDic Is Nothing Then
 				errMsg = "Problem with input themes.  Operation cancelled!"

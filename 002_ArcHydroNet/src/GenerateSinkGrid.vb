@@ -113,7 +113,7 @@ Public Class GenerateSinkGrid
 
 
                 m_helpFile = ApConfig.helpFileName
-                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "BowlSinks", ApConfig.apProgMgr.GetResString(ApKeyConstants.keyFunctionHelpTopic), "")
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "BowlSinks", ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic), "")
                 ' Falls back to the caption when the configured topic is empty.
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
                 'replace " " with "_"
@@ -214,12 +214,12 @@ Public Class GenerateSinkGrid
 
 
             dCollection = New ApFramework9.dCollection
-            dCollection.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.keyFunctionName))
-            dCollection.Add(ApConfigBasic.getAppPath + ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.keyFunctionHelpFile))
-            dCollection.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.keyFunctionHelpTopic))
-            dCollection.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.keyFunctionLogging))
-            dCollection.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.keyFunctionSaveToLayerName))
-            dCollection.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.keyListToolsSelfMap))
+            dCollection.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResTitle))
+            dCollection.Add(ApConfigBasic.getAppPath + ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpFileName))
+            dCollection.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic))
+            dCollection.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResVerify))
+            dCollection.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResMapName))
+            dCollection.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResConfigNodeName))
 
             ' The result holds the resolved layers at index 0. On failure it holds an ApError at
             ' index 1.

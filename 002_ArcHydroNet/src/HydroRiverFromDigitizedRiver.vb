@@ -93,7 +93,7 @@ Imports ApFramework9
 
                 m_helpFile = ApConfig.helpFileName
                 m_helpID = 206
-                Me.m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "HydroRiverFromDigitizedRiver", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.m_File_help_topic), "")
+                Me.m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "HydroRiverFromDigitizedRiver", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic), "")
                 ' The help topic comes from the configuration and falls back to the caption, e.g.
                 ' "Drainage Line from Stream" becomes "::/ARCHYDRO_rtf/Drainage_Line_from_Stream".
                 Me.m_helpTopic = IIf(Me.m_helpTopic = "", m_caption, Me.m_helpTopic)
@@ -219,12 +219,12 @@ Imports ApFramework9
             Dim oCol As dCollection
             oCol = New dCollectionClass
             ' Settings for the layer lookup, each keyed by a resource string.
-            oCol.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.m_Layer_AsDisplayed))
-            oCol.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.m_Layer_from_file))
-            oCol.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.m_File_help_topic))
-            oCol.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.m_Layer_IndexDefault))
-            oCol.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.m_Layer_frommap))
-            oCol.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.m_Layer_PreviousConfig))
+            oCol.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResTitle))
+            oCol.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpFileName))
+            oCol.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic))
+            oCol.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResVerify))
+            oCol.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResMapName))
+            oCol.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResConfigNodeName))
             'Checks to see if layers are loaded and returns a Collection with layers
             oCol = ApConfig.apProgMgr.GetApLayersByCollection(oApLayers, oCol)
             ' Slot 0 of the returned collection holds the resolved layers and slot 1 an ApError.

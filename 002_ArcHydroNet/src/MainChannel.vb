@@ -81,7 +81,7 @@ Public Class MainChannel
                 ' The help topic comes from the configuration, or from the caption when none is
                 ' set. Spaces become underscores, so "Main Flow Path" gives
                 ' "::/ARCHYDRO_rtf/Main_Flow_Path".
-                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "MainFlowPath", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ApKeyConstants_HelpContextStr))
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName, "MainFlowPath", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic))
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
                 m_helpTopic = "::/ARCHYDRO_rtf/" & Replace(Trim(m_helpTopic), " ", "_")
             End If
@@ -184,12 +184,12 @@ Public Class MainChannel
             aFields.Add(aField, aField.TagName)
 
             dlAFs = New ApFramework9.dCollection
-            dlAFs.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ApKeyConstants_Command))
-            dlAFs.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ApKeyConstants_HelpFile))
-            dlAFs.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ApKeyConstants_HelpContextStr))
-            dlAFs.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ApKeyConstants_FrameId))
-            dlAFs.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ApKeyConstants_MapName))
-            dlAFs.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ApKeyConstants_Configuration))
+            dlAFs.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResTitle))
+            dlAFs.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpFileName))
+            dlAFs.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic))
+            dlAFs.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResVerify))
+            dlAFs.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResMapName))
+            dlAFs.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResConfigNodeName))
             ' The returned collection holds the resolved layers at index 0, or an error at index 1
             ' when resolving failed.
             dlAFs = ApConfig.apProgMgr.GetApLayersByCollection(apLayers, dlAFs)

@@ -97,7 +97,7 @@ Public Class MultiPointsDelineation
                 m_helpFile = ApConfig.helpFileName
                 m_helpID = 173
 
-                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(), "MultiPointsDelineation", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ap102), "")  ''Common Logic to get the function Help key from the config file
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(), "MultiPointsDelineation", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic), "")  ''Common Logic to get the function Help key from the config file
                 ' The help topic falls back to the caption when the configuration gives none.
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
                 ' Spaces become underscores. For example, "Delineate from Multiple Inlets and
@@ -265,12 +265,12 @@ Public Class MultiPointsDelineation
 
             ''delineate stream segments
             apColl = New dCollection
-            apColl.Add(Me.m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ap101))
-            apColl.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ap136)) ''db tools help file
-            apColl.Add(Me.m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ap102))
-            apColl.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ap105)) ''un-registered raster grid
-            apColl.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ap103))
-            apColl.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ap132))
+            apColl.Add(Me.m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResTitle))
+            apColl.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpFileName)) ''db tools help file
+            apColl.Add(Me.m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic))
+            apColl.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResVerify)) ''un-registered raster grid
+            apColl.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResMapName))
+            apColl.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResConfigNodeName))
             ' The returned collection holds the resolved layers at index 0 and an ApError at index
             ' 1 when resolution fails.
             apColl = ApConfig.apProgMgr.GetApLayersByCollection(layers, apColl)

@@ -120,7 +120,7 @@ Public Class NHDPlusDelineation
                 m_helpFile = ApConfig.helpFileName
                 ' The help topic comes from the "NHDPlusDelineate" node of the configuration. An
                 ' empty value falls back to the caption.
-                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "NHDPlusDelineate", ApConfig.apProgMgr.GetResString(ApKeyConstants.KeyHelpTopic), "")
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "NHDPlusDelineate", ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic), "")
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
                 ' Worked example: with no configured topic this gives
                 ' "::/ARCHYDRO_rtf/NHD_Plus_Delineation".
@@ -275,12 +275,12 @@ Public Class NHDPlusDelineation
             dcThemes = New dCollection
             ' Each entry is keyed by a resource string, and GetApLayersByCollection reads its
             ' settings by these keys.
-            dcThemes.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.KeyCmdName))
-            dcThemes.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.KeyHelpFile))
-            dcThemes.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.KeyHelpTopic))
-            dcThemes.Add(0, ApConfig.apProgMgr.GetResString(ApKeyConstants.kKeyDEBUG))
-            dcThemes.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.KeyCurMapName))  'pass the name of the map so we can find the unique layer
-            dcThemes.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.KeyResourceFile))   'set the name of the configuration file to read the current node name
+            dcThemes.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResTitle))
+            dcThemes.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpFileName))
+            dcThemes.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
+            dcThemes.Add(0, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResVerify))
+            dcThemes.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResMapName))  'pass the name of the map so we can find the unique layer
+            dcThemes.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.apResConfigNodeName))   'set the name of the configuration file to read the current node name
             ' On success, value 0 holds the resolved layers and value 1 may hold an ApError.
             ' Nothing means the input collection itself was rejected.
             dcThemes = ApConfig.apProgMgr.GetApLayersByCollection(pApLayers, dcThemes)

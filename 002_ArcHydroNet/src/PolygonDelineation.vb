@@ -79,7 +79,7 @@ Public Class PolygonDelineation
 
                 m_helpFile = helpFileName
                 m_helpID = 172
-                m_helpTopic = apProgMgr.GetFunctionParam(configNodeName(""), "PolygonDelineate", apProgMgr.GetResString([ApKeyConstants].ApInputHelpTopic))
+                m_helpTopic = apProgMgr.GetFunctionParam(configNodeName(""), "PolygonDelineate", apProgMgr.GetResString([ApKeyConstants].apResHelpTopic))
                 ' An empty configured topic falls back to the caption, and spaces become
                 ' underscores. For example, "Batch Watershed Delineation for Polygons" becomes
                 ' "::/ARCHYDRO_rtf/Batch_Watershed_Delineation_for_Polygons".
@@ -167,12 +167,12 @@ Public Class PolygonDelineation
             pApFields.Add(pApField, pApField.TagName)
 
             pApLayerCollection = New dCollection
-            pApLayerCollection.Add(m_caption, apProgMgr.GetResString([ApKeyConstants].ApInputTitle))
-            pApLayerCollection.Add(getAppPath() & helpFileName, apProgMgr.GetResString([ApKeyConstants].ApInputHelpFileName))
-            pApLayerCollection.Add(m_helpTopic, apProgMgr.GetResString([ApKeyConstants].ApInputHelpTopic))
-            pApLayerCollection.Add(1, apProgMgr.GetResString([ApKeyConstants].ApInputMode))
-            pApLayerCollection.Add(m_map.Name, apProgMgr.GetResString([ApKeyConstants].ApInputMapName))
-            pApLayerCollection.Add(configNodeName("ArcHydroTools.xml"), apProgMgr.GetResString([ApKeyConstants].ApInputConfigFile))
+            pApLayerCollection.Add(m_caption, apProgMgr.GetResString([ApKeyConstants].apResTitle))
+            pApLayerCollection.Add(getAppPath() & helpFileName, apProgMgr.GetResString([ApKeyConstants].apResHelpFileName))
+            pApLayerCollection.Add(m_helpTopic, apProgMgr.GetResString([ApKeyConstants].apResHelpTopic))
+            pApLayerCollection.Add(1, apProgMgr.GetResString([ApKeyConstants].apResVerify))
+            pApLayerCollection.Add(m_map.Name, apProgMgr.GetResString([ApKeyConstants].apResMapName))
+            pApLayerCollection.Add(configNodeName("ArcHydroTools.xml"), apProgMgr.GetResString([ApKeyConstants].apResConfigNodeName))
             pApLayerCollection = apProgMgr.GetApLayersByCollection(pApLayers, pApLayerCollection)
             If pApLayerCollection Is Nothing Then
                 errorString = "Problem with input themes.  Operation cancelled!"

@@ -73,7 +73,7 @@ Public Class PopulateDrainAreaforDL
                 m_helpFile = ApConfig.helpFileName
                 m_helpID = 209
 
-                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "PopulateDrainAreaforDL", ApConfig.apProgMgr.GetResString(ApKeyConstants.ReservedWorkspaceHelpTopic), "")
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "PopulateDrainAreaforDL", ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic), "")
                 ' The help topic falls back to the caption, and spaces become underscores, e.g.
                 ' "Populate DrainArea for Drainage Line" gives
                 ' "::/ARCHYDRO_rtf/Populate_DrainArea_for_Drainage_Line".
@@ -164,13 +164,13 @@ Public Class PopulateDrainAreaforDL
             apFields.Add(apField, apField.TagName)
 
             dclLayers = New dCollection
-            dclLayers.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.ReservedWorkspaceName))
-            dclLayers.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.ReservedWorkspaceTarget))
-            dclLayers.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.ReservedWorkspaceHelpTopic))
-            dclLayers.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.ReservedTemplateTargetField))
-            dclLayers.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.ReservedTemplateSourceField))
+            dclLayers.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResTitle))
+            dclLayers.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpFileName))
+            dclLayers.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
+            dclLayers.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResVerify))
+            dclLayers.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResMapName))
 
-            dclLayers.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.ReservedConfigFileCatalog))
+            dclLayers.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.apResConfigNodeName))
 
             ' The returned collection holds the resolved ApLayers at index 0 and an ApError at
             ' index 1.

@@ -86,7 +86,7 @@ Public Class SinkBurn
                 m_name = "Level DEM"
                 m_helpFile = ApConfig.helpFileName
                 m_helpID = ApKeyConstantsHydro.CmdSinkBurn
-                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "SinkBurn", ApConfig.apProgMgr.GetResString(ApKeyConstants.ApHelpTopic))
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "SinkBurn", ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
                 ' An empty help topic falls back to the caption. For example, "Level DEM" becomes
                 ' "::/ARCHYDRO_rtf/Level_DEM".
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
@@ -165,14 +165,14 @@ Public Class SinkBurn
             'Get the required input grids and feature layers  choose existing apLayers filtering layers for raster and feature layers
             Dim dict As dCollection
             dict = New dCollection
-            dict.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.ApMsgWizard))
-            dict.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.ApHelpTitle))
-            dict.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.ApHelpTopic))
-            dict.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.HydroAttributeTable))
-            dict.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.ApMsgMap))
+            dict.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResTitle))
+            dict.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpFileName))
+            dict.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
+            dict.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResVerify))
+            dict.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResMapName))
             Dim configFile As String
             configFile = "ArcHydroTools.xml"
-            dict.Add(ApConfig.configNodeName(configFile), ApConfig.apProgMgr.GetResString(ApKeyConstants.ApMsgApFunctionName))
+            dict.Add(ApConfig.configNodeName(configFile), ApConfig.apProgMgr.GetResString(ApKeyConstants.apResConfigNodeName))
 
             dict = ApConfig.apProgMgr.GetApLayersByCollection(layers, dict)
 

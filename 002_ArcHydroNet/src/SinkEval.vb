@@ -89,7 +89,7 @@ Public Class SinkEval
                 'title of help file
                 m_helpFile = ApConfig.helpFileName
                 m_helpID = 185
-                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "SinkEvaluation", apProgMgr.GetResString(102), "")
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "SinkEvaluation", apProgMgr.GetResString(ApKeyConstants.apResHelpTopic), "")
                 ' The help topic falls back to the caption. Spaces become underscores, so
                 ' "Sink Evaluation" becomes "::/ARCHYDRO_rtf/Sink_Evaluation".
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
@@ -178,12 +178,12 @@ Public Class SinkEval
 
             Dim apFCol As dCollection
             apFCol = New dCollection
-            apFCol.Add(m_caption, apProgMgr.GetResString(101))
-            apFCol.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, apProgMgr.GetResString(136))
-            apFCol.Add(m_helpTopic, apProgMgr.GetResString(102))
-            apFCol.Add(1, apProgMgr.GetResString(105))
-            apFCol.Add(m_map.Name, apProgMgr.GetResString(103))
-            apFCol.Add(ApConfig.configNodeName("ArcHydroTools.xml"), apProgMgr.GetResString(132))
+            apFCol.Add(m_caption, apProgMgr.GetResString(ApKeyConstants.apResTitle))
+            apFCol.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, apProgMgr.GetResString(ApKeyConstants.apResHelpFileName))
+            apFCol.Add(m_helpTopic, apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
+            apFCol.Add(1, apProgMgr.GetResString(ApKeyConstants.apResVerify))
+            apFCol.Add(m_map.Name, apProgMgr.GetResString(ApKeyConstants.apResMapName))
+            apFCol.Add(ApConfig.configNodeName("ArcHydroTools.xml"), apProgMgr.GetResString(ApKeyConstants.apResConfigNodeName))
             apFCol = apProgMgr.GetApLayersByCollection(inputLayers, apFCol)
             If apFCol Is Nothing Then
                 message = "Problem with input themes.  Operation cancelled!"

@@ -91,7 +91,7 @@ Public Class SinkPreScreen
                 m_name = "Sink Prescreening"
                 m_helpFile = ApConfig.helpFileName
                 m_helpID = 196
-                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(), "SinkPreScreen", ApConfig.apProgMgr.GetResString(ApKeyConstants.Ap_CoKeyword), "")
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(), "SinkPreScreen", ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic), "")
                 ' An empty configured keyword falls back to the caption.
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
                 ' For example, "Sink Prescreening" becomes "::/ARCHYDRO_rtf/Sink_Prescreening".
@@ -146,15 +146,15 @@ Public Class SinkPreScreen
 
             Dim aplayers1 As ApFramework9.dCollection = New ApFramework9.dCollection
 
-            aplayers1.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.Ap_FuncTitle))
+            aplayers1.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResTitle))
             aplayers1.Add(ApConfigBasic.getAppPath() & _
-                ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.Ap_CoHelpFile))
-            aplayers1.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.Ap_CoKeyword))
-            aplayers1.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.Ap_CoFuncFirstOption))
-            aplayers1.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.Ap_CoMap))
+                ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpFileName))
+            aplayers1.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
+            aplayers1.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResVerify))
+            aplayers1.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResMapName))
             'tool specific parameters
 
-            aplayers1.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.Ap_CoConfig))
+            aplayers1.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.apResConfigNodeName))
 
             ' load layers into collections ready for processing
             aplayers1 = ApConfig.apProgMgr.GetApLayersByCollection(pLayers, aplayers1)

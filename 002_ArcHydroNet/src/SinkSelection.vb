@@ -71,7 +71,7 @@ Public Class SinkSelection
                 m_name = "Sink Selection"   ' unique id, non-localizable (e.g. "MyCategory_MyCommand") 
                 m_helpFile = ApConfig.helpFileName
                 m_helpID = 186
-                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "SinkSelection", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.AP_KEY_ENUM_PARAM))
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "SinkSelection", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic))
 
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
                 m_helpTopic = "::/ARCHYDRO_rtf/" & Replace(Trim(m_helpTopic), " ", "_")
@@ -149,12 +149,12 @@ Public Class SinkSelection
 
             ' open new empty collection
             pdcolLayersInput = New ApFramework9.dCollection
-            pdcolLayersInput.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.AP_KEY_ENUM_NAME))
-            pdcolLayersInput.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.AP_KEY_ENUM_PATH))
-            pdcolLayersInput.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.AP_KEY_ENUM_PARAM))
-            pdcolLayersInput.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.AP_KEY_ENUM_TYPE))
-            pdcolLayersInput.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.AP_KEY_ENUM_DESCRIPTION))
-            pdcolLayersInput.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.AP_KEY_ENUM_VALUE))
+            pdcolLayersInput.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResTitle))
+            pdcolLayersInput.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpFileName))
+            pdcolLayersInput.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic))
+            pdcolLayersInput.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResVerify))
+            pdcolLayersInput.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResMapName))
+            pdcolLayersInput.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResConfigNodeName))
             pdcolLayersInput = ApConfig.apProgMgr.GetApLayersByCollection(pApHydroLayers, pdcolLayersInput)
             If pdcolLayersInput Is Nothing Then
                 sMessage = "Problem with input themes.  Operation cancelled!"

@@ -88,7 +88,7 @@ Public Class StreamLinkHydroRiver
                 '***Get help parameters from config file***
                 m_helpFile = ApConfig.helpFileName
                 m_helpID = 207
-                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "StreamLinkFromHydroRiver", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apHelpTopic_KEY), "")
+                m_helpTopic = ApConfig.apProgMgr.GetFunctionParam(ApConfig.configNodeName(""), "StreamLinkFromHydroRiver", ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic), "")
                 ' An empty configured topic falls back to the caption. Spaces become underscores,
                 ' e.g. "::/ARCHYDRO_rtf/Stream_Segmentation_from_Drainage_Line".
                 m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)
@@ -170,12 +170,12 @@ Public Class StreamLinkHydroRiver
 
             Dim apCol As ApFramework9.dCollection
             apCol = New ApFramework9.dCollection
-            apCol.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apTitle_KEY))
-            apCol.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apHelpFile_KEY))
-            apCol.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apHelpTopic_KEY))
-            apCol.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.msFrmStreamLink_lyrDrainageLine_KEY))
-            apCol.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apOutputMapName))
-            apCol.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apConfigNodeName))
+            apCol.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResTitle))
+            apCol.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpFileName))
+            apCol.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic))
+            apCol.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResVerify))
+            apCol.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResMapName))
+            apCol.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResConfigNodeName))
 
             apCol = ApConfig.apProgMgr.GetApLayersByCollection(apLayers, apCol)
             Dim msg As String

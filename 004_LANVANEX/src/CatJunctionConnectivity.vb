@@ -153,14 +153,14 @@ Public Class CatJunctionConnectivity : Inherits ESRI.ArcGIS.Utility.BaseClasses.
             apLayers.Add(newDrainageAreaLayer, newDrainageAreaLayer.TagName)
             Dim ApLayerDic As ApFramework9.dCollection
             ApLayerDic = New ApFramework9.dCollection
-            ApLayerDic.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apkeyDlgTitle))
+            ApLayerDic.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResTitle))
 
-            ApLayerDic.Add(ApConfigG.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apkeyHelpFile))
-            ApLayerDic.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apkeyHelpTopic))
-            ApLayerDic.Add(0, ApConfig.apProgMgr.GetResString(ApKeyConstants.apkeyLayerName))
+            ApLayerDic.Add(ApConfigG.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpFileName))
+            ApLayerDic.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
+            ApLayerDic.Add(0, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResVerify))
 
-            ApLayerDic.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apkeyMapName))
-            ApLayerDic.Add(ApConfig.configNodeName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apkeyConfigNode))
+            ApLayerDic.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResMapName))
+            ApLayerDic.Add(ApConfig.configNodeName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResConfigNodeName))
 
             ' Index 0 holds the resolved layers. When it is Nothing, index 1 may hold an ApError.
             resultDic = ApConfig.apProgMgr.GetApLayersByCollection(apLayers, ApLayerDic)

@@ -203,12 +203,12 @@ Public Class ConnectHydroJunctions
             Dim apCatalog As New ApFramework9.dCollection
             ' The catalog carries the caption, help file and topic, map name and config node that
             ' the framework uses to resolve the layers.
-            apCatalog.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkText))
-            apCatalog.Add(ApConfigG.GetAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkFileName))
-            apCatalog.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkHelpTopic))
-            apCatalog.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.ApID))
-            apCatalog.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkName))
-            apCatalog.Add(ApConfig.configNodeName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apkConfigXMLNodeName))
+            apCatalog.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResTitle))
+            apCatalog.Add(ApConfigG.GetAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpFileName))
+            apCatalog.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic))
+            apCatalog.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResVerify))
+            apCatalog.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResMapName))
+            apCatalog.Add(ApConfig.configNodeName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResConfigNodeName))
             Dim apResult As ApFramework9.dCollection = ApConfig.apProgMgr.GetApLayersByCollection(apLayers, apCatalog)
             ' The result collection holds the resolved layers under key "0" and the error under
             ' key "1".

@@ -316,12 +316,12 @@ Imports ESRI.APWR.ApHydro
             'get user to select the rest of the layers, add them to ApLayers collection.
             m_apLayers.Add(pLayer, pLayer.TagName)
             Dim cCollection As New ApFramework9.dCollection: Dim sErrMsg As String
-            cCollection.Add(Me.m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apMsgTitle))
-            cCollection.Add(ApConfigG.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apMsgHelp))
-            cCollection.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apMsgWhatsThisId))
-            cCollection.Add(0, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apMsgSearchType))
-            cCollection.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apMsgMapName))
-            cCollection.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apMsgConfigNodeName))
+            cCollection.Add(Me.m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResTitle))
+            cCollection.Add(ApConfigG.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpFileName))
+            cCollection.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic))
+            cCollection.Add(0, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResVerify))
+            cCollection.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResMapName))
+            cCollection.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResConfigNodeName))
             ' The returned collection holds the resolved ApLayers under key "0" and an ApError
             ' under key "1".
             cCollection = ApConfig.apProgMgr.GetApLayersByCollection(m_apLayers, cCollection)

@@ -403,12 +403,12 @@ Public Class CreateHEPBridge
             apLayersCol = New dCollection
             ' Keys come from framework resource strings, and GetApLayersByCollection reads the
             ' values under those keys.
-            apLayersCol.Add(m_caption, ApConfig.apProgMgr.GetResString(101))
-            apLayersCol.Add(ApConfigG.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(136))
-            apLayersCol.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(102))
-            apLayersCol.Add(0, ApConfig.apProgMgr.GetResString(105))
-            apLayersCol.Add(m_map.Name, ApConfig.apProgMgr.GetResString(103))
-            apLayersCol.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(132))
+            apLayersCol.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResTitle))
+            apLayersCol.Add(ApConfigG.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpFileName))
+            apLayersCol.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
+            apLayersCol.Add(0, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResVerify))
+            apLayersCol.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResMapName))
+            apLayersCol.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.apResConfigNodeName))
 
             ' The returned collection holds the resolved ApLayers at position 0 and an ApError at
             ' position 1.

@@ -65,7 +65,7 @@ Public Class DataManagement
             m_helpFile = ApConfig.helpFileName
             m_helpID = 204
 
-            m_helpTopic = progMgr.GetFunctionParam(ApConfig.configNodeName, "DataManagement", progMgr.GetResString(102))
+            m_helpTopic = progMgr.GetFunctionParam(ApConfig.configNodeName, "DataManagement", progMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic))
 
             ' An empty configured topic falls back to the caption.
             m_helpTopic = IIf(m_helpTopic = "", m_caption, m_helpTopic)

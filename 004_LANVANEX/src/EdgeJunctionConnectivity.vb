@@ -166,13 +166,13 @@ Public Class EdgeJunctionConnectivity
 
             'let user choose and display choose super junctions dialog..........
             cColl = New dCollection
-            cColl.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apCFNChooseJunctionTextFile))
-            cColl.Add(ApConfigG.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apCFNChooseHelpFile))
-            cColl.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apCFNChooseHelpTopic))
+            cColl.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResTitle))
+            cColl.Add(ApConfigG.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpFileName))
+            cColl.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
             ' A value of 0 is passed for the super junction layer filter.
-            cColl.Add(0, ApConfig.apProgMgr.GetResString(ApKeyConstants.apCFNFilterSuperJunctionLayers))
-            cColl.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apCFNSourceMap))
-            cColl.Add(ApConfig.configNodeName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apCFNConfigNodeName))
+            cColl.Add(0, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResVerify))
+            cColl.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResMapName))
+            cColl.Add(ApConfig.configNodeName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResConfigNodeName))
 
             ' Result slot 0 holds the chosen layers and slot 1 holds the error when no layers come
             ' back.

@@ -223,12 +223,12 @@ Public Class HydraulicElementID
 
                 'construct calling array (dform) to call form
                 dC = New dCollection
-                dC.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.mCaption))
-                dC.Add(ApConfigG.getAppPath() + ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.mHelpFile))
-                dC.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.mHelpTopic))
-                dC.Add(0, ApConfig.apProgMgr.GetResString(ApKeyConstants.mHelpCommand))
-                dC.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.mMapName))
-                dC.Add(ApConfig.configNodeName(""), ApConfig.apProgMgr.GetResString(ApKeyConstants.mConfigNodeName))
+                dC.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResTitle))
+                dC.Add(ApConfigG.getAppPath() + ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpFileName))
+                dC.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
+                dC.Add(0, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResVerify))
+                dC.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResMapName))
+                dC.Add(ApConfig.configNodeName(""), ApConfig.apProgMgr.GetResString(ApKeyConstants.apResConfigNodeName))
 
                 'set relevant layer fields properties like Required, AllowNull, ForInput
                 'so correct info is picked up by autocomplete functions and appropriate automated lookups

@@ -153,12 +153,12 @@ Public Class SnapJunctions
 
             apLayersParamCol = New ApFramework9.dCollection
             With apLayersParamCol
-                .Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.KEY_TITLE))
-                .Add(ApConfigG.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.KEY_HELPFILE))
-                .Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.KEY_HELPTOPIC))
-                .Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.KEY_SHOWFORM))
-                .Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.KEY_MAPNAME))
-                .Add(ApConfig.configNodeName(""), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.KEY_CONFIGNODENAME))
+                .Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResTitle))
+                .Add(ApConfigG.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpFileName))
+                .Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic))
+                .Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResVerify))
+                .Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResMapName))
+                .Add(ApConfig.configNodeName(""), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResConfigNodeName))
             End With
 
             apLayersResultCol = ApConfig.apProgMgr.GetApLayersByCollection(apLayersCol, apLayersParamCol)

@@ -258,12 +258,12 @@ Partial Public Class BatchDeposition
             Dim collection As ApFramework9.dCollection
             collection = New ApFramework9.dCollection
 
-            collection.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.alKA_NAME))
-            collection.Add(ApConfigG.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.alKA_HELPFILE))
-            collection.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.alKA_HELPTOPIC))
-            collection.Add(0, ApConfig.apProgMgr.GetResString(ApKeyConstants.alKA_DEFAULTLAYERINDEX))
-            collection.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.alKA_MAPNAME))
-            collection.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.alKA_FEATURECLASSNODENAME))
+            collection.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResTitle))
+            collection.Add(ApConfigG.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpFileName))
+            collection.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
+            collection.Add(0, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResVerify))
+            collection.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResMapName))
+            collection.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.apResConfigNodeName))
 
             collection = ApConfig.apProgMgr.GetApLayersByCollection(apLayersGrid, collection)
 

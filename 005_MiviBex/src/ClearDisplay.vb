@@ -148,17 +148,17 @@ Public Class ClearDisplay
             apLayers.Add(apLayer, apLayer.TagName)
 
             inCol = New dCollection
-            inCol.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apTagChangeControlName2template))
-            inCol.Add(String.Concat(ApConfigG.getAppPath(), ApConfig.helpFileName), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apTagChangeControlHelpFile))
+            inCol.Add(m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResTitle))
+            inCol.Add(String.Concat(ApConfigG.getAppPath(), ApConfig.helpFileName), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpFileName))
 
-            inCol.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apTagChangeControlHelpTopic))
+            inCol.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic))
 
             ' The help ID passed to the framework here is 0, not the m_helpID set in OnCreate.
-            inCol.Add(0, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apTagChangeControlHelpID))
+            inCol.Add(0, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResVerify))
 
-            inCol.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apTagChangeControlThemesList))
+            inCol.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResMapName))
 
-            inCol.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apTagChangeControlConfigFile))
+            inCol.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResConfigNodeName))
 
             'change layer properties based on above 
             inCol = ApConfig.apProgMgr.GetApLayersByCollection(apLayers, inCol)

@@ -229,12 +229,12 @@ Public Class GenerateDepositionChart
             layerFields.Add(valueField, valueField.TagName)
 
             Dim dCol As New dCollection
-            dCol.Add(Me.m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.atAppName)) 'qi0 Application Name
-            dCol.Add(ApConfigG.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.atHelpFileName)) 'qi1 Help File Name
-            dCol.Add(Me.m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.atHelpTopic)) 'qi2 Help Topic
-            dCol.Add(0, ApConfig.apProgMgr.GetResString(ApKeyConstants.atAskDomain)) 'qi5 Ask for Domain selection
-            dCol.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.atMapName)) 'qi31 MapName
-            dCol.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.atConfigNodeName)) 'qi33 configNodeName
+            dCol.Add(Me.m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResTitle)) 'qi0 Application Name
+            dCol.Add(ApConfigG.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpFileName)) 'qi1 Help File Name
+            dCol.Add(Me.m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic)) 'qi2 Help Topic
+            dCol.Add(0, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResVerify)) 'qi5 Ask for Domain selection
+            dCol.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResMapName)) 'qi31 MapName
+            dCol.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.apResConfigNodeName)) 'qi33 configNodeName
 
             ' The returned collection holds the resolved layers at index 0 and an ApError at index
             ' 1.

@@ -174,12 +174,12 @@ Public Class StudyAreaIntersect
             Dim l_tmpCol As dCollection
             l_tmpCol = New dCollection
             With l_tmpCol
-                .Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.AKC_cresUserMessage))  'UDCaption
-                .Add(ApConfigG.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.AKC_apHelpFile))
-                .Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.AKC_cresHelpTopics))
-                .Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.AKC_apLyr))
-                .Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.AKC_apMapName))
-                .Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.AKC_cresArcHydroToolsData))
+                .Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResTitle))  'UDCaption
+                .Add(ApConfigG.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpFileName))
+                .Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
+                .Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResVerify))
+                .Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResMapName))
+                .Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.apResConfigNodeName))
             End With
 
             l_tmpCol = ApConfig.apProgMgr.GetApLayersByCollection(l_ApLayers, l_tmpCol)

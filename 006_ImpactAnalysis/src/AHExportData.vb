@@ -231,13 +231,13 @@ Public Class AHExportData
 
             Dim pDC As dCollection
             pDC = New dCollection
-            pDC.Add(Me.Caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.key_Title))
-            pDC.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.key_HelpFile))
-            pDC.Add(Me.m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.key_HelpTopic))
+            pDC.Add(Me.Caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResTitle))
+            pDC.Add(ApConfigBasic.getAppPath() & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpFileName))
+            pDC.Add(Me.m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
             ' Tells the framework that one feature class is required as input.
-            pDC.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.key_RequiredFeatureClass))
-            pDC.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.key_DrawingName))
-            pDC.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.key_XMLFile))
+            pDC.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResVerify))
+            pDC.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResMapName))
+            pDC.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.apResConfigNodeName))
 
             pDC = ApConfig.apProgMgr.GetApLayersByCollection(inputLayers, pDC)
 

@@ -30,12 +30,12 @@ Friend Module ImpactWp
             Next
         End If
         Dim col As New dCollection
-        col.Add(sCaption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apStrCaption))
-        col.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apStrHelpFile))
-        col.Add(sHelpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apStrHelpTopic))
-        col.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.apStrForExecute))
-        col.Add(pMap.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apStrMapName))
-        col.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.apStrConfigNodeName))
+        col.Add(sCaption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResTitle))
+        col.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpFileName))
+        col.Add(sHelpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
+        col.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResVerify))
+        col.Add(pMap.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResMapName))
+        col.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.apResConfigNodeName))
         col = ApConfig.apProgMgr.GetApLayersByCollection(pApLayers, col)
         If col Is Nothing Then Throw New ApplicationException("Problem with input themes.  Operation cancelled!")
         pApLayers = col(0)

@@ -190,12 +190,12 @@ Public Class ExportData
             Dim col As ApFramework9.dCollection = New ApFramework9.dCollection
             ' Each entry is keyed by a resource string that the framework looks up when it
             ' resolves the layers.
-            col.Add(Me.Caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apStrCaption))
-            col.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apStrHelpFile))
-            col.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apStrHelpTopic))
-            col.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apStrForExecute))
-            col.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apStrMapName))
-            col.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apStrConfigNodeName))
+            col.Add(Me.Caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResTitle))
+            col.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpFileName))
+            col.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic))
+            col.Add(1, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResVerify))
+            col.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResMapName))
+            col.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResConfigNodeName))
 
             ' The returned collection holds the resolved layers at index 0 and an ApError at index
             ' 1. Nothing is returned if resolution failed outright.

@@ -355,12 +355,12 @@ Public Class GenerateImpactTrace
             ' These options configure the layer dialog and are keyed by resource strings.
             newTagNames = New dCollection
 
-            newTagNames.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apCancelString))
-            newTagNames.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apHelper))
-            newTagNames.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apHelpTopics))
-            newTagNames.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.apSilent))
-            newTagNames.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apDropDownList))
-            newTagNames.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.apFunctionConfig))
+            newTagNames.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResTitle))
+            newTagNames.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpFileName))
+            newTagNames.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
+            newTagNames.Add(1, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResVerify))
+            newTagNames.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResMapName))
+            newTagNames.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.apResConfigNodeName))
 
             'set the get map dataset to the standard get
             layersCollection = apConfig.apProgMgr.GetApLayersByCollection(newLayers, newTagNames)

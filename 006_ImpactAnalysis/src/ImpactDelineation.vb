@@ -249,12 +249,12 @@ Public Class ImpactDelineation
 
             Dim dTitleNames As dCollection
             dTitleNames = New dCollection
-            dTitleNames.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apTitle_PleaseIdentify_Caption))
-            dTitleNames.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apTitle_PleaseIdentify_HelpFile))
-            dTitleNames.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apTitle_PleaseIdentify_HelpTopic))
-            dTitleNames.Add(0, ApConfig.apProgMgr.GetResString(ApKeyConstants.apTitle_PleaseIdentify_ID))
-            dTitleNames.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apTitle_PleaseIdentify_Message))
-            dTitleNames.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.apTitle_PleaseIdentify_ConfigNodeName))
+            dTitleNames.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResTitle))
+            dTitleNames.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpFileName))
+            dTitleNames.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResHelpTopic))
+            dTitleNames.Add(0, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResVerify))
+            dTitleNames.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResMapName))
+            dTitleNames.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApKeyConstants.apResConfigNodeName))
 
             Dim dOut As ApFramework9.dCollection
             ' Key "0" holds the resolved ApLayers, and key "1" holds an ApError when resolution

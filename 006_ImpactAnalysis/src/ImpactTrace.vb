@@ -275,12 +275,12 @@ Public Class ImpactTrace
             apFields.Add(apField, apField.TagName)
 
             dc = New ApFramework9.dCollection
-            dc.Add(MyBase.m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apKeyCaption))
-            dc.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apKeyHelpFile))
-            dc.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apKeyHelpTopic))
-            dc.Add(0, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apKeyHelpContext))
-            dc.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apKeyMapName))
-            dc.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apKeyConfigNode))
+            dc.Add(MyBase.m_caption, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResTitle))
+            dc.Add(ApConfigBasic.getAppPath & ApConfig.helpFileName, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpFileName))
+            dc.Add(m_helpTopic, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResHelpTopic))
+            dc.Add(0, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResVerify))
+            dc.Add(m_map.Name, ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResMapName))
+            dc.Add(ApConfig.configNodeName("ArcHydroTools.xml"), ApConfig.apProgMgr.GetResString(ApFramework9.ApKeyConstants.apResConfigNodeName))
 
             ' The returned collection holds the resolved layers at index 0 and, when resolution
             ' failed, an error at index 1.
