@@ -151,52 +151,52 @@ Public Class AgreeSlopeBurn : Inherits ESRI.ArcGIS.Utility.BaseClasses.BaseComma
                 ' The tag names and field names set here are looked up by the same strings in
                 ' AgreeWithSlopeWk, so keep both in sync. ELEVNEW is also the value field the
                 ' point-to-raster conversion reads by name.
-                pWaterQualityPoint = .Create("DEM", True, ApFramework9.ApLayerType.ApLayerTypeRaster, ApFramework9.ApLayerCreation.apCreateEmpty, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "")
+                pWaterQualityPoint = .Create("DEM", True, ApFramework9.ApLayerType.apRasterLayer, ApFramework9.ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "")
                 .Add(pWaterQualityPoint, pWaterQualityPoint.TagName)
             End With
             'Then the stream layer
             With pLayers
-                apStreamLayer = .Create("Stream", True, ApFramework9.ApLayerType.ApLayerTypePolyline, ApFramework9.ApLayerCreation.apCreateEmpty, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False, "", "", "", "")
+                apStreamLayer = .Create("Stream", True, ApFramework9.ApLayerType.apFeatureLayer, ApFramework9.ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False, "", "", "", "")
                 .Add(apStreamLayer, apStreamLayer.TagName)
             End With
             With apStreamLayer.Fields
                 ' These fields must already exist on the stream layer, and FROMELEV and TOELEV
                 ' must be filled for every line.
-                pField = .Create("HYDROID", ApFramework9.ApFieldMustExist.ApMustExist, esriFieldType.esriFieldTypeInteger)
+                pField = .Create("HYDROID", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger)
                 .Add(pField, pField.TagName)
             End With
             With apStreamLayer.Fields
-                pField = .Create("FROMELEV", ApFramework9.ApFieldMustExist.ApMustExist, esriFieldType.esriFieldTypeDouble, , , , 2)
+                pField = .Create("FROMELEV", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeDouble, , , , 2)
                 .Add(pField, pField.TagName)
             End With
             With apStreamLayer.Fields
-                pField = .Create("TOELEV", ApFramework9.ApFieldMustExist.ApMustExist, esriFieldType.esriFieldTypeDouble, , , , 2)
+                pField = .Create("TOELEV", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeDouble, , , , 2)
                 .Add(pField, pField.TagName)
             End With
 
             With pLayers
-                pWaterQualityPoint = .Create("StrSlpDEM", False, ApFramework9.ApLayerType.ApLayerTypeRaster, ApFramework9.ApLayerCreation.apCreateFromDEM, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "")
+                pWaterQualityPoint = .Create("StrSlpDEM", False, ApFramework9.ApLayerType.apRasterLayer, ApFramework9.ApLayerCreation.apMustOverwrite, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "")
                 .Add(pWaterQualityPoint, pWaterQualityPoint.TagName)
             End With
             'Then the edit points layer
             With pLayers
-                apStreamLayer = .Create("EditPoints", False, ApFramework9.ApLayerType.ApLayerTypePoint, ApFramework9.ApLayerCreation.apCreateFromFeaturesLayer, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "")
+                apStreamLayer = .Create("EditPoints", False, ApFramework9.ApLayerType.apFeatureLayer, ApFramework9.ApLayerCreation.apMustOverwrite, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "")
                 .Add(apStreamLayer, apStreamLayer.TagName)
             End With
             With apStreamLayer.Fields
-                pField = .Create("ELEVOLD", ApFramework9.ApFieldMustExist.ApNotExist, esriFieldType.esriFieldTypeDouble, , , , 2)
+                pField = .Create("ELEVOLD", ApFramework9.ApFieldMustExist.MustNotExist, esriFieldType.esriFieldTypeDouble, , , , 2)
                 .Add(pField, pField.TagName)
             End With
             With apStreamLayer.Fields
-                pField = .Create("ELEVNEW", ApFramework9.ApFieldMustExist.ApNotExist, esriFieldType.esriFieldTypeDouble, , , , 2)
+                pField = .Create("ELEVNEW", ApFramework9.ApFieldMustExist.MustNotExist, esriFieldType.esriFieldTypeDouble, , , , 2)
                 .Add(pField, pField.TagName)
             End With
             With apStreamLayer.Fields
-                pField = .Create("FEATUREID", ApFramework9.ApFieldMustExist.ApNotExist, esriFieldType.esriFieldTypeInteger)
+                pField = .Create("FEATUREID", ApFramework9.ApFieldMustExist.MustNotExist, esriFieldType.esriFieldTypeInteger)
                 .Add(pField, pField.TagName)
             End With
             With apStreamLayer.Fields
-                pField = .Create("CELL_IJ", ApFramework9.ApFieldMustExist.ApNotExist, esriFieldType.esriFieldTypeString, , , 100)
+                pField = .Create("CELL_IJ", ApFramework9.ApFieldMustExist.MustNotExist, esriFieldType.esriFieldTypeString, , , 100)
                 .Add(pField, pField.TagName)
             End With
 

@@ -1296,7 +1296,7 @@ Partial Public Class ApConfig
                 For Each cApLayer In cApLayers
                     If cApLayer.pLayer Is Nothing Then
                         apProgMgr.SetMsg("Loading " & cApLayer.Name)
-                        If cApLayer.LayerType = ApLayerType.eLayerFeature Then
+                        If cApLayer.LayerType = ApLayerType.apFeatureLayer Then
                             ' Feature class search order: the folder's vector workspace, then the
                             ' folder's .mdb, then an ArcInfo coverage named after the layer with
                             ' Desc as the coverage class.
@@ -1915,7 +1915,7 @@ Partial Public Class ApConfig
 
             For Each cApLayer In cApLayers
                 If cApLayer.pLayer Is Nothing AndAlso cApLayer.pTable Is Nothing Then
-                    If cApLayer.LayerType = ApLayerType.eLayerFeature Then
+                    If cApLayer.LayerType = ApLayerType.apFeatureLayer Then
                         If pFWorkspace IsNot Nothing Then
                             pFeatureClass = pApProgMgr.pUtils.OpenFeatureClass(pFWorkspace, cApLayer.Name)
                             If pFeatureClass IsNot Nothing Then
@@ -1925,7 +1925,7 @@ Partial Public Class ApConfig
                                 cApLayer.pLayer = pFeatureLayer
                             End If
                         End If
-                    ElseIf cApLayer.LayerType = ApLayerType.eLayerRaster Then
+                    ElseIf cApLayer.LayerType = ApLayerType.apRasterLayer Then
                         If Not pRWorkspace Is Nothing Then
                             pRasterDataset = pApProgMgr.pUtils.OpenRasterDataset(Trim(cApLayer.Name), "", pRWorkspace)
                             If Not pRasterDataset Is Nothing Then

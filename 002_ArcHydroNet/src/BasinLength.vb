@@ -150,23 +150,23 @@ Public Class BasinLength
 
             ' These tag names are how BasinLengthWk looks up layers and fields. Renaming one
             ' here breaks that lookup.
-            apLayer = apLayers.Create("BasinLengthGrid", True, ApLayerType.RasterLayer)
+            apLayer = apLayers.Create("BasinLengthGrid", True, ApLayerType.apRasterLayer)
             apLayers.Add(apLayer, apLayer.TagName)
-            apLayer = apLayers.Create("DrainageArea", True, ApLayerType.FeatureLayer, ApLayerCreation.None, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple)
-            apLayers.Add(apLayer, apLayer.TagName)
-            apFields = apLayer.Fields
-            apField = apFields.Create("HYDROID", ApFieldMustExist.MustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
-            apFields.Add(apField, apField.TagName)
-            apLayer = apLayers.Create("BasinLengthPoint", True, ApLayerType.FeatureLayer, ApLayerCreation.None, Nothing, esriGeometryType.esriGeometryPoint, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, False)
+            apLayer = apLayers.Create("DrainageArea", True, ApLayerType.apFeatureLayer, ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple)
             apLayers.Add(apLayer, apLayer.TagName)
             apFields = apLayer.Fields
-            apField = apFields.Create("DRAINID", ApFieldMustExist.MustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, CShort(0), CShort(0), Nothing, 1)
+            apField = apFields.Create("HYDROID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("SRCTYPE", ApFieldMustExist.MustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, CShort(0), CShort(0), Nothing, CShort(1))
+            apLayer = apLayers.Create("BasinLengthPoint", True, ApLayerType.apFeatureLayer, ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPoint, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, False)
+            apLayers.Add(apLayer, apLayer.TagName)
+            apFields = apLayer.Fields
+            apField = apFields.Create("DRAINID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, CShort(0), CShort(0), Nothing, 1)
+            apFields.Add(apField, apField.TagName)
+            apField = apFields.Create("SRCTYPE", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, CShort(0), CShort(0), Nothing, CShort(1))
             apFields.Add(apField, apField.TagName)
             ' The output line layer, created as a new feature class when needed. It carries
             ' DRAINID, HYDROID and LENGTHMI.
-            apLayer = apLayers.Create("BasinLength", False, ApLayerType.FeatureLayer, ApLayerCreation.CreateNewFeatureClass, Nothing, esriGeometryType.esriGeometryPolyline, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple)
+            apLayer = apLayers.Create("BasinLength", False, ApLayerType.apFeatureLayer, ApLayerCreation.apMustOverwrite, Nothing, esriGeometryType.esriGeometryPolyline, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple)
             apLayers.Add(apLayer, apLayer.TagName)
             apFields = apLayer.Fields
             apField = apFields.Create("DRAINID", ApFieldMustExist.MustNotExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)

@@ -176,25 +176,25 @@ Public Class BasinLengthPoints
 
             ' The tag names given here must match those used later by GetApLayerByTagName and
             ' GetApFieldByTagName.
-            dLayer = apLayers.Create("BasinLengthGrid", True, ApFramework9.ApLayerType.apRaster, ApFramework9.ApLayerCreation.apNone, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apNo, ApFramework9.ApHas.apNo, "", True)
+            dLayer = apLayers.Create("BasinLengthGrid", True, ApFramework9.ApLayerType.apRasterLayer, ApFramework9.ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apNo, ApFramework9.ApHas.apNo, "", True)
             apLayers.Add(dLayer, dLayer.TagName)
 
-            dLayer = apLayers.Create("DrainageArea", True, ApFramework9.ApLayerType.apFeature, ApFramework9.ApLayerCreation.apNone, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apNo, ApFramework9.ApHas.apNo, "", True)
-            apLayers.Add(dLayer, dLayer.TagName)
-            dFields = dLayer.Fields
-            dField = dFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apMustCreate, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
-            dFields.Add(dField, dField.TagName)
-
-            dLayer = apLayers.Create("LongestFlowpath", True, ApFramework9.ApLayerType.apFeature, ApFramework9.ApLayerCreation.apNone, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apNo, ApFramework9.ApHas.apNo, "", True)
+            dLayer = apLayers.Create("DrainageArea", True, ApFramework9.ApLayerType.apFeatureLayer, ApFramework9.ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apNo, ApFramework9.ApHas.apNo, "", True)
             apLayers.Add(dLayer, dLayer.TagName)
             dFields = dLayer.Fields
-            dField = dFields.Create("DRAINID", ApFramework9.ApFieldMustExist.apMustCreate, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            dField = dFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            dFields.Add(dField, dField.TagName)
+
+            dLayer = apLayers.Create("LongestFlowpath", True, ApFramework9.ApLayerType.apFeatureLayer, ApFramework9.ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apNo, ApFramework9.ApHas.apNo, "", True)
+            apLayers.Add(dLayer, dLayer.TagName)
+            dFields = dLayer.Fields
+            dField = dFields.Create("DRAINID", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             dFields.Add(dField, dField.TagName)
 
 
-            ' The point layer is created with apRecreate, and all three of its fields are created
+            ' The point layer is created with apMustOverwrite, and all three of its fields are created
             ' as apMustExist.
-            dLayer = apLayers.Create("BasinLengthPoint", False, ApFramework9.ApLayerType.apFeature, ApFramework9.ApLayerCreation.apRecreate, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apNo, ApFramework9.ApHas.apNo, "", True)
+            dLayer = apLayers.Create("BasinLengthPoint", False, ApFramework9.ApLayerType.apFeatureLayer, ApFramework9.ApLayerCreation.apMustOverwrite, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apNo, ApFramework9.ApHas.apNo, "", True)
             apLayers.Add(dLayer, dLayer.TagName)
             dFields = dLayer.Fields
             dField = dFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)

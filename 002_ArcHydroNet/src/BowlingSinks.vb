@@ -177,47 +177,47 @@ Public Class BowlingSinks
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''
             pApLayers = New ApLayers
             'create new, temp, HydroDEM theme
-            pApLayer = pApLayers.Create("HydroDEM", True, ApLayerType.apLayRaster, _
-                    ApLayerCreation.apCreateNeverCreate)
+            pApLayer = pApLayers.Create("HydroDEM", True, ApLayerType.apRasterLayer, _
+                    ApLayerCreation.apNoOverwrite)
             pApLayers.Add(pApLayer, pApLayer.TagName)
             'create new, temp, flow direction grid theme
-            pApLayer = pApLayers.Create("FlowDirGrid", False, ApLayerType.apLayRaster, _
-                    ApLayerCreation.apCreateIfNotExist)
+            pApLayer = pApLayers.Create("FlowDirGrid", False, ApLayerType.apRasterLayer, _
+                    ApLayerCreation.apMustAppendToTable)
             pApLayers.Add(pApLayer, pApLayer.TagName)
             'create new ExtWalls
-            pApLayer = pApLayers.Create("ExtWallPoly", True, ApLayerType.apLayFeature, _
-                    ApLayerCreation.apCreateNeverCreate, , esriGeometryType.esriGeometryPolygon, , True)
+            pApLayer = pApLayers.Create("ExtWallPoly", True, ApLayerType.apFeatureLayer, _
+                    ApLayerCreation.apNoOverwrite, , esriGeometryType.esriGeometryPolygon, , True)
             pApLayers.Add(pApLayer, pApLayer.TagName)
             'create new, DerangedHexPoly theme
-            pApLayer = pApLayers.Create("DerangedPoly", True, ApLayerType.apLayFeature, _
-                    ApLayerCreation.apCreateNeverCreate, , esriGeometryType.esriGeometryPolygon)
+            pApLayer = pApLayers.Create("DerangedPoly", True, ApLayerType.apFeatureLayer, _
+                    ApLayerCreation.apNoOverwrite, , esriGeometryType.esriGeometryPolygon)
             pApLayers.Add(pApLayer, pApLayer.TagName)
 
             'add "IsSink"  HydroID fields if they do not exist
             pFields = pApLayer.Fields
-            pField = pFields.Create("ISSINK", ApFieldMustExist.apFldShouldNotExist, esriFieldType.esriFieldTypeSmallInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            pField = pFields.Create("ISSINK", ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeSmallInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             pFields.Add(pField, pField.TagName)
-            pField = pFields.Create("HYDROID", ApFieldMustExist.apFldMustExistOrReset, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            pField = pFields.Create("HYDROID", ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             pFields.Add(pField, pField.TagName)
 
 
             'create new, temp, sink theme
-            pApLayer = pApLayers.Create("SinkPoint", False, ApLayerType.apLayFeature, _
-                    ApLayerCreation.apCreateAlways, , esriGeometryType.esriGeometryPoint)
+            pApLayer = pApLayers.Create("SinkPoint", False, ApLayerType.apFeatureLayer, _
+                    ApLayerCreation.apMustOverwrite, , esriGeometryType.esriGeometryPoint)
             pApLayers.Add(pApLayer, pApLayer.TagName)
             pFields = pApLayer.Fields
-            pField = pFields.Create("HYDROID", ApFieldMustExist.apFldCreateIfNotExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            pField = pFields.Create("HYDROID", ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             pFields.Add(pField, pField.TagName)
 
 
             'create new sink link theme
-            pApLayer = pApLayers.Create("SinkLink", False, ApLayerType.apLayRaster, _
-                    ApLayerCreation.apCreateNeverCreate)
+            pApLayer = pApLayers.Create("SinkLink", False, ApLayerType.apRasterLayer, _
+                    ApLayerCreation.apNoOverwrite)
             pApLayers.Add(pApLayer, pApLayer.TagName)
 
             'create new sink watershed theme
-            pApLayer = pApLayers.Create("SinkWatershed", False, ApLayerType.apLayRaster, _
-                    ApLayerCreation.apCreateNeverCreate)
+            pApLayer = pApLayers.Create("SinkWatershed", False, ApLayerType.apRasterLayer, _
+                    ApLayerCreation.apNoOverwrite)
             pApLayers.Add(pApLayer, pApLayer.TagName)
 
             pMyDic = New dCollection

@@ -154,15 +154,15 @@ Public Class BowlingSinksWithLine
 
             ' These tag names must match the GetApLayerByTagName lookups in BowlingSinksWk. Only
             ' BowlFlowDir is a new output layer.
-            apLayer = apLayers.Create("FlowDirGrid", True, ApLayerType.Grid, ApLayerCreation.eOriginalLayer)
+            apLayer = apLayers.Create("FlowDirGrid", True, ApLayerType.apRasterLayer, ApLayerCreation.apNoOverwrite)
             apLayers.Add(apLayer)
-            apLayer = apLayers.Create("BowlFlowDir", False, ApLayerType.Grid, ApLayerCreation.eCreateNewLayer)
-            apLayers.Add(apLayer)
-
-            apLayer = apLayers.Create("Lake", True, ApLayerType.FeatureLayer, ApLayerCreation.eOriginalLayer, , ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolygon)
+            apLayer = apLayers.Create("BowlFlowDir", False, ApLayerType.apRasterLayer, ApLayerCreation.apMustOverwrite)
             apLayers.Add(apLayer)
 
-            apLayer = apLayers.Create("Stream", True, ApLayerType.FeatureLayer, ApLayerCreation.eCreateSubSetLayer, , esriGeometryType.esriGeometryPolyline)
+            apLayer = apLayers.Create("Lake", True, ApLayerType.apFeatureLayer, ApLayerCreation.apNoOverwrite, , ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolygon)
+            apLayers.Add(apLayer)
+
+            apLayer = apLayers.Create("Stream", True, ApLayerType.apFeatureLayer, ApLayerCreation.apMustAppendToFC, , esriGeometryType.esriGeometryPolyline)
             apLayers.Add(apLayer)
             apFields = apLayer.Fields
 

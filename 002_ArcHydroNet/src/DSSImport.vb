@@ -127,7 +127,7 @@ Imports ApFramework9
             pFields.Add(pField, pField.TagName)
 
             ' TSTYPEINFO feeds the type list in the import form.
-            apLayer = apLayers.Create("TSTYPEINFO", True, ApFramework9.ApLayerType.STable, , , esriGeometryType.esriGeometryPoint)
+            apLayer = apLayers.Create("TSTYPEINFO", True, ApFramework9.ApLayerType.apTableLayer, , , esriGeometryType.esriGeometryPoint)
             apLayers.Add(apLayer, apLayer.TagName)
             pFields = apLayer.Fields
             pField = pFields.Create("VARIABLE")
@@ -137,18 +137,18 @@ Imports ApFramework9
             pField = pFields.Create("TSINTERVAL")
             pFields.Add(pField, pField.TagName)
             ' The time-series table is created if missing, and all five fields must exist in it.
-            apLayer = apLayers.Create("TSTABLE", False, ApFramework9.ApLayerType.STable, ApFramework9.ApLayerCreation.SCreateIfNotExist, , esriGeometryType.esriGeometryPoint)
+            apLayer = apLayers.Create("TSTABLE", False, ApFramework9.ApLayerType.apTableLayer, ApFramework9.ApLayerCreation.apMustAppendToTable, , esriGeometryType.esriGeometryPoint)
             apLayers.Add(apLayer, apLayer.TagName)
             pFields = apLayer.Fields
-            pField = pFields.Create("FEATUREID", ApFramework9.ApFieldMustExist.SMustExist)
+            pField = pFields.Create("FEATUREID", ApFramework9.ApFieldMustExist.apMustExist)
             pFields.Add(pField, pField.TagName)
-            pField = pFields.Create("TSTYPEID", ApFramework9.ApFieldMustExist.SMustExist)
+            pField = pFields.Create("TSTYPEID", ApFramework9.ApFieldMustExist.apMustExist)
             pFields.Add(pField, pField.TagName)
-            pField = pFields.Create("TSDATETIME", ApFramework9.ApFieldMustExist.SMustExist)
+            pField = pFields.Create("TSDATETIME", ApFramework9.ApFieldMustExist.apMustExist)
             pFields.Add(pField, pField.TagName)
-            pField = pFields.Create("TSDATETIME_DBL", ApFramework9.ApFieldMustExist.SMustExist)
+            pField = pFields.Create("TSDATETIME_DBL", ApFramework9.ApFieldMustExist.apMustExist)
             pFields.Add(pField, pField.TagName)
-            pField = pFields.Create("TSVALUE", ApFramework9.ApFieldMustExist.SMustExist)
+            pField = pFields.Create("TSVALUE", ApFramework9.ApFieldMustExist.apMustExist)
             pFields.Add(pField, pField.TagName)
 
             '

@@ -150,43 +150,43 @@ Public Class DeprEval
             pApLayers = New ApLayers
             With pApLayers
                 ' These tag names are how DeprEvaluationWk finds each layer. Fields created with
-                ' apExists must already exist in the chosen layer.
-                pApLayer = .Create("DEM", True, ApLayerType.apLyrGrid)
+                ' apMustExist must already exist in the chosen layer.
+                pApLayer = .Create("DEM", True, ApLayerType.apRasterLayer)
                 .Add(pApLayer)
-                pApLayer = .Create("Depression", False, ApLayerType.apLyrFeature, 3, Nothing, esriGeometryType.esriGeometryPolygon)
+                pApLayer = .Create("Depression", False, ApLayerType.apFeatureLayer, ApLayerCreation.apCanAppendToFC, Nothing, esriGeometryType.esriGeometryPolygon)
                 .Add(pApLayer)
             End With
             ' pApLayer is the Depression layer here, the last one created.
             pApFlds = pApLayer.Fields
             With pApFlds
-                pApFld = .Create("HYDROID", ApFieldMustExist.apExists, esriFieldType.esriFieldTypeInteger)
+                pApFld = .Create("HYDROID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger)
                 .Add(pApFld)
-                pApFld = .Create("GRIDID", ApFieldMustExist.apExists, esriFieldType.esriFieldTypeInteger)
+                pApFld = .Create("GRIDID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger)
                 .Add(pApFld)
-                pApFld = .Create("DRAINID", ApFieldMustExist.apExists, esriFieldType.esriFieldTypeInteger)
+                pApFld = .Create("DRAINID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger)
                 .Add(pApFld)
-                pApFld = .Create("ISSINK", ApFieldMustExist.apExists, esriFieldType.esriFieldTypeSmallInteger)
+                pApFld = .Create("ISSINK", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeSmallInteger)
                 .Add(pApFld)
-                pApFld = .Create("FILLDEPTH", ApFieldMustExist.apExists, esriFieldType.esriFieldTypeDouble)
+                pApFld = .Create("FILLDEPTH", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeDouble)
                 .Add(pApFld)
-                pApFld = .Create("FILLAREA", ApFieldMustExist.apExists, esriFieldType.esriFieldTypeDouble)
+                pApFld = .Create("FILLAREA", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeDouble)
                 .Add(pApFld)
-                pApFld = .Create("FILLVOLUME", ApFieldMustExist.apExists, esriFieldType.esriFieldTypeDouble)
+                pApFld = .Create("FILLVOLUME", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeDouble)
                 .Add(pApFld)
-                pApFld = .Create("BOTTOMELEV", ApFieldMustExist.apExists, esriFieldType.esriFieldTypeDouble)
+                pApFld = .Create("BOTTOMELEV", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeDouble)
                 .Add(pApFld)
-                pApFld = .Create("FILLELEV", ApFieldMustExist.apExists, esriFieldType.esriFieldTypeDouble)
+                pApFld = .Create("FILLELEV", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeDouble)
                 .Add(pApFld)
-                pApFld = .Create("DRAINAREA", ApFieldMustExist.apExists, esriFieldType.esriFieldTypeDouble)
+                pApFld = .Create("DRAINAREA", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeDouble)
                 .Add(pApFld)
             End With
-            pApLayer = pApLayers.Create("DepressionDArea", False, ApLayerType.apLyrFeature, 3, Nothing, esriGeometryType.esriGeometryPolygon)
+            pApLayer = pApLayers.Create("DepressionDArea", False, ApLayerType.apFeatureLayer, ApLayerCreation.apCanAppendToFC, Nothing, esriGeometryType.esriGeometryPolygon)
             pApLayers.Add(pApLayer)
             pApFlds = pApLayer.Fields
             With pApFlds
-                pApFld = .Create("HYDROID", ApFieldMustExist.apExists, esriFieldType.esriFieldTypeInteger)
+                pApFld = .Create("HYDROID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger)
                 .Add(pApFld)
-                pApFld = .Create("GRIDID", ApFieldMustExist.apExists, esriFieldType.esriFieldTypeInteger)
+                pApFld = .Create("GRIDID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger)
                 .Add(pApFld)
             End With
 

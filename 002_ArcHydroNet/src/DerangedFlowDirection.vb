@@ -184,29 +184,29 @@ Public Class DerangedFlowDirection
 
             ' RawDEM is the input elevation grid and must already exist. FillFlowDir names the
             ' output grid that is derived from it.
-            RawDEM = pApLayers.Create("RawDEM", True, ApLayerType.GeoDataset, ApLayerCreation.PreStored, Nothing, _
+            RawDEM = pApLayers.Create("RawDEM", True, ApLayerType.apRasterLayer, ApLayerCreation.apNoOverwrite, Nothing, _
                 esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", _
-                ApHas.No, ApHas.No, "", True)
+                ApHas.apNo, ApHas.apNo, "", True)
             pApLayers.Add(RawDEM, RawDEM.TagName)
 
             Dim FillFlowDir As ApLayer
 
-            FillFlowDir = pApLayers.Create("FillFlowDir", False, ApLayerType.GeoDataset, ApLayerCreation.DerivedMerge, Nothing, _
+            FillFlowDir = pApLayers.Create("FillFlowDir", False, ApLayerType.apRasterLayer, ApLayerCreation.apMustOverwrite, Nothing, _
                 esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", _
-                ApHas.No, ApHas.No, "", True)
+                ApHas.apNo, ApHas.apNo, "", True)
             pApLayers.Add(FillFlowDir, FillFlowDir.TagName)
 
             Dim SinkPoly As ApLayer
             ' SinkPoly is the target polygon layer that receives the sink outlines. Its HYDROID
             ' field is created if it is missing.
-            SinkPoly = pApLayers.Create("SinkPoly", False, ApLayerType.Feature, ApLayerCreation.PreStoredMerge, Nothing, _
+            SinkPoly = pApLayers.Create("SinkPoly", False, ApLayerType.apFeatureLayer, ApLayerCreation.apCanAppendToFC, Nothing, _
                 esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False, "", "", "", "", _
-                ApHas.No, ApHas.No, "", True)
+                ApHas.apNo, ApHas.apNo, "", True)
             pApLayers.Add(SinkPoly, SinkPoly.TagName)
 
             'FieldsForWsp
             pApFields = SinkPoly.Fields
-            pApField = pApFields.Create("HYDROID", ApFieldMustExist.CreateIfMissing, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            pApField = pApFields.Create("HYDROID", ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             pApFields.Add(pApField, pApField.TagName)
 
             '

@@ -162,7 +162,7 @@ Public Class DrainageLineSloping3D
 
             Dim apLayer As ApLayer
             ' The "Stream" tag must match the tag looked up in SlopingAs3DWk.
-            apLayer = pLayers.Create("Stream", True, 0, 0, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False, "", "", "", "", 0, 0, "", True)
+            apLayer = pLayers.Create("Stream", True, ApFramework9.ApLayerType.apFeatureLayer, ApFramework9.ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apNo, ApFramework9.ApHas.apNo, "", True)
 
             pLayers.Add(apLayer, apLayer.TagName)
             Dim apFields As ApFields
@@ -171,16 +171,16 @@ Public Class DrainageLineSloping3D
             Dim apField As ApField
             ' The field tag names are how the chosen node and elevation fields are found after the
             ' dialog returns.
-            apField = apFields.Create("FROM_NODE", 1, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("FROM_NODE", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
 
-            apField = apFields.Create("TO_NODE", 1, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("TO_NODE", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
 
-            apField = apFields.Create("FROMELEV", 3, esriFieldType.esriFieldTypeDouble, Nothing, Nothing, 0, 2, Nothing, 1)
+            apField = apFields.Create("FROMELEV", ApFramework9.ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeDouble, Nothing, Nothing, 0, 2, Nothing, 1)
             apFields.Add(apField, apField.TagName)
 
-            apField = apFields.Create("TOELEV", 3, esriFieldType.esriFieldTypeDouble, Nothing, Nothing, 0, 2, Nothing, 1)
+            apField = apFields.Create("TOELEV", ApFramework9.ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeDouble, Nothing, Nothing, 0, 2, Nothing, 1)
             apFields.Add(apField, apField.TagName)
 
             Dim dlg As dCollection

@@ -154,55 +154,55 @@ Public Class FlowDirWithStreams
             End If
 
             apLayers = New ApLayers
-            apLayer = apLayers.Create("FlowDirGrid", True, ApLayerType.apTpRasterFile, ApLayerCreation.apLcUseExisting, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apHasDefault, ApHas.apHasDefault, "", True)
+            apLayer = apLayers.Create("FlowDirGrid", True, ApLayerType.apRasterLayer, ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apNo, ApHas.apNo, "", True)
             ' Layers are keyed by TagName, and FlowDirWithStreamsWk looks them up by these same
             ' strings, so the tags must stay identical in both methods.
             apLayers.Add(apLayer, apLayer.TagName)
 
-            apLayer = apLayers.Create("Stream", True, ApLayerType.apTpFeatureLayer, ApLayerCreation.apLcUseExisting, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apHasDefault, ApHas.apHasDefault, "", True)
+            apLayer = apLayers.Create("Stream", True, ApLayerType.apFeatureLayer, ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apNo, ApHas.apNo, "", True)
             apLayers.Add(apLayer, apLayer.TagName)
             ' apLayer always holds the most recently created layer, so each field block must come
             ' straight after the layer it belongs to.
             apFields = apLayer.Fields
-            ' HYDROID on Stream uses apFmAllowFail. Every field on the output layers must already
+            ' HYDROID on Stream uses apfmeIgnore. Every field on the output layers must already
             ' exist.
-            apField = apFields.Create("HYDROID", ApFieldMustExist.apFmAllowFail, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("HYDROID", ApFieldMustExist.apfmeIgnore, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
 
-            ' FlowDirGrid and Stream use apLcUseExisting, and the five layers from here on use
-            ' apLcAlwaysCreateNew.
-            apLayer = apLayers.Create("EditPoints", False, ApLayerType.apTpFeatureLayer, ApLayerCreation.apLcAlwaysCreateNew, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apHasDefault, ApHas.apHasDefault, "", True)
+            ' FlowDirGrid and Stream use apNoOverwrite, and the five layers from here on use
+            ' apMustOverwrite.
+            apLayer = apLayers.Create("EditPoints", False, ApLayerType.apFeatureLayer, ApLayerCreation.apMustOverwrite, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apNo, ApHas.apNo, "", True)
             apLayers.Add(apLayer, apLayer.TagName)
             apFields = apLayer.Fields
-            apField = apFields.Create("FEATUREID", ApFieldMustExist.apFmMustAlreadyExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("FEATUREID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
 
-            apLayer = apLayers.Create("HydroRiverPoints", False, ApLayerType.apTpFeatureLayer, ApLayerCreation.apLcAlwaysCreateNew, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apHasDefault, ApHas.apHasDefault, "", True)
+            apLayer = apLayers.Create("HydroRiverPoints", False, ApLayerType.apFeatureLayer, ApLayerCreation.apMustOverwrite, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apNo, ApHas.apNo, "", True)
             apLayers.Add(apLayer, apLayer.TagName)
             apFields = apLayer.Fields
-            apField = apFields.Create("LINKID", ApFieldMustExist.apFmMustAlreadyExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("LINKID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
 
-            apLayer = apLayers.Create("StrSlpFdr", False, ApLayerType.apTpRasterFile, ApLayerCreation.apLcAlwaysCreateNew, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apHasDefault, ApHas.apHasDefault, "", True)
+            apLayer = apLayers.Create("StrSlpFdr", False, ApLayerType.apRasterLayer, ApLayerCreation.apMustOverwrite, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apNo, ApHas.apNo, "", True)
             apLayers.Add(apLayer, apLayer.TagName)
 
-            apLayer = apLayers.Create("StreamLink", False, ApLayerType.apTpRasterFile, ApLayerCreation.apLcAlwaysCreateNew, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apHasDefault, ApHas.apHasDefault, "", True)
+            apLayer = apLayers.Create("StreamLink", False, ApLayerType.apRasterLayer, ApLayerCreation.apMustOverwrite, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apNo, ApHas.apNo, "", True)
             apLayers.Add(apLayer, apLayer.TagName)
 
-            apLayer = apLayers.Create("DrainageLine", False, ApLayerType.apTpFeatureLayer, ApLayerCreation.apLcAlwaysCreateNew, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apHasDefault, ApHas.apHasDefault, "", True)
+            apLayer = apLayers.Create("DrainageLine", False, ApLayerType.apFeatureLayer, ApLayerCreation.apMustOverwrite, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apNo, ApHas.apNo, "", True)
             apLayers.Add(apLayer, apLayer.TagName)
             apFields = apLayer.Fields
-            apField = apFields.Create("HYDROID", ApFieldMustExist.apFmMustAlreadyExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("HYDROID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("GRIDID", ApFieldMustExist.apFmMustAlreadyExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("GRIDID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("NEXTDOWNID", ApFieldMustExist.apFmMustAlreadyExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("NEXTDOWNID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("FROM_NODE", ApFieldMustExist.apFmMustAlreadyExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("FROM_NODE", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("TO_NODE", ApFieldMustExist.apFmMustAlreadyExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("TO_NODE", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("FEATUREID", ApFieldMustExist.apFmMustAlreadyExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("FEATUREID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
 
             dCollection = New dCollection

@@ -125,12 +125,12 @@ Imports ApFramework9
 			apLayerList = New ApLayersClass
 			' The second argument is True for the two input grids and False for the LinkGrid
 			' output.
-			newLayer = apLayerList.Create("StreamLink", True, ApFramework9.ApLayerType.NetworkLayer, ApFramework9.ApLayerCreation.NewLayerObject, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.HasNone)
+			newLayer = apLayerList.Create("StreamLink", True, ApFramework9.ApLayerType.apRasterLayer, ApFramework9.ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apNo)
 			apLayerList.Add(newLayer, newLayer.TagName)
-			newLayer = apLayerList.Create("SinkLink", True, ApFramework9.ApLayerType.NetworkLayer, ApFramework9.ApLayerCreation.NewLayerObject, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.HasNone)
+			newLayer = apLayerList.Create("SinkLink", True, ApFramework9.ApLayerType.apRasterLayer, ApFramework9.ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apNo)
 			apLayerList.Add(newLayer, newLayer.TagName)
 
-			newLayer = apLayerList.Create("LinkGrid", False, ApFramework9.ApLayerType.NetworkLayer, ApFramework9.ApLayerCreation.NewLayerObject, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.HasNone)
+			newLayer = apLayerList.Create("LinkGrid", False, ApFramework9.ApLayerType.apRasterLayer, ApFramework9.ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apNo)
 			apLayerList.Add(newLayer, newLayer.TagName)
 			argDic = New dCollection
 			argDic.Add(m_caption, ApConfig.apProgMgr.GetResString(ApKeyConstants.apResTitle))

@@ -191,11 +191,11 @@ Public Class GenerateSinkGrid
             apLayers = New ApFramework9.ApLayers
 
 
-            apLayer = apLayers.Create("HydroDEM", True, ApFramework9.ApLayerType.apRaster, ApFramework9.ApLayerCreation.apNone, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apNo, ApFramework9.ApHas.apNo, "", True)
+            apLayer = apLayers.Create("HydroDEM", True, ApFramework9.ApLayerType.apRasterLayer, ApFramework9.ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apNo, ApFramework9.ApHas.apNo, "", True)
             apLayers.Add(apLayer, apLayer.TagName)
 
 
-            apLayer = apLayers.Create("DerangedPoly", True, ApFramework9.ApLayerType.apPolygonStandard, ApFramework9.ApLayerCreation.apNone, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apNo, ApFramework9.ApHas.apNo, "", True)
+            apLayer = apLayers.Create("DerangedPoly", True, ApFramework9.ApLayerType.apFeatureLayer, ApFramework9.ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apNo, ApFramework9.ApHas.apNo, "", True)
             apLayers.Add(apLayer, apLayer.TagName)
 
             'add field if necessary this field is used to map the link to perform terrain vector operation
@@ -203,13 +203,13 @@ Public Class GenerateSinkGrid
             apFields = apLayer.Fields
             ' apLayer still refers to DerangedPoly here, so these fields attach to the polygon
             ' layer. They must be created before apLayer is reassigned to SinkLink.
-            apField = apFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apYes, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
 
-            apField = apFields.Create("ISSINK", ApFramework9.ApFieldMustExist.apYes, esriFieldType.esriFieldTypeSmallInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("ISSINK", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeSmallInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
 
-            apLayer = apLayers.Create("SinkLink", False, ApFramework9.ApLayerType.apRaster, ApFramework9.ApLayerCreation.apNone, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apNo, ApFramework9.ApHas.apNo, "", True)
+            apLayer = apLayers.Create("SinkLink", False, ApFramework9.ApLayerType.apRasterLayer, ApFramework9.ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apNo, ApFramework9.ApHas.apNo, "", True)
             apLayers.Add(apLayer, apLayer.TagName)
 
 

@@ -154,62 +154,62 @@ Imports ApFramework9
             oApLayers = New ApLayersClass
 
             With oApLayers
-                oApLayer = .Create("FlowDirGrid", True, ApFramework9.ApLayerType.m_RASTER_FILE, ApFramework9.ApLayerCreation.m_LAYER_CREATION_DEFAULT)
+                oApLayer = .Create("FlowDirGrid", True, ApFramework9.ApLayerType.apRasterLayer, ApFramework9.ApLayerCreation.apNoOverwrite)
                 .Add(oApLayer, oApLayer.TagName)
             End With
 
             With oApLayers
-                oApLayer = .Create("SinkWatershed", True, ApFramework9.ApLayerType.m_RASTER_FILE, ApFramework9.ApLayerCreation.m_LAYER_CREATION_DEFAULT, , , , True)
+                oApLayer = .Create("SinkWatershed", True, ApFramework9.ApLayerType.apRasterLayer, ApFramework9.ApLayerCreation.apNoOverwrite, , , , True)
                 .Add(oApLayer, oApLayer.TagName)
             End With
 
             With oApLayers
-                oApLayer = .Create("SinkLink", True, ApFramework9.ApLayerType.m_RASTER_FILE, ApFramework9.ApLayerCreation.m_LAYER_CREATION_DEFAULT, , , , True)
+                oApLayer = .Create("SinkLink", True, ApFramework9.ApLayerType.apRasterLayer, ApFramework9.ApLayerCreation.apNoOverwrite, , , , True)
                 .Add(oApLayer, oApLayer.TagName)
             End With
 
             With oApLayers
-                ' The Stream layer must already carry these four integer fields (m_TRUE), because
+                ' The Stream layer must already carry these four integer fields (apMustExist), because
                 ' node numbers are written into FROM_NODE and TO_NODE.
-                oApLayer = .Create("Stream", True, ApFramework9.ApLayerType.m_FEATURE, ApFramework9.ApLayerCreation.m_LAYER_CREATION_DEFAULT, , esriGeometryType.esriGeometryPolyline)
+                oApLayer = .Create("Stream", True, ApFramework9.ApLayerType.apFeatureLayer, ApFramework9.ApLayerCreation.apNoOverwrite, , esriGeometryType.esriGeometryPolyline)
 
                 .Add(oApLayer, oApLayer.TagName)
                 oApFields = oApLayer.Fields
-                oApField = oApFields.Create("HYDROID", ApFramework9.ApFieldMustExist.m_TRUE, esriFieldType.esriFieldTypeInteger,
+                oApField = oApFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger,
                           , , , , , 1)
                 oApFields.Add(oApField, oApField.TagName)
-                oApField = oApFields.Create("NEXTDOWNID", ApFramework9.ApFieldMustExist.m_TRUE, esriFieldType.esriFieldTypeInteger,
+                oApField = oApFields.Create("NEXTDOWNID", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger,
                        , , , , , 1)
                 oApFields.Add(oApField, oApField.TagName)
-                oApField = oApFields.Create("FROM_NODE", ApFramework9.ApFieldMustExist.m_TRUE, esriFieldType.esriFieldTypeInteger,
+                oApField = oApFields.Create("FROM_NODE", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger,
                         , , , , , 1)
                 oApFields.Add(oApField, oApField.TagName)
-                oApField = oApFields.Create("TO_NODE", ApFramework9.ApFieldMustExist.m_TRUE, esriFieldType.esriFieldTypeInteger,
+                oApField = oApFields.Create("TO_NODE", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger,
                         , , , , , 1)
                 oApFields.Add(oApField, oApField.TagName)
 
             End With
 
             With oApLayers
-                ' DrainageLine uses m_LAYER_CREATION_ALWAYS, and its fields are not required to
-                ' exist beforehand (m_FALSE).
-                oApLayer = .Create("DrainageLine", False, ApFramework9.ApLayerType.m_FEATURE, ApFramework9.ApLayerCreation.m_LAYER_CREATION_ALWAYS, , esriGeometryType.esriGeometryPolyline)
+                ' DrainageLine uses apMustOverwrite, and its fields are not required to
+                ' exist beforehand (AddIfNotExists).
+                oApLayer = .Create("DrainageLine", False, ApFramework9.ApLayerType.apFeatureLayer, ApFramework9.ApLayerCreation.apMustOverwrite, , esriGeometryType.esriGeometryPolyline)
 
                 .Add(oApLayer, oApLayer.TagName)
                 oApFields = oApLayer.Fields
-                oApField = oApFields.Create("HYDROID", ApFramework9.ApFieldMustExist.m_FALSE, esriFieldType.esriFieldTypeInteger,
+                oApField = oApFields.Create("HYDROID", ApFramework9.ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeInteger,
                           , , , , , 1)
                 oApFields.Add(oApField, oApField.TagName)
-                oApField = oApFields.Create("GRIDID", ApFramework9.ApFieldMustExist.m_FALSE, esriFieldType.esriFieldTypeInteger,
+                oApField = oApFields.Create("GRIDID", ApFramework9.ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeInteger,
                        , , , , , 1)
                 oApFields.Add(oApField, oApField.TagName)
-                oApField = oApFields.Create("NEXTDOWNID", ApFramework9.ApFieldMustExist.m_FALSE, esriFieldType.esriFieldTypeInteger,
+                oApField = oApFields.Create("NEXTDOWNID", ApFramework9.ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeInteger,
                         , , , , , 1)
                 oApFields.Add(oApField, oApField.TagName)
-                oApField = oApFields.Create("FROM_NODE", ApFramework9.ApFieldMustExist.m_FALSE, esriFieldType.esriFieldTypeInteger,
+                oApField = oApFields.Create("FROM_NODE", ApFramework9.ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeInteger,
                         , , , , , 1)
                 oApFields.Add(oApField, oApField.TagName)
-                oApField = oApFields.Create("TO_NODE", ApFramework9.ApFieldMustExist.m_FALSE, esriFieldType.esriFieldTypeInteger,
+                oApField = oApFields.Create("TO_NODE", ApFramework9.ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeInteger,
                         , , , , , 1)
                 oApFields.Add(oApField, oApField.TagName)
 

@@ -132,55 +132,55 @@ Public Class MainChannel
 
             apLayers.Add(apLayer, apLayer.TagName)
             aFields = apLayer.Fields
-            aField = aFields.Create("HYDROID", ApFramework9.ApFieldMustExist.ApFMEyes, esriFieldType.esriFieldTypeInteger)
+            aField = aFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger)
             aFields.Add(aField, aField.TagName)
 
             apLayer = apLayers.Create("WatershedPoint", True, , , , esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple)
 
             apLayers.Add(apLayer, apLayer.TagName)
             aFields = apLayer.Fields
-            aField = aFields.Create("DRAINID", ApFramework9.ApFieldMustExist.ApFMEyes, esriFieldType.esriFieldTypeInteger)
+            aField = aFields.Create("DRAINID", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger)
             aFields.Add(aField, aField.TagName)
 
             ' DrainageLine must already exist, and all five fields are required. The upstream walk
             ' needs FROM_NODE, TO_NODE and DRAINAREA, and DRAINID links reaches to catchments.
-            apLayer = apLayers.Create("DrainageLine", True, , ApFramework9.ApLayerCreation.ApMustExist, , esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple)
+            apLayer = apLayers.Create("DrainageLine", True, , ApFramework9.ApLayerCreation.apCanAppendToFC, , esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple)
 
             apLayers.Add(apLayer, apLayer.TagName)
             aFields = apLayer.Fields
-            aField = aFields.Create("HYDROID", ApFramework9.ApFieldMustExist.ApFMEyes, esriFieldType.esriFieldTypeInteger)
+            aField = aFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger)
             aFields.Add(aField, aField.TagName)
-            aField = aFields.Create("DRAINID", ApFramework9.ApFieldMustExist.ApFMEyes, esriFieldType.esriFieldTypeInteger)
+            aField = aFields.Create("DRAINID", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger)
             aFields.Add(aField, aField.TagName)
-            aField = aFields.Create("FROM_NODE", ApFramework9.ApFieldMustExist.ApFMEyes, esriFieldType.esriFieldTypeInteger)
+            aField = aFields.Create("FROM_NODE", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger)
             aFields.Add(aField, aField.TagName)
-            aField = aFields.Create("TO_NODE", ApFramework9.ApFieldMustExist.ApFMEyes, esriFieldType.esriFieldTypeInteger)
+            aField = aFields.Create("TO_NODE", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger)
             aFields.Add(aField, aField.TagName)
-            aField = aFields.Create("DRAINAREA", ApFramework9.ApFieldMustExist.ApFMEyes, esriFieldType.esriFieldTypeDouble)
+            aField = aFields.Create("DRAINAREA", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeDouble)
             aFields.Add(aField, aField.TagName)
 
             apLayer = apLayers.Create("Catchment", True, , , , esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple)
 
             apLayers.Add(apLayer, apLayer.TagName)
             aFields = apLayer.Fields
-            aField = aFields.Create("HYDROID", ApFramework9.ApFieldMustExist.ApFMEHold, esriFieldType.esriFieldTypeInteger)
+            aField = aFields.Create("HYDROID", ApFramework9.ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeInteger)
             aFields.Add(aField, aField.TagName)
 
-            apLayer = apLayers.Create("RawDEM", True, ApFramework9.ApLayerType.ApTypeGrid, , , esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple)
+            apLayer = apLayers.Create("RawDEM", True, ApFramework9.ApLayerType.apRasterLayer, , , esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple)
             apLayers.Add(apLayer, apLayer.TagName)
-            apLayer = apLayers.Create("FlowDirGrid", True, ApFramework9.ApLayerType.ApTypeGrid, , , esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple)
+            apLayer = apLayers.Create("FlowDirGrid", True, ApFramework9.ApLayerType.apRasterLayer, , , esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple)
             apLayers.Add(apLayer, apLayer.TagName)
-            apLayer = apLayers.Create("FlowAccGrid", True, ApFramework9.ApLayerType.ApTypeGrid, , , esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple)
+            apLayer = apLayers.Create("FlowAccGrid", True, ApFramework9.ApLayerType.apRasterLayer, , , esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple)
             apLayers.Add(apLayer, apLayer.TagName)
 
             ' MainFlowPath must already exist as a polyline layer. Its HYDROID and DRAINID fields
-            ' are declared with ApFMEHold.
-            apLayer = apLayers.Create("MainFlowPath", False, ApFramework9.ApLayerType.ApTypeShape, ApFramework9.ApLayerCreation.ApMustExist, , esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False)
+            ' are declared with AddIfNotExists.
+            apLayer = apLayers.Create("MainFlowPath", False, ApFramework9.ApLayerType.apFeatureLayer, ApFramework9.ApLayerCreation.apCanAppendToFC, , esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False)
             apLayers.Add(apLayer, apLayer.TagName)
             aFields = apLayer.Fields
-            aField = aFields.Create("HYDROID", ApFramework9.ApFieldMustExist.ApFMEHold, esriFieldType.esriFieldTypeInteger)
+            aField = aFields.Create("HYDROID", ApFramework9.ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeInteger)
             aFields.Add(aField, aField.TagName)
-            aField = aFields.Create("DRAINID", ApFramework9.ApFieldMustExist.ApFMEHold, esriFieldType.esriFieldTypeInteger)
+            aField = aFields.Create("DRAINID", ApFramework9.ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeInteger)
             aFields.Add(aField, aField.TagName)
 
             dlAFs = New ApFramework9.dCollection

@@ -200,22 +200,22 @@ Public Class MultiPointsDelineation
             layers = New ApFramework9.ApLayers
             ' The raster, input point and output layer tags are resolved by the framework through
             ' the layer dialog. Later code looks each one up by these same tag names.
-            layer = layers.Create("FlowDirGrid", True, ApFramework9.ApLayerType.apLayerRasterGrid, _
-                                    ApFramework9.ApLayerCreation.apCreateNotSpecified, Nothing, _
+            layer = layers.Create("FlowDirGrid", True, ApFramework9.ApLayerType.apRasterLayer, _
+                                    ApFramework9.ApLayerCreation.apNoOverwrite, Nothing, _
                                     ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, _
                                     ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple)
             layers.Add(layer, CType(layer, ApLayer).TagName)
 
-            layer = layers.Create("StreamGrid", True, ApFramework9.ApLayerType.apLayerRasterGrid, _
-                                    ApFramework9.ApLayerCreation.apCreateNotSpecified, Nothing, _
+            layer = layers.Create("StreamGrid", True, ApFramework9.ApLayerType.apRasterLayer, _
+                                    ApFramework9.ApLayerCreation.apNoOverwrite, Nothing, _
                                     ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, _
                                     ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple)
             layers.Add(layer, layer.TagName)
 
 
             ''- Point Source
-            layer = layers.Create("PointSource", True, ApFramework9.ApLayerType.apLayerFeature, _
-                                     ApFramework9.ApLayerCreation.apCreateNotSpecified, Nothing, _
+            layer = layers.Create("PointSource", True, ApFramework9.ApLayerType.apFeatureLayer, _
+                                     ApFramework9.ApLayerCreation.apNoOverwrite, Nothing, _
                                      ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, _
                                      ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple)
             layers.Add(layer, layer.TagName)
@@ -234,8 +234,8 @@ Public Class MultiPointsDelineation
 
 
             ''- Watershed
-            layer = layers.Create("Watershed", False, ApFramework9.ApLayerType.apLayerFeature, _
-                                     ApFramework9.ApLayerCreation.apCreateOutputPoly, Nothing, _
+            layer = layers.Create("Watershed", False, ApFramework9.ApLayerType.apFeatureLayer, _
+                                     ApFramework9.ApLayerCreation.apMustOverwrite, Nothing, _
                                      ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolygon, _
                                      ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple)
             layers.Add(layer, layer.TagName)
@@ -244,8 +244,8 @@ Public Class MultiPointsDelineation
             fields.Add(field, field.TagName)
 
             ''- Watershed Point
-            layer = layers.Create("WatershedPoint", False, ApFramework9.ApLayerType.apLayerFeature, _
-                                     ApFramework9.ApLayerCreation.apCreateOutputPoly, Nothing, _
+            layer = layers.Create("WatershedPoint", False, ApFramework9.ApLayerType.apFeatureLayer, _
+                                     ApFramework9.ApLayerCreation.apMustOverwrite, Nothing, _
                                      ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, _
                                      ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple)
             layers.Add(layer, layer.TagName)

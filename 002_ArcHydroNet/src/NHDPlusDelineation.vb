@@ -233,42 +233,42 @@ Public Class NHDPlusDelineation
             pApLayers = New ApLayersClass
             ' The tag names here must match the ones NHDPlusDelineationWk looks up with
             ' GetApLayerByTagName. Renaming one side alone breaks the lookup.
-            pApLayer = pApLayers.Create("FlowDirGrid", True, ApLayerType.altRaster, ApLayerCreation.alcAlwaysNew, , esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple)
+            pApLayer = pApLayers.Create("FlowDirGrid", True, ApLayerType.apRasterLayer, ApLayerCreation.apNoOverwrite, , esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple)
             pApLayers.Add(pApLayer, pApLayer.TagName)
 
-            pApLayer = pApLayers.Create("CatchmentGrid", True, ApLayerType.altRaster, ApLayerCreation.alcAlwaysNew, , esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple)
+            pApLayer = pApLayers.Create("CatchmentGrid", True, ApLayerType.apRasterLayer, ApLayerCreation.apNoOverwrite, , esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple)
             pApLayers.Add(pApLayer, pApLayer.TagName)
 
-            pApLayer = pApLayers.Create("NHDFlowline", True, ApLayerType.altFeatureClass, ApLayerCreation.alcAlwaysNew, , esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple)
+            pApLayer = pApLayers.Create("NHDFlowline", True, ApLayerType.apFeatureLayer, ApLayerCreation.apNoOverwrite, , esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple)
             pApLayers.Add(pApLayer, pApLayer.TagName)
             pApFields = pApLayer.Fields
             ' The field tags must match the names GetUpStreamWatershedUsingNHD passes to
             ' FindField.
-            pApField = pApFields.Create("COMID", ApFieldMustExist.fldMustExist, esriFieldType.esriFieldTypeInteger, , , , , , 1)
+            pApField = pApFields.Create("COMID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, , , , , , 1)
             pApFields.Add(pApField, pApField.TagName)
 
-            pApLayer = pApLayers.Create("Catchment", True, ApLayerType.altFeatureClass, ApLayerCreation.alcAlwaysNew, , esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple)
+            pApLayer = pApLayers.Create("Catchment", True, ApLayerType.apFeatureLayer, ApLayerCreation.apNoOverwrite, , esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple)
             pApLayers.Add(pApLayer, pApLayer.TagName)
             pApFields = pApLayer.Fields
-            pApField = pApFields.Create("COMID", ApFieldMustExist.fldMustExist, esriFieldType.esriFieldTypeInteger, , , , , , 1)
+            pApField = pApFields.Create("COMID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, , , , , , 1)
             pApFields.Add(pApField, pApField.TagName)
-            pApField = pApFields.Create("GRID_CODE", ApFieldMustExist.fldMustExist, esriFieldType.esriFieldTypeInteger, , , , , , 1)
+            pApField = pApFields.Create("GRID_CODE", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, , , , , , 1)
             pApFields.Add(pApField, pApField.TagName)
 
-            pApLayer = pApLayers.Create("NHDFlow", True, ApLayerType.altTable, ApLayerCreation.alcAlwaysNew, , esriGeometryType.esriGeometryAny, esriFeatureType.esriFTSimple)
+            pApLayer = pApLayers.Create("NHDFlow", True, ApLayerType.apTableLayer, ApLayerCreation.apNoOverwrite, , esriGeometryType.esriGeometryAny, esriFeatureType.esriFTSimple)
             pApLayers.Add(pApLayer, pApLayer.TagName)
             pApFields = pApLayer.Fields
-            pApField = pApFields.Create("FROMCOMID", ApFieldMustExist.fldMustExist, esriFieldType.esriFieldTypeInteger, , , , , , 1)
+            pApField = pApFields.Create("FROMCOMID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, , , , , , 1)
             pApFields.Add(pApField, pApField.TagName)
-            pApField = pApFields.Create("TOCOMID", ApFieldMustExist.fldMustExist, esriFieldType.esriFieldTypeInteger, , , , , , 1)
+            pApField = pApFields.Create("TOCOMID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, , , , , , 1)
             pApFields.Add(pApField, pApField.TagName)
 
-            ' Watershed is the output layer. It uses alcAppendExisting, unlike the input layers
+            ' Watershed is the output layer. It uses apCanAppendToFC, unlike the input layers
             ' above.
-            pApLayer = pApLayers.Create("Watershed", False, ApLayerType.altFeatureClass, ApLayerCreation.alcAppendExisting, , esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple)
+            pApLayer = pApLayers.Create("Watershed", False, ApLayerType.apFeatureLayer, ApLayerCreation.apCanAppendToFC, , esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple)
             pApLayers.Add(pApLayer, pApLayer.TagName)
             pApFields = pApLayer.Fields
-            pApField = pApFields.Create("HYDROID", ApFieldMustExist.fldMustNotExist, esriFieldType.esriFieldTypeInteger, , , , , , 1)
+            pApField = pApFields.Create("HYDROID", ApFieldMustExist.MustNotExist, esriFieldType.esriFieldTypeInteger, , , , , , 1)
             pApFields.Add(pApField, pApField.TagName)
 
             'Check to see we have all the layers we need

@@ -141,29 +141,29 @@ Public Class PolygonDelineation
             'drainid and batchdone are defined on polygon fc
             pApLayers = New ApLayers
 
-            pApLayer = pApLayers.Create("FlowDirGrid", True, ApLayerType.ApGridLayerType)
+            pApLayer = pApLayers.Create("FlowDirGrid", True, ApLayerType.apRasterLayer)
             pApLayers.Add(pApLayer, pApLayer.TagName)
 
             ' The source polygon layer must already exist (no creation). The watershed output
             ' below is created as a new layer instead.
-            pApLayer = pApLayers.Create("BatchPolygon", True, ApLayerType.ApFeatureLayerType, ApLayerCreation.[ApNoLayerCreationType], Nothing, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolygon, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, False)
+            pApLayer = pApLayers.Create("BatchPolygon", True, ApLayerType.apFeatureLayer, ApLayerCreation.apNoOverwrite, Nothing, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolygon, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, False)
             pApLayers.Add(pApLayer, pApLayer.TagName)
 
             pApFields = pApLayer.Fields
-            ' ApAddIfMissing adds DRAINID and BATCHDONE to the polygon class when absent, so the
+            ' AddIfNotExists adds DRAINID and BATCHDONE to the polygon class when absent, so the
             ' worker can index both fields.
-            pApField = pApFields.Create("DRAINID", ApFieldMustExist.ApAddIfMissing, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            pApField = pApFields.Create("DRAINID", ApFieldMustExist.AddIfNotExists, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             pApFields.Add(pApField, pApField.TagName)
 
-            pApField = pApFields.Create("BATCHDONE", ApFieldMustExist.ApAddIfMissing, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, Nothing, Nothing, Nothing, 0, Nothing, 1)
+            pApField = pApFields.Create("BATCHDONE", ApFieldMustExist.AddIfNotExists, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, Nothing, Nothing, Nothing, 0, Nothing, 1)
             pApFields.Add(pApField, pApField.TagName)
 
 
-            pApLayer = pApLayers.Create("Watershed", False, ApLayerType.ApFeatureLayerType, ApLayerCreation.[ApCreateNewLayer], Nothing, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolygon, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, False)
+            pApLayer = pApLayers.Create("Watershed", False, ApLayerType.apFeatureLayer, ApLayerCreation.apMustOverwrite, Nothing, ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolygon, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, False)
             pApLayers.Add(pApLayer, pApLayer.TagName)
 
             pApFields = pApLayer.Fields
-            pApField = pApFields.Create("HYDROID", ApFieldMustExist.ApAddIfMissing, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, Nothing, Nothing, Nothing, 0, Nothing, 1)
+            pApField = pApFields.Create("HYDROID", ApFieldMustExist.AddIfNotExists, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger, Nothing, Nothing, Nothing, 0, Nothing, 1)
             pApFields.Add(pApField, pApField.TagName)
 
             pApLayerCollection = New dCollection

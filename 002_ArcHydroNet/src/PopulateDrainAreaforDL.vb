@@ -130,37 +130,37 @@ Public Class PopulateDrainAreaforDL
             Dim apField As ApField
             Dim dclLayers As dCollection
 
-            apLayer = apLayers.Create("DrainageLine", True, ApLayerType.ApFeatureLayer, ApLayerCreation.ApLayerToBeUpdated, Nothing, _
-                esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.ApHasNo, ApHas.ApHasNo, "", True)
+            apLayer = apLayers.Create("DrainageLine", True, ApLayerType.apFeatureLayer, ApLayerCreation.apNoOverwrite, Nothing, _
+                esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apNo, ApHas.apNo, "", True)
             apLayers.Add(apLayer, apLayer.TagName)
 
             apFields = apLayer.Fields
-            apField = apFields.Create("HYDROID", ApFieldMustExist.ApFieldRequired, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("HYDROID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("DRAINID", ApFieldMustExist.ApFieldRequired, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("DRAINID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
             ' DRAINAREA is marked to be created, so the drainage lines need not have it yet.
-            apField = apFields.Create("DRAINAREA", ApFieldMustExist.ApFieldToBeCreated, esriFieldType.esriFieldTypeDouble, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("DRAINAREA", ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeDouble, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
 
-            apLayer = apLayers.Create("Catchment", True, ApLayerType.ApFeatureLayer, ApLayerCreation.ApLayerMustExist, Nothing, _
-                esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.ApHasNo, ApHas.ApHasNo, "", True)
+            apLayer = apLayers.Create("Catchment", True, ApLayerType.apFeatureLayer, ApLayerCreation.apNoOverwrite, Nothing, _
+                esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apNo, ApHas.apNo, "", True)
             apLayers.Add(apLayer, apLayer.TagName)
 
             apFields = apLayer.Fields
-            apField = apFields.Create("HYDROID", ApFieldMustExist.ApFieldRequired, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("HYDROID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("GRIDID", ApFieldMustExist.ApFieldRequired, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("GRIDID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("DRAINAREA", ApFieldMustExist.ApFieldToBeCreated, esriFieldType.esriFieldTypeDouble, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("DRAINAREA", ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeDouble, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
 
-            apLayer = apLayers.Create("AdjointCatchment", True, ApLayerType.ApFeatureLayer, ApLayerCreation.ApLayerMustExist, Nothing, _
-                esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.ApHasNo, ApHas.ApHasNo, "", True)
+            apLayer = apLayers.Create("AdjointCatchment", True, ApLayerType.apFeatureLayer, ApLayerCreation.apNoOverwrite, Nothing, _
+                esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apNo, ApHas.apNo, "", True)
             apLayers.Add(apLayer, apLayer.TagName)
 
             apFields = apLayer.Fields
-            apField = apFields.Create("GRIDID", ApFieldMustExist.ApFieldRequired, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("GRIDID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
 
             dclLayers = New dCollection

@@ -143,9 +143,9 @@ Public Class SinkBurn
             Dim layer As ApLayer
             'Create new layers for the Level DEM
 
-            layer = layers.Create("RawDEM", True, ApLayerType.ApCustomLayer, ApLayerCreation.ApCreateNew)
+            layer = layers.Create("RawDEM", True, ApLayerType.apRasterLayer, ApLayerCreation.apNoOverwrite)
             layers.Add(layer, layer.TagName)
-            layer = layers.Create("Lake", True, ApLayerType.ApFeatureLayer, ApLayerCreation.ApChooseExisting, Nothing, esriGeometryType.esriGeometryPolygon)
+            layer = layers.Create("Lake", True, ApLayerType.apFeatureLayer, ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPolygon)
             layers.Add(layer, layer.TagName)
 
             Dim field As ApField
@@ -155,7 +155,7 @@ Public Class SinkBurn
             fields = layer.Fields
             field = fields.Create("FILLELEV")
             fields.Add(field, field.TagName)
-            field = fields.Create("LEVELELEV", ApFieldMustExist.ApMustExist)
+            field = fields.Create("LEVELELEV", ApFieldMustExist.apMustExist)
             fields.Add(field, field.TagName)
 
             layer = layers.Create("LevelDEM")

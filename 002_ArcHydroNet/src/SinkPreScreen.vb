@@ -135,13 +135,13 @@ Public Class SinkPreScreen
             ' build layers collections for this operation
             Dim pApLayer As ApLayer
             ' Tag names must match the GetApLayerByTagName calls in SinkPreScreenWk.
-            pApLayer = pLayers.Create("RawDEM", True, ApLayerType.Ap_Raster, ApLayerCreation.Ap_Required)
+            pApLayer = pLayers.Create("RawDEM", True, ApLayerType.apRasterLayer, ApLayerCreation.apNoOverwrite)
             pLayers.Add(pApLayer, pApLayer.TagName)
 
-            pApLayer = pLayers.Create("PreFillDEM", False, ApLayerType.Ap_Raster, ApLayerCreation.Ap_Required)
+            pApLayer = pLayers.Create("PreFillDEM", False, ApLayerType.apRasterLayer, ApLayerCreation.apNoOverwrite)
             pLayers.Add(pApLayer, pApLayer.TagName)
 
-            pApLayer = pLayers.Create("Sink", False, ApLayerType.Ap_Raster, ApLayerCreation.Ap_Required)
+            pApLayer = pLayers.Create("Sink", False, ApLayerType.apRasterLayer, ApLayerCreation.apNoOverwrite)
             pLayers.Add(pApLayer, pApLayer.TagName)
 
             Dim aplayers1 As ApFramework9.dCollection = New ApFramework9.dCollection

@@ -132,19 +132,19 @@ Public Class SinkSelection
             pApFields = pApLayerDerangedPoly.Fields
 
             'IsSink
-            pApField = pApFields.Create("ISSINK", ApFramework9.ApFieldMustExist.apFieldMustBeCreated, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeSmallInteger, , , 0, 0, , 1)
+            pApField = pApFields.Create("ISSINK", ApFramework9.ApFieldMustExist.AddIfNotExists, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeSmallInteger, , , 0, 0, , 1)
             pApFields.Add(pApField, pApField.TagName)
             'FillDepth
-            pApField = pApFields.Create("FILLDEPTH", ApFramework9.ApFieldMustExist.apFieldMustAlreadyExist, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble, , , 0, 2, , 1)
+            pApField = pApFields.Create("FILLDEPTH", ApFramework9.ApFieldMustExist.apMustExist, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble, , , 0, 2, , 1)
             pApFields.Add(pApField, pApField.TagName)
             'FillArea
-            pApField = pApFields.Create("FILLAREA", ApFramework9.ApFieldMustExist.apFieldMustAlreadyExist, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble, , , 0, 2, , 1)
+            pApField = pApFields.Create("FILLAREA", ApFramework9.ApFieldMustExist.apMustExist, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble, , , 0, 2, , 1)
             pApFields.Add(pApField, pApField.TagName)
             'FillVolume
-            pApField = pApFields.Create("FILLVOLUME", ApFramework9.ApFieldMustExist.apFieldMustAlreadyExist, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble, , , 0, 2, , 1)
+            pApField = pApFields.Create("FILLVOLUME", ApFramework9.ApFieldMustExist.apMustExist, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble, , , 0, 2, , 1)
             pApFields.Add(pApField, pApField.TagName)
             'DrainageArea
-            pApField = pApFields.Create("DRAINAREA", ApFramework9.ApFieldMustExist.apFieldMustAlreadyExist, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble, , , 0, 2, , 1)
+            pApField = pApFields.Create("DRAINAREA", ApFramework9.ApFieldMustExist.apMustExist, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble, , , 0, 2, , 1)
             pApFields.Add(pApField, pApField.TagName)
 
             ' open new empty collection

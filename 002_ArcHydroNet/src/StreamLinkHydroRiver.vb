@@ -142,29 +142,29 @@ Public Class StreamLinkHydroRiver
             Dim apFields As ApFramework9.ApFields
             Dim apField As ApFramework9.ApField
             With apLayers
-                apLayer = .Create("HydroDEM", True, ApFramework9.ApLayerType.apRasterType, ApFramework9.ApLayerCreation.apCfcCreate)
+                apLayer = .Create("HydroDEM", True, ApFramework9.ApLayerType.apRasterLayer, ApFramework9.ApLayerCreation.apNoOverwrite)
                 .Add(apLayer, apLayer.TagName)
-                apLayer = .Create("DrainageLine", True, ApFramework9.ApLayerType.apFeatureType, ApFramework9.ApLayerCreation.apCfcCreate, Nothing, esriGeometryType.esriGeometryPolyline)
+                apLayer = .Create("DrainageLine", True, ApFramework9.ApLayerType.apFeatureLayer, ApFramework9.ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPolyline)
                 .Add(apLayer, apLayer.TagName)
 
                 ' apLayer was just reassigned, so HYDROID attaches to DrainageLine. Reordering
                 ' these Create calls would attach the fields to the wrong layer.
                 apFields = apLayer.Fields
                 With apFields
-                    apField = .Create("HYDROID", ApFramework9.ApFieldMustExist.eApFmeMustExist, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger)
+                    apField = .Create("HYDROID", ApFramework9.ApFieldMustExist.apMustExist, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger)
                     .Add(apField, apField.TagName)
                 End With
-                apLayer = .Create("HydroRiverPoints", False, ApFramework9.ApLayerType.apFeatureType, ApFramework9.ApLayerCreation.apCfcCopy)
+                apLayer = .Create("HydroRiverPoints", False, ApFramework9.ApLayerType.apFeatureLayer, ApFramework9.ApLayerCreation.apMustOverwrite)
                 .Add(apLayer, apLayer.TagName)
 
                 ' LINKID likewise attaches to HydroRiverPoints because it follows that Create
                 ' call.
                 apFields = apLayer.Fields
                 With apFields
-                    apField = .Create("LINKID", ApFramework9.ApFieldMustExist.eApFmeMustMatch, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger)
+                    apField = .Create("LINKID", ApFramework9.ApFieldMustExist.AddIfNotExists, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger)
                     .Add(apField, apField.TagName)
                 End With
-                apLayer = .Create("StreamLink", False, ApFramework9.ApLayerType.apRasterType, ApFramework9.ApLayerCreation.apCfcCreate)
+                apLayer = .Create("StreamLink", False, ApFramework9.ApLayerType.apRasterLayer, ApFramework9.ApLayerCreation.apNoOverwrite)
                 .Add(apLayer, apLayer.TagName)
             End With
 

@@ -142,13 +142,13 @@ Public Class CatJunctionConnectivity : Inherits ESRI.ArcGIS.Utility.BaseClasses.
             ' The output table, created new with integer FEATUREID and JUNCTIONID fields. The
             ' variable is reused after DrainageArea has been added. The tag names here must match
             ' the lookups in CatJunctionConnectivityWk.
-            newDrainageAreaLayer = apLayers.Create("DAJnConn", False, ApLayerType.apTbHydroLayer, ApLayerCreation.apNew, Nothing, _
+            newDrainageAreaLayer = apLayers.Create("DAJnConn", False, ApLayerType.apTableLayer, ApLayerCreation.apMustOverwrite, Nothing, _
             esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "")
 
             apFields = newDrainageAreaLayer.Fields
-            apField = apFields.Create("FEATUREID", ApFieldMustExist.apFMENoCreate, esriFieldType.esriFieldTypeInteger)
+            apField = apFields.Create("FEATUREID", ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeInteger)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("JUNCTIONID", ApFieldMustExist.apFMENoCreate, esriFieldType.esriFieldTypeInteger)
+            apField = apFields.Create("JUNCTIONID", ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeInteger)
             apFields.Add(apField, apField.TagName)
             apLayers.Add(newDrainageAreaLayer, newDrainageAreaLayer.TagName)
             Dim ApLayerDic As ApFramework9.dCollection

@@ -131,10 +131,10 @@ Public Class ConnectHydroJunctions
             Dim apFields As ApFramework9.ApFields
             Dim apField As ApFramework9.ApField
 
-            apLayer = apLayers.Create("FlowDirGrid", True, ApFramework9.ApLayerType.apltGrid, , Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False)
+            apLayer = apLayers.Create("FlowDirGrid", True, ApFramework9.ApLayerType.apRasterLayer, , Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False)
             apLayers.Add(apLayer, apLayer.tagname)
 
-            apLayer = apLayers.Create("DrainageArea", True, ApFramework9.ApLayerType.apltShape, , Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
+            apLayer = apLayers.Create("DrainageArea", True, ApFramework9.ApLayerType.apFeatureLayer, , Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
             apLayers.Add(apLayer, apLayer.tagname)
             apFields = apLayer.Fields
             apField = apFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apfmeIgnore, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
@@ -142,13 +142,13 @@ Public Class ConnectHydroJunctions
             apField = apFields.Create("JUNCTIONID", ApFramework9.ApFieldMustExist.apfmeIgnore, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.tagname)
 
-            apLayer = apLayers.Create("DrainageBoundary", True, ApFramework9.ApLayerType.apltShape, , Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False)
+            apLayer = apLayers.Create("DrainageBoundary", True, ApFramework9.ApLayerType.apFeatureLayer, , Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False)
             apLayers.Add(apLayer, apLayer.tagname)
             apFields = apLayer.Fields
             apField = apFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apfmeIgnore, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.tagname)
 
-            apLayer = apLayers.Create("HydroJunction", True, ApFramework9.ApLayerType.apltShape, , Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False)
+            apLayer = apLayers.Create("HydroJunction", True, ApFramework9.ApLayerType.apFeatureLayer, , Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False)
             apFields = apLayer.Fields
             apField = apFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apfmeIgnore, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.tagname)
@@ -157,46 +157,46 @@ Public Class ConnectHydroJunctions
             apLayers.Add(apLayer, apLayer.tagname)
             apField = apFields.Create("JUNCTION_PLACEMENT_DESC", ApFramework9.ApFieldMustExist.apfmeIgnore, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.tagname)
-            apField = apFields.Create("CONNECTDONE", ApFramework9.ApFieldMustExist.apfmeRequired, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("CONNECTDONE", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.tagname)
             apLayers.Add(apLayer, apLayer.tagname)
-            apLayer = apLayers.Create("HydroEdge", True, ApFramework9.ApLayerType.apltShape, , Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False)
+            apLayer = apLayers.Create("HydroEdge", True, ApFramework9.ApLayerType.apFeatureLayer, , Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False)
             apFields = apLayer.Fields
             apField = apFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apfmeIgnore, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.tagname)
-            apField = apFields.Create("DRAINID", ApFramework9.ApFieldMustExist.apfmeRequired, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("DRAINID", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.tagname)
-            apField = apFields.Create("FLOWDIR", ApFramework9.ApFieldMustExist.apfmeRequired, esriFieldType.esriFieldTypeSmallInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("FLOWDIR", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeSmallInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.tagname)
-            apField = apFields.Create("EDGETYPE", ApFramework9.ApFieldMustExist.apfmeRequired, esriFieldType.esriFieldTypeSmallInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("EDGETYPE", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeSmallInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.tagname)
-            apField = apFields.Create("FTYPE", ApFramework9.ApFieldMustExist.apfmeRequired, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("FTYPE", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.tagname)
-            apField = apFields.Create("ENABLED", ApFramework9.ApFieldMustExist.apfmeRequired, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("ENABLED", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.tagname)
-            apField = apFields.Create("ISPREFERRED", ApFramework9.ApFieldMustExist.apfmeRequired, esriFieldType.esriFieldTypeSmallInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("ISPREFERRED", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeSmallInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.tagname)
 
             apLayers.Add(apLayer, apLayer.tagname)
-            apLayer = apLayers.Create("BoundaryDrainageLine", True, ApFramework9.ApLayerType.apltShape, , Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False)
+            apLayer = apLayers.Create("BoundaryDrainageLine", True, ApFramework9.ApLayerType.apFeatureLayer, , Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False)
             apFields = apLayer.Fields
             apField = apFields.Create("DRAINID", ApFramework9.ApFieldMustExist.apfmeIgnore, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.tagname)
             apField = apFields.Create("LINKID", ApFramework9.ApFieldMustExist.apfmeIgnore, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.tagname)
-            apField = apFields.Create("FTYPE", ApFramework9.ApFieldMustExist.apfmeRequired, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("FTYPE", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.tagname)
 
             apLayers.Add(apLayer, apLayer.tagname)
-            apLayer = apLayers.Create("DrainConn", True, ApFramework9.ApLayerType.apltTable, , Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False)
+            apLayer = apLayers.Create("DrainConn", True, ApFramework9.ApLayerType.apTableLayer, , Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False)
             apFields = apLayer.Fields
-            apField = apFields.Create("FEATUREID", ApFramework9.ApFieldMustExist.apfmeRequired, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("FEATUREID", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.tagname)
-            apField = apFields.Create("FEATUREID1", ApFramework9.ApFieldMustExist.apfmeRequired, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("FEATUREID1", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.tagname)
-            apField = apFields.Create("FEATUREID2", ApFramework9.ApFieldMustExist.apfmeRequired, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("FEATUREID2", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.tagname)
-            apField = apFields.Create("CONNECTTYPE", ApFramework9.ApFieldMustExist.apfmeRequired, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("CONNECTTYPE", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.tagname)
             apLayers.Add(apLayer, apLayer.tagname)
 

@@ -254,13 +254,13 @@ Imports ESRI.APWR.ApHydro
             Dim pField As ApFramework9.ApField
 
             ' RawDEM is the grid whose cell value at the clicked point becomes the elevation.
-            pLayer = m_apLayers.Create("RawDEM", True, ApFramework9.ApLayerType.apGridLayer, ApFramework9.ApLayerCreation.apDoNotCreateLayer, Nothing, _
-                         ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apHasNone, ApFramework9.ApHas.apHasNone, "", True)
+            pLayer = m_apLayers.Create("RawDEM", True, ApFramework9.ApLayerType.apRasterLayer, ApFramework9.ApLayerCreation.apNoOverwrite, Nothing, _
+                         ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apNo, ApFramework9.ApHas.apNo, "", True)
             m_apLayers.Add(pLayer, pLayer.TagName)
 
             'now add the points, through layer point    
-            pLayer = m_apLayers.Create("HYDRAULIC_ELEMENT_POINT", True, ApFramework9.ApLayerType.apClassLayer, ApFramework9.ApLayerCreation.apCreateStandaloneTableClass, Nothing, _
-             ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apHasNone, ApFramework9.ApHas.apHasNone, "", True)
+            pLayer = m_apLayers.Create("HYDRAULIC_ELEMENT_POINT", True, ApFramework9.ApLayerType.apFeatureLayer, ApFramework9.ApLayerCreation.apMustAppendToFC, Nothing, _
+             ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apNo, ApFramework9.ApHas.apNo, "", True)
             pFields = pLayer.Fields
 
             'add in the fields
@@ -281,32 +281,32 @@ Imports ESRI.APWR.ApHydro
             m_apLayers.Add(pLayer, pLayer.TagName)
             ' The Add just above registers HYDRAULIC_ELEMENT_POINT. Each layer is added only after
             ' its fields are filled in.
-            pLayer = m_apLayers.Create("HydroJunction", True, ApFramework9.ApLayerType.apClassLayer, ApFramework9.ApLayerCreation.apDoNotCreateLayer, Nothing, _
-             ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apHasNone, ApFramework9.ApHas.apHasNone, "", True)
+            pLayer = m_apLayers.Create("HydroJunction", True, ApFramework9.ApLayerType.apFeatureLayer, ApFramework9.ApLayerCreation.apNoOverwrite, Nothing, _
+             ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apNo, ApFramework9.ApHas.apNo, "", True)
             pFields = pLayer.Fields
 
             'add in the fields
-            pField = pFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apNotNeeded, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger)
+            pField = pFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apfmeIgnore, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger)
             pFields.Add(pField, pField.TagName)
-            pField = pFields.Create("HYDROCODE", ApFramework9.ApFieldMustExist.apNotNeeded, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString)
+            pField = pFields.Create("HYDROCODE", ApFramework9.ApFieldMustExist.apfmeIgnore, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString)
             pFields.Add(pField, pField.TagName)
 
             'now add hydro edge
             m_apLayers.Add(pLayer, pLayer.TagName)
-            pLayer = m_apLayers.Create("HydroEdge", True, ApFramework9.ApLayerType.apClassLayer, ApFramework9.ApLayerCreation.apDoNotCreateLayer, Nothing, _
-             ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolyline, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apHasNone, ApFramework9.ApHas.apHasNone, "", True)
+            pLayer = m_apLayers.Create("HydroEdge", True, ApFramework9.ApLayerType.apFeatureLayer, ApFramework9.ApLayerCreation.apNoOverwrite, Nothing, _
+             ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolyline, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apNo, ApFramework9.ApHas.apNo, "", True)
             pFields = pLayer.Fields
 
             'add in the fields
-            pField = pFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apNotNeeded, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger)
+            pField = pFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apfmeIgnore, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger)
             pFields.Add(pField, pField.TagName)
-            pField = pFields.Create("HYDROCODE", ApFramework9.ApFieldMustExist.apNotNeeded, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString)
+            pField = pFields.Create("HYDROCODE", ApFramework9.ApFieldMustExist.apfmeIgnore, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString)
             pFields.Add(pField, pField.TagName)
 
             'Add HEP_LINE Hydroline
             m_apLayers.Add(pLayer, pLayer.TagName)
-            pLayer = m_apLayers.Create("HEP_LINE", True, ApFramework9.ApLayerType.apClassLayer, ApFramework9.ApLayerCreation.apDoNotCreateLayer, Nothing, _
-             ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolyline, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apHasNone, ApFramework9.ApHas.apHasNone, "", True)
+            pLayer = m_apLayers.Create("HEP_LINE", True, ApFramework9.ApLayerType.apFeatureLayer, ApFramework9.ApLayerCreation.apNoOverwrite, Nothing, _
+             ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolyline, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, False, "", "", "", "", ApFramework9.ApHas.apNo, ApFramework9.ApHas.apNo, "", True)
             pFields = pLayer.Fields
 
             'add in the fields

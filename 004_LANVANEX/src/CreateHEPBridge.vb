@@ -372,31 +372,31 @@ Public Class CreateHEPBridge
             m_apLayers = New ApLayers()
 
             ' added for new point tool
-            newLayer = m_apLayers.Create("RawDEM", True, ApLayerType.iLAYER_RASTER)
+            newLayer = m_apLayers.Create("RawDEM", True, ApLayerType.apRasterLayer)
             m_apLayers.Add(newLayer, newLayer.TagName)
 
             'HEP point layers
-            newLayer = m_apLayers.Create("HYDRAULIC_ELEMENT_POINT", True, ApLayerType.iLAYER_FEATURE, ApLayerCreation.ilayer_new, , esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, , , , , , , , "")
+            newLayer = m_apLayers.Create("HYDRAULIC_ELEMENT_POINT", True, ApLayerType.apFeatureLayer, ApLayerCreation.apMustAppendToFC, , esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, , , , , , , , "")
             layerFields = newLayer.Fields
-            newField = layerFields.Create("HYDROCODE", ApFieldMustExist.iFIELD_REQUIRED, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+            newField = layerFields.Create("HYDROCODE", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
             layerFields.Add(newField, newField.TagName)
-            newField = layerFields.Create("SUBELEMENT_TYPE", ApFieldMustExist.iFIELD_REQUIRED, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            newField = layerFields.Create("SUBELEMENT_TYPE", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             layerFields.Add(newField, newField.TagName)
-            newField = layerFields.Create("POINT_TYPE_DESC", ApFieldMustExist.iFIELD_REQUIRED, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+            newField = layerFields.Create("POINT_TYPE_DESC", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
             layerFields.Add(newField, newField.TagName)
-            newField = layerFields.Create("SUBELEMENT_INDEX_CNT", ApFieldMustExist.iFIELD_REQUIRED, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            newField = layerFields.Create("SUBELEMENT_INDEX_CNT", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             layerFields.Add(newField, newField.TagName)
-            newField = layerFields.Create("ELEMENTZ", ApFieldMustExist.iFIELD_REQUIRED, esriFieldType.esriFieldTypeDouble, Nothing, Nothing, 8, 0, Nothing, 1)
+            newField = layerFields.Create("ELEMENTZ", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeDouble, Nothing, Nothing, 8, 0, Nothing, 1)
             layerFields.Add(newField, newField.TagName)
-            newField = layerFields.Create("SUBELEMENTID", ApFieldMustExist.iFIELD_REQUIRED, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            newField = layerFields.Create("SUBELEMENTID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             layerFields.Add(newField, newField.TagName)
             m_apLayers.Add(newLayer, newLayer.TagName)
             'junction layer
-            newLayer = m_apLayers.Create("HydroJunction", True, ApLayerType.iLAYER_FEATURE)
+            newLayer = m_apLayers.Create("HydroJunction", True, ApLayerType.apFeatureLayer)
             layerFields = newLayer.Fields
-            newField = layerFields.Create("HYDROID", ApFieldMustExist.iREQUIRED, esriFieldType.esriFieldTypeInteger)
+            newField = layerFields.Create("HYDROID", ApFieldMustExist.apfmeIgnore, esriFieldType.esriFieldTypeInteger)
             layerFields.Add(newField, newField.TagName)
-            newField = layerFields.Create("HYDROCODE", ApFieldMustExist.iREQUIRED, esriFieldType.esriFieldTypeString)
+            newField = layerFields.Create("HYDROCODE", ApFieldMustExist.apfmeIgnore, esriFieldType.esriFieldTypeString)
             layerFields.Add(newField, newField.TagName)
             m_apLayers.Add(newLayer, newLayer.TagName)
             'get the apLayers

@@ -130,34 +130,34 @@ Public Class EdgeJunctionConnectivity
 
             newApLayers = New ApLayers
             'create junction layer
-            newApLayer = newApLayers.Create("HydroJunction", True, ApLayerType.apLtAp, ApLayerCreation.apLcNoCreation, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apHasNotSet, ApHas.apHasNotSet, "", True)
+            newApLayer = newApLayers.Create("HydroJunction", True, ApLayerType.apFeatureLayer, ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apNo, ApHas.apNo, "", True)
             newApFields = newApLayer.Fields
             ' HYDROID is marked as must-exist on both feature layers, because its value is what
             ' gets copied into the table. The three table fields below are not marked that way.
-            newApField = newApFields.Create("HYDROID", ApFieldMustExist.apFMEyes, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            newApField = newApFields.Create("HYDROID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             newApFields.Add(newApField, newApField.TagName)
 
             newApLayers.Add(newApLayer, newApLayer.TagName)
             'create edge layer
-            newApLayer = newApLayers.Create("HydroEdge", True, ApLayerType.apLtAp, ApLayerCreation.apLcNoCreation, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apHasNotSet, ApHas.apHasNotSet, "", True)
+            newApLayer = newApLayers.Create("HydroEdge", True, ApLayerType.apFeatureLayer, ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apNo, ApHas.apNo, "", True)
 
 
             newApFields = newApLayer.Fields
-            newApField = newApFields.Create("HYDROID", ApFieldMustExist.apFMEyes, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            newApField = newApFields.Create("HYDROID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             newApFields.Add(newApField, newApField.TagName)
 
             newApLayers.Add(newApLayer, newApLayer.TagName)
 
             'create edge junction connectivity table
-            newApLayer = newApLayers.Create("EdgeJnConn", False, ApLayerType.apLtApTable, ApLayerCreation.apLcCreateWOLayer, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apHasNotSet, ApHas.apHasNotSet, "", True)
+            newApLayer = newApLayers.Create("EdgeJnConn", False, ApLayerType.apTableLayer, ApLayerCreation.apMustOverwrite, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apNo, ApHas.apNo, "", True)
 
             newApFields = newApLayer.Fields
 
-            newApField = newApFields.Create("FEATUREID", ApFieldMustExist.apFMEno, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            newApField = newApFields.Create("FEATUREID", ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             newApFields.Add(newApField, newApField.TagName)
-            newApField = newApFields.Create("FROMJNID", ApFieldMustExist.apFMEno, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            newApField = newApFields.Create("FROMJNID", ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             newApFields.Add(newApField, newApField.TagName)
-            newApField = newApFields.Create("TOJNID", ApFieldMustExist.apFMEno, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            newApField = newApFields.Create("TOJNID", ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             newApFields.Add(newApField, newApField.TagName)
 
 

@@ -334,7 +334,7 @@ Public Class HydraulicElementID
             ' count as a choice.
             Dim bCount = 0
             For Each apLyr In apLayers
-                If apLyr.LayerType = ApLayerType.apLayTable Then
+                If apLyr.LayerType = ApLayerType.apTableLayer Then
                     If Trim(UCase(apLyr.Name)) <> "NULL" Then
                         bCount = bCount + 1
                     End If

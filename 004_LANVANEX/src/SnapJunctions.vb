@@ -144,9 +144,9 @@ Public Class SnapJunctions
                 ' optional and integer, and later filtered on the value 1.
                 apLayer = .Create("HydroJunction", True, , , , ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPoint, , )
                 apFields = apLayer.Fields
-                apField = apFields.Create("HYDRAULIC_TYPE_DESC", ApFramework9.ApFieldMustExist.Require, esriFieldType.esriFieldTypeString)
+                apField = apFields.Create("HYDRAULIC_TYPE_DESC", ApFramework9.ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeString)
                 apFields.Add(apField, apField.TagName)
-                apField = apFields.Create("INCLUDECONNECT_DESC", ApFramework9.ApFieldMustExist.Optional, esriFieldType.esriFieldTypeInteger, , , 0, , , 1)
+                apField = apFields.Create("INCLUDECONNECT_DESC", ApFramework9.ApFieldMustExist.apfmeIgnore, esriFieldType.esriFieldTypeInteger, , , 0, , , 1)
                 apFields.Add(apField, apField.TagName)
                 .Add(apLayer, apLayer.TagName)
             End With

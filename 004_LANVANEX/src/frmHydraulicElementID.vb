@@ -58,7 +58,7 @@ Public Class frmHydraulicElementID
         Try
             For Each apLayer As ApFramework9.ApLayer In m_apLayers
                 Dim lInd As Integer
-                If apLayer.LayerType = ApFramework9.ApLayerType.eSubElementTable Then
+                If apLayer.LayerType = ApFramework9.ApLayerType.apTableLayer Then
                     ' Compared trimmed and upper-cased, so " null" is skipped as well.
                     If Trim(UCase(apLayer.Name)) <> "NULL" Then  'looks like we can get a NULL returned from m_aplayers
                         lstSubElements.Items.Add(apLayer.Name)

@@ -221,37 +221,37 @@ Partial Public Class BatchDeposition
 
             'get layers
             Dim apLayersGrid As ApLayers = New ApLayers
-            Dim studyAreaLayer As ApLayer = apLayersGrid.Create("StudyArea", True, ApLayerType.alPolygon, ApLayerCreation.alAttach, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
+            Dim studyAreaLayer As ApLayer = apLayersGrid.Create("StudyArea", True, ApLayerType.apFeatureLayer, ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
             apLayersGrid.Add(studyAreaLayer, studyAreaLayer.TagName)
 
-            Dim gridLayer As ApLayer = apLayersGrid.Create("ModelGrid", True, ApLayerType.alPolygon, ApLayerCreation.alAttach, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
+            Dim gridLayer As ApLayer = apLayersGrid.Create("ModelGrid", True, ApLayerType.apFeatureLayer, ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
             apLayersGrid.Add(gridLayer, gridLayer.TagName)
 
             Dim apFields As ApFields = gridLayer.Fields
             Dim apField As ApField
             ' CELL_ID must already exist on the model grid layer.
-            apField = apFields.Create("CELL_ID", ApFieldMustExist.alMustExist, esriFieldType.esriFieldTypeInteger)
+            apField = apFields.Create("CELL_ID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger)
             apFields.Add(apField, apField.TagName)
 
-            Dim ExtLayer As ApLayer = apLayersGrid.Create("ExtentLayer", True, ApLayerType.alPolygon, ApLayerCreation.alAttach, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, True)
+            Dim ExtLayer As ApLayer = apLayersGrid.Create("ExtentLayer", True, ApLayerType.apFeatureLayer, ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, True)
             apLayersGrid.Add(ExtLayer, ExtLayer.TagName)
 
             ' The result table is attached if it exists and created otherwise. Its fields use
-            ' alIgnoreMustExist, so they need not exist beforehand.
-            Dim BatchGraphLayer As ApLayer = apLayersGrid.Create("BatchGraphValues", False, ApLayerType.alTable, ApLayerCreation.alAttachOrCreate, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False)
+            ' AddIfNotExists, so they need not exist beforehand.
+            Dim BatchGraphLayer As ApLayer = apLayersGrid.Create("BatchGraphValues", False, ApLayerType.apTableLayer, ApLayerCreation.apMustAppendToTable, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False)
             apLayersGrid.Add(BatchGraphLayer, BatchGraphLayer.TagName)
             apFields = BatchGraphLayer.Fields
 
             Dim AreaIdField As ApField
-            AreaIdField = apFields.Create("AREA_ID", ApFieldMustExist.alIgnoreMustExist, esriFieldType.esriFieldTypeInteger)
+            AreaIdField = apFields.Create("AREA_ID", ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeInteger)
             apFields.Add(AreaIdField, AreaIdField.TagName)
 
             Dim sourceNameField As ApField
-            sourceNameField = apFields.Create("SOURCE_NAME", ApFieldMustExist.alIgnoreMustExist, esriFieldType.esriFieldTypeString, , , 255)
+            sourceNameField = apFields.Create("SOURCE_NAME", ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeString, , , 255)
             apFields.Add(sourceNameField, sourceNameField.TagName)
 
             Dim cellValueField As ApField
-            cellValueField = apFields.Create("CELL_VALUE", ApFieldMustExist.alIgnoreMustExist, esriFieldType.esriFieldTypeDouble, , , , 2)
+            cellValueField = apFields.Create("CELL_VALUE", ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeDouble, , , , 2)
             apFields.Add(cellValueField, cellValueField.TagName)
 
             'check feature dataset

@@ -143,7 +143,7 @@ Public Class ClearDisplay
             ' The tag "ModelGrid" must match the one ClearJoinWk looks up with
             ' GetApLayerByTagName; otherwise apLayer there is Nothing and the clear fails.
             apLayer = apLayers.Create("ModelGrid", True, _
-                                      ApFramework9.ApLayerType.apLayOther)
+                                      ApFramework9.ApLayerType.apFeatureLayer)
 
             apLayers.Add(apLayer, apLayer.TagName)
 

@@ -217,15 +217,15 @@ Public Class GenerateDepositionChart
 
             ' GraphValues is a table created when missing. It receives one name and value row per
             ' chart slice.
-            inputLayer = inputLayers.Create("GraphValues", False, ApLayerType.apTable, ApLayerCreation.apCreateIfNotExist, Nothing, esriGeometryType.esriGeometryPoint)
+            inputLayer = inputLayers.Create("GraphValues", False, ApLayerType.apTableLayer, ApLayerCreation.apMustAppendToTable, Nothing, esriGeometryType.esriGeometryPoint)
 
             inputLayers.Add(inputLayer, inputLayer.TagName)
 
             layerFields = inputLayer.Fields
-            valueField = layerFields.Create("SOURCE_NAME", ApFieldMustExist.apCreateIfNotExist, esriFieldType.esriFieldTypeString, , , 255)
+            valueField = layerFields.Create("SOURCE_NAME", ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeString, , , 255)
             layerFields.Add(valueField, valueField.TagName)
 
-            valueField = layerFields.Create("CELL_VALUE", ApFieldMustExist.apCreateIfNotExist, esriFieldType.esriFieldTypeDouble, , , , 10)
+            valueField = layerFields.Create("CELL_VALUE", ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeDouble, , , , 10)
             layerFields.Add(valueField, valueField.TagName)
 
             Dim dCol As New dCollection

@@ -160,14 +160,14 @@ Public Class StudyAreaIntersect
             Dim l_ApFields As ApFields
             Dim l_ApField As ApField
             With l_ApLayers
-                l_ApLayer = .Create("StudyArea", True, 0, 0, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False, "", "", "", "", 0, 0, "", True)
+                l_ApLayer = .Create("StudyArea", True, ApLayerType.apFeatureLayer, ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apNo, ApHas.apNo, "", True)
                 .Add(l_ApLayer, l_ApLayer.TagName)
-                l_ApLayer = .Create("ModelGrid", True, 0, 0, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False, "", "", "", "", 0, 0, "", True)
+                l_ApLayer = .Create("ModelGrid", True, ApLayerType.apFeatureLayer, ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apNo, ApHas.apNo, "", True)
                 .Add(l_ApLayer, l_ApLayer.TagName)
             End With
             l_ApFields = l_ApLayer.Fields
             With l_ApFields
-                l_ApField = .Create("CELL_ID", ApFieldMustExist.NotNull, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+                l_ApField = .Create("CELL_ID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
                 .Add(l_ApField, l_ApField.TagName)
             End With
 

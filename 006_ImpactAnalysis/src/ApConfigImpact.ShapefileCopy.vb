@@ -84,7 +84,7 @@ Partial Public Class ApConfigImpact
 
                     If pLayer Is Nothing Then
                         '*** try load layer from file
-                        If pApLayer.LayerType = ApLayerType.apLayerTypeRaster Then
+                        If pApLayer.LayerType = ApLayerType.apRasterLayer Then
                             pRasterDS = pUtils.OpenRasterDataset(Trim(pApLayer.Name), sRasterPathLocal, pRasterWKSLocal)
                             If pRasterDS Is Nothing Then
                                 pRasterDS = pUtils.OpenRasterDataset(Trim(pApLayer.Alias), sRasterPathLocal, pRasterWKSLocal)
@@ -112,7 +112,7 @@ Partial Public Class ApConfigImpact
 
                             End If
 
-                        ElseIf pApLayer.LayerType = ApLayerType.apLayerTypeVector Then
+                        ElseIf pApLayer.LayerType = ApLayerType.apFeatureLayer Then
                             pFeatureClass = pUtils.OpenFeatureClass(pFeatureWKSLocal, Trim(pApLayer.Name))
                             If pFeatureClass Is Nothing Then
                                 pFeatureClass = pUtils.OpenFeatureClass(pFeatureWKSLocal, Trim(pApLayer.Alias))

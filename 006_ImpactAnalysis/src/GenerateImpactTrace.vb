@@ -247,7 +247,7 @@ Public Class GenerateImpactTrace
 
             ' The tag names defined here are looked up by GenerateImpactTraceWk. Renaming a layer
             ' or field tag breaks those lookups.
-            tmpLayer = newLayers.Create("Point", True, , ApLayerCreation.NoLayerCreation, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, _
+            tmpLayer = newLayers.Create("Point", True, , ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, _
                 False, "ImpactPoint", "Impact Point", "Impact Point")
 
             tmpFields = tmpLayer.Fields
@@ -256,53 +256,53 @@ Public Class GenerateImpactTrace
 
             newLayers.Add(tmpLayer, tmpLayer.TagName)
 
-            tmpLayer = newLayers.Create("NetworkPoly", True, , ApLayerCreation.NoLayerCreation, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
+            tmpLayer = newLayers.Create("NetworkPoly", True, , ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
 
             newLayers.Add(tmpLayer, tmpLayer.TagName)
 
             tmpFields = tmpLayer.Fields
-            tmpField = tmpFields.Create("NAME", ApFieldMustExist.IfInputHasNoSuchFields, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString)
+            tmpField = tmpFields.Create("NAME", ApFieldMustExist.apMustExist, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString)
             tmpFields.Add(tmpField, tmpField.TagName)
 
-            tmpLayer = newLayers.Create("CUPolygon", True, , ApLayerCreation.NoLayerCreation, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
+            tmpLayer = newLayers.Create("CUPolygon", True, , ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False)
 
             newLayers.Add(tmpLayer, tmpLayer.TagName)
 
             tmpFields = tmpLayer.Fields
-            tmpField = tmpFields.Create("NAME", ApFieldMustExist.IfInputHasNoSuchFields, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString)
+            tmpField = tmpFields.Create("NAME", ApFieldMustExist.apMustExist, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString)
             tmpFields.Add(tmpField, tmpField.TagName)
 
-            tmpLayer = newLayers.Create("CUImpactTrace", True, , ApLayerCreation.NoLayerCreation, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, True)
+            tmpLayer = newLayers.Create("CUImpactTrace", True, , ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, True)
 
             newLayers.Add(tmpLayer, tmpLayer.TagName)
 
             tmpFields = tmpLayer.Fields
-            tmpField = tmpFields.Create("HYDROID", ApFieldMustExist.IfInputHasNoSuchFields, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger)
+            tmpField = tmpFields.Create("HYDROID", ApFieldMustExist.apMustExist, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger)
             tmpFields.Add(tmpField, tmpField.TagName)
-            tmpField = tmpFields.Create("COMID", ApFieldMustExist.IfInputHasNoSuchFields, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger)
+            tmpField = tmpFields.Create("COMID", ApFieldMustExist.apMustExist, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger)
             tmpFields.Add(tmpField, tmpField.TagName)
 
             ' CUTracePath has the same fields as TracePath. Its rows are read back and appended to
             ' TracePath.
-            tmpLayer = newLayers.Create("CUTracePath", True, ApLayerType.Table, ApLayerCreation.NoLayerCreation, Nothing, esriGeometryType.esriGeometryAny, esriFeatureType.esriFTSimple, True)
+            tmpLayer = newLayers.Create("CUTracePath", True, ApLayerType.apTableLayer, ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryAny, esriFeatureType.esriFTSimple, True)
 
             newLayers.Add(tmpLayer, tmpLayer.TagName)
 
             tmpFields = tmpLayer.Fields
-            tmpField = tmpFields.Create("FEATUREID", ApFieldMustExist.IfInputHasNoSuchFields, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger)
+            tmpField = tmpFields.Create("FEATUREID", ApFieldMustExist.apMustExist, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger)
             tmpFields.Add(tmpField, tmpField.TagName)
-            tmpField = tmpFields.Create("SEQUENCEID", ApFieldMustExist.IfInputHasNoSuchFields, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger)
+            tmpField = tmpFields.Create("SEQUENCEID", ApFieldMustExist.apMustExist, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger)
             tmpFields.Add(tmpField, tmpField.TagName)
-            tmpField = tmpFields.Create("GNIS_NAME", ApFieldMustExist.IfInputHasNoSuchFields, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString, , , 65)
+            tmpField = tmpFields.Create("GNIS_NAME", ApFieldMustExist.apMustExist, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeString, , , 65)
             tmpFields.Add(tmpField, tmpField.TagName)
-            tmpField = tmpFields.Create("DISTANCE", ApFieldMustExist.IfInputHasNoSuchFields, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble, , , , 3)
+            tmpField = tmpFields.Create("DISTANCE", ApFieldMustExist.apMustExist, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble, , , , 3)
             tmpFields.Add(tmpField, tmpField.TagName)
-            tmpField = tmpFields.Create("CUMDIST", ApFieldMustExist.IfInputHasNoSuchFields, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble, , , , 3)
+            tmpField = tmpFields.Create("CUMDIST", ApFieldMustExist.apMustExist, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble, , , , 3)
             tmpFields.Add(tmpField, tmpField.TagName)
 
             ' ImpactTrace, TracePath and TracePathDetails are the outputs written by
             ' GenerateImpactTraceWk. Missing fields are added to the chosen tables.
-            tmpLayer = newLayers.Create("ImpactTrace", False, , ApLayerCreation.AddFieldsToInputTable, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False)
+            tmpLayer = newLayers.Create("ImpactTrace", False, , ApLayerCreation.apCanAppendToFC, Nothing, esriGeometryType.esriGeometryPolyline, esriFeatureType.esriFTSimple, False)
 
             newLayers.Add(tmpLayer, tmpLayer.TagName)
 
@@ -313,7 +313,7 @@ Public Class GenerateImpactTrace
             tmpField = tmpFields.Create("IMPACTID", ApFieldMustExist.AddIfNotExists, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeInteger)
             tmpFields.Add(tmpField, tmpField.TagName)
 
-            tmpLayer = newLayers.Create("TracePath", False, ApLayerType.Table, ApLayerCreation.AddFieldsToInputTable, Nothing, esriGeometryType.esriGeometryAny, esriFeatureType.esriFTSimple, False)
+            tmpLayer = newLayers.Create("TracePath", False, ApLayerType.apTableLayer, ApLayerCreation.apCanAppendToFC, Nothing, esriGeometryType.esriGeometryAny, esriFeatureType.esriFTSimple, False)
 
             newLayers.Add(tmpLayer, tmpLayer.TagName)
 
@@ -330,7 +330,7 @@ Public Class GenerateImpactTrace
             tmpField = tmpFields.Create("CUMDIST", ApFieldMustExist.AddIfNotExists, ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeDouble, , , , 3)
             tmpFields.Add(tmpField, tmpField.TagName)
 
-            tmpLayer = newLayers.Create("TracePathDetails", False, ApLayerType.Table, ApLayerCreation.AddFieldsToInputTable, Nothing, esriGeometryType.esriGeometryAny, esriFeatureType.esriFTSimple, False)
+            tmpLayer = newLayers.Create("TracePathDetails", False, ApLayerType.apTableLayer, ApLayerCreation.apCanAppendToFC, Nothing, esriGeometryType.esriGeometryAny, esriFeatureType.esriFTSimple, False)
 
             newLayers.Add(tmpLayer, tmpLayer.TagName)
 

@@ -207,44 +207,44 @@ Public Class ImpactDelineation
             'set global layer configuration only 1 is allowed at a time in current implementation
             '--------------------------------------------------------------------------------------
             'Get watershed across a common layer
-            apLayer = apLayers.Create("CUPolygon", True, ApLayerType.apFixed, ApLayerCreation.apCollectonly, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apNone, ApHas.apNone, "", -1)
+            apLayer = apLayers.Create("CUPolygon", True, ApLayerType.apFeatureLayer, ApLayerCreation.apNoOverwrite, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False, "", "", "", "", ApHas.apNo, ApHas.apNo, "", -1)
             apLayers.Add(apLayer, apLayer.TagName)
             apFields = apLayer.Fields
-            apField = apFields.Create("NAME", ApFieldMustExist.apFieldLocateOnly, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("NAME", ApFieldMustExist.apfmeIgnore, esriFieldType.esriFieldTypeString, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
 
             ' The tag names "GlobalWatershedPoint" and "GlobalWatershed" are looked up by
             ' ImpactDelineationWk. Renaming them here breaks those lookups.
-            apLayer = apLayers.Create("GlobalWatershedPoint", False, ApLayerType.apFixed, ApLayerCreation.apPrompt, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "ImpactPoint", "Impact Point", "Impact Point", "", ApHas.apNone, ApHas.apNone, "", -1)
+            apLayer = apLayers.Create("GlobalWatershedPoint", False, ApLayerType.apFeatureLayer, ApLayerCreation.apCanAppendToFC, Nothing, esriGeometryType.esriGeometryPoint, esriFeatureType.esriFTSimple, False, "ImpactPoint", "Impact Point", "Impact Point", "", ApHas.apNo, ApHas.apNo, "", -1)
             apLayers.Add(apLayer, apLayer.TagName)
             apFields = apLayer.Fields
-            apField = apFields.Create("HYDROID", ApFieldMustExist.apFieldMustBeThere, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("HYDROID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("DRAINID", ApFieldMustExist.apFieldMustBeThere, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("DRAINID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("NAME", ApFieldMustExist.apFieldMustBeThere, esriFieldType.esriFieldTypeString, Nothing, Nothing, 25, 0, Nothing, 1)
+            apField = apFields.Create("NAME", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeString, Nothing, Nothing, 25, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("DESCRIPTION", ApFieldMustExist.apFieldMustBeThere, esriFieldType.esriFieldTypeString, Nothing, Nothing, 25, 0, Nothing, 1)
+            apField = apFields.Create("DESCRIPTION", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeString, Nothing, Nothing, 25, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
             ' PROJECTMGR exists only on the point layer. The watershed feature receives NAME and
             ' DESCRIPTION only.
-            apField = apFields.Create("PROJECTMGR", ApFieldMustExist.apFieldMustBeThere, esriFieldType.esriFieldTypeString, "ProjectMgr", "ProjectMgr", 25, 0, "ProjectMgr", 1)
+            apField = apFields.Create("PROJECTMGR", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeString, "ProjectMgr", "ProjectMgr", 25, 0, "ProjectMgr", 1)
             apFields.Add(apField, apField.TagName)
 
-            apLayer = apLayers.Create("GlobalWatershed", False, ApLayerType.apFixed, ApLayerCreation.apPrompt, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False, "ImpactWatershed", "Impact Watershed", "Impact Watershed", "", ApHas.apNone, ApHas.apNone, "", -1)
+            apLayer = apLayers.Create("GlobalWatershed", False, ApLayerType.apFeatureLayer, ApLayerCreation.apCanAppendToFC, Nothing, esriGeometryType.esriGeometryPolygon, esriFeatureType.esriFTSimple, False, "ImpactWatershed", "Impact Watershed", "Impact Watershed", "", ApHas.apNo, ApHas.apNo, "", -1)
             apLayers.Add(apLayer, apLayer.TagName)
             apFields = apLayer.Fields
-            apField = apFields.Create("HYDROID", ApFieldMustExist.apFieldMustBeThere, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("HYDROID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("DRAINID", ApFieldMustExist.apFieldMustBeThere, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("DRAINID", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("NAME", ApFieldMustExist.apFieldMustBeThere, esriFieldType.esriFieldTypeString, Nothing, Nothing, 25, 0, Nothing, 1)
+            apField = apFields.Create("NAME", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeString, Nothing, Nothing, 25, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("DESCRIPTION", ApFieldMustExist.apFieldMustBeThere, esriFieldType.esriFieldTypeString, Nothing, Nothing, 25, 0, Nothing, 1)
+            apField = apFields.Create("DESCRIPTION", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeString, Nothing, Nothing, 25, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("GLOBALWSHD", ApFieldMustExist.apFieldMustBeThere, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
+            apField = apFields.Create("GLOBALWSHD", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeInteger, Nothing, Nothing, 0, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("RELATEDOIDS", ApFieldMustExist.apFieldMustBeThere, esriFieldType.esriFieldTypeString, Nothing, Nothing, 250, 0, Nothing, 1)
+            apField = apFields.Create("RELATEDOIDS", ApFieldMustExist.apMustExist, esriFieldType.esriFieldTypeString, Nothing, Nothing, 250, 0, Nothing, 1)
             apFields.Add(apField, apField.TagName)
 
             Dim dTitleNames As dCollection

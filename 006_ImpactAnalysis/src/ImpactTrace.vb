@@ -186,7 +186,7 @@ Public Class ImpactTrace
             ' TracePathDetails are existing theme layers that are appended to.
             apLayers = New ApFramework9.ApLayers
             '' define "NetworkPoly" layer 
-            apLayer = apLayers.Create("NetworkPoly", True, ApFramework9.ApLayerType.apLayerAnyPolygon, ApFramework9.ApLayerCreation.apCreateNew, , ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolygon, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple)
+            apLayer = apLayers.Create("NetworkPoly", True, ApFramework9.ApLayerType.apFeatureLayer, ApFramework9.ApLayerCreation.apNoOverwrite, , ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolygon, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple)
             apLayers.Add(apLayer, apLayer.TagName)
             ''fields
             apFields = apLayer.Fields
@@ -194,7 +194,7 @@ Public Class ImpactTrace
             apFields.Add(apField, apField.TagName)
 
             ''define CUPolygon 
-            apLayer = apLayers.Create("CUPolygon", True, ApFramework9.ApLayerType.apLayerAnyPolygon, ApFramework9.ApLayerCreation.apCreateNew, , ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolygon, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple)
+            apLayer = apLayers.Create("CUPolygon", True, ApFramework9.ApLayerType.apFeatureLayer, ApFramework9.ApLayerCreation.apNoOverwrite, , ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolygon, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple)
             apLayers.Add(apLayer, apLayer.TagName)
             ''fields
             apFields = apLayer.Fields
@@ -202,7 +202,7 @@ Public Class ImpactTrace
             apFields.Add(apField, apField.TagName)
 
             ''define CUImpactTrace 
-            apLayer = apLayers.Create("CUImpactTrace", True, ApFramework9.ApLayerType.apLayerAnyPolygon, ApFramework9.ApLayerCreation.apCreateNew, , ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolyline, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, True)
+            apLayer = apLayers.Create("CUImpactTrace", True, ApFramework9.ApLayerType.apFeatureLayer, ApFramework9.ApLayerCreation.apNoOverwrite, , ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolyline, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, True)
             apLayers.Add(apLayer, apLayer.TagName)
             ''fields
             apFields = apLayer.Fields
@@ -212,7 +212,7 @@ Public Class ImpactTrace
             apFields.Add(apField, apField.TagName)
 
             ''define  CUTracePath
-            apLayer = apLayers.Create("CUTracePath", True, ApFramework9.ApLayerType.apLayerF2FPath, ApFramework9.ApLayerCreation.apCreateNew, , ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryAny, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, True)
+            apLayer = apLayers.Create("CUTracePath", True, ApFramework9.ApLayerType.apTableLayer, ApFramework9.ApLayerCreation.apNoOverwrite, , ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryAny, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple, True)
             apLayers.Add(apLayer, apLayer.TagName)
             ''fields
             apFields = apLayer.Fields
@@ -230,48 +230,48 @@ Public Class ImpactTrace
             apFields.Add(apField, apField.TagName)
 
             ''define ImpactTrace
-            apLayer = apLayers.Create("ImpactTrace", False, ApFramework9.ApLayerType.apLayerAnyPolygon, ApFramework9.ApLayerCreation.apAppend, , ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolyline, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple)
+            apLayer = apLayers.Create("ImpactTrace", False, ApFramework9.ApLayerType.apFeatureLayer, ApFramework9.ApLayerCreation.apCanAppendToFC, , ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryPolyline, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple)
             apLayers.Add(apLayer, apLayer.TagName)
             ''fields
             apFields = apLayer.Fields
-            apField = apFields.Create("HYDROID", ApFramework9.ApFieldMustExist.apMustExistForThemeLayers, esriFieldType.esriFieldTypeInteger, , )
+            apField = apFields.Create("HYDROID", ApFramework9.ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeInteger, , )
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("IMPACTID", ApFramework9.ApFieldMustExist.apMustExistForThemeLayers, esriFieldType.esriFieldTypeInteger, , )
+            apField = apFields.Create("IMPACTID", ApFramework9.ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeInteger, , )
             apFields.Add(apField, apField.TagName)
 
             ''define TracePath
-            apLayer = apLayers.Create("TracePath", False, ApFramework9.ApLayerType.apLayerF2FPath, ApFramework9.ApLayerCreation.apAppend, , ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryAny, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple)
+            apLayer = apLayers.Create("TracePath", False, ApFramework9.ApLayerType.apTableLayer, ApFramework9.ApLayerCreation.apCanAppendToFC, , ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryAny, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple)
             apLayers.Add(apLayer, apLayer.TagName)
             ''fields
             apFields = apLayer.Fields
-            apField = apFields.Create("FEATUREID", ApFramework9.ApFieldMustExist.apMustExistForThemeLayers, esriFieldType.esriFieldTypeInteger, , )
+            apField = apFields.Create("FEATUREID", ApFramework9.ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeInteger, , )
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("SEQUENCEID", ApFramework9.ApFieldMustExist.apMustExistForThemeLayers, esriFieldType.esriFieldTypeInteger, , )
+            apField = apFields.Create("SEQUENCEID", ApFramework9.ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeInteger, , )
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("GNIS_NAME", ApFramework9.ApFieldMustExist.apMustExistForThemeLayers, esriFieldType.esriFieldTypeString, , , 65)
+            apField = apFields.Create("GNIS_NAME", ApFramework9.ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeString, , , 65)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("DISTANCE", ApFramework9.ApFieldMustExist.apMustExistForThemeLayers, esriFieldType.esriFieldTypeDouble, , , , 3)
+            apField = apFields.Create("DISTANCE", ApFramework9.ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeDouble, , , , 3)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("CUMDIST", ApFramework9.ApFieldMustExist.apMustExistForThemeLayers, esriFieldType.esriFieldTypeDouble, , , , 3)
+            apField = apFields.Create("CUMDIST", ApFramework9.ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeDouble, , , , 3)
             apFields.Add(apField, apField.TagName)
 
             '' define the attribute table of Trace Path file. 
-            apLayer = apLayers.Create("TracePathDetails", False, ApFramework9.ApLayerType.apLayerF2FPath, ApFramework9.ApLayerCreation.apAppend, , ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryAny, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple)
+            apLayer = apLayers.Create("TracePathDetails", False, ApFramework9.ApLayerType.apTableLayer, ApFramework9.ApLayerCreation.apCanAppendToFC, , ESRI.ArcGIS.Geometry.esriGeometryType.esriGeometryAny, ESRI.ArcGIS.Geodatabase.esriFeatureType.esriFTSimple)
             apLayers.Add(apLayer, apLayer.TagName)
             apFields = apLayer.Fields
-            apField = apFields.Create("FEATUREID", ApFramework9.ApFieldMustExist.apMustExistForThemeLayers, esriFieldType.esriFieldTypeInteger, , )
+            apField = apFields.Create("FEATUREID", ApFramework9.ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeInteger, , )
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("SEQUENCEID", ApFramework9.ApFieldMustExist.apMustExistForThemeLayers, esriFieldType.esriFieldTypeInteger, , )
+            apField = apFields.Create("SEQUENCEID", ApFramework9.ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeInteger, , )
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("COMID", ApFramework9.ApFieldMustExist.apMustExistForThemeLayers, esriFieldType.esriFieldTypeInteger, , )
+            apField = apFields.Create("COMID", ApFramework9.ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeInteger, , )
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("GNIS_ID", ApFramework9.ApFieldMustExist.apMustExistForThemeLayers, esriFieldType.esriFieldTypeString, , , 65)
+            apField = apFields.Create("GNIS_ID", ApFramework9.ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeString, , , 65)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("GNIS_NAME", ApFramework9.ApFieldMustExist.apMustExistForThemeLayers, esriFieldType.esriFieldTypeString, , , 65)
+            apField = apFields.Create("GNIS_NAME", ApFramework9.ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeString, , , 65)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("REACHCODE", ApFramework9.ApFieldMustExist.apMustExistForThemeLayers, esriFieldType.esriFieldTypeString, , , , 14)
+            apField = apFields.Create("REACHCODE", ApFramework9.ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeString, , , , 14)
             apFields.Add(apField, apField.TagName)
-            apField = apFields.Create("LENGTHKM", ApFramework9.ApFieldMustExist.apMustExistForThemeLayers, esriFieldType.esriFieldTypeDouble, , , , 3)
+            apField = apFields.Create("LENGTHKM", ApFramework9.ApFieldMustExist.AddIfNotExists, esriFieldType.esriFieldTypeDouble, , , , 3)
             apFields.Add(apField, apField.TagName)
 
             dc = New ApFramework9.dCollection

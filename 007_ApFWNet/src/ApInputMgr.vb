@@ -45,14 +45,14 @@ Public Class ApInputMgr
 
       ' A fixed output name must not already exist, so an existing dataset stops verification and
       ' asks the user to choose another name.
-      If (Not (pGeoDataset Is Nothing)) AndAlso (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apSpecificName) Then
+      If (Not (pGeoDataset Is Nothing)) AndAlso (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apCanPrompt) Then
         MsgBox(pGeoDataset.Name + " already exists for Layer " + oApLayer.TagName + "(" + oApLayer.Alias + "). Select a different name before continuing.", 0, "ApFramework9: Verify Output")
         bRetVal = False
         GoTo VerifyOutputExit
       End If
       ' For user-defined and dialog-default names the result only reports whether the name is
       ' free: True when no dataset exists, False when one does. Nothing is added to the map.
-      If (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apUserDefined) Or (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apUseDialogDefault) Then
+      If (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apNoOverwrite) Or (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apNoOverwrite) Then
         If Not (pGeoDataset Is Nothing) Then      ' If the user has selected to create it, then you need to delete this
           bRetVal = False
         Else
@@ -61,10 +61,10 @@ Public Class ApInputMgr
         GoTo VerifyOutputExit
       End If
       If Not (pGeoDataset Is Nothing) Then        ' An existing table
-        If (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apSetDatasetChange) _
-              Or (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apNewTable) _
-              Or (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apSetDatasetChangeNoCreate) _
-              Or (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apSetNotUsed) Then    ' Outputs already existing, possibly
+        If (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apMustOverwrite) _
+              Or (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apMustAppendToTable) _
+              Or (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apMustRemoveRecordsFromFC) _
+              Or (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apCanAppendToFC) Then    ' Outputs already existing, possibly
 
           ' A layer already on the map for this dataset is reused, so the same dataset is not
           ' added twice.
@@ -102,9 +102,9 @@ Public Class ApInputMgr
               ' that layer. A standalone table uses oApLayer.pTable instead.
               If Not oApLayer.pLayer Is Nothing Then pTable = oApLayer.pLayer Else pTable = oApLayer.pTable
               If Not pTable Is Nothing Then
-                ' Only the dataset-change modes empty the existing table. apNewTable and
-                ' apSetNotUsed keep existing rows.
-                If (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apSetDatasetChange) Or (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apSetDatasetChangeNoCreate) Then
+                ' Only the dataset-change modes empty the existing table. apMustAppendToTable and
+                ' apCanAppendToFC keep existing rows.
+                If (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apMustOverwrite) Or (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apMustRemoveRecordsFromFC) Then
                   pUtils.RemoveAllRecords(pApp, pTable, pWorkspace)
                 End If
               End If
@@ -115,7 +115,7 @@ Public Class ApInputMgr
         End If
 
         If bRetVal Then
-          If (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apUserDefined) Or (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apSpecificName) Or (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apUseDialogDefault) Then
+          If (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apNoOverwrite) Or (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apCanPrompt) Or (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apNoOverwrite) Then
             bRetVal = False
           Else
             ' A nonzero result means the existing fields do not match oApLayer.Fields, and the
@@ -130,7 +130,7 @@ Public Class ApInputMgr
           End If
         End If
 
-      ElseIf (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apNewTable) Or (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apSetDatasetChange) Then    ' New table, using existing workspaces is required
+      ElseIf (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apMustAppendToTable) Or (oApLayer.CanCreate = ApFramework9.ApLayerCreation.apMustOverwrite) Then    ' New table, using existing workspaces is required
         sLocation = pProgWorkMgr.GetVectorLocation(sConfig, MapName)
 
         If oApLayer.LayerType = ApFramework9.ApLayerType.apFeatureLayer Or oApLayer.LayerType = ApFramework9.ApLayerType.apTableLayer Then

@@ -161,7 +161,7 @@ L0:
 
                 For Each pApLayer In cOutputLayers
 
-                    If pApLayer.LayerType = ApLayerType.ApRaster Then
+                    If pApLayer.LayerType = ApLayerType.apRasterLayer Then
                         ' Raster and vector outputs differ only in target location. Both use the
                         ' map name as the target dataset.
                         pApLayer.TargetLocation = pApProgMgr.GetRasterLocation(strConfigNodeName, strMapName)
@@ -424,7 +424,7 @@ L0:
         pApLayer = CType(oTextBox.Tag, ApLayer)
         VerifyRasterName = True
         If Not pApLayer Is Nothing Then
-            If pApLayer.LayerType = ApLayerType.ApRaster Then
+            If pApLayer.LayerType = ApLayerType.apRasterLayer Then
                 ' The untrimmed text is checked, so leading or trailing spaces fail. The
                 ' replacement is built from the trimmed text.
                 VerifyRasterName = RasterNameOK(oTextBox.Text)
@@ -597,7 +597,7 @@ L0:
                     pApOutputLayer = cOutputLayers.item(lOutputIndex + 1)
                     pApOutputLayer.Name = oOutputText.Text
 
-                    If pApOutputLayer.LayerType = ApLayerType.ApVector Then
+                    If pApOutputLayer.LayerType = ApLayerType.apFeatureLayer Then
 
                         pTargetWorkspace = pUtils.OpenVectorWorkSpace(pApOutputLayer.TargetLocation, pApProgMgr.pApp.hWnd)
                         ' In a geodatabase, feature class names are unique across the whole
@@ -652,8 +652,8 @@ L0:
 
                         ' Only inputs with attribute fields are checked against the schema.
                         ' Rasters, TINs and networks skip the field check.
-                        If Not pInputApLayer.LayerType = ApLayerType.ApRaster And _
-                            Not pInputApLayer.LayerType = ApLayerType.ApTIN And _
+                        If Not pInputApLayer.LayerType = ApLayerType.apRasterLayer And _
+                            Not pInputApLayer.LayerType = ApLayerType.apTinLayer And _
                             Not pInputApLayer.LayerType = ApLayerType.ApNetwork Then
                             iFieldsError = pUtils.AllFieldsOk(pApProgMgr.pApp, pCandidateLayer, pInputApLayer.Fields, pSchemaWorkspace, sErrMsg)
                             If iFieldsError <> 0 Then
@@ -742,7 +742,7 @@ L0:
                         pOutputApLayer.Alias = oControl.Text
                     End If
 
-                    If pOutputApLayer.LayerType = ApLayerType.ApRaster Then
+                    If pOutputApLayer.LayerType = ApLayerType.apRasterLayer Then
                         ' This re-check covers the name left after splitting off a dataset prefix,
                         ' which the text box check did not see.
                         If Not RasterNameOK(pOutputApLayer.Name) Then
@@ -826,8 +826,8 @@ L0:
 
                         End If
 
-                    ElseIf pOutputApLayer.LayerType = ApLayerType.ApVector _
-                    Or pOutputApLayer.LayerType = ApLayerType.ApTable Then
+                    ElseIf pOutputApLayer.LayerType = ApLayerType.apFeatureLayer _
+                    Or pOutputApLayer.LayerType = ApLayerType.apTableLayer Then
 
                         pTargetWorkspace = pUtils.OpenVectorWorkSpace(pOutputApLayer.TargetLocation, pApProgMgr.pApp.hWnd)
 
@@ -837,7 +837,7 @@ L0:
                             GoTo FUNCTION_EXIT
                         Else
 
-                            If pOutputApLayer.LayerType = ApLayerType.ApVector Then
+                            If pOutputApLayer.LayerType = ApLayerType.apFeatureLayer Then
                                 ' Shapefile folders go to OutputShapefileMgr. Local and remote
                                 ' geodatabases go to OutputFeatureLayerMgr. Other workspace types
                                 ' pass unchecked.
@@ -923,7 +923,7 @@ FUNCTION_EXIT:
             Dim pApLayer As ApLayer
             oTextBox = CType(sender, TextBox)
             pApLayer = CType(oTextBox.Tag, ApLayer)
-            If pApLayer.LayerType = ApLayerType.ApRaster Then
+            If pApLayer.LayerType = ApLayerType.apRasterLayer Then
                 VerifyRasterName(oTextBox)
             End If
 
@@ -1016,7 +1016,7 @@ FUNCTION_EXIT:
                             cLastLayerArray(iIndex) = pSelectedInputApLayer.Alias
                             ' For rasters the tooltip shows the location only. For other types it
                             ' shows the location plus the dataset.
-                            If pSelectedInputApLayer.LayerType = ApLayerType.ApRaster Then
+                            If pSelectedInputApLayer.LayerType = ApLayerType.apRasterLayer Then
                                 s = GetPathNameWithBackSlash(pSelectedInputApLayer.TargetLocation)
                             Else
                                 s = GetPathNameWithBackSlash(pSelectedInputApLayer.TargetLocation) & GetPathNameWithBackSlash(pSelectedInputApLayer.TargetDatasets)
@@ -1025,7 +1025,7 @@ FUNCTION_EXIT:
                         End If
                     Else
                         cLastLayerArray(iIndex) = pSelectedInputApLayer.Alias
-                        If pSelectedInputApLayer.LayerType = ApLayerType.ApRaster Then
+                        If pSelectedInputApLayer.LayerType = ApLayerType.apRasterLayer Then
                             s = pSelectedInputApLayer.TargetLocation
                         Else
                             s = GetPathNameWithBackSlash(pSelectedInputApLayer.TargetLocation) & pSelectedInputApLayer.TargetDatasets
@@ -1034,7 +1034,7 @@ FUNCTION_EXIT:
                     End If
                 Else
                     cLastLayerArray(iIndex) = pSelectedInputApLayer.Alias
-                    If pSelectedInputApLayer.LayerType = ApLayerType.ApRaster Then
+                    If pSelectedInputApLayer.LayerType = ApLayerType.apRasterLayer Then
                         s = pSelectedInputApLayer.TargetLocation
                     Else
                         s = GetPathNameWithBackSlash(pSelectedInputApLayer.TargetLocation) & pSelectedInputApLayer.TargetDatasets

@@ -18,7 +18,7 @@ Namespace ApFramework9
         ''' is optional: Level DEM's FILLELEV, which its code reads only when the lake layer has it.
         ''' </summary>
         Public Function Create(ByVal TagName As String,
-                               Optional ByVal MustExist As ApFieldMustExist = ApFieldMustExist.Optional,
+                               Optional ByVal MustExist As ApFieldMustExist = ApFieldMustExist.apfmeIgnore,
                                Optional ByVal Type As esriFieldType = esriFieldType.esriFieldTypeString,
                                Optional ByVal Name As String = "", Optional ByVal [Alias] As String = "",
                                Optional ByVal FieldWidth As Integer = 0, Optional ByVal Decimals As Integer = 0,

@@ -438,18 +438,18 @@ Namespace ApFramework9
             Dim found As New ApLayers
             Dim m As IMap = pMap
             Select Case l.LayerType
-                Case ApLayerType.ApRaster
+                Case ApLayerType.apRasterLayer
                     For i As Integer = 0 To m.LayerCount - 1
                         If TypeOf m.Layer(i) Is IRasterLayer Then found.Add(Candidate(l, m.Layer(i), Nothing))
                     Next
-                Case ApLayerType.ApTable
+                Case ApLayerType.apTableLayer
                     Dim tc As ITableCollection = TryCast(m, ITableCollection)
                     If tc IsNot Nothing Then
                         For i As Integer = 0 To tc.TableCount - 1
                             found.Add(Candidate(l, Nothing, tc.Table(i)))
                         Next
                     End If
-                Case ApLayerType.ApTIN, ApLayerType.ApNetwork
+                Case ApLayerType.apTinLayer, ApLayerType.ApNetwork
                 Case Else
                     For i As Integer = 0 To m.LayerCount - 1
                         Dim fl As IFeatureLayer = TryCast(m.Layer(i), IFeatureLayer)

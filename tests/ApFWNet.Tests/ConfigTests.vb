@@ -39,7 +39,7 @@ Public Class VerifyOutputTests
         Dim existing As IFeatureLayer = s.AddFeatureLayer("Watershed", esriGeometryType.esriGeometryPolygon)
         s.Map.DeleteLayer(existing)
         existing.FeatureClass.CreateFeature().Store()
-        Dim l As ApLayer = Output(s, ApLayerCreation.apSetDatasetChange)
+        Dim l As ApLayer = Output(s, ApLayerCreation.apMustOverwrite)
 
         Assert.True(ApFWNet.ApInputMgr.VerifyOutput(l, New ApFWNet.ApInputProcessor, ApConfig.configNodeName, ApConfig.apProgMgr.pUtils))
 
@@ -50,7 +50,7 @@ Public Class VerifyOutputTests
     <Fact>
     Public Sub VerifyOutput_NewDataset_IsCreated()
         Dim s As New ArcMapSession
-        Dim l As ApLayer = Output(s, ApLayerCreation.apNewTable)
+        Dim l As ApLayer = Output(s, ApLayerCreation.apMustAppendToTable)
         Dim proc As New ApFWNet.ApInputProcessor
         proc.initProgMgr(ApConfig.apProgMgr, ApConfig.configNodeName)
 
