@@ -94,7 +94,7 @@ Imports ApFramework9
             DSSImportPreparationWp(0)
         Catch ex As Exception
             ' Cancellation by the user is not reported.
-            If StrComp(ex.Message, CStr(ApErrorConstants.pErrorOperationCancelledByUser), CompareMethod.Text) <> 0 Then
+            If StrComp(ex.Message, CStr(ApErrorCode.ApCancel), CompareMethod.Text) <> 0 Then
                 MsgBox(ex.Message, MsgBoxStyle.Information, m_caption)
             Else
 
@@ -182,7 +182,7 @@ Imports ApFramework9
                 If Not cError Is Nothing Then
                     errorString = "Problem with input themes.  Operation cancelled!"
                     ' A user cancel exits quietly; any other error is rethrown with its text.
-                    If cError.Number <> ApErrorConstants.pErrorOperationCancelledByUser Then
+                    If cError.Number <> ApErrorCode.ApCancel Then
                         errorString = cError.toString & " " & errorString
                         Dim apError As New ApplicationException(errorString)
                         Throw apError

@@ -243,7 +243,7 @@ Public Class GenerateSinkGrid
                     sMsg = "Problem with input themes.  Operation cancelled!"
                     ' A user cancel exits quietly. Any other error is raised with its text in
                     ' front of the message.
-                    If apError.Number <> ApFramework9.ApErrorNum.apErrCancel Then
+                    If apError.Number <> ApFramework9.ApErrorCode.ApCancel Then
                         sMsg = apError.toString & " " & sMsg
                         Throw New System.ApplicationException(sMsg)
                     End If

@@ -288,7 +288,7 @@ Public Class MultiPointsDelineation
                     errString = "Problem with input themes.  Operation cancelled!"
                     ' A user cancel in the layer dialog ends the command quietly. Any other error
                     ' is raised and shown.
-                    If apErr.Number <> ApFramework9.ApErrorConstants.ApErrorUserCancelled Then
+                    If apErr.Number <> ApFramework9.ApErrorCode.ApCancel Then
                         errString = apErr.toString & " " & errString
                         Dim err1 As New System.ApplicationException(errString)
                         Throw err1
@@ -307,8 +307,8 @@ Public Class MultiPointsDelineation
                 silentInt = MultiPointsDelineationWk(layers, m_caption, featCount, silentStringNum, msgString)
                 ' No message is shown on a cancel, so the user is not told of a result they chose
                 ' to skip.
-                If silentInt <> ApFramework9.ApErrorConstants.ApErrorUserCancelled Then
-                    If silentInt = ApFramework9.ApErrorConstants.ApNoError Then
+                If silentInt <> ApFramework9.ApErrorCode.ApCancel Then
+                    If silentInt = ApFramework9.ApErrorCode.ApSuccess Then
                         If silent = 0 Then MsgBox(msgString, MsgBoxStyle.Information, Me.m_caption)
                     Else
                         If silent = 0 Then MsgBox("Error occurred while delineating at multiple inlet/outlet point(s)!", MsgBoxStyle.Information, Me.m_caption)
@@ -322,13 +322,13 @@ Public Class MultiPointsDelineation
     End Sub
 
     ''' <summary>
-    ''' Returns ApNoError on success and ApErrorUserCancelled when the user declines to process an
+    ''' Returns ApSuccess on success and ApCancel when the user declines to process an
     ''' unselected layer. Any other failure is thrown after the edit session has been stopped
     ''' without saving.
     ''' </summary>
     Public Function MultiPointsDelineationWk(ByVal apLayers As ApFramework9.ApLayers, ByVal title As String, ByRef totalFeatures As Long, ByRef processedFeatures As Long, ByRef msgReturn As String) As Long
 
-        MultiPointsDelineationWk = ApFramework9.ApErrorConstants.ApNoError
+        MultiPointsDelineationWk = ApFramework9.ApErrorCode.ApSuccess
         Dim inFeatureCursor As IFeatureCursor
         Dim count1 As Long
         Dim startedEditing As Boolean = False
@@ -509,7 +509,7 @@ Public Class MultiPointsDelineation
             If reSelect Then
                 msgResult = MsgBox("There are no selected features in the layer " & networkFeature.Name & "." & vbCrLf & "Do you want to process all the features?", MsgBoxStyle.OkCancel, Me.m_caption)
                 If msgResult = MsgBoxResult.Cancel Then
-                    MultiPointsDelineationWk = ApFramework9.ApErrorConstants.ApErrorUserCancelled
+                    MultiPointsDelineationWk = ApFramework9.ApErrorCode.ApCancel
                     Exit Function
                 End If
             End If
@@ -696,7 +696,7 @@ Public Class MultiPointsDelineation
                 ApConfig.Editor.StopOperation("")
                 ApConfig.Editor.StopEditing(False)
             End If
-            MultiPointsDelineationWk = ApFramework9.ApErrorConstants.ApErrorCalculation
+            MultiPointsDelineationWk = ApFramework9.ApErrorCode.ApUnknownError
             Throw ex
         Finally
             ' The map refreshes and the cursor is released on every path, including cancellation

@@ -191,7 +191,7 @@ Public Class SinkBurn
                     strMsg = "Problem with input themes.  Operation cancelled!"
                     ' A user cancel exits without a message. Any other error is raised with its
                     ' text.
-                    If err.Number <> ApErrorNumber.ApCancelled Then
+                    If err.Number <> ApErrorCode.ApCancel Then
                         strMsg = err.toString & " " & strMsg
                         Throw New ApplicationException(strMsg)
                     Else ' do nothing

@@ -170,10 +170,10 @@ Public Class SinkPreScreen
                     oError = aplayers1.GetValue(1)
                     If Not oError Is Nothing Then
                         sMsg = "Problem with input themes.  Operation cancelled!"
-                        ' Ap_WrongInputLayers ends the command without a message. Any other
+                        ' ApCancel ends the command without a message. Any other
                         ' framework error is thrown again with its text. When neither layers nor
                         ' an error come back, nothing happens.
-                        If oError.Number <> ApErrorNumber.Ap_WrongInputLayers Then
+                        If oError.Number <> ApErrorCode.ApCancel Then
                             sMsg = oError.toString & " " & sMsg
                             Dim ex As New System.ApplicationException(sMsg)
                             Throw ex

@@ -166,7 +166,7 @@ Public Class SinkSelection
                 pApError = pdcolLayersInput.GetValue(CStr(1))
                 If Not pApError Is Nothing Then
                     sMessage = "Problem with input themes.  Operation cancelled!"
-                    If pApError.Number <> ApFramework9.ApReturnCode.AP_S_CANCEL Then
+                    If pApError.Number <> ApFramework9.ApErrorCode.ApCancel Then
                         sMessage = pApError.toString & " " & sMessage
                         Throw New System.ApplicationException(sMessage)
                     Else

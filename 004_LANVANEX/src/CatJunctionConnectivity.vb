@@ -174,7 +174,7 @@ Public Class CatJunctionConnectivity : Inherits ESRI.ArcGIS.Utility.BaseClasses.
 
                     ' Only a real error number is shown; otherwise the run is cancelled without a
                     ' message.
-                    If apErr.Number <> ApErrors.apNoError Then
+                    If apErr.Number <> ApErrorCode.ApCancel Then
                         errorString = apErr.toString & " " & errorString
                         ApConfigG.ShowMessage(errorString, "")
                     End If

@@ -81,35 +81,9 @@ Namespace ApFramework9
         apNo = 0
     End Enum
 
-    ' The error numbers. Every name below that a file compares with ApError.Number after
-    ' GetApLayersByCollection stands where the other files write 20000, the number of a cancelled
-    ' dialog; ApErrors.apNoError is one of them (CatJunctionConnectivity: "otherwise the run is
-    ' cancelled without a message"). The others are return codes of the commands' own work
-    ' functions: 0 for success, 1 for an error.
-
-    Public Enum ApErrorNum
-        apErrCancel = 20000
-    End Enum
-
-    Public Enum ApErrors
-        apNoError = 20000
-    End Enum
-
-    Public Enum ApErrorNumber
-        ApCancelled = 20000
-        Ap_WrongInputLayers = 20000
-    End Enum
-
-    Public Enum ApReturnCode
-        AP_S_CANCEL = 20000
-    End Enum
-
-    Public Enum ApErrorConstants
-        ApNoError = 0
-        ApErrorCalculation = 1
-        ApErrorUserCancelled = 20000
-        pErrorOperationCancelledByUser = 20000
-    End Enum
+    ' The error numbers. ApCancel, which files compare with ApError.Number after
+    ' GetApLayersByCollection, stands where the other files write 20000, the number of a cancelled
+    ' dialog. ApSuccess and ApUnknownError are return codes of the commands' own work functions.
 
     Public Enum ApErrorCode
         ApSuccess = 0
