@@ -408,7 +408,7 @@ Public Class BasinLength
             ' Gives miles per raster linear unit. With meters, 1 / 1609 means a 16090 m path
             ' becomes 10. The factor comes from the raster's unit, so the stored length is in
             ' miles only when the output shapes use that same unit.
-            squareMetertoMile = dfMtrConv / 1609.0
+            squareMetertoMile = dfMtrConv / ApConfigHydro.K_METERSINMILE
             If (msgReturn <> "") Then
                 Exit Function
             End If

@@ -135,7 +135,7 @@ Partial Public Class ApForm
         If sHelpTopicIn = "" Then sHelpTopicIn = Me.sHelpTopic
         If sHelpFileNameIn <> "" Then
             If InStr(UCase(sHelpFileNameIn), ".HLP") > 0 Then
-                WinHelpSearch(Handle.ToInt32, sHelpFileNameIn, 261, sHelpTopicIn)
+                WinHelpSearch(Handle.ToInt32, sHelpFileNameIn, ApConfigBasic.HELP_PARTIALKEY, sHelpTopicIn)
             Else
                 lRetval = ShellExecute(Handle.ToInt32, "open", sHelpFileNameIn, vbNullString, vbNullString, 1)
             End If
