@@ -224,7 +224,7 @@ Public Class AgreeSlopeBurn : Inherits ESRI.ArcGIS.Utility.BaseClasses.BaseComma
                 pError = CType(pDictionary.GetValue(1), ApFramework9.ApError)
                 If pError IsNot Nothing Then
                     msg = "Problem with input themes.  Operation cancelled!"
-                    If pError.Number <> 20000 Then
+                    If pError.Number <> ApFramework9.ApErrorCode.ApCancel Then
                         msg = pError.toString & " " & msg
                         appEx = New System.ApplicationException(msg)
                         Throw appEx

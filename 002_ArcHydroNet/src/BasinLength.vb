@@ -201,7 +201,7 @@ Public Class BasinLength
                         Dim sMSG As String = "Problem with input themes.  Operation cancelled!"
                         ' Error 20000 ends quietly as a cancel. Any other error is raised with
                         ' its text.
-                        If apError.Number <> 20000 Then
+                        If apError.Number <> ApErrorCode.ApCancel Then
                             sMSG = apError.toString() & " " & sMSG
                             Dim appEx As ApplicationException = New ApplicationException(sMSG)
                             Throw appEx

@@ -236,7 +236,7 @@ Public Class BasinLengthPoints
                     msg = "Problem with input themes.  Operation cancelled!"
                     ' Error 20000 ends the command without a message. Any other number is raised
                     ' with the error text added.
-                    If eError.Number <> 20000 Then
+                    If eError.Number <> ApFramework9.ApErrorCode.ApCancel Then
                         msg = eError.toString & " " & msg
                         Dim e As New System.ApplicationException(msg)
                         Throw e

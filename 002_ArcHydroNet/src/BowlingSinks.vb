@@ -242,7 +242,7 @@ Public Class BowlingSinks
                     pMessage = "Problem with input themes.  Operation cancelled!"
                     ' Error number 20000 ends the run quietly. Any other number is reported with
                     ' the framework's text.
-                    If pResp.Number <> 20000 Then
+                    If pResp.Number <> ApErrorCode.ApCancel Then
                         ' something really went wrong
                         pMessage = pResp.toString() & " " & pMessage
                         Throw New ApplicationException(pMessage)

@@ -201,7 +201,7 @@ Public Class BowlingSinksWithLine
                     Dim msg As String = "Problem with input themes.  Operation cancelled!"
                     ' Error number 20000 ends the command without a message. Any other error is
                     ' reported with its text.
-                    If apError.Number <> 20000 Then
+                    If apError.Number <> ApErrorCode.ApCancel Then
                         msg = apError.toString & " " & msg
                         Dim myEx As New ApplicationException(msg)
                         Throw myEx

@@ -106,7 +106,7 @@ Public Class DSSExport
         Catch ex As Exception
             ' An exception whose message is exactly "20000" is treated as a silent cancel and is
             ' not shown.
-            If StrComp(ex.Message, CStr(20000), vbTextCompare) <> 0 Then
+            If StrComp(ex.Message, CStr(ApFramework9.ApErrorCode.ApCancel), vbTextCompare) <> 0 Then
                 MsgBox(ex.Message, vbInformation + vbOKOnly, m_caption)
             End If
         Finally
@@ -241,7 +241,7 @@ Public Class DSSExport
                     apError = apDCollection.GetValue(1)
                     If Not apError Is Nothing Then
                         errMessage = "Problem with input themes.  Operation cancelled!"
-                        If apError.Number <> 20000 Then
+                        If apError.Number <> ApFramework9.ApErrorCode.ApCancel Then
                             errMessage = apError.toString + " " + errMessage
                             ex = New ApplicationException(errMessage)
                             Throw ex
@@ -257,7 +257,7 @@ Public Class DSSExport
                         ex = New ApplicationException(errMessage)
                         Throw ex
                     End If
-                    If i <> 20000 Then
+                    If i <> ApFramework9.ApErrorCode.ApCancel Then
                         If silent = 0 Then
                             i = DSSExportPreparationWk(apLayers, m_caption)
                             ' The worker returns 0 when it runs to the end, because a VB Function
@@ -370,14 +370,14 @@ exitSub:
             ApConfigHydro.FRM_DSSEXPORT.ShowDialog()
             ' If the shared reference was cleared while the dialog was open, this counts as a
             ' cancel.
-            If ApConfigHydro.FRM_DSSEXPORT Is Nothing Then Return 20000
+            If ApConfigHydro.FRM_DSSEXPORT Is Nothing Then Return ApFramework9.ApErrorCode.ApCancel
 
             ' The reference is pointed back at this instance so that m_bOK is read from the form
             ' that was just shown.
             ApConfigHydro.FRM_DSSEXPORT = frm
             If ApConfigHydro.FRM_DSSEXPORT.m_bOK = False Then
                 ApConfigHydro.FRM_DSSEXPORT = Nothing
-                Return 20000
+                Return ApFramework9.ApErrorCode.ApCancel
             End If
             apLayer = apLayers.GetApLayerByTagName("TSLAYER")
             featLayer = apLayer.pLayer

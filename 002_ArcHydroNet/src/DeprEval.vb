@@ -214,7 +214,7 @@ Public Class DeprEval
                     strExp = "Problem with input themes.  Operation cancelled!"
                     ' A cancel from the layer selection exits quietly; any other error is
                     ' reported.
-                    If errLocal.Number <> 20000 Then  'cancel selected
+                    If errLocal.Number <> ApErrorCode.ApCancel Then  'cancel selected
                         strExp = errLocal.toString & " " & strExp
                         myappException = New System.ApplicationException(strExp)
                         Throw myappException

@@ -241,7 +241,7 @@ Public Class DerangedFlowDirection
                     Dim aMsg As String = "Problem with input themes.  Operation cancelled!"
                     ' Error 20000 ends the command with no message. Any other error is raised with
                     ' its text prepended.
-                    If aErr.Number <> 20000 Then
+                    If aErr.Number <> ApErrorCode.ApCancel Then
                         aMsg = aErr.toString & " " & aMsg
                         Dim appExcept As New System.ApplicationException(aMsg)
                         Throw appExcept

@@ -218,7 +218,7 @@ Public Class DrainageLineSloping3D
                         strError = "Problem with input themes.  Operation cancelled!"
                         ' Error number 20000 ends the command without a message; any other number
                         ' is raised with its text put before the cancel message.
-                        If apError.Number <> 20000 Then
+                        If apError.Number <> ApErrorCode.ApCancel Then
                             strError = apError.toString & " " & strError
                             Dim appExp As ApplicationException
                             appExp = New ApplicationException(strError)

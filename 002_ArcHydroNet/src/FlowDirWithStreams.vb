@@ -231,7 +231,7 @@ Public Class FlowDirWithStreams
                     ' Error 20000 ends the command with no message, while any other number is
                     ' raised with its text. If both the layers and the error are Nothing, nothing
                     ' is shown at all.
-                    If errReturned.Number <> 20000 Then
+                    If errReturned.Number <> ApErrorCode.ApCancel Then
                         sApError = errReturned.toString & " " & sApError
                         appException = New ApplicationException(sApError)
                         Throw appException

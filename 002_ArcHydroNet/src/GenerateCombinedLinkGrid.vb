@@ -153,7 +153,7 @@ Imports ApFramework9
 					errMsg = "Problem with input themes.  Operation cancelled!"
 					' Error number 20000 ends the command without a message. Any other error
 					' is reported with its text.
-					If (argError.Number <> 20000) Then
+					If (argError.Number <> ApErrorCode.ApCancel) Then
 						errMsg = argError.toString & " " & errMsg
 						Throw New ApplicationException(errMsg)
 					End If

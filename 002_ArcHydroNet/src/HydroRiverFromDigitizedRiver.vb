@@ -240,7 +240,7 @@ Imports ApFramework9
                     strMsg = "Problem with input themes.  Operation cancelled!"
                     ' Error 20000 ends quietly without a message; any other error is raised with
                     ' its own text.
-                    If oApError.Number <> 20000 Then
+                    If oApError.Number <> ApErrorCode.ApCancel Then
                         strMsg = oApError.toString & " " & strMsg
                         strMyMsg = New System.ApplicationException(strMsg)
                         Throw strMyMsg

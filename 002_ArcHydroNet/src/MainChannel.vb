@@ -205,7 +205,7 @@ Public Class MainChannel
                     tempStr = "Problem with input themes.  Operation cancelled!"
                     ' Error 20000 ends the command quietly. Any other error number is raised with
                     ' its text.
-                    If returnApError.Number <> 20000 Then
+                    If returnApError.Number <> ApFramework9.ApErrorCode.ApCancel Then
                         tempStr = returnApError.toString & " " & tempStr
                         Throw New ApplicationException(tempStr)
                     End If

@@ -306,7 +306,7 @@ Public Class NHDPlusDelineation
                     ' With no layers and no error object, the routine ends without any message.
                     If pError IsNot Nothing Then
                         Dim strError As String = "Problem with input themes.  Operation cancelled!"
-                        If pError.Number <> 20000 Then
+                        If pError.Number <> ApErrorCode.ApCancel Then
                             ' Any error number other than 20000 is prefixed to the message and
                             ' thrown to the outer catch, which shows it in a message box.
                             strError = pError.toString & " " & strError
@@ -330,7 +330,7 @@ Public Class NHDPlusDelineation
                 Else
                     Dim strMsg As String = ""
                     Dim iRet As Long = NHDPlusDelineationWk(pApLayers, m_caption, strMsg)
-                    If iRet <> 20000 Then
+                    If iRet <> ApErrorCode.ApCancel Then
                         If silent = 0 AndAlso strMsg <> "" Then
                             MsgBox(strMsg, MsgBoxStyle.Information, m_caption)
                         End If

@@ -192,7 +192,7 @@ Public Class PopulateDrainAreaforDL
                     strMessage = "Problem with input themes.  Operation cancelled!"
                     ' Error 20000 ends the command with no message; any other error is raised
                     ' again with its text. With no error object it also ends quietly.
-                    If eError.Number = 20000 Then
+                    If eError.Number = ApErrorCode.ApCancel Then
                         Exit Sub
                     Else
                         strMessage = eError.toString & " " & strMessage

@@ -198,7 +198,7 @@ Public Class SinkEval
                     message = "Problem with input themes.  Operation cancelled!"
                     ' Error number 20000 ends quietly with no message. Any other error is
                     ' reported along with the cancel text.
-                    If errOperation.Number <> 20000 Then
+                    If errOperation.Number <> ApErrorCode.ApCancel Then
                         message = errOperation.toString & " " & message
                         Dim appE As New ApplicationException(message)
                         Throw appE

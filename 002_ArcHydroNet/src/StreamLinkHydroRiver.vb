@@ -194,7 +194,7 @@ Public Class StreamLinkHydroRiver
                         msg = "Problem with input themes.  Operation cancelled!"
                         ' Error 20000 ends the command without a message, and any other error
                         ' number is reported.
-                        If apError.Number <> 20000 Then
+                        If apError.Number <> ApFramework9.ApErrorCode.ApCancel Then
                             msg = apError.toString & " " & msg
                             Throw New ApplicationException(msg)
                         Else

@@ -82,7 +82,7 @@ Public Class BridgeCancel
         Catch ex As Exception
             ' Exceptions whose message is exactly "20000", ignoring case, are swallowed silently.
             ' Any other message is shown with the caption as the title.
-            If StrComp(ex.Message,CStr(20000), CompareMethod.Text) <> 0 Then
+            If StrComp(ex.Message,CStr(ApFramework9.ApErrorCode.ApCancel), CompareMethod.Text) <> 0 Then
                 MsgBox(ex.Message,MsgBoxStyle.Information,m_caption)
             End If
         Finally

@@ -76,7 +76,7 @@ Public Class BridgeFinish
         Catch ex As Exception
             ' Exception messages equal to "20000", ignoring case, are not shown. All others appear
             ' in a box titled with the caption.
-            If StrComp(ex.Message,CStr(20000), CompareMethod.Text) <> 0 Then
+            If StrComp(ex.Message,CStr(ApFramework9.ApErrorCode.ApCancel), CompareMethod.Text) <> 0 Then
                 MsgBox(ex.Message,MsgBoxStyle.Information,m_caption)
             End If
         Finally

@@ -220,7 +220,7 @@ Public Class ConnectHydroJunctions
                     strProcess = "Problem with input themes.  Operation cancelled!"
                     ' Error number 20000 ends the command without a message. Any other error is
                     ' shown ahead of the cancel text.
-                    If errProcess.Number <> 20000 Then
+                    If errProcess.Number <> ApFramework9.ApErrorCode.ApCancel Then
                         strProcess = errProcess.toString & " " & strProcess
                         ApConfigG.ShowMessage(strProcess, "", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.None, System.Windows.Forms.MessageBoxDefaultButton.Button1, 0, False, -1)
                         Exit Sub

@@ -214,7 +214,7 @@ Imports ESRI.APWR.ApHydro
 
                 ' 0 is success and 20000 is the cancel code, and neither shows a message.
                 ' CreateHEPWk reports its failures as 20003.
-                If iRv <> 20000 AndAlso iRv <> 0 Then
+                If iRv <> ApFramework9.ApErrorCode.ApCancel AndAlso iRv <> 0 Then
                     MsgBox(sErrMsg, MsgBoxStyle.Information, Me.m_caption)
 
                 End If
@@ -223,7 +223,7 @@ Imports ESRI.APWR.ApHydro
         Catch ex As Exception
 
             ' An exception whose message is "20000" is treated as a silent cancel.
-            If StrComp(ex.Message, CStr(20000), CompareMethod.Text) = 0 Then
+            If StrComp(ex.Message, CStr(ApFramework9.ApErrorCode.ApCancel), CompareMethod.Text) = 0 Then
 
             Else
                 MsgBox(ex.Message, MsgBoxStyle.Information, Me.m_caption)
@@ -338,7 +338,7 @@ Imports ESRI.APWR.ApHydro
                 Else
                     m_apLayers = Nothing
                     sErrMsg = "Problem with input themes.  Operation cancelled!"
-                    If apErr.Number <> 20000 Then
+                    If apErr.Number <> ApFramework9.ApErrorCode.ApCancel Then
                         sErrMsg = apErr.toString & " " & sErrMsg
                         Dim ex As New ApplicationException(sErrMsg)
                         Throw ex

@@ -195,7 +195,7 @@ Public Class CreateHEPBridge
             ' The Finish or Cancel command from the popup runs before this call. It sets
             ' BOOL_BRIDGE_FINISH or BOOL_BRIDGE_CANCEL, which CreateSubElementWk reads. If neither
             ' flag is set, nothing is written.
-            If (result <> 20000 And result <> 0) Then MsgBox(msgReturn, MsgBoxStyle.Information, m_caption)
+            If (result <> ApErrorCode.ApCancel And result <> 0) Then MsgBox(msgReturn, MsgBoxStyle.Information, m_caption)
 
             '**lanvanex specific
         Catch ex As Exception
@@ -328,7 +328,7 @@ Public Class CreateHEPBridge
                 ' Result codes: 0 and 20000 are silent, and 20003 carries text in msgReturn. Only
                 ' other values show the message box.
                 Dim result = CreateHEPBridgeWk(m_apLayers, m_caption, msgReturn) 'silent
-                If (result <> 20000 And result <> 0) Then MsgBox(msgReturn, MsgBoxStyle.Information, m_caption)
+                If (result <> ApErrorCode.ApCancel And result <> 0) Then MsgBox(msgReturn, MsgBoxStyle.Information, m_caption)
 
                 ' A pier has a single point, so the subelement row is written right after the
                 ' point. The form reference is Nothing when the user pressed Finish in the point
@@ -339,14 +339,14 @@ Public Class CreateHEPBridge
                         ' clears the flag when done.
                         ApConfigLANVANEX.BOOL_BRIDGE_FINISH = True
                         result = CreateSubElementWk(m_apLayers, m_caption, msgReturn)
-                        If (result <> 20000 And result <> 0) Then MsgBox(msgReturn, MsgBoxStyle.Information, m_caption)
+                        If (result <> ApErrorCode.ApCancel And result <> 0) Then MsgBox(msgReturn, MsgBoxStyle.Information, m_caption)
                     End If
                 End If
             End If
             Exit Sub
         Catch ex As Exception
             ' An exception whose message is "20000" is a silent cancel.
-            If StrComp(ex.Message, "20000", CompareMethod.Text) <> 0 Then
+            If StrComp(ex.Message, CStr(ApErrorCode.ApCancel), CompareMethod.Text) <> 0 Then
                 MsgBox(ex.Message, MsgBoxStyle.Information, m_caption)
             End If
         Finally
@@ -428,7 +428,7 @@ Public Class CreateHEPBridge
                     msg = "Problem with input themes.  Operation cancelled!"
                     ' Error 20000 is treated as a silent cancel. Any other error is reported with
                     ' the framework's message.
-                    If apErr.Number <> 20000 Then
+                    If apErr.Number <> ApErrorCode.ApCancel Then
                         msg = apErr.toString & " " & msg
                         Throw New ApplicationException(msg)
                     Else

@@ -92,7 +92,7 @@ Public Class DataManagement
         Catch ex As Exception
             ' An exception whose message is exactly 20000 (text compare, case-insensitive) ends
             ' the command silently. Any other message is shown with the caption as its title.
-            If StrComp(ex.Message, 20000, vbTextCompare) <> 0 Then MsgBox(ex.Message, vbInformation, m_caption)
+            If StrComp(ex.Message, ApFramework9.ApErrorCode.ApCancel, vbTextCompare) <> 0 Then MsgBox(ex.Message, vbInformation, m_caption)
         Finally
         End Try
     End Sub

@@ -186,7 +186,7 @@ Public Class EdgeJunctionConnectivity
                 rtnMsg = "Problem with input themes.  Operation cancelled!"
                 ' Error 20000 ends the command without any message. Every other error is shown
                 ' with its own text ahead of the generic notice.
-                If (rtnError.Number <> 20000) Then
+                If (rtnError.Number <> ApErrorCode.ApCancel) Then
                     rtnMsg = rtnError.toString & " " & rtnMsg
                     ApConfigG.ShowMessage(rtnMsg, "", MessageBoxButtons.OK, MessageBoxIcon.None, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions), False, -1)
                 End If

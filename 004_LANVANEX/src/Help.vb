@@ -105,7 +105,7 @@ Public Class Help
             m_utilsGen.OpenHelpFile(0, strApplicationPath & ApConfig.helpFileName, m_helpTopic)
         Catch ex As Exception
             ' An exception whose message is "20000" (case-insensitive) is not shown to the user.
-            If StrComp(ex.Message, CStr(20000), vbTextCompare) <> 0 Then MsgBox(ex.Message, MsgBoxStyle.Information + MsgBoxStyle.OkOnly, m_caption)
+            If StrComp(ex.Message, CStr(ApFramework9.ApErrorCode.ApCancel), vbTextCompare) <> 0 Then MsgBox(ex.Message, MsgBoxStyle.Information + MsgBoxStyle.OkOnly, m_caption)
         Finally
             'raised when the user cancels out of the Open File dialog... no need to notify the user
         End Try

@@ -256,7 +256,7 @@ Public Class HydraulicElementID
                         msg = "Problem with input themes.  Operation cancelled!"
                         ' Error 20000 cancels without a message. Any other error is shown with the
                         ' cancel text.
-                        If apErr.Number <> 20000 Then
+                        If apErr.Number <> ApErrorCode.ApCancel Then
                             msg = apErr.toString + " " + msg
                             ApConfigG.ShowMessage(msg, m_caption, MessageBoxButtons.OK, MessageBoxIcon.None, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions), False, -1)
                         End If

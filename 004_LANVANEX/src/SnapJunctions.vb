@@ -172,7 +172,7 @@ Public Class SnapJunctions
                     message = "Problem with input themes.  Operation cancelled!"
                     ' Error 20000 ends quietly with no message box. Any other error is shown with
                     ' its own text in front.
-                    If apError.Number = 20000 Then Exit Sub
+                    If apError.Number = ApFramework9.ApErrorCode.ApCancel Then Exit Sub
                     message = apError.toString & " " & message
                     ApConfigG.ShowMessage(message, "", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.None, System.Windows.Forms.MessageBoxDefaultButton.Button1, 0, False, -1)
                     Exit Sub

@@ -282,7 +282,7 @@ Partial Public Class BatchDeposition
                     Dim sMsg As String = "Problem with input themes.  Operation cancelled!"
                     ' Error 20000 ends the run quietly, with no message. Any other error is raised
                     ' as an exception and reported.
-                    If apError.Number <> 20000 Then
+                    If apError.Number <> ApErrorCode.ApCancel Then
                         sMsg = apError.toString & " " & sMsg
                         Dim ex As New System.ApplicationException(sMsg)
                         Throw ex

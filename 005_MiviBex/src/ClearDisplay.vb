@@ -179,7 +179,7 @@ Public Class ClearDisplay
                     ' Error number 20000 ends the command without any message. Any other number is
                     ' rethrown with the error text and shown by the handler below. If no ApError
                     ' is returned either, the command also ends silently.
-                    If apError.Number <> 20000 Then
+                    If apError.Number <> ApErrorCode.ApCancel Then
                         theMessage = apError.toString & " " & theMessage
                         Throw New ApplicationException(theMessage)
                     Else

@@ -96,7 +96,7 @@ Public Class DataManagement
         Catch ex As Exception
             ' StrComp returns 0 only when the texts match, ignoring case, so the message is shown
             ' unless it is exactly "20000".
-            If StrComp(ex.Message, 20000, CompareMethod.Text) Then
+            If StrComp(ex.Message, ApErrorCode.ApCancel, CompareMethod.Text) Then
                 MsgBox(ex.Message, MsgBoxStyle.Information, m_caption)
             End If
         Finally

@@ -253,7 +253,7 @@ Public Class GenerateDepositionChart
                 Dim errMsg As String = "Problem with input themes.  Operation cancelled!"
                 ' Error number 20000 ends the command without a message. Any other error number is
                 ' shown with its text.
-                If layerError.Number <> 20000 Then
+                If layerError.Number <> ApErrorCode.ApCancel Then
                     errMsg = layerError.toString & " " & errMsg
                     Dim ex As New ApplicationException(errMsg)
                     Throw ex

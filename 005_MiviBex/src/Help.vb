@@ -90,7 +90,7 @@ Public Class Help
             Catch ex As Exception
                 ' An error whose message is exactly "20000", compared without case, is ignored;
                 ' any other error is shown.
-                If StrComp(ex.Message, CStr(20000), CompareMethod.Text) <> 0 Then MsgBox(ex.Message, MsgBoxStyle.Information, m_caption)
+                If StrComp(ex.Message, CStr(ApFramework9.ApErrorCode.ApCancel), CompareMethod.Text) <> 0 Then MsgBox(ex.Message, MsgBoxStyle.Information, m_caption)
             End Try
         Finally
         End Try

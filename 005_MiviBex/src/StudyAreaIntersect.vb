@@ -195,7 +195,7 @@ Public Class StudyAreaIntersect
                     If aE Is Nothing Then
                     Else
                         msg = "Problem with input themes.  Operation cancelled!"
-                        If Not aE.Number = 20000 Then
+                        If Not aE.Number = ApErrorCode.ApCancel Then
                             msg = aE.toString & " " & msg
                             Dim apExp2 As ApplicationException = New ApplicationException(msg)
                             Throw apExp2

@@ -137,7 +137,7 @@ Partial Public Class AHComputePointParameter
             frmParams.Dispose()
             ComputePointParamsWp(0)
         Catch ex As Exception
-            If StrComp(ex.Message, 20000, CompareMethod.Text) <> 0 Then MsgBox(ex.Message, MsgBoxStyle.Information, m_caption)
+            If StrComp(ex.Message, ApErrorCode.ApCancel, CompareMethod.Text) <> 0 Then MsgBox(ex.Message, MsgBoxStyle.Information, m_caption)
             Exit Sub
         Finally
             frmParams = Nothing

@@ -163,7 +163,7 @@ Public Class AHExportData
         Catch ex As Exception
             ' StrComp returns 0 only for equal text, so any message other than "20000" is shown
             ' and that one is suppressed.
-            If StrComp(ex.Message, CStr(20000), CompareMethod.Text) Then
+            If StrComp(ex.Message, CStr(ApErrorCode.ApCancel), CompareMethod.Text) Then
                 MsgBox(ex.Message, MsgBoxStyle.Information, m_caption)
             End If
         Finally
@@ -258,7 +258,7 @@ Public Class AHExportData
                     strMsg = "Problem with input themes.  Operation cancelled!"
                     ' Error number 20000 ends the command quietly. Any other error is reported
                     ' with its own text in front of the generic message.
-                    If Not (apErr.Number = 20000) Then
+                    If Not (apErr.Number = ApErrorCode.ApCancel) Then
                         strMsg = apErr.toString & " " & strMsg
                         ex = New ApplicationException(strMsg)
                         Throw ex

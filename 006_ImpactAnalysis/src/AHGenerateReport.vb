@@ -140,7 +140,7 @@ Partial Public Class AHGenerateReport
         Catch ex As Exception
             ' An exception whose message is exactly "20000" ends the command with no dialog; any
             ' other message is shown to the user.
-            If StrComp(ex.Message, CStr(20000), CompareMethod.Text) <> 0 Then MsgBox(ex.Message, vbInformation, m_caption)
+            If StrComp(ex.Message, CStr(ApErrorCode.ApCancel), CompareMethod.Text) <> 0 Then MsgBox(ex.Message, vbInformation, m_caption)
         Finally
         End Try
     End Sub

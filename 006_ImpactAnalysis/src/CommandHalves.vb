@@ -41,7 +41,7 @@ Friend Module ImpactWp
         pApLayers = col(0)
         If pApLayers Is Nothing Then
             Dim pErr As ApError = col(1)
-            If pErr IsNot Nothing AndAlso pErr.Number <> 20000 Then Throw New ApplicationException(pErr.toString & " Problem with input themes.  Operation cancelled!")
+            If pErr IsNot Nothing AndAlso pErr.Number <> ApErrorCode.ApCancel Then Throw New ApplicationException(pErr.toString & " Problem with input themes.  Operation cancelled!")
             Return Nothing
         End If
         If pApLayers.Count = 0 Then Throw New ApplicationException("Problem with input layers,Operation cancelled!")

@@ -138,7 +138,7 @@ Partial Public Class ComputePointParameter
 
             Catch ex As Exception
                 ' An exception whose message is exactly the text "20000" is not shown.
-                If StrComp(ex.Message, 20000, CompareMethod.Text) <> 0 Then
+                If StrComp(ex.Message, ApErrorCode.ApCancel, CompareMethod.Text) <> 0 Then
                     MsgBox(ex.Message, vbInformation, m_caption)
                 End If
             End Try

@@ -130,7 +130,7 @@ Public Class DataManagement
         Catch ex As Exception
             ' An exception whose message is exactly 20000 is dropped silently; any other message
             ' is shown under the caption.
-            If StrComp(ex.Message, 20000, vbTextCompare) <> 0 Then
+            If StrComp(ex.Message, ApErrorCode.ApCancel, vbTextCompare) <> 0 Then
                 MsgBox(ex.Message, MsgBoxStyle.Information, m_caption)
             End If
         End Try

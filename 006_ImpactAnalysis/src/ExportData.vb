@@ -139,7 +139,7 @@ Public Class ExportData
         Catch ee As Exception
             ' An exception whose message is exactly "20000" is not shown. Error number 20000 from
             ' layer resolution also ends the command silently.
-            If StrComp(ee.Message, 20000, CompareMethod.Text) <> 0 Then
+            If StrComp(ee.Message, ApFramework9.ApErrorCode.ApCancel, CompareMethod.Text) <> 0 Then
                 MsgBox(ee.Message, MsgBoxStyle.Information, m_caption)
             End If
         Finally
@@ -218,7 +218,7 @@ Public Class ExportData
                     errmsg1 = "Problem with input themes.  Operation cancelled!"
                     ' Any error other than 20000 is reported with its text. 20000 exits without a
                     ' message.
-                    If pErr1.Number <> 20000 Then
+                    If pErr1.Number <> ApFramework9.ApErrorCode.ApCancel Then
                         errmsg1 = pErr1.toString & " " & errmsg1
                         Dim er1 As ApplicationException
                         er1 = New ApplicationException(errmsg1)

@@ -196,7 +196,7 @@ Public Class GenerateImpactTrace
             Catch ex As Exception
                 ' An exception whose message is exactly "20000" is treated as a cancel and not
                 ' shown.
-                If StrComp(ex.Message, CStr(20000), CompareMethod.Text) <> 0 Then
+                If StrComp(ex.Message, CStr(ApErrorCode.ApCancel), CompareMethod.Text) <> 0 Then
 
                     MsgBox("error in wp: " & ex.Message, MsgBoxStyle.Information, m_caption)
                 End If
@@ -383,7 +383,7 @@ Public Class GenerateImpactTrace
                 If Not m_ApError Is Nothing Then
                     'system error
                     errorString = "Problem with input themes.  Operation cancelled!"
-                    If m_ApError.Number <> 20000 Then
+                    If m_ApError.Number <> ApErrorCode.ApCancel Then
                         errorString = m_ApError.toString & " " & errorString
                         appException = New ApplicationException(errorString)
                         Throw appException

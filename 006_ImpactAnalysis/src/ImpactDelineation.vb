@@ -142,7 +142,7 @@ Public Class ImpactDelineation
             End If
         Catch ex As Exception
             'needed for reentrant calls from other modules
-            If StrComp(ex.Message, CStr(20000), CompareMethod.Text) <> 0 Then MsgBox(ex.Message, MsgBoxStyle.Information, m_caption)
+            If StrComp(ex.Message, CStr(ApErrorCode.ApCancel), CompareMethod.Text) <> 0 Then MsgBox(ex.Message, MsgBoxStyle.Information, m_caption)
         End Try
     End Sub
     ''' <summary>
@@ -155,7 +155,7 @@ Public Class ImpactDelineation
         End If
         Dim [error] As Long
         [error] = ImpactDelineationWk(Me.m_apLayers, Me.m_title)
-        If [error] <> 20000 AndAlso [error] <> 0 Then
+        If [error] <> ApErrorCode.ApCancel AndAlso [error] <> 0 Then
             MsgBox("Error occurred while performing delineation!", MsgBoxStyle.Information, Me.m_title)
         End If
     End Sub
@@ -278,7 +278,7 @@ Public Class ImpactDelineation
                     msg = "Problem with input themes.  Operation cancelled!"
                     ' 20000 marks a user cancel, so the method exits quietly instead of raising an
                     ' error.
-                    If ApError.Number <> 20000 Then
+                    If ApError.Number <> ApErrorCode.ApCancel Then
                         msg = ApError.toString & " " & msg
                         Dim error1 As New ApplicationException(msg)
                         Throw (error1)

@@ -125,7 +125,7 @@ Public Class ImpactTrace
 
         Catch ex As Exception
             ' 20000 is the cancel code used across these tools, so a cancellation closes silently.
-            If StrComp(ex.Message, CStr(20000), CompareMethod.Text) <> 0 Then
+            If StrComp(ex.Message, CStr(ApFramework9.ApErrorCode.ApCancel), CompareMethod.Text) <> 0 Then
                 MsgBox(ex.Message, vbInformation, MyBase.m_caption)
             End If
 
@@ -145,7 +145,7 @@ Public Class ImpactTrace
             rt = 20003
         End Try
         ' 20000 means cancelled and 0 means success; only other codes report an error.
-        If rt <> 20000 Then
+        If rt <> ApFramework9.ApErrorCode.ApCancel Then
             If rt <> 0 Then MsgBox("Error occurred while tracing!", vbInformation, m_title)
         End If
     End Sub
@@ -296,7 +296,7 @@ Public Class ImpactTrace
                     msg = "Problem with input themes.  Operation cancelled!"
                     ' Error 20000 means the user cancelled layer selection, so the tool exits
                     ' without a message.
-                    If aError.Number <> 20000 Then
+                    If aError.Number <> ApFramework9.ApErrorCode.ApCancel Then
                         msg = aError.toString & " " & msg
                         Throw New System.ApplicationException(msg)
                     Else
