@@ -247,27 +247,7 @@ Public Class TraceTests
     Public Sub ImpactTrace_TracesFromTheClickedPoint()
         Dim s As New ArcMapSession
         Build(s)
-        Dim tool As New ImpactAnalysis.ImpactTrace
-        tool.OnCreate(s.App)
-        Dim driver As New DialogDriver(
-            Sub(frm)
-                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput1").SelectedItem = "NetworkPoly"
-                ArcMapSession.Control(Of ComboBox)(frm, "cboApInput2").SelectedItem = "CUPolygon"
-                DialogDriver.Click("OK")(frm)
-            End Sub)
-        driver.Run(Sub() tool.OnClick())
-        Dim dt As ESRI.ArcGIS.Display.IDisplayTransformation = CType(s.Map, IActiveView).ScreenDisplay.DisplayTransformation
-        Dim env As New Envelope
-        env.PutCoords(-200, -100, 200, 300)
-        dt.VisibleBounds = env
-        dt.DeviceFrame = New ESRI.ArcGIS.esriSystem.tagRECT With {.left = 0, .top = 0, .right = 400, .bottom = 400}
-        Dim x, y As Integer
-        dt.FromMapPoint(Pt(5, 150), x, y)
-        Dim driver2 As New DialogDriver(DialogDriver.Click("OK"), DialogDriver.Click("OK"))
-        driver2.Run(Sub()
-                        tool.OnMouseDown(1, 0, x, y)
-                        tool.OnMouseUp(1, 0, x, y)
-                    End Sub)
+        Dim driver2 As DialogDriver = RunImpactTrace(s, Pt(5, 150))
 
         ' The click lies by the second line from the top: its trace goes from there up the network.
         Assert.Equal({"Impact Trace: Impact Trace successfully completed"}, driver2.Texts)

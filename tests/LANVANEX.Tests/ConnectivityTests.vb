@@ -71,8 +71,11 @@ Public Class ConnectivityTests
         Assert.Equal({"50/1/2", "51/2/3", "52/3/"}, Rows(MapTable(s, "EdgeJnConn"), "FEATUREID", "FROMJNID", "TOJNID").ToArray())
     End Sub
 
-    <Fact>
-    Public Sub ConnectHydroJunctions_EndsAtTheSpatialAnalystLicence()
+    ''' <summary>Two drainage areas (HYDROID 100 and 200) with the boundary 7 between them, a bridge
+    ''' junction (HYDROID 1, Inlet, MAN) on it, empty HydroEdge and BoundaryDrainageLine, and an
+    ''' empty DrainConn table; connections adds the DrainConn row and anything else, then Connect
+    ''' HydroJunctions runs on them.</summary>
+    Private Shared Function RunConnect(ByRef hj As IFeatureClass, ByRef he As IFeatureClass, ByRef dc As ITable, ByVal connections As Action(Of IFeatureClass, ITable)) As String
         Dim s As New ArcMapSession
         s.AddRasterLayer("FlowDirGrid", 10, 1, Function(r, c) 1)
         Dim da As IFeatureClass = Layer(s, "DrainageArea", esriGeometryType.esriGeometryPolygon, "HYDROID:int", "JUNCTIONID:int")
@@ -80,16 +83,24 @@ Public Class ConnectivityTests
         AddFeature(da, Square(5, 0, 5), "HYDROID", 200, "JUNCTIONID", 3)
         Dim db As IFeatureClass = Layer(s, "DrainageBoundary", esriGeometryType.esriGeometryPolyline, "HYDROID:int")
         AddFeature(db, LineThrough(5, 0, 5, 5), "HYDROID", 7)
-        Dim hj As IFeatureClass = Layer(s, "HydroJunction", esriGeometryType.esriGeometryPoint, "HYDROID:int", "HYDRAULIC_TYPE_DESC", "JUNCTION_PLACEMENT_DESC", "CONNECTDONE:int")
+        hj = Layer(s, "HydroJunction", esriGeometryType.esriGeometryPoint, "HYDROID:int", "HYDRAULIC_TYPE_DESC", "JUNCTION_PLACEMENT_DESC", "CONNECTDONE:int")
         AddFeature(hj, Pt(5, 2), "HYDROID", 1, "HYDRAULIC_TYPE_DESC", "Inlet", "JUNCTION_PLACEMENT_DESC", "MAN")
-        AddFeature(hj, Pt(1, 1), "HYDROID", 2)
-        AddFeature(hj, Pt(9, 1), "HYDROID", 3)
-        Dim he As IFeatureClass = Layer(s, "HydroEdge", esriGeometryType.esriGeometryPolyline, "HYDROID:int", "DRAINID:int", "FLOWDIR:int", "EDGETYPE:int", "FTYPE", "ENABLED", "ISPREFERRED:int")
+        he = Layer(s, "HydroEdge", esriGeometryType.esriGeometryPolyline, "HYDROID:int", "DRAINID:int", "FLOWDIR:int", "EDGETYPE:int", "FTYPE", "ENABLED", "ISPREFERRED:int")
         Layer(s, "BoundaryDrainageLine", esriGeometryType.esriGeometryPolyline, "DRAINID:int", "LINKID:int", "FTYPE")
-        Dim dc As ITable = s.AddTable("DrainConn", "FEATUREID:int", "FEATUREID1:int", "FEATUREID2:int", "CONNECTTYPE")
-        ArcMapSession.AddRow(dc, "FEATUREID", 7, "FEATUREID1", 100, "FEATUREID2", 200)
+        dc = s.AddTable("DrainConn", "FEATUREID:int", "FEATUREID1:int", "FEATUREID2:int", "CONNECTTYPE")
+        connections(hj, dc)
+        Return Click(s, New LANVANEX.ConnectHydroJunctions, {"FlowDirGrid", "DrainageArea", "DrainageBoundary", "HydroJunction", "HydroEdge", "BoundaryDrainageLine", "DrainConn"})
+    End Function
 
-        Dim texts As String = Click(s, New LANVANEX.ConnectHydroJunctions, {"FlowDirGrid", "DrainageArea", "DrainageBoundary", "HydroJunction", "HydroEdge", "BoundaryDrainageLine", "DrainConn"})
+    <Fact>
+    Public Sub ConnectHydroJunctions_EndsAtTheSpatialAnalystLicence()
+        Dim hj As IFeatureClass = Nothing, he As IFeatureClass = Nothing, dc As ITable = Nothing
+        Dim texts As String = RunConnect(hj, he, dc,
+            Sub(junctions, conn)
+                AddFeature(junctions, Pt(1, 1), "HYDROID", 2)
+                AddFeature(junctions, Pt(9, 1), "HYDROID", 3)
+                ArcMapSession.AddRow(conn, "FEATUREID", 7, "FEATUREID1", 100, "FEATUREID2", 200)
+            End Sub)
 
         Assert.Contains("The Spatial Analyst licence is not available", texts)
         ' The run stops at the cost path of the first area and its edit session is stopped without
@@ -101,21 +112,8 @@ Public Class ConnectivityTests
 
     <Fact>
     Public Sub ConnectHydroJunctions_ADrainConnRowWithoutItsFirstAreaMarksTheJunctionDone()
-        Dim s As New ArcMapSession
-        s.AddRasterLayer("FlowDirGrid", 10, 1, Function(r, c) 1)
-        Dim da As IFeatureClass = Layer(s, "DrainageArea", esriGeometryType.esriGeometryPolygon, "HYDROID:int", "JUNCTIONID:int")
-        AddFeature(da, Square(0, 0, 5), "HYDROID", 100, "JUNCTIONID", 2)
-        AddFeature(da, Square(5, 0, 5), "HYDROID", 200, "JUNCTIONID", 3)
-        Dim db As IFeatureClass = Layer(s, "DrainageBoundary", esriGeometryType.esriGeometryPolyline, "HYDROID:int")
-        AddFeature(db, LineThrough(5, 0, 5, 5), "HYDROID", 7)
-        Dim hj As IFeatureClass = Layer(s, "HydroJunction", esriGeometryType.esriGeometryPoint, "HYDROID:int", "HYDRAULIC_TYPE_DESC", "JUNCTION_PLACEMENT_DESC", "CONNECTDONE:int")
-        AddFeature(hj, Pt(5, 2), "HYDROID", 1, "HYDRAULIC_TYPE_DESC", "Inlet", "JUNCTION_PLACEMENT_DESC", "MAN")
-        Dim he As IFeatureClass = Layer(s, "HydroEdge", esriGeometryType.esriGeometryPolyline, "HYDROID:int", "DRAINID:int", "FLOWDIR:int", "EDGETYPE:int", "FTYPE", "ENABLED", "ISPREFERRED:int")
-        Layer(s, "BoundaryDrainageLine", esriGeometryType.esriGeometryPolyline, "DRAINID:int", "LINKID:int", "FTYPE")
-        Dim dc As ITable = s.AddTable("DrainConn", "FEATUREID:int", "FEATUREID1:int", "FEATUREID2:int", "CONNECTTYPE")
-        ArcMapSession.AddRow(dc, "FEATUREID", 7, "FEATUREID2", 200)
-
-        Dim texts As String = Click(s, New LANVANEX.ConnectHydroJunctions, {"FlowDirGrid", "DrainageArea", "DrainageBoundary", "HydroJunction", "HydroEdge", "BoundaryDrainageLine", "DrainConn"})
+        Dim hj As IFeatureClass = Nothing, he As IFeatureClass = Nothing, dc As ITable = Nothing
+        Dim texts As String = RunConnect(hj, he, dc, Sub(junctions, conn) ArcMapSession.AddRow(conn, "FEATUREID", 7, "FEATUREID2", 200))
 
         ' Nothing can be connected, but the run ends and the junction is done.
         Assert.Contains("0 Bridge type HydroJunction(s)", texts)
