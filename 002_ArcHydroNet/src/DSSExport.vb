@@ -552,6 +552,8 @@ exitSub:
                 If Not IsDBNull(pfeat.Value(nameTSField)) Then
                     pRow.Value(bPartIDX) = pfeat.Value(nameTSField)
                     b_part = pfeat.Value(nameTSField)
+                Else
+                    b_part = Nothing
                 End If
 
 

@@ -71,6 +71,26 @@ Public Class DSSTests
     End Sub
 
     <Fact>
+    Public Sub Export_AFeatureWithoutName_GetsAnEmptyBPart()
+        Dim s As ArcMapSession = NewSession()
+        AddFeature(s.Workspace.OpenFeatureClass("Gauges"), Pt(30, 5), "HYDROID", "103")
+        Dim cmd As New ArcHydroNet.DSSExport
+        cmd.OnCreate(s.App)
+        Dim d As New DialogDriver(AddressOf ChooseTables,
+            Sub(frm)
+                ArcMapSession.Control(Of TextBox)(frm, "txtDSSFile").Text = IO.Path.Combine(s.Folder, "basin.dss")
+                DialogDriver.Click("OK")(frm)
+            End Sub,
+            DialogDriver.Click("OK"))
+        d.Run(Sub() cmd.OnClick())
+
+        Dim catalog As ITable = CType(New ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactory().OpenFromFile(IO.Path.Combine(s.Folder, "Layers.gdb"), 0), IFeatureWorkspace).OpenTable("DSSTSCATALOG")
+        Dim row As IRow = Rows(catalog).Single(Function(r) CStr(r.Value(catalog.FindField("FEATUREID"))) = "103")
+        Dim dPart As String = New Date(2010, 3, 5).ToString("ddMMMyyyy").ToUpper
+        Assert.Equal("/BASIN//FLOW/" & dPart & "/1HOUR/OBS/", CStr(row.Value(catalog.FindField("PATHNAME"))))
+    End Sub
+
+    <Fact>
     Public Sub Import_ReadsTheTypes_AndReportsTheMissingDSSLibrary()
         Dim s As ArcMapSession = NewSession()
         Dim dssPath As String = IO.Path.Combine(s.Folder, "basin.dss")
