@@ -585,7 +585,7 @@ Partial Public Class ApConfig
                                 bOkay = True
                             End If
                         End If
-                        If bOkay Then fileInfo.CopyTo(targetLocation & fileInfo.Name)
+                        If bOkay Then fileInfo.CopyTo(targetLocation & fileInfo.Name, bOverwrite)
                     Next
                 End If
             End If

@@ -23,6 +23,20 @@ Public Class ConfigTests
             mgr.SetFunctionParam(ApConfig.configNodeName, "SinkEvaluation", "IntegerFactor", before, "")
         End Try
     End Sub
+
+    <Fact>
+    Public Sub CopyFiles_WithOverwrite_ReplacesAFileTheTargetHolds()
+        Dim src As String = IO.Path.Combine(IO.Path.GetTempPath(), "copy_" & Guid.NewGuid().ToString("N"))
+        Dim target As String = IO.Path.Combine(src, "lyrFiles")
+        IO.Directory.CreateDirectory(target)
+        IO.File.WriteAllText(IO.Path.Combine(src, "a.lyr"), "new")
+        IO.File.WriteAllText(IO.Path.Combine(src, "b.lyr"), "new")
+        IO.File.WriteAllText(IO.Path.Combine(target, "a.lyr"), "old")
+
+        ApConfig.copyFiles(src, target, "*.lyr", True)
+
+        Assert.Equal({"new", "new"}, {"a.lyr", "b.lyr"}.Select(Function(f) IO.File.ReadAllText(IO.Path.Combine(target, f))).ToArray())
+    End Sub
 End Class
 
 Public Class VerifyOutputTests
