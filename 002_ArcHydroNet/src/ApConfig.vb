@@ -645,9 +645,9 @@ Partial Public Class ApConfig
     End Sub
 
     ''' <summary>
-    ''' Without a layerFile, the file is only located, falling back to the same file name in
-    ''' alternatePath. Styling is copied only from a supplied IGxLayer, and only the first
-    ''' annotation class of each layer is read.
+    ''' Without a layerFile, the file is located, falling back to the same file name in
+    ''' alternatePath, and read when it exists. Only the first annotation class of each layer is
+    ''' read.
     ''' </summary>
     Public Shared Function setLayerRenderer(ByVal pLayerIn As ILayer, ByVal fullFileName As String, Optional ByVal layerFile As IGxLayer = Nothing, Optional ByVal alternatePath As String = "") As Boolean
         Dim bRet As Boolean, bOkay As Boolean, pGLayer As IGeoFeatureLayer, nFields As Integer
@@ -662,6 +662,10 @@ Partial Public Class ApConfig
                     sName = getFileName(fullFileName, sPrevFileName, "", "")
                     bOkay = fileExist(alternatePath & sName)
                     fullFileName = alternatePath & sName
+                End If
+                If bOkay Then
+                    layerFile = New GxLayer
+                    CType(layerFile, IGxFile).Path = fullFileName
                 End If
             End If
             If layerFile IsNot Nothing Then
