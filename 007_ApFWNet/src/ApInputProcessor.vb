@@ -1752,9 +1752,8 @@ ERR_Renamed:
 
             bEditSessionOk = pUtils.ChkEditState(pApProgMgr.pApp)
             If Not bEditSessionOk Then
-                ' An edit-state refusal returns 0, so InputProcessor treats this output as ready
-                ' and carries on.
-                OutputShapefileMgr = 0 'Cancelled by user
+                ' An edit-state refusal returns 1, so InputProcessor stops at this output.
+                OutputShapefileMgr = 1 'Cancelled by user
                 GoTo INFOEXIT
             End If
 

@@ -72,4 +72,16 @@ Public Class VerifyOutputTests
 
         Assert.Equal(esriGeometryType.esriGeometryPolygon, s.Workspace.OpenFeatureClass("Watershed").ShapeType)
     End Sub
+
+    <Fact>
+    Public Sub VerifyOutput_ShapefileWhileEditing_IsRefused()
+        Dim s As New ArcMapSession
+        Dim l As ApLayer = Output(s, ApLayerCreation.apMustAppendToTable)
+        l.TargetLocation = s.Folder
+        Dim proc As New ApFWNet.ApInputProcessor
+        proc.initProgMgr(ApConfig.apProgMgr, ApConfig.configNodeName)
+        ApConfig.Editor.StartEditing(CType(s.Workspace, IWorkspace))
+
+        Assert.False(New DialogDriver().Run(Function() ApFWNet.ApInputMgr.VerifyOutput(l, proc, ApConfig.configNodeName, ApConfig.apProgMgr.pUtils)))
+    End Sub
 End Class
