@@ -1923,9 +1923,10 @@ ERR_Renamed:
 
         Catch ex As Exception
 
-            ' An exception is shown and then the function returns 0, because its result was never
-            ' set. InputProcessor continues with the next output.
+            ' An exception is shown and then the function returns 1, so InputProcessor stops at
+            ' this output.
             ShowMsg(Me.GetType().ToString() + ", " + ex.ToString())
+            OutputShapefileMgr = 1
             GoTo INFOEXIT
         End Try
 INFOEXIT:

@@ -84,4 +84,18 @@ Public Class VerifyOutputTests
 
         Assert.False(New DialogDriver().Run(Function() ApFWNet.ApInputMgr.VerifyOutput(l, proc, ApConfig.configNodeName, ApConfig.apProgMgr.pUtils)))
     End Sub
+
+    <Fact>
+    Public Sub VerifyOutput_ShapefileThatCannotBeCreated_IsRefused()
+        Dim s As New ArcMapSession
+        ' The folder holds a dBASE table of the output's name, so the shapefile can't be made.
+        Dim folder As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactory().OpenFromFile(s.Folder, 0), IFeatureWorkspace)
+        folder.CreateTable("Watershed", New Fields, Nothing, Nothing, "")
+        Dim l As ApLayer = Output(s, ApLayerCreation.apMustAppendToTable)
+        l.TargetLocation = s.Folder
+        Dim proc As New ApFWNet.ApInputProcessor
+        proc.initProgMgr(ApConfig.apProgMgr, ApConfig.configNodeName)
+
+        Assert.False(New DialogDriver().Run(Function() ApFWNet.ApInputMgr.VerifyOutput(l, proc, ApConfig.configNodeName, ApConfig.apProgMgr.pUtils)))
+    End Sub
 End Class
