@@ -433,6 +433,7 @@ Partial Public Class ApConfigImpact
                                 HashtableAddValue(NewHash, i, pLine, True)
                             Else
                                 If SplitFirstLine Then
+                                    Line1 = New Polyline
                                     pLine = SplitPolyline(pLine, pPoint, Line1)
                                 Else
                                     Line1 = pLine

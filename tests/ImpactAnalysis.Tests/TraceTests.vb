@@ -299,4 +299,18 @@ Public Class TraceTests
         Assert.Equal(ESRI.ArcGIS.Editor.esriEditState.esriStateEditing, ed.EditState)
         Assert.Equal("P1 moved", pts.FeatureClass.GetFeature(1).Value(iName))
     End Sub
+
+    <Fact>
+    Public Sub GetTracePolylines_TwoLinesThroughThePoint_EachKeepsItsOwnPart()
+        Dim s As New ArcMapSession
+        Dim lines As IFeatureLayer = AddLayer(s, "Lines", esriGeometryType.esriGeometryPolyline)
+        AddFeature(lines, LineThrough(0, 100, 0, 0))
+        AddFeature(lines, LineThrough(-50, 50, 50, 50))
+
+        Dim ht As Hashtable = ImpactAnalysis.ApConfigImpact.GetTracePolylines(Pt(0, 50), lines.FeatureClass, New List(Of Long) From {1, 2})
+
+        ' Both lines pass through the point: each is stored as its own part from the point on.
+        Dim parts As IEnumerable(Of String) = {1L, 2L}.Select(Function(k) CType(ht(k), IPointCollection)).Select(Function(pc) String.Join(" ", Enumerable.Range(0, pc.PointCount).Select(Function(j) pc.Point(j).X & "," & pc.Point(j).Y)))
+        Assert.Equal({"0,50 0,0", "0,50 50,50"}, parts)
+    End Sub
 End Class
