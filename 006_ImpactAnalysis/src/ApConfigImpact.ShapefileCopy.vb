@@ -499,7 +499,8 @@ Partial Public Class ApConfigImpact
                     End If
                 End If
             Next i
-            If Not pFeatureOut Is Nothing Then
+            ' A plain table row has no shape: a feature made from it is stored with its values only.
+            If Not pFeatureIn Is Nothing Then
                 Dim pGeoDatasetIn As IGeoDataset
                 Dim pGeoDatasetOut As IGeoDataset
                 pGeoDatasetIn = pFeatureIn.Class

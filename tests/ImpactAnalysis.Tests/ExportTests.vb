@@ -135,4 +135,20 @@ Public Class ExportTests
         Assert.Single(Directory.GetFiles(outDir, "Creek_*_ImpactWatershed.shp"))
         Assert.Single(Directory.GetFiles(outDir, "Creek_*_ImpactPoint.shp"))
     End Sub
+
+    <Fact>
+    Public Sub CopyRow2Table_TableRowIntoAFeatureClass_CopiesItsValues()
+        Dim s As New ArcMapSession
+        Dim notes As ITable = s.AddTable("Notes", "NOTE")
+        ArcMapSession.AddRow(notes, "NOTE", "sampled")
+        Dim target As IFeatureLayer = AddLayer(s, "NotePoints", esriGeometryType.esriGeometryPoint, "NOTE")
+
+        Dim driver As New DialogDriver()
+        Dim ok As Boolean = driver.Run(Function() ImpactAnalysis.ApConfigImpact.CopyRow2Table(CType(target.FeatureClass, ITable), notes.GetRow(1)))
+
+        ' The row has no shape; the new feature gets its values.
+        Assert.True(ok)
+        Assert.Empty(driver.Texts)
+        Assert.Equal({"sampled"}, Values(CType(target.FeatureClass, ITable), "NOTE"))
+    End Sub
 End Class
