@@ -154,7 +154,11 @@ Public Class ImpactDelineation
             Return
         End If
         Dim [error] As Long
-        [error] = ImpactDelineationWk(Me.m_apLayers, Me.m_title)
+        Try
+            [error] = ImpactDelineationWk(Me.m_apLayers, Me.m_title)
+        Catch ex As Exception
+            [error] = 20003
+        End Try
         If [error] <> ApErrorCode.ApCancel AndAlso [error] <> 0 Then
             MsgBox("Error occurred while performing delineation!", MsgBoxStyle.Information, Me.m_title)
         End If
