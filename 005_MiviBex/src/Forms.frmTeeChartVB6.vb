@@ -84,14 +84,14 @@ Public Class frmTeeChartVB6
         Try
 
 
-            SaveFileDialog1.Filter = "Images (*.bmp)|*.bmp|Images(*.jpg)|*.jpg|Images(*.wmf)|*.wmf|Images(*.emf)|*.emf|Images (*.gif)|*.gif|Images (*.png)|*.png|Images (*.tiff)|*.tiff"
+            SaveFileDialog1.Filter = "Images (*.bmp)|*.bmp|Images(*.jpg)|*.jpg|Images(*.wmf)|*.wmf|Images(*.emf)|*.emf|Images (*.gif)|*.gif|Images (*.png)|*.png|Images (*.pcx)|*.pcx|Images (*.eps)|*.eps|Images (*.pdf)|*.pdf"
 
             ' If the dialog is cancelled, nothing is written and the chart is left unchanged.
             If SaveFileDialog1.ShowDialog() <> DialogResult.OK Then Exit Sub
 
             With SaveFileDialog1
 
-                .Filter = "Images (*.bmp)|*.bmp|Images(*.jpg)|*.jpg|Images(*.wmf)|*.wmf|Images(*.emf)|*.emf|Images (*.gif)|*.gif|Images (*.png)|*.png|Images (*.tiff)|*.tiff"
+                .Filter = "Images (*.bmp)|*.bmp|Images(*.jpg)|*.jpg|Images(*.wmf)|*.wmf|Images(*.emf)|*.emf|Images (*.gif)|*.gif|Images (*.png)|*.png|Images (*.pcx)|*.pcx|Images (*.eps)|*.eps|Images (*.pdf)|*.pdf"
 
                 If .FileName = "" Then Exit Sub
                 ' FilterIndex is 1-based and follows the order of the entries in Filter.

@@ -215,4 +215,28 @@ Public Class DisplayTests
                       "22|Incinerator C|10", "22|Plants|7.5", "22|Smelter D|5", "22|Regional background|0.5", "22|Global background|2"},
                      TableRows(s, "BatchGraphValues", "AREA_ID", "SOURCE_NAME", "CELL_VALUE"))
     End Sub
+
+    <Fact>
+    Public Sub ChartExport_WritesTheFormatPickedInTheSaveDialog()
+        Dim folder As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName
+        Dim types As New List(Of String)
+        Dim chart As New MiviBex.frmTeeChartVB6
+        chart.Show()
+        ' Save As: the type PDF, the name chart.
+        Dim driver As New DialogDriver(
+            Sub(frm)
+                Dim boxes As ComboBox() = DialogDriver.AllControls(frm).OfType(Of ComboBox)().Where(Function(c) c.GetType() Is GetType(ComboBox)).ToArray()
+                Dim typeBox As ComboBox = boxes.First(Function(c) c.Text.StartsWith("Images"))
+                types.AddRange(typeBox.Items.Cast(Of Object)().Select(Function(x) x.ToString()))
+                typeBox.SelectedIndex = typeBox.FindStringExact("Images (*.pdf)")
+                boxes.First(Function(c) c IsNot typeBox).Text = IO.Path.Combine(folder, "chart")
+                DialogDriver.Click("Save")(frm)
+            End Sub)
+        driver.Run(Sub() DialogDriver.Click("Export")(chart))
+        chart.Close()
+
+        Assert.DoesNotContain(types, Function(t) t.Contains("tiff"))
+        Assert.True(IO.File.Exists(IO.Path.Combine(folder, "chart.pdf")), String.Join(", ", IO.Directory.GetFiles(folder)))
+        IO.Directory.Delete(folder, True)
+    End Sub
 End Class
