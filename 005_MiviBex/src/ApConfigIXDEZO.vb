@@ -595,9 +595,9 @@ Public Class ApConfigIXDEZO
                 maxVal = Int(nMaxValue) + Truncate((nMaxValue - Int(nMaxValue)) * 10000) / 10000 + 0.0001
             End If
 
-            ' A renderer is built only when both bounds are nonzero. Otherwise the layer keeps
-            ' its renderer, the function returns False, and the view is still refreshed.
-            If nMaxValue <> 0 And nMinValue <> 0 Then
+            ' A renderer is built unless both bounds are zero. Then the layer keeps its
+            ' renderer, the function returns False, and the view is still refreshed.
+            If nMaxValue <> 0 Or nMinValue <> 0 Then
 
                 Dim classBreaksArray() As Double
                 classBreaksArray = GetIntervalBreaks(pFeatureLayer, DispFieldName, nBreaksCount, classmethod)

@@ -98,6 +98,21 @@ Public Class DisplayTests
     End Sub
 
     <Fact>
+    Public Sub DisplayDeposition_ShadesTheModelGridWhenACellHasNoDeposition()
+        Dim area As IFeatureLayer = Nothing
+        Dim s As ArcMapSession = Session(area)
+        Execute("UPDATE ModelResult SET CELL_VALUE = 0 WHERE CELL_ID = 2")
+        SelectFeatures(area, 1)
+
+        Display(s, "Global background", {}, "2")
+
+        ' Cell 2's total is 0, the smallest of the map.
+        Dim grid As IGeoFeatureLayer = CType(Enumerable.Range(0, s.Map.LayerCount).Select(Function(i) s.Map.Layer(i)).First(Function(l) l.Name = "ModelGrid"), IGeoFeatureLayer)
+        Dim r As IClassBreaksRenderer = CType(grid.Renderer, IClassBreaksRenderer)
+        Assert.Equal({0, 0.461}, Enumerable.Range(0, r.BreakCount).Select(Function(i) Math.Round(r.Break(i), 3)))
+    End Sub
+
+    <Fact>
     Public Sub DisplayDeposition_MergesTheSourcesOfASelectedGroupIntoOneSlice()
         Dim area As IFeatureLayer = Nothing
         Dim s As ArcMapSession = Session(area)
