@@ -1077,7 +1077,7 @@ Imports ESRI.APWR.ApHydro
                     oSubElementIndexCount = hepRawDEMRow.Value(xx)
 
                     miscUtils.SetupEditSession(source_class)
-                    If Not IsDBNull(oHydroCode) Or Not IsDBNull(oSubElementIndexCount) Then
+                    If Not IsDBNull(oHydroCode) And Not IsDBNull(oSubElementIndexCount) Then
                         Dim whereClause As String = hydroCodeField.Name & " = '" & Replace(oHydroCode & "", "'", "''") & "' AND " & subelemIndexCntField.Name & " = " & oSubElementIndexCount
                         Dim queryfilter As IQueryFilter = New QueryFilter
                         queryfilter.WhereClause = whereClause
@@ -1095,7 +1095,7 @@ Imports ESRI.APWR.ApHydro
                             Runtime.InteropServices.Marshal.ReleaseComObject(cfeatureCursor)
                             cfeatureCursor = Nothing
                         End If
-                    End If 'If Not IsDBNull(oHydroCode) Or Not IsDBNull(oSubElementIndexCount) Then
+                    End If 'If Not IsDBNull(oHydroCode) And Not IsDBNull(oSubElementIndexCount) Then
                     miscUtils.CleanupEditSession(False)
 
                 End If 'Not hepPointTable Is Nothing Then

@@ -1023,8 +1023,8 @@ Public Class CreateHEPBridge
                                 ' update the subelement id of the matching heps
                                 Call gpUtil.SetupEditSession(pubHEPFeatureClass)
 
-                                ' Runs when either value is present.
-                                If Not IsDBNull(codeVal) Or Not IsDBNull(seContent) Then
+                                ' Runs when both values are present.
+                                If Not IsDBNull(codeVal) And Not IsDBNull(seContent) Then
 
                                     Dim queryFilter1 As IQueryFilter
                                     queryFilter1 = New QueryFilter

@@ -158,6 +158,18 @@ Public Class HEPTests
     End Sub
 
     <Fact>
+    Public Sub CreateHEP_APairAfterAJunctionPointWithoutIndexEndsWithoutAnError()
+        Dim s As ArcMapSession = HEPSession()
+        ' An earlier point of the junction has no subelement index, so the new pair and its row get none either.
+        AddFeature(FeatureClass(s, "HYDRAULIC_ELEMENT_POINT"), Pt(8, 8), "HYDROCODE", "J1")
+        Dim tool As ESRI.ArcGIS.SystemUI.ITool = FirstClick(s, "PIPE", 2, 3)
+        Dim d As DialogDriver = ClickAt(tool, 6, 3, DialogDriver.Click("OK"), DialogDriver.Click("OK"))
+
+        Assert.Equal({"Hydraulic Element Point - PIPE: ", "SubElement Table - PIPE: "}, d.Texts)
+        Assert.Equal({"1/J1/"}, Rows(MapTable(s, "PIPE_BARREL"), "HYDROID", "HYDROCODE", "SUBELEMENT_INDEX_CNT").ToArray())
+    End Sub
+
+    <Fact>
     Public Sub CreateHEP_ACancelledSecondPointDeletesThePendingPoints()
         Dim s As ArcMapSession = HEPSession()
         Dim tool As ESRI.ArcGIS.SystemUI.ITool = FirstClick(s, "PIPE", 2, 3)
