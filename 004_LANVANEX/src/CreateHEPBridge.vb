@@ -942,7 +942,8 @@ Public Class CreateHEPBridge
                             ApConfigLANVANEX.FRM_SUBELEM_EDITATTRIBUTES.ShowDialog()
 
                             ' A Nothing reference after the dialog means Cancel. The empty row
-                            ' made above and the pending points are both removed.
+                            ' made above and the pending points are both removed, and the next
+                            ' point starts a new bridge.
                             If ApConfigLANVANEX.FRM_SUBELEM_EDITATTRIBUTES Is Nothing Then
                                 'cancel pressed
 
@@ -967,6 +968,7 @@ Public Class CreateHEPBridge
                                 End If
 
                                 m_deleteStringHEPPoint = ""
+                                m_bridgeComplete = True : ApConfigLANVANEX.BOOL_BRIDGE_FINISH = False
                                 Exit Function
                             Else
                                 'set up the field values

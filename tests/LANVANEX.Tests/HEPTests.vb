@@ -82,7 +82,7 @@ Public Class HEPTests
         Return tool
     End Function
 
-    ''' <summary>A right click of the tool: the item of its pop-up menu with that text is clicked, then its dialogs are answered by the steps.</summary>
+    ''' <summary>A right click of the tool: the item of its pop-up menu with that text is clicked (with Nothing the menu is closed unchosen), then its dialogs are answered by the steps.</summary>
     Friend Shared Function RightClick(ByVal tool As ESRI.ArcGIS.SystemUI.ITool, ByVal sItem As String, ParamArray steps As Action(Of Form)()) As DialogDriver
         Dim d As New DialogDriver(steps)
         Dim t As New Timer With {.Interval = 50}
@@ -90,7 +90,7 @@ Public Class HEPTests
                                Dim m As ContextMenuStrip = CommandBar.Shown
                                If m Is Nothing Then Return
                                t.Stop()
-                               m.Items.Cast(Of ToolStripItem)().First(Function(i) i.Text = sItem).PerformClick()
+                               If sItem Is Nothing Then m.Close() Else m.Items.Cast(Of ToolStripItem)().First(Function(i) i.Text = sItem).PerformClick()
                            End Sub
         t.Start()
         Try
@@ -318,5 +318,10 @@ Public Class BridgeTests
 
         Assert.Empty(Rows(MapTable(s, "BRIDGE"), "HYDROID"))
         Assert.Empty(Rows(CType(HEPTests.FeatureClass(s, "HYDRAULIC_ELEMENT_POINT"), ITable), "HYDROCODE"))
+        Assert.False(LANVANEX.ApConfigLANVANEX.BOOL_BRIDGE_FINISH)
+
+        ' A later right click whose menu is closed with nothing chosen makes no bridge row.
+        HEPTests.RightClick(tool, Nothing, DialogDriver.Click("OK"))
+        Assert.Empty(Rows(MapTable(s, "BRIDGE"), "HYDROID"))
     End Sub
 End Class
