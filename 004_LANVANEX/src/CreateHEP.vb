@@ -855,9 +855,11 @@ Imports ESRI.APWR.ApHydro
             End If
 
             'for weir to be graphically represented at two points, ignore the upstream/downstream issue here and simply set the clickCount to zero
-            'this will get past the upstream/downstream test below and ensure each click creates a HEP_line feature
+            'this will get past the upstream/downstream test below and ensure each click creates a HEP_line feature,
+            'which starts and ends at the clicked point
             If StrComp(ApConfigLANVANEX.FRM_HELPLIST.cboHEP.Text, "WEIR", CompareMethod.Text) = 0 Then
                 m_clickCount = 0
+                m_pointsHash.Item("ToPoint") = m_point
             End If
 
             'Moved inside the main if condition clicking count is an even number

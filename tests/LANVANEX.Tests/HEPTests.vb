@@ -158,6 +158,28 @@ Public Class HEPTests
     End Sub
 
     <Fact>
+    Public Sub CreateHEP_AWeirClickAddsItsLineAndSubelementRow()
+        Dim s As ArcMapSession = HEPSession()
+        ' WEIR is configured as BARREL is, with a HEP line and the PIPE_BARREL table.
+        Dim node As MSXML2.IXMLDOMElement = ArcHydroNet.ApConfig.apProgMgr.GetFunctionParamNode(ArcHydroNet.ApConfig.configNodeName(""), "HEPDataEntry", "HEPTypes/HEPType[@Name='BARREL']")
+        node.setAttribute("Name", "WEIR")
+        CType(FeatureClass(s, "HYDRAULIC_ELEMENT_POINT"), ISubtypes).AddSubtype(4, "WEIR")
+        SelectFirst(s, "HydroJunction")
+        PickHEP(s, "PIPE")
+        Combo().Items.Add("WEIR")
+        Combo().SelectedItem = "WEIR"
+        Dim tool As ESRI.ArcGIS.SystemUI.ITool = CType(CType(s.App.CurrentTool, CommandItem).Command, ESRI.ArcGIS.SystemUI.ITool)
+        CType(tool, ESRI.ArcGIS.SystemUI.ICommand).OnClick()
+        Dim d As DialogDriver = ClickAt(tool, 4, 3, AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("OK"), DialogDriver.Click("OK"))
+
+        Assert.Equal({"Create HEP: ", "Hydraulic Element Point - WEIR: ", "SubElement Table - WEIR: "}, d.Texts)
+        Assert.Equal({"J1/4/Weir Crest/1/1"}, Rows(CType(FeatureClass(s, "HYDRAULIC_ELEMENT_POINT"), ITable), "HYDROCODE", "SUBELEMENT_TYPE", "POINT_TYPE_DESC", "SUBELEMENT_INDEX_CNT", "SUBELEMENTID").ToArray())
+        Assert.Equal({"1/J1/1"}, Rows(MapTable(s, "PIPE_BARREL"), "HYDROID", "HYDROCODE", "SUBELEMENT_INDEX_CNT").ToArray())
+        Dim pl As IPolyline = CType(FeatureClass(s, "HEP_LINE").GetFeature(1).Shape, IPolyline)
+        Assert.Equal("4,3-4,3/1", pl.FromPoint.X & "," & pl.FromPoint.Y & "-" & pl.ToPoint.X & "," & pl.ToPoint.Y & "/" & Rows(CType(FeatureClass(s, "HEP_LINE"), ITable), "SUBELEMENTID")(0))
+    End Sub
+
+    <Fact>
     Public Sub CreateHEP_APairAfterAJunctionPointWithoutIndexEndsWithoutAnError()
         Dim s As ArcMapSession = HEPSession()
         ' An earlier point of the junction has no subelement index, so the new pair and its row get none either.
