@@ -453,6 +453,9 @@ Public Class frmEditAttributes
             dgrdFeatures.DataSource = dv
             dgrdFeatures.Columns("ATTRIBUTE NAME").Width = 250
             dgrdFeatures.Columns("ATTRIBUTE VALUE").Width = 250
+            'rows must stay in m_apFields order, so the columns can't be sorted
+            dgrdFeatures.Columns("ATTRIBUTE NAME").SortMode = DataGridViewColumnSortMode.NotSortable
+            dgrdFeatures.Columns("ATTRIBUTE VALUE").SortMode = DataGridViewColumnSortMode.NotSortable
             'Set flags on rows that are set ReadOnly for editing
             Dim i As Integer
             ' m_fieldDefaultHash has exactly one Boolean per row, keyed 0 to n-1, so Count matches

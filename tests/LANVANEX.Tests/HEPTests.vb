@@ -192,6 +192,24 @@ Public Class HEPTests
     End Sub
 
     <Fact>
+    Public Sub CreateHEP_APointFormSortedByAHeaderClickStillWritesEachValueToItsField()
+        Dim s As ArcMapSession = HEPSession()
+        SelectFirst(s, "HydroJunction")
+        PickHEP(s, "PIPE")
+        Dim tool As ESRI.ArcGIS.SystemUI.ITool = CType(CType(s.App.CurrentTool, CommandItem).Command, ESRI.ArcGIS.SystemUI.ITool)
+        CType(tool, ESRI.ArcGIS.SystemUI.ICommand).OnClick()
+        ' The user clicks the header of the names' column, then OK.
+        Dim sortThenOK As Action(Of Form) = Sub(f)
+                                                Dim g As DataGridView = ArcMapSession.Control(Of DataGridView)(f, "dgrdFeatures")
+                                                GetType(DataGridView).GetMethod("OnColumnHeaderMouseClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(g, {New DataGridViewCellMouseEventArgs(0, -1, 5, 5, New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))})
+                                                DialogDriver.Click("OK")(f)
+                                            End Sub
+        ClickAt(tool, 2, 3, AddressOf ArcMapSession.AcceptLayers, sortThenOK)
+
+        Assert.Equal({"J1/1/Upstream Invert of Culvert/1/50/7/"}, Rows(CType(FeatureClass(s, "HYDRAULIC_ELEMENT_POINT"), ITable), "HYDROCODE", "SUBELEMENT_TYPE", "POINT_TYPE_DESC", "SUBELEMENT_INDEX_CNT", "ELEMENTZ", "JUNCTIONID", "HYDROEDGEID").ToArray())
+    End Sub
+
+    <Fact>
     Public Sub CreateHEP_ACancelledSecondPointDeletesThePendingPoints()
         Dim s As ArcMapSession = HEPSession()
         Dim tool As ESRI.ArcGIS.SystemUI.ITool = FirstClick(s, "PIPE", 2, 3)
