@@ -96,13 +96,13 @@ Public Class frmEditAttributes
      
             Dim dataGridViewRow As DataGridViewRow = dgrdFeatures.Rows(rowIndex)
             Dim pCodedDomain As ICodedValueDomain
-            If TypeOf m_objectClass Is IFeatureClass Then
+            If TypeOf m_objectClass Is IFeatureClass AndAlso rowIndex = m_pointtypeRowNumber Then
                 'Use value of the PointType index to get coded domain coming from the subtype
                 Dim pSubTypes As ISubtypes = CType(m_objectClass, ISubtypes)
                 Dim subTypecode As Long
                 Dim defaultSubtypename As String
-                ' For feature classes, the list always comes from the PointType row's field under
-                ' the currently entered subtype, whichever combo row was clicked.
+                ' For the PointType row of a feature class, the list comes from its field under
+                ' the currently entered subtype. Other rows use their field's own domain below.
                 subTypecode = GDBHelper.ReturnSubTypeCode(pSubTypes, CType(m_attributesTable.Rows(m_subtypeRowNumber)("ATTRIBUTE VALUE"), String), defaultSubtypename)
                 pCodedDomain = CType(pSubTypes.Domain(subTypecode, CType(m_attributesTable.Rows(m_pointtypeRowNumber)("ATTRIBUTE NAME"), String)), ICodedValueDomain)
                

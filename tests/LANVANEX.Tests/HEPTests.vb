@@ -101,6 +101,14 @@ Public Class HEPTests
         Return d
     End Function
 
+    ''' <summary>A left click of the user on a cell (column, row) of an attribute form's grid; row -1 is the column's header.</summary>
+    Friend Shared Sub ClickCell(ByVal f As Form, ByVal col As Integer, ByVal row As Integer)
+        Dim g As DataGridView = ArcMapSession.Control(Of DataGridView)(f, "dgrdFeatures")
+        If row >= 0 Then g.CurrentCell = g.Rows(row).Cells(col)
+        Dim e As New DataGridViewCellMouseEventArgs(col, row, 5, 5, New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+        GetType(DataGridView).GetMethod(If(row < 0, "OnColumnHeaderMouseClick", "OnCellMouseClick"), Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(g, {e})
+    End Sub
+
     <Fact>
     Public Sub HEPList_ListsTheConfiguredTypesAndMakesTheirToolCurrent()
         Dim s As ArcMapSession = HEPSession()
@@ -199,12 +207,10 @@ Public Class HEPTests
         Dim tool As ESRI.ArcGIS.SystemUI.ITool = CType(CType(s.App.CurrentTool, CommandItem).Command, ESRI.ArcGIS.SystemUI.ITool)
         CType(tool, ESRI.ArcGIS.SystemUI.ICommand).OnClick()
         ' The user clicks the header of the names' column, then OK.
-        Dim sortThenOK As Action(Of Form) = Sub(f)
-                                                Dim g As DataGridView = ArcMapSession.Control(Of DataGridView)(f, "dgrdFeatures")
-                                                GetType(DataGridView).GetMethod("OnColumnHeaderMouseClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(g, {New DataGridViewCellMouseEventArgs(0, -1, 5, 5, New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))})
-                                                DialogDriver.Click("OK")(f)
-                                            End Sub
-        ClickAt(tool, 2, 3, AddressOf ArcMapSession.AcceptLayers, sortThenOK)
+        ClickAt(tool, 2, 3, AddressOf ArcMapSession.AcceptLayers, Sub(f)
+                                                                     ClickCell(f, 0, -1)
+                                                                     DialogDriver.Click("OK")(f)
+                                                                 End Sub)
 
         Assert.Equal({"J1/1/Upstream Invert of Culvert/1/50/7/"}, Rows(CType(FeatureClass(s, "HYDRAULIC_ELEMENT_POINT"), ITable), "HYDROCODE", "SUBELEMENT_TYPE", "POINT_TYPE_DESC", "SUBELEMENT_INDEX_CNT", "ELEMENTZ", "JUNCTIONID", "HYDROEDGEID").ToArray())
     End Sub
@@ -302,6 +308,37 @@ Public Class BridgeTests
         Assert.Equal({"J1/2/1/50/1/7"}, Rows(CType(hep, ITable), "HYDROCODE", "SUBELEMENT_TYPE", "SUBELEMENT_INDEX_CNT", "ELEMENTZ", "SUBELEMENTID", "JUNCTIONID").ToArray())
         Assert.Equal({"1/J1/1"}, Rows(MapTable(s, "BRIDGE"), "HYDROID", "HYDROCODE", "SUBELEMENT_INDEX_CNT").ToArray())
         Assert.False(LANVANEX.ApConfigLANVANEX.BOOL_BRIDGE_FINISH)
+    End Sub
+
+    <Fact>
+    Public Sub CreateHEPBridge_ADomainRowOfTheDeckPointFormOffersItsOwnDomain()
+        Dim s As ArcMapSession = HEPTests.HEPSession()
+        ArcMapSession.AddFields(HEPTests.FeatureClass(s, "HYDRAULIC_ELEMENT_POINT"), "MATERIAL")
+        ' The deck's point types and the materials are coded value domains of the geodatabase.
+        Dim dom As New DataTable("GDB_Domains")
+        dom.Columns.Add("DomainName") : dom.Columns.Add("Code") : dom.Columns.Add("Name")
+        dom.Rows.Add("dPOINTTYPE_BRIDGEDECK", "1", "Deck Low Chord")
+        dom.Rows.Add("dMATERIAL", "C", "Concrete")
+        dom.WriteXml(IO.Path.Combine(s.Folder, "data.gdb", "GDB_Domains.xml"), XmlWriteMode.WriteSchema)
+        s.UseDataFromDisk()
+        ' The point form gets a MATERIAL row whose values come from its domain.
+        Dim sConfig As String = IO.Path.Combine(s.Folder, "ArcHydroTools.xml")
+        IO.File.WriteAllText(sConfig, IO.File.ReadAllText(ArcHydroNet.ApConfig.appPath & "ArcHydroTools.xml").Replace(
+            "<ApField TagName=""HYDROEDGEID"" Name=""HYDROEDGEID"" AdditionalParams=""Source=Selection;Field=HYDROID;ReadOnly=True"" />",
+            "<ApField TagName=""HYDROEDGEID"" Name=""HYDROEDGEID"" AdditionalParams=""Source=Selection;Field=HYDROID;ReadOnly=True"" /><ApField TagName=""MATERIAL"" Name=""MATERIAL"" DomainName=""dMATERIAL"" AdditionalParams=""Source=Domain;Field=MATERIAL;ReadOnly=False"" />"))
+        ArcHydroNet.ApConfig.apProgMgr.LoadXml(sConfig)
+
+        HEPTests.SelectFirst(s, "HydroJunction")
+        HEPTests.PickHEP(s, "BRIDGE DECK")
+        Dim tool As ESRI.ArcGIS.SystemUI.ITool = CType(CType(s.App.CurrentTool, CommandItem).Command, ESRI.ArcGIS.SystemUI.ITool)
+        CType(tool, ESRI.ArcGIS.SystemUI.ICommand).OnClick()
+        ' In the point's form the user clicks the MATERIAL row (the eighth), then OK.
+        HEPTests.ClickAt(tool, 2, 3, AddressOf ArcMapSession.AcceptLayers, Sub(f)
+                                                                              HEPTests.ClickCell(f, 1, 7)
+                                                                              DialogDriver.Click("OK")(f)
+                                                                          End Sub)
+
+        Assert.Equal({"Concrete"}, Rows(CType(HEPTests.FeatureClass(s, "HYDRAULIC_ELEMENT_POINT"), ITable), "MATERIAL").ToArray())
     End Sub
 
     ''' <summary>The Create HEP Bridge Type tool with BRIDGE DECK picked, after left clicks at the map points (x1, y1, x2, y2, ...).</summary>
