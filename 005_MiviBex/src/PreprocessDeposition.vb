@@ -237,7 +237,6 @@ Public Class PreprocessDeposition
             'execute select bdry
             comd = ApConfigIXDEZO.NewCommand(strSelectBdry, cn)
             comd.CommandTimeout = 0 'no time out
-            Dim strErrMessage As String
             Try
                 drDeposition = comd.ExecuteReader()
 
@@ -255,7 +254,7 @@ Public Class PreprocessDeposition
                 End While
                 drDeposition.Close()
             Catch ex As Exception
-                Debug.Print(strErrMessage)
+                Throw
             End Try
 
             ' With no boundary rows the string stays empty and gets no closing bracket. The steps

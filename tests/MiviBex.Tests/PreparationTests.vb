@@ -21,6 +21,22 @@ Public Class PreparationTests
     End Sub
 
     <Fact>
+    Public Sub PreprocessDeposition_StopsWithTheErrorWhenTheBoundaryQueryFails()
+        ResetDatabase()
+        Execute("DROP TABLE SourceCrossRef")
+        Dim s As New ArcMapSession
+        Dim cmd As New MiviBex.PreprocessDeposition
+        cmd.OnCreate(s.App)
+        Dim driver As New DialogDriver(DialogDriver.Click("OK"))
+        driver.Run(Sub() cmd.OnClick())
+
+        ' No totals over the boundary sources, and no success message.
+        Assert.Contains(driver.Texts, Function(t) t.Contains("sourcecrossref"))
+        Assert.DoesNotContain(driver.Texts, Function(t) t.Contains("successfully completed"))
+        Assert.Empty(Rows("SELECT 1 FROM information_schema.tables WHERE table_name = 'totaldeposition'"))
+    End Sub
+
+    <Fact>
     Public Sub StudyAreaIntersect_WritesTheAreaFractionOfEachCellInEachStudyArea()
         ResetDatabase()
         Dim s As New ArcMapSession
