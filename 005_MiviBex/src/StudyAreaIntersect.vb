@@ -521,8 +521,11 @@ Public Class StudyAreaIntersect
                             Try
                                 insertAreaInt = updateAreaInt.Replace("CellID", CStr(saCellVal))
                                 insertAreaInt = insertAreaInt.Replace("AreaID", areaFeatureID)
-                                insertAreaInt = insertAreaInt.Replace("AreaFraction", fraction)
+                                insertAreaInt = insertAreaInt.Replace("AreaFraction", "@AreaFraction")
                                 intSQLCommand = ApConfigIXDEZO.NewCommand(insertAreaInt, m_connection)
+                                Dim pFraction As DbParameter = intSQLCommand.CreateParameter()
+                                pFraction.ParameterName = "AreaFraction" : pFraction.Value = fraction
+                                intSQLCommand.Parameters.Add(pFraction)
                                 intSQLCommand.CommandTimeout = 0
                                 numCellIDRecords = intSQLCommand.ExecuteNonQuery
                             Catch ex As Exception

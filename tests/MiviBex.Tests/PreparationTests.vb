@@ -57,4 +57,15 @@ Public Class PreparationTests
         Assert.Contains(driver.Texts, Function(t) t.Contains("Intersect Study Area operation successfully completed."))
         Assert.Equal({"1|1|0.8", "2|1|0.4", "4|2|0.25"}, Rows("SELECT CELL_ID, AREA_ID, AREAFRACTION FROM StudyArea_INT ORDER BY AREA_ID, CELL_ID"))
     End Sub
+
+    <Fact>
+    Public Sub StudyAreaIntersect_WritesTheFractionsWhereTheDecimalSeparatorIsAComma()
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            StudyAreaIntersect_WritesTheAreaFractionOfEachCellInEachStudyArea()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
 End Class
