@@ -142,6 +142,7 @@ Public Class DBSetup
 
 
         Catch ex As Exception
+            ApConfigG.ShowMsg("Setup connection failure: " + ex.Message, MsgBoxStyle.Exclamation, title, False, -1)
         Finally
             'leave this as nothing so that it will reload everytime
 

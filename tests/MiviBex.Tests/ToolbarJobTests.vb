@@ -38,6 +38,23 @@ Public Class ToolbarJobTests
     End Sub
 
     <Fact>
+    Public Sub SetDatabaseConnection_WithoutTheFramework_SaysWhatFailed()
+        Dim s As New ArcMapSession
+        Dim cmd As New MiviBex.DBSetup
+        cmd.OnCreate(s.App)
+        Dim mgr = ApConfig.apProgMgr
+        ApConfig.apProgMgr = Nothing
+        Try
+            Dim driver As New DialogDriver(DialogDriver.Click("OK"))
+            driver.Run(Sub() cmd.OnClick())
+
+            Assert.Contains(driver.Texts, Function(t) t.StartsWith("Set Database Connection: Setup connection failure: "))
+        Finally
+            ApConfig.apProgMgr = mgr
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AWrongConnectionString_AsksForAnotherAndGoesOnWithIt()
         ResetDatabase()
         Dim s As New ArcMapSession
