@@ -5,8 +5,7 @@ Imports System.Reflection
 
 Public Class ApConfigBasic
     Declare Function ShellExecute Lib "shell32.dll" Alias "ShellExecuteA" (ByVal hwnd As Long, ByVal lpOperation As String, ByVal lpFile As String, ByVal lpParameters As String, ByVal lpDirectory As String, ByVal nShowCmd As Long) As Long
-    Declare Function WinHelpSearch Lib "user32" Alias "WinHelpA" (ByVal hwnd As Long, ByVal lpHelpFile As String, ByVal wCommand As Long, ByVal dwData As String) As Long
-    Private Declare Function WinHelpSearchNative Lib "user32" Alias "WinHelpA" (ByVal hwnd As IntPtr, ByVal lpHelpFile As String, ByVal wCommand As Integer, ByVal dwData As String) As Integer
+    Declare Function WinHelpSearch Lib "user32" Alias "WinHelpA" (ByVal hwnd As IntPtr, ByVal lpHelpFile As String, ByVal wCommand As Integer, ByVal dwData As String) As Integer
 
     Public Const HELP_PARTIALKEY As Long = &H105
     Public Const HELP_HELPONHELP As Integer = &H4
@@ -196,7 +195,7 @@ Public Class ApConfigBasic
                     rtn = HtmlHelp(0, sHelpFileName, 0, 0)
                 End If
             ElseIf InStr(UCase(sHelpFileName), ".HLP") > 0 Then
-                WinHelpSearchNative(New IntPtr(hwnd), sHelpFileName, CInt(HELP_PARTIALKEY), sHelpTopic)
+                WinHelpSearch(New IntPtr(hwnd), sHelpFileName, CInt(HELP_PARTIALKEY), sHelpTopic)
             Else
                 rtn = HtmlHelp(0, sHelpFileName, 0, 0)
             End If
