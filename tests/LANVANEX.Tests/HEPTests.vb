@@ -72,13 +72,13 @@ Public Class HEPTests
     End Function
 
     ''' <summary>The tool that the HEP list makes current for this type, with the first junction selected, after
-    ''' its first left click at the map point (x, y): the layers accepted and the point's form answered OK.</summary>
-    Friend Shared Function FirstClick(ByVal s As ArcMapSession, ByVal sType As String, ByVal x As Double, ByVal y As Double) As ESRI.ArcGIS.SystemUI.ITool
+    ''' its first left click at the map point (x, y): the layers accepted and the point's form answered by pointForm (OK without one).</summary>
+    Friend Shared Function FirstClick(ByVal s As ArcMapSession, ByVal sType As String, ByVal x As Double, ByVal y As Double, Optional ByVal pointForm As Action(Of Form) = Nothing) As ESRI.ArcGIS.SystemUI.ITool
         SelectFirst(s, "HydroJunction")
         PickHEP(s, sType)
         Dim tool As ESRI.ArcGIS.SystemUI.ITool = CType(CType(s.App.CurrentTool, CommandItem).Command, ESRI.ArcGIS.SystemUI.ITool)
         CType(tool, ESRI.ArcGIS.SystemUI.ICommand).OnClick()
-        ClickAt(tool, x, y, AddressOf ArcMapSession.AcceptLayers, DialogDriver.Click("OK"))
+        ClickAt(tool, x, y, AddressOf ArcMapSession.AcceptLayers, If(pointForm, DialogDriver.Click("OK")))
         Return tool
     End Function
 
@@ -202,15 +202,11 @@ Public Class HEPTests
     <Fact>
     Public Sub CreateHEP_APointFormSortedByAHeaderClickStillWritesEachValueToItsField()
         Dim s As ArcMapSession = HEPSession()
-        SelectFirst(s, "HydroJunction")
-        PickHEP(s, "PIPE")
-        Dim tool As ESRI.ArcGIS.SystemUI.ITool = CType(CType(s.App.CurrentTool, CommandItem).Command, ESRI.ArcGIS.SystemUI.ITool)
-        CType(tool, ESRI.ArcGIS.SystemUI.ICommand).OnClick()
         ' The user clicks the header of the names' column, then OK.
-        ClickAt(tool, 2, 3, AddressOf ArcMapSession.AcceptLayers, Sub(f)
-                                                                     ClickCell(f, 0, -1)
-                                                                     DialogDriver.Click("OK")(f)
-                                                                 End Sub)
+        FirstClick(s, "PIPE", 2, 3, Sub(f)
+                                       ClickCell(f, 0, -1)
+                                       DialogDriver.Click("OK")(f)
+                                   End Sub)
 
         Assert.Equal({"J1/1/Upstream Invert of Culvert/1/50/7/"}, Rows(CType(FeatureClass(s, "HYDRAULIC_ELEMENT_POINT"), ITable), "HYDROCODE", "SUBELEMENT_TYPE", "POINT_TYPE_DESC", "SUBELEMENT_INDEX_CNT", "ELEMENTZ", "JUNCTIONID", "HYDROEDGEID").ToArray())
     End Sub
@@ -328,15 +324,11 @@ Public Class BridgeTests
             "<ApField TagName=""HYDROEDGEID"" Name=""HYDROEDGEID"" AdditionalParams=""Source=Selection;Field=HYDROID;ReadOnly=True"" /><ApField TagName=""MATERIAL"" Name=""MATERIAL"" DomainName=""dMATERIAL"" AdditionalParams=""Source=Domain;Field=MATERIAL;ReadOnly=False"" />"))
         ArcHydroNet.ApConfig.apProgMgr.LoadXml(sConfig)
 
-        HEPTests.SelectFirst(s, "HydroJunction")
-        HEPTests.PickHEP(s, "BRIDGE DECK")
-        Dim tool As ESRI.ArcGIS.SystemUI.ITool = CType(CType(s.App.CurrentTool, CommandItem).Command, ESRI.ArcGIS.SystemUI.ITool)
-        CType(tool, ESRI.ArcGIS.SystemUI.ICommand).OnClick()
         ' In the point's form the user clicks the MATERIAL row (the eighth), then OK.
-        HEPTests.ClickAt(tool, 2, 3, AddressOf ArcMapSession.AcceptLayers, Sub(f)
-                                                                              HEPTests.ClickCell(f, 1, 7)
-                                                                              DialogDriver.Click("OK")(f)
-                                                                          End Sub)
+        HEPTests.FirstClick(s, "BRIDGE DECK", 2, 3, Sub(f)
+                                                       HEPTests.ClickCell(f, 1, 7)
+                                                       DialogDriver.Click("OK")(f)
+                                                   End Sub)
 
         Assert.Equal({"Concrete"}, Rows(CType(HEPTests.FeatureClass(s, "HYDRAULIC_ELEMENT_POINT"), ITable), "MATERIAL").ToArray())
     End Sub
