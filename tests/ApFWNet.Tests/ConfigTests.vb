@@ -47,6 +47,15 @@ Public Class VerifyOutputTests
         Return l
     End Function
 
+    ''' <summary>The layer dialog's check of a new Watershed shapefile in the session's folder; its message boxes are answered.</summary>
+    Private Shared Function VerifyShapefileOutput(ByVal s As ArcMapSession) As Boolean
+        Dim l As ApLayer = Output(s, ApLayerCreation.apMustAppendToTable)
+        l.TargetLocation = s.Folder
+        Dim proc As New ApFWNet.ApInputProcessor
+        proc.initProgMgr(ApConfig.apProgMgr, ApConfig.configNodeName)
+        Return New DialogDriver().Run(Function() ApFWNet.ApInputMgr.VerifyOutput(l, proc, ApConfig.configNodeName, ApConfig.apProgMgr.pUtils))
+    End Function
+
     <Fact>
     Public Sub VerifyOutput_ExistingDataset_IsAddedToTheMapAndEmptied()
         Dim s As New ArcMapSession
@@ -76,13 +85,9 @@ Public Class VerifyOutputTests
     <Fact>
     Public Sub VerifyOutput_ShapefileWhileEditing_IsRefused()
         Dim s As New ArcMapSession
-        Dim l As ApLayer = Output(s, ApLayerCreation.apMustAppendToTable)
-        l.TargetLocation = s.Folder
-        Dim proc As New ApFWNet.ApInputProcessor
-        proc.initProgMgr(ApConfig.apProgMgr, ApConfig.configNodeName)
         ApConfig.Editor.StartEditing(CType(s.Workspace, IWorkspace))
 
-        Assert.False(New DialogDriver().Run(Function() ApFWNet.ApInputMgr.VerifyOutput(l, proc, ApConfig.configNodeName, ApConfig.apProgMgr.pUtils)))
+        Assert.False(VerifyShapefileOutput(s))
     End Sub
 
     <Fact>
@@ -91,11 +96,7 @@ Public Class VerifyOutputTests
         ' The folder holds a dBASE table of the output's name, so the shapefile can't be made.
         Dim folder As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactory().OpenFromFile(s.Folder, 0), IFeatureWorkspace)
         folder.CreateTable("Watershed", New Fields, Nothing, Nothing, "")
-        Dim l As ApLayer = Output(s, ApLayerCreation.apMustAppendToTable)
-        l.TargetLocation = s.Folder
-        Dim proc As New ApFWNet.ApInputProcessor
-        proc.initProgMgr(ApConfig.apProgMgr, ApConfig.configNodeName)
 
-        Assert.False(New DialogDriver().Run(Function() ApFWNet.ApInputMgr.VerifyOutput(l, proc, ApConfig.configNodeName, ApConfig.apProgMgr.pUtils)))
+        Assert.False(VerifyShapefileOutput(s))
     End Sub
 End Class
