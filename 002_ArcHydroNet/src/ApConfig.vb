@@ -1675,7 +1675,7 @@ Partial Public Class ApConfig
             pSpatialFilter = New ESRI.ArcGIS.Geodatabase.SpatialFilter
             With pSpatialFilter
                 .Geometry = pGeom
-                .GeometryField = fcLine.OIDFieldName
+                .GeometryField = fcLine.ShapeFieldName
                 .SpatialRel = ESRI.ArcGIS.Geodatabase.esriSpatialRelEnum.esriSpatialRelIntersects
             End With
             'Set the initial distance to something ridiculous
