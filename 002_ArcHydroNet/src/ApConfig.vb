@@ -1699,6 +1699,7 @@ Partial Public Class ApConfig
                 End If
                 pFeature = pFeatureCursor.NextFeature
             Loop
+            If Not pClosestFeature Is Nothing Then dAway = iDistance
         Catch ex As Exception
             write2Log("GetClosestFeature: " & ex.ToString, True)
         Finally

@@ -131,4 +131,15 @@ Public Class StreamCommandTests
         Assert.Equal({100.0, 1300.0}, {DrainArea("Catchment", 1), DrainArea("Catchment", 2)})
         Assert.Equal({100.0, 1300.0, DBNull.Value}, {DrainArea("DrainageLine", 1), DrainArea("DrainageLine", 2), DrainArea("DrainageLine", 3)})
     End Sub
+
+    <Fact>
+    Public Sub GetClosestFeature_HandsBackTheDistanceOfTheClosestLine()
+        Dim s As New ArcMapSession
+        Dim fc As IFeatureClass = s.AddFeatureLayer("Edges", esriGeometryType.esriGeometryPolyline).FeatureClass
+        AddFeature(fc, LineThrough(0, 1, 10, 1))
+        AddFeature(fc, LineThrough(0, 3, 10, 3))
+        Dim dAway As Double
+        Dim f As IFeature = ArcHydroNet.ApConfig.GetClosestFeature(Pt(5, 0), fc, 5, dAway)
+        Assert.Equal("1/1", f.OID & "/" & dAway)
+    End Sub
 End Class
