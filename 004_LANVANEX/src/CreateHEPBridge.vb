@@ -283,8 +283,9 @@ Public Class CreateHEPBridge
         Catch
 
         Finally
-            ' Runs on every path so deleted points disappear from the map.
-            m_activeview.Refresh()
+            ' Runs on every path so deleted points disappear from the map. A tool that handed over
+            ' to CreateHEP on its click has no view.
+            If Not m_activeview Is Nothing Then m_activeview.Refresh()
         End Try
     End Function
 

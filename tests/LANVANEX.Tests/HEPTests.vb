@@ -112,7 +112,13 @@ Public Class HEPTests
     <Fact>
     Public Sub HEPList_ListsTheConfiguredTypesAndMakesTheirToolCurrent()
         Dim s As ArcMapSession = HEPSession()
-        PickHEP(s, "BRIDGE PIER")
+        PickHEP(s, "PIPE")
+        ' The bridge tool clicked on the toolbar with another type hands over to CreateHEP at once.
+        Dim d As New DialogDriver()
+        d.Run(Sub() s.App.CurrentTool = New CommandItem(s.App.Command(GetType(LANVANEX.CreateHEPBridge))))
+        Assert.Empty(d.Texts)
+        Assert.IsType(Of LANVANEX.CreateHEP)(CType(s.App.CurrentTool, CommandItem).Command)
+        Combo().SelectedItem = "BRIDGE PIER"
         Dim tool As Object = CType(s.App.CurrentTool, CommandItem).Command
         Assert.IsType(Of LANVANEX.CreateHEPBridge)(tool)
         Combo().SelectedItem = "PIPE"
