@@ -564,9 +564,9 @@ Public Class GenerateDepositionChart
 
                     Do While reader.Read
                         id = reader.GetValue(0)
-                        desc = Trim(reader.GetValue(1))
+                        desc = Trim(reader.GetValue(1).ToString)
 
-                        If Not IsDBNull(id) And Not IsDBNull(desc) Then
+                        If Not IsDBNull(id) And Not reader.IsDBNull(1) Then
                             ' SortedList.Add raises on a duplicate key. Source descriptions and
                             ' ids must both be unique, or loading stops and the error is returned
                             ' in msgReturn.

@@ -72,6 +72,8 @@ Public Class DisplayTests
         Dim area As IFeatureLayer = Nothing
         Dim s As ArcMapSession = Session(area)
         SelectFeatures(area, 1)
+        ' A source without a name is left out of the lists.
+        Execute("ALTER TABLE SourceCrossRef ALTER COLUMN SOURCE_NAME DROP NOT NULL; INSERT INTO SourceCrossRef VALUES (5, NULL, 'SOURCE')")
 
         Dim legend As String() = Display(s, "Global background", {})
 
