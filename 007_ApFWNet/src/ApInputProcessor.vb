@@ -757,7 +757,7 @@ L0:
                             sLayerName = pOutputApLayer.Alias
                             sLayerName = IIf(sLayerName = "", pOutputApLayer.Name, sLayerName)
 
-                            lDirResult = MakeSureDirectoryPathExists(GetPathNameWithBackSlash(pOutputApLayer.TargetLocation & pOutputApLayer.TargetDatasets))
+                            lDirResult = MakeSureDirectoryPathExists(GetPathNameWithBackSlash(GetPathNameWithBackSlash(pOutputApLayer.TargetLocation) & pOutputApLayer.TargetDatasets))
 
                             ' A zero result is treated as the folder being unavailable.
                             If lDirResult = 0 Then
